@@ -1,0 +1,454 @@
+using System;
+using System.Threading.Tasks;
+using Xamarin.Essentials;
+using System.Linq;
+using System.Collections.Generic;
+using System.Text;
+
+
+
+namespace Valtatia.PCS.Mobile.Helpers
+{
+	public class Utility
+	{
+
+		public static bool ConvertToBoolean(string strValue)
+		{
+			if (bool.TryParse(strValue, out bool blnReturn))
+				return blnReturn;
+			else
+				return false;
+		}
+
+		/// <summary>
+		/// A failed parse returns -1, which cannot be told apart from a real input of -1.
+		/// </summary>
+		public static decimal ConvertToDecimal(string strValue)
+		{
+			if (decimal.TryParse(strValue, out decimal dcmReturn))
+				return dcmReturn;
+			else
+				return decimal.MinusOne;
+		}
+
+		/// <summary>
+		/// A failed parse returns -1, which cannot be told apart from a real input of -1.
+		/// </summary>
+		public static int ConvertToInteger(string strValue)
+		{
+			if (int.TryParse(strValue, out int intReturn))
+				return intReturn;
+			else
+				return -1;
+		}
+
+		/// <summary>
+		/// A failed parse returns -1, which cannot be told apart from a real input of -1.
+		/// </summary>
+		public static long ConvertToLong(string strValue)
+		{
+			if (long.TryParse(strValue, out long lngReturn))
+				return lngReturn;
+			else
+				return -1;
+		}
+
+		public static bool IsInteger(string strValue)
+		{
+			if (int.TryParse(strValue, out int intReturn))
+				return true;
+			else
+				return false;
+		}
+
+		public static bool IsDecimal(string strValue)
+		{
+			if (decimal.TryParse(strValue, out decimal dcmReturn))
+				return true;
+			else
+				return false;
+		}
+
+		public static bool IsFloat(string strValue)
+		{
+			if (float.TryParse(strValue, out float fltReturn))
+				return true;
+			else
+				return false;
+		}
+
+		public static decimal RoundCommon(decimal val, int digits)
+		{
+			int sign = Math.Sign(val);//get sign
+			decimal fraction = (decimal)Math.Pow(10, digits);
+			// Rounds half away from zero on the absolute value, then puts the sign back. For
+			// example, val -2.345 with 2 digits gives floor(234.5 + 0.5) = 235, so the result is
+			// -2.35. Math.Pow goes through double, so large digits lose exactness.
+			decimal temp = Math.Floor(Math.Abs(val) * fraction + (decimal)0.5);
+			return (sign * temp) / (decimal)fraction;
+		}
+
+		/// <summary>
+		/// Returns the text before the first occurrence of strKey, trimmed. If the key is absent,
+		/// the whole note is returned trimmed.
+		/// </summary>
+		public static string ClearNoteByKey(string strNote, string strKey)
+		{
+			int intOrderPOSInNote = strNote.IndexOf(strKey);
+			if (strNote.Contains(strKey))
+			{
+				return strNote.Substring(0, intOrderPOSInNote).Trim();
+			}
+			else return strNote.Trim();
+		}
+
+		/// <summary>
+		/// Removes one numeric value from the SERIAL NO or PALLET NO list in a note. Values are
+		/// matched by their long value, so "012" matches "12". A section runs to the other key if
+		/// that key comes later, and otherwise to the end of the note.
+		/// </summary>
+		public static string RemoveFromOrderNote(string strNote, string strKey, string strValue)
+		{
+			if (strKey == "SERIAL NO")
+			{
+				var POSangovayjann = strNote.IndexOf(strKey + ":");
+				if (POSangovayjann < 0)
+				{
+					POSangovayjann = strNote.IndexOf(strKey + "S:");
+				}
+
+				var palletPOS = strNote.IndexOf("PALLET NO:");
+				if (palletPOS < 0)
+				{
+					palletPOS = strNote.IndexOf("PALLET NOS:");
+				}
+
+				if (POSangovayjann > -1)
+				{
+
+					var toRemoveSerialsWithCommas = strNote.Substring(POSangovayjann);
+				
+
+					if (palletPOS > POSangovayjann)
+					{
+						toRemoveSerialsWithCommas = strNote.Substring(POSangovayjann, palletPOS - POSangovayjann);
+					}
+
+					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + "S: ", "").Trim();
+					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + ": ", "").Trim();
+					var SerialsArr = toRemoveSerialsWithCommas.Split(',').ToList();
+
+					var valueInArr = SerialsArr.Find(i => Converters.ConvertToLong(i) == Converters.ConvertToLong(strValue));
+
+					if (valueInArr != null)
+					{
+						SerialsArr.Remove(valueInArr);
+					}
+
+					var serialsNew = string.Join(",", SerialsArr).Trim();
+
+					// The replacement is plain text over the whole note, so every occurrence of
+					// the old list text changes, not only the one in this section.
+					strNote = strNote.Replace(toRemoveSerialsWithCommas, serialsNew);
+					if (serialsNew.Trim() == "" || serialsNew.Trim() == string.Empty)
+					{
+						strNote = strNote.Replace(strKey + "S: ", "").Trim();
+						strNote = strNote.Replace(strKey + ": ", "").Trim();
+					}
+				}
+			}
+			else if (strKey == "PALLET NO")
+			{
+				var POSangovayjann = strNote.IndexOf(strKey + ":");
+				if (POSangovayjann < 0)
+				{
+					POSangovayjann = strNote.IndexOf(strKey + "S:");
+				}
+
+				var serialPOS = strNote.IndexOf("SERIAL NO:");
+				if (serialPOS < 0)
+				{
+					serialPOS = strNote.IndexOf("SERIAL NOS:");
+				}
+
+				if (POSangovayjann > -1)
+				{
+					var toRemoveSerialsWithCommas = strNote.Substring(POSangovayjann);
+
+					if (serialPOS > POSangovayjann)
+					{
+						toRemoveSerialsWithCommas = strNote.Substring(POSangovayjann, serialPOS - POSangovayjann);
+					}
+
+					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + "S ", "").Trim();
+					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + ":", "").Trim();
+					var SerialsArr = toRemoveSerialsWithCommas.Split(',').ToList();
+
+					var valueToRemove = SerialsArr.Find(i => Converters.ConvertToLong(i) == Converters.ConvertToLong(strValue));
+
+					if (valueToRemove != null)
+					{
+						SerialsArr.Remove(valueToRemove);
+					}
+
+					var serialsNew = string.Join(",", SerialsArr).Trim();
+
+					strNote = strNote.Replace(toRemoveSerialsWithCommas, string.Join(",", SerialsArr).Trim());
+				}
+
+			}
+
+			// Once the list is empty, the key label itself is stripped from the note.
+			if (ReturnSerialNumbers(strKey, strNote).Count == 0)
+			{
+				strNote = strNote.Replace(strKey + "S:", "").Trim();
+				strNote = strNote.Replace(strKey + ":", "").Trim();
+			}
+
+			return strNote.Trim();
+		}
+
+		/// <summary>
+		/// Parses numbers after "KEY:" or "KEYS:", for example "SERIAL NO: 12,14,15" gives 12, 14
+		/// and 15. Entries like "12 XL" keep only their first word. Entries that cannot be parsed
+		/// are skipped.
+		/// </summary>
+		public static List<long> ReturnSerialNumbers(string strKey, string strNote)
+		{
+			var serialsArr = new List<long>();
+
+			//SUP: CODE: AAAA
+			//ASSETS: CODE: CSCD
+			//SERIAL NO: 12,14,15
+			//PALLET NO: 12,13
+
+			//find key in note
+			var sbNote = new StringBuilder(strNote.Trim());
+			var posanujann = sbNote.ToString().IndexOf(strKey + ":");
+			if (posanujann < 0)
+			{
+				posanujann = sbNote.ToString().IndexOf(strKey + "S:");
+			}
+
+			if (posanujann < 0)
+			{
+				return serialsArr;
+			}
+
+			if (strKey == "SERIAL NO")
+			{
+				var pallet = sbNote.ToString().IndexOf("PALLET NO");
+				if (pallet > posanujann)
+				{
+					sbNote.Remove(pallet, sbNote.Length - pallet);
+				}
+			}
+			else
+			{
+				var serialpos = sbNote.ToString().IndexOf("SERIAL NO");
+				if (serialpos > posanujann)
+				{
+					sbNote.Remove(serialpos, sbNote.Length - serialpos);
+				}
+			}
+
+			sbNote.Remove(0, posanujann);
+			sbNote.Replace(strKey, "");
+			// Strips every S and E, and not just the plural suffix, so letters in the values are
+			// lost too.
+			sbNote.Replace("S", "");
+			sbNote.Replace("E", "");
+			var serialsWithPallet = sbNote.ToString().Trim().Replace(":", "");
+			var serialString = serialsWithPallet.Trim();
+			var serialStringArr = serialString.Split(',');
+
+			foreach (var arr in serialStringArr)
+			{
+				var serialValue = Converters.ConvertToLong(arr.Trim());
+
+				//if cannot convert to long means there should be also size besides serialno
+				if (serialValue < 0)
+				{
+					var twoStrings = arr.Trim().Split(' ');
+
+					if (twoStrings.Length > 0)
+					{
+						//get serial no from array
+						serialValue = Converters.ConvertToLong(twoStrings[0]);
+
+						if (serialValue > -1)
+						{
+							serialsArr.Add(serialValue);
+						}
+					}
+				}
+				else
+				{
+					serialsArr.Add(serialValue);
+				}
+
+			}
+
+			return serialsArr;
+		}
+
+		/// <summary>
+		/// Inserts strNewValue directly before the first run of digits after the key that equals
+		/// strOldValue. The digit buffer resets only on whitespace, so in "12,13" the commas do not
+		/// separate the numbers.
+		/// </summary>
+		public static string InsertNoteInfront(string strKey, string strOldValue, string strNewValue, string strNote)
+		{
+			var sbNote = new StringBuilder(strNote);
+			var lenOfKey = strKey.Length;
+			var POS = sbNote.ToString().IndexOf(strKey);
+
+			if (POS < 0)
+			{
+				lenOfKey = (strKey + ":").Length;
+				POS = sbNote.ToString().IndexOf(strKey + ":");
+			}
+
+			if (POS < 0)
+			{
+				lenOfKey = (strKey + "S:").Length;
+				POS = sbNote.ToString().IndexOf(strKey + "S:");
+			}
+
+			if (POS < 0)
+			{
+				return strNote;
+			}
+
+			POS += lenOfKey;
+
+			var toDecrease = new StringBuilder("");
+
+			for (int i = POS; i < sbNote.Length; i++)
+			{
+				if (Char.IsNumber(sbNote[i]) && !Char.IsWhiteSpace(sbNote[i]))
+				{
+					toDecrease.Append(sbNote[i]);
+				}
+
+				var toIsertNow = toDecrease.ToString();
+
+				if (toIsertNow.Equals(strOldValue))
+				{
+					// After an insert, the loop goes on over the lengthened text, so a later
+					// matching run can be prefixed as well.
+					sbNote.Insert(i - (toIsertNow.Length - 1), strNewValue);
+				}
+
+				if (Char.IsWhiteSpace(sbNote[i]))
+				{
+					toDecrease.Clear();
+				}
+			}
+
+			return sbNote.ToString();
+		}
+
+
+
+        /// <summary>
+        /// Produces "Name = value" pairs joined by commas. It handles DataRow columns, SqlCommand
+        /// parameters, or, for anything else, the public properties found by reflection.
+        /// </summary>
+        public static string GetSummaryOfObject(object oObject)
+		{
+			List<string> strList = new List<string>();
+
+			if (oObject is System.Data.DataRow drRow)
+			{
+				foreach (System.Data.DataColumn dcCol in drRow.Table.Columns)
+				{
+					strList.Add($"{dcCol.ColumnName} = {drRow[dcCol.ColumnName].ToString()}");
+				}
+			}
+			else if (oObject is Databases.SQLServer.WebService.SqlCommand scComm)
+			{
+				strList.Add($"SQL: {scComm.SQL}");
+				foreach (Databases.SQLServer.WebService.SqlParameter sqlParam in scComm.Parameters)
+				{
+					strList.Add($"{sqlParam.ParameterName} = {sqlParam.Value.ToString()}");
+				}
+			}
+			else
+			{
+				foreach (System.Reflection.PropertyInfo piProp in oObject.GetType().GetProperties())
+				{
+					strList.Add($"{piProp.Name} = {piProp.GetValue(oObject).ToString()}");
+				}
+			}
+
+			return string.Join(",", strList);
+		}
+
+		/// <summary>
+		/// On iOS a Denied status is returned without asking again, because iOS shows the system
+		/// prompt only once. The ShouldShowRationale result is discarded.
+		/// </summary>
+		public static async Task<PermissionStatus> CheckAndRequestWritePermission()
+		{
+			PermissionStatus status = await Permissions.CheckStatusAsync<Permissions.StorageWrite>();
+			if (status == PermissionStatus.Granted)
+				return status;
+
+			if (status == PermissionStatus.Denied && DeviceInfo.Platform == DevicePlatform.iOS)
+			{
+				return status;
+			}
+
+			Permissions.ShouldShowRationale<Permissions.StorageWrite>();
+
+			status = await Permissions.RequestAsync<Permissions.StorageWrite>();
+			return status;
+		}
+
+        public static async Task<PermissionStatus> CheckAndRequestReadPermission()
+        {
+            PermissionStatus status = await Permissions.CheckStatusAsync<Permissions.StorageRead>();
+            if (status == PermissionStatus.Granted)
+                return status;
+
+            if (status == PermissionStatus.Denied && DeviceInfo.Platform == DevicePlatform.iOS)
+            {
+                return status;
+            }
+
+            Permissions.ShouldShowRationale<Permissions.StorageRead>();
+
+            status = await Permissions.RequestAsync<Permissions.StorageRead>();
+            return status;
+        }
+
+		public static async Task<PermissionStatus> CheckAndRequestPhonePermission()
+		{
+			PermissionStatus status = await Permissions.CheckStatusAsync<Permissions.Phone>();
+			if (status == PermissionStatus.Granted)
+				return status;
+
+			if (status == PermissionStatus.Denied && DeviceInfo.Platform == DevicePlatform.iOS)
+			{
+				return status;
+			}
+
+			Permissions.ShouldShowRationale<Permissions.Phone>();
+
+			status = await Permissions.RequestAsync<Permissions.Phone>();
+			return status;
+		}
+
+
+        public static bool IsMatch(object objOne, object objTwo)
+        {
+			return objOne.Equals(objTwo);
+        }
+        public static bool CompareStrings(string strOne, string strTwo)
+        {
+            // Compares case-insensitively using the current culture's upper-casing.
+            return strOne.ToUpper() == strTwo.ToUpper();
+        }
+    }
+}

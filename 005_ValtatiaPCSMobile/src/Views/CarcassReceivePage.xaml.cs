@@ -1,0 +1,187 @@
+using System;
+using Valtatia.Common;
+using Syncfusion.SfDataGrid.XForms;
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+
+namespace Valtatia.PCS.Mobile.Views
+{
+    [XamlCompilation(XamlCompilationOptions.Compile)]
+    public partial class CarcassReceivePage : BaseScannerPage
+    {
+        public CarcassReceivePage()
+        {
+            InitializeComponent();
+        }
+
+        #region Properties
+
+        private Image rightImage;
+        private Image leftImage;
+
+        public ViewModels.CarcassReceivePageModel ViewModel
+        {
+            get
+            {
+                return (ViewModels.CarcassReceivePageModel)BindingContext;
+            }
+        }
+
+        #endregion
+
+        #region Events
+
+        private void RightImage_BindingContextChanged(object sender, EventArgs e)
+        {
+            try
+            {
+                // The swipe template is reused across rows, so the tap recognizer is attached only
+                // once; without this guard every rebinding would add another recognizer and fire
+                // DeleteCommand repeatedly.
+                if (rightImage == null)
+                {
+                    this.rightImage = sender as Image;
+                    ((this.rightImage.Parent.Parent) as View).GestureRecognizers.Add(new TapGestureRecognizer { Command = ViewModel.DeleteCommand });
+                }
+            }
+            catch (Exception ex)
+            {
+                ViewModel.ManageExceptionsNonAsync(ex);
+            }
+        }
+
+        private void DgBatchDetailItems_SwipeEnded(object sender, SwipeEndedEventArgs e)
+        {
+            // required to be able to update/delete correct row
+            try
+            {
+                // SwipeEnded reports a row index that counts the header row, so subtracting one
+                // gives the position in BatchDetailList; e.g. swiping the first data row gives
+                // RowIndex 1 and ItemIndex 0.
+                ViewModel.ItemIndex = e.RowIndex - 1;
+            }
+            catch (Exception ex)
+            {
+                ViewModel.ManageExceptionsNonAsync(ex);
+            }
+        }
+
+
+        protected override void OnAppearing()
+        {
+            try
+            {
+                base.OnAppearing();
+
+                // The view model receives the grid on each appearance so it works with the grid
+                // instance currently on the page.
+                ViewModel.BatchDetailsDataGrid = dgBatchDetailItems;
+            }
+            catch (Exception ex)
+            {
+                ViewModel.ManageExceptionsNonAsync(ex);
+            }
+        }
+
+        private void ButCancel_Clicked(object sender, EventArgs e)
+        {
+            try
+            {
+                // Both Cancel buttons, in edit mode and add mode, share this handler.
+                ViewModel.ClosePopup();
+            }
+            catch (Exception ex)
+            {
+                ViewModel.ManageExceptionsNonAsync(ex);
+            }
+        }
+
+        private void LeftImage_BindingContextChanged(object sender, EventArgs e)
+        {
+            try
+            {
+                // Same once-only rule as the delete image, here wiring EditCommand.
+                if (leftImage == null)
+                {
+                    this.leftImage = sender as Image;
+                    ((this.leftImage.Parent.Parent) as View).GestureRecognizers.Add(new TapGestureRecognizer { Command = ViewModel.EditCommand });
+                }
+            }
+            catch (Exception ex)
+            {
+                ViewModel.ManageExceptionsNonAsync(ex);
+            }
+        }
+
+        private void ButDone_Clicked(object sender, EventArgs e)
+        {
+            try
+            {
+                ViewModel.UpdateCommand.Execute(null);
+            }
+            catch (Exception ex)
+            {
+                ViewModel.ManageExceptionsNonAsync(ex);
+            }
+        }
+
+        private void Picker_Focused(Picker sender, FocusEventArgs e)
+        {
+            try
+            {
+                if (sender != null)
+                {
+                    // Remembers which picker took focus; both the page and the popup pickers share
+                    // this handler.
+                    ViewModel.SelectedPicker = sender;
+                }
+            }
+            catch (Exception ex)
+            {
+                ViewModel.ManageExceptionsNonAsync(ex);
+            }
+        }
+
+
+        private void TxtKillNo_Completed(Custom_Classes.CustomSelectAllEntry sender, EventArgs e)
+        {
+            try
+            {
+                ViewModel.NewKillNumber(ViewModel.KillNo);
+            }
+            catch (Exception ex)
+            {
+                ViewModel.ManageExceptionsNonAsync(ex);
+            }
+        }
+
+
+        #endregion
+
+        private void ButAddDone_Clicked(object sender, EventArgs e)
+        {
+            try
+            {
+                // The returned task is not awaited, so exceptions raised after the first await do
+                // not reach this catch.
+                ViewModel.AddNewKillNumberAsync(ViewModel.KillNo);
+            }
+            catch (Exception ex)
+            {
+                ViewModel.ManageExceptionsNonAsync(ex);
+            }
+        }
+
+        private void ButComplete_Clicked(object sender, EventArgs e)
+        {
+            try
+            {
+                ViewModel.Complete();
+            }
+            catch (Exception ex)
+            {
+                ViewModel.ManageExceptionsNonAsync(ex);
+            }
+        }
+    }
+}

@@ -1,0 +1,7 @@
+using Xamarin.Forms;
+
+
+namespace Valtatia.PCS.Mobile.Views {
+    public partial class DatabaseSettingPage : BaseDatabasePage {
+    }
+}

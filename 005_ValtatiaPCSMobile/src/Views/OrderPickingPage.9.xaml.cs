@@ -1,0 +1,19 @@
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+
+namespace Valtatia.PCS.Mobile.Views
+{
+    [XamlCompilation(XamlCompilationOptions.Compile)]
+    public partial class OrderPickingPage : BaseOrderPickingPage
+    {
+        #region Constructors
+        public OrderPickingPage ()
+        {
+            // Builds the XAML layout; handlers it names, such as FetchReceipt, must be reachable
+            // from this class.
+            InitializeComponent();
+        }
+
+        #endregion
+    }
+}

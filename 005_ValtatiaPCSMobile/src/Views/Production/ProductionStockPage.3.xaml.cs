@@ -1,0 +1,24 @@
+using Valtatia.POSMobile.Infrastructure;
+using Valtatia.POSMobile.PCL;
+using Valtatia.POSMobile.Rest;
+using Valtatia.PCS.Mobile.Controls;
+using Valtatia.PCS.Mobile.Model.Report;
+using Valtatia.PCS.Mobile.Helpers;
+using Valtatia.POSMobile.PCL.Model;
+using Valtatia.PCS.Mobile.ViewModels;
+
+using Syncfusion.SfDataGrid.XForms;
+using Syncfusion.Data.Extensions;
+using Valtatia.Barcoding;
+using Valtatia.Licensing;
+using Newtonsoft.Json;
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+namespace Valtatia.PCS.Mobile.Views.Production
+{
+	[XamlCompilation(XamlCompilationOptions.Compile)]
+	public partial class ProductionStockPage : BaseScannerPage
+	{
+		
+	}
+}

@@ -1,0 +1,41 @@
+using Valtatia.PCS.Mobile.API;
+using Valtatia.PCS.Mobile.Common;
+using Valtatia.PCS.Mobile.Common.Model;
+using Valtatia.PCS.Mobile.Controls;
+using Valtatia.PCS.Mobile.CustomClasses;
+using Valtatia.PCS.Mobile.MessagingUtilities;
+using Valtatia.PCS.Mobile.Resx;
+using Valtatia.PCS.Mobile.Services.REST;
+using Valtatia.PCS.Mobile.Views.Popups;
+using PCS.Mobile.Messages;
+using Plugin.Settings;
+using Syncfusion.DataSource;
+using Syncfusion.DataSource.Extensions;
+using Xamarin.CommunityToolkit.Extensions;
+using Xamarin.CommunityToolkit.UI.Views.Options;
+using Xamarin.Essentials;
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+
+namespace Valtatia.PCS.Mobile.Views
+{
+	[XamlCompilation(XamlCompilationOptions.Compile)]
+	public partial class StockTransferPage : BaseStockTransferPage
+	{
+		#region Constructor
+		/// <summary>
+		/// Page for one stock transfer; the layout and its bindings are in the XAML, and the view
+		/// model passed in is handed to the data manager before the controls are built.
+		/// </summary>
+		public StockTransferPage(StockTransfer_VM m_StockTransfer_VM)
+		{
+			// This runs before InitializeComponent, so the entity update happens before any
+			// binding in the XAML is created.
+			new StockTransferDM().UpdateEntity(m_StockTransfer_VM,false,false);
+
+			InitializeComponent();
+
+		}
+		#endregion
+	}
+}

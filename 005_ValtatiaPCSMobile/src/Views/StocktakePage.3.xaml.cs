@@ -1,0 +1,25 @@
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+using Syncfusion.SfAutoComplete.XForms;
+using ZXing.Net.Mobile.Forms;
+using Valtatia.Xamarin.HardwareBarcode;
+
+using Xamarin.Essentials;
+using Valtatia.PCS.Mobile.Services.Misc;
+using Valtatia.PCS.Mobile.Models;
+using Valtatia.PCS.Mobile.Messages;
+using Valtatia.PCS.Mobile.Custom_Classes;
+using Valtatia.PCS.Mobile.ApiLibrary.Requests;
+using Valtatia.PCS.Mobile.ApiLibrary.Responses;
+using Valtatia.PCS.Mobile.ApiLibrary.RequestBodies;
+using Syncfusion.ListView.XForms;
+using Plugin.SimpleAudioPlayer;
+using FreshMvvm;
+
+namespace Valtatia.PCS.Mobile.Views
+{
+    [XamlCompilation(XamlCompilationOptions.Compile)]
+    public partial class StocktakePage : BaseScannerPage
+    {
+    }
+}

@@ -1,0 +1,20 @@
+using Acr.UserDialogs;
+using Valtatia.Barcoding;
+using Valtatia.Elements;
+using Valtatia.PCS.Mobile.Services;
+using Valtatia.PCS.Mobile.Views.Pickings;
+using Valtatia.Preferences;
+using ValtatiaWS;
+using FreshMvvm;
+using Syncfusion.XForms.TextInputLayout;
+using Xamarin.Essentials;
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+using Plugin.SimpleAudioPlayer;
+namespace Valtatia.PCS.Mobile.Views
+{
+	[XamlCompilation(XamlCompilationOptions.Compile)]
+	public partial class SubOpPage : BaseScannerPage
+	{
+	}
+}

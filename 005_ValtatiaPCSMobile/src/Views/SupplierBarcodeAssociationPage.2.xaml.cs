@@ -1,0 +1,920 @@
+using Valtatia.Barcoding.Symbologies;
+using Valtatia.Common;
+using Valtatia.PCS.Mobile.Dto.System.Order;
+using Valtatia.PCS.Mobile.Dto.System.Setup;
+using Valtatia.PCS.Mobile.Dto.System.Setup.BarcodeSetup;
+using Valtatia.PCS.Mobile.Dto.System.Setup.BarcodeSetup.Combination;
+using Valtatia.PCS.Mobile.Services.System;
+using Valtatia.PCS.Mobile.Services.System.Base;
+using Valtatia.PCS.Mobile.Services.System.Core;
+using Valtatia.PCS.Mobile.Services.System.Interface;
+using Valtatia.PCS.Mobile.Services.System.SetupBarcode;
+using Valtatia.PCS.Mobile.Validation;
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using Xamarin.Essentials;
+using Xamarin.Forms;
+
+namespace Valtatia.PCS.Mobile.Views
+{
+    public partial class SupplierBarcodeAssociationPage : BaseScannerPage
+    {
+        private SqlConnection _sqlConnection = null;
+        private AuthenticationService _authenticationService = null;
+        private SupplierBarcodeAssociationService _supplierBarcodeAssociationService = null;
+        private ProductBarcodeService _productBarcodeService = null;
+        private barcodeCombinationDTO _barcodeCombinationSetup = null;
+        private productCombinationSetupDTO _productCombinationSetup = null;
+        private List<productBarcodeDTO> _productBarcodeDTO = null;
+        /// <summary>
+        /// Default constructor. Setup runs without being awaited, so the focus, scanner and handler
+        /// steps below can run before the combination setup has loaded.
+        /// </summary>
+        public SupplierBarcodeAssociationPage()
+        {
+            InitializeComponent();
+            InitialSetup();
+            this.SetFocus(txtBarcodeCamera);
+            scanningService = DependencyService.Get<ScannerService>();
+            if (null != scanningService)
+            {
+                scanningService.ScanReceived += this.ScanReceived;
+            }
+        }
+
+        private void ScanReceived(string scanResult)
+        {
+        }
+
+        private async System.Threading.Tasks.Task InitialSetup()
+        {
+            searchBar.SearchCommand = new Command<string>(async (text) =>
+            {
+                await SearchInformation(text);
+            });
+
+            searchBar.SearchCommandParameter = searchBar.Text;
+            this._sqlConnection = new SqlConnection();
+            this._authenticationService = new AuthenticationService(this._sqlConnection);
+            this._supplierBarcodeAssociationService = new SupplierBarcodeAssociationService(this._sqlConnection);
+            this._productBarcodeService = new ProductBarcodeService(this._sqlConnection);
+            this._barcodeCombinationSetup = await this._supplierBarcodeAssociationService.GetCombinationSetup();
+            // A missing setup or a blank separator closes the page. Every later split and length
+            // check depends on the separator and lengths from this setup.
+            if (_barcodeCombinationSetup == null || (_barcodeCombinationSetup.Separator ?? "").Trim() == "")
+            {
+                await Page.DisplayAlert("Alert", $"Supplier product barcode setup is not available.", "OK");
+                await PopAsync();
+                return;
+            }
+            // Only the combination whose transaction type is "P" (any case) is used for product
+            // barcodes. If several match, the first one wins.
+            _productCombinationSetup = _barcodeCombinationSetup.Combinations.Where(x => (x.TransactionType ?? "").ToUpper() == "P").FirstOrDefault();
+            // The service is given the result before the null check, so it can receive null here
+            // just before the page closes.
+            _supplierBarcodeAssociationService.SetProductBarcode(_productCombinationSetup);
+            if (_productCombinationSetup == null)
+            {
+                await Page.DisplayAlert("Alert", $"Supplier product barcode setup is not available.", "OK");
+                await PopAsync();
+                return;
+            }
+            SetUp();
+            butCancel.TextColor = Color.White;
+            butCancel.FontSize = 20;
+            txtBarcodeCamera.Focus();
+        }
+
+        private async System.Threading.Tasks.Task SetUp()
+        {
+            _supplierBarcodeAssociationService.SetupControls(productBarcodeList, txtBarcode, eSearchSupplier, txtBarcodeCamera, btnAddBarcode, eSearchSupplierCamera);
+        }
+
+        public SupplierBarcodeAssociationPage(productBarcodeDTO productBarcodeDTO)
+        {
+            InitializeComponent();
+            InitialSetup(productBarcodeDTO);
+        }
+
+        public SupplierBarcodeAssociationPage(List<productBarcodeDTO> productBarcodeDTO)
+        {
+            InitializeComponent();
+            InitialSetup(productBarcodeDTO);
+        }
+
+        /// <summary>
+        /// Same setup as the default constructor, but it keeps the passed product barcodes and ends
+        /// with one search so the list is filled on open.
+        /// </summary>
+        private async System.Threading.Tasks.Task InitialSetup(List<productBarcodeDTO> productBarcodeDTO)
+        {
+            this._productBarcodeDTO = productBarcodeDTO;
+            searchBar.SearchCommand = new Command<string>(async (text) =>
+            {
+                await SearchInformation(text);
+            });
+
+            searchBar.SearchCommandParameter = searchBar.Text;
+            this._sqlConnection = new SqlConnection();
+            this._authenticationService = new AuthenticationService(this._sqlConnection);
+            this._supplierBarcodeAssociationService = new SupplierBarcodeAssociationService(this._sqlConnection);
+            this._productBarcodeService = new ProductBarcodeService(this._sqlConnection);
+            this._barcodeCombinationSetup = await this._supplierBarcodeAssociationService.GetCombinationSetup();
+            if (_barcodeCombinationSetup == null || (_barcodeCombinationSetup.Separator ?? "").Trim() == "")
+            {
+                await Page.DisplayAlert("Alert", $"Supplier product barcode setup is not available.", "OK");
+                await PopAsync();
+                return;
+            }
+            _productCombinationSetup = _barcodeCombinationSetup.Combinations.Where(x => (x.TransactionType ?? "").ToUpper() == "P").FirstOrDefault();
+            _supplierBarcodeAssociationService.SetProductBarcode(_productCombinationSetup);
+            if (_productCombinationSetup == null)
+            {
+                await Page.DisplayAlert("Alert", $"Supplier product barcode setup is not available.", "OK");
+                await PopAsync();
+                return;
+            }
+            SetUp();
+            butCancel.TextColor = Color.White;
+            butCancel.FontSize = 20;
+            // A null search text runs the search over the barcodes passed into the constructor.
+            await SearchInformation(null);
+        }
+
+        private async System.Threading.Tasks.Task SearchInformation(string text)
+        {
+            _supplierBarcodeAssociationService.SearchProductBarcode(text, _productBarcodeDTO);
+        }
+
+        /// <summary>
+        /// Tapping a product that is neither related nor the supplier default selects it at once. A
+        /// related barcode is first looked up by supplier code: a found code selects it, a lookup
+        /// message selects only when handheld quoting is off, and no message just loads the detail.
+        /// </summary>
+        private void LvItems_ItemTapped(object sender, Syncfusion.ListView.XForms.ItemTappedEventArgs e)
+        {
+            var productBarcode = e.ItemData as productBarcodeDTO;
+            if (productBarcode != null)
+            {
+                if (!HasRelatedBarcode(productBarcode.Barcode))
+                {
+                    if (!IsDefault(productBarcode.Barcode))
+                    {
+                        _supplierBarcodeAssociationService.ClearProductBarcodeDetail();
+                        _supplierBarcodeAssociationService.SetProductBarcodeDetail(productBarcode);
+                        SelectBarcode();
+                    }
+                }
+                else
+                {
+                    //search the supplier
+                    var supplierProductCode = _supplierBarcodeAssociationService.FindBarcode(productBarcode.Barcode, out string message);
+                    if (string.IsNullOrWhiteSpace(supplierProductCode))
+                    {
+                        if (message.Trim() != "")
+                        {
+                            Debug($"{message}");
+
+                            if (!SettingUtils.GetEnableQuoteHandheld())
+                                SelectBarcode();
+                        }
+                        else
+                        {
+                            _supplierBarcodeAssociationService.SetProductBarcodeDetail(productBarcode);
+                        }
+                    }
+                    else
+                    {
+                        _supplierBarcodeAssociationService.ClearProductBarcodeDetail();
+                        _supplierBarcodeAssociationService.SetProductBarcodeDetail(productBarcode);
+                        SelectBarcode();
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// Writes the typed barcode to the part-number field and the camera barcode to the supplier
+        /// part-number field, then closes the page. Nothing is written unless the supplier product
+        /// is valid.
+        /// </summary>
+        private async void SelectBarcode()
+        {
+            if (_supplierBarcodeAssociationService.IsSupplierProductValid())
+            {
+                _supplierBarcodeAssociationService.SetProductBarcodeInCurrentPageValue(_productCombinationSetup.PartNum, txtBarcode.Text);
+                _supplierBarcodeAssociationService.SetProductBarcodeInCurrentPageValue(_productCombinationSetup.PartNumSupplier, txtBarcodeCamera.Text);
+                await PopAsyncAndRefreshContent(this);
+            }
+            else
+            {
+                Toast("Supplier product barcode is not valid");
+            }
+        }
+
+        private async void ButCancel_Clicked(object sender, EventArgs e)
+        {
+            await PopAsync();
+        }
+
+        private async void NullableValueValidator_ValidValueChanged(object sender, Validator.ValidValueChangedEventArgs e)
+        {
+            if (e.IsValid)
+                await PopAsync();
+        }
+
+        private void ClearBarcodeStateValue()
+        {
+        }
+        private async void PurchaseItemEditClosed(object sender, FreshMvvm.CoreNavEventArgs e)
+        {
+            await RefreshContent(this);
+        }
+
+        /// <summary>
+        /// When the service exists, this flag is set on every appearance. While it is set, the add
+        /// button and the camera text handler without a supplier default return early.
+        /// </summary>
+        protected override void OnAppearing()
+        {
+            if (_supplierBarcodeAssociationService != null)
+                this._supplierBarcodeAssociationService.IsCameraScanned = true;
+            base.OnAppearing();
+            SetFocus(txtBarcodeCamera);
+        }
+        /// <summary>
+        /// Prefix check. With UseIdentifier, the first IdentifierLength characters must equal the
+        /// setup identifier, and null or shorter text is false. Without it, the whole text must
+        /// equal the identifier. With no product combination, this is always false.
+        /// </summary>
+        private bool HasRelatedBarcode(string fullBarcode)
+        {
+            int barcodeStartPos = 0;
+            string identifier = fullBarcode;
+            if (_productCombinationSetup != null)
+            {
+                if (_productCombinationSetup.UseIdentifier)
+                {
+                    if (fullBarcode == null || fullBarcode.Length < _barcodeCombinationSetup.IdentifierLength)
+                        return false;
+                    barcodeStartPos = _barcodeCombinationSetup.IdentifierLength;
+                    identifier = fullBarcode.Substring(0, _barcodeCombinationSetup.IdentifierLength);
+                }
+            }
+            else
+                return false;
+            return identifier == _productCombinationSetup.Identifier;
+        }
+
+        private bool IsDefault(string barcode)
+        {
+            return barcode == _supplierBarcodeAssociationService.SupplierSetupDefault;
+        }
+
+        private void TxtBarcode_TextChanged(object sender, TextChangedEventArgs e)
+        {
+            if (sender is Entry txtBarcode)
+            {
+                if (!string.IsNullOrWhiteSpace(_supplierBarcodeAssociationService.SupplierSetupDefault))
+                {
+                    Debug($"SetupDefault:{_supplierBarcodeAssociationService.SupplierSetupDefault}");
+                    if (!HasRelatedBarcode(txtBarcode.Text))
+                    {
+                        return;
+                    }
+                    else if (txtBarcode.Text.Length == _productCombinationSetup.Length - _barcodeCombinationSetup.IdentifierLength)
+                    {
+                        DoAddProductBarcode();
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// Each keystroke in the supplier search refreshes the supplier. A valid supplier product
+        /// then auto-selects when its default barcode, or the only related product barcode, has no
+        /// supplier code yet.
+        /// </summary>
+        private async void ESearchSupplier_TextChanged(object sender, TextChangedEventArgs e)
+        {
+            _supplierBarcodeAssociationService.GetSupplier(eSearchSupplier.Text);
+            if (_supplierBarcodeAssociationService.IsSupplierProductValid())
+            {
+                if (IsDefault(_supplierBarcodeAssociationService.BarcodeResult))
+                {
+                    string supplierProductCode = _supplierBarcodeAssociationService.FindBarcode(_supplierBarcodeAssociationService.BarcodeResult, out string message);
+                    if (string.IsNullOrWhiteSpace(supplierProductCode))
+                    {
+                        SelectBarcode();
+                    }
+                }
+                else
+                {
+                    // Auto-selection is limited to exactly one listed product, so a tap is never
+                    // chosen for the user among several.
+                    if (_supplierBarcodeAssociationService.TotalProducts == 1)
+                    {
+                        string barCode = _supplierBarcodeAssociationService.ProductBarcodes.ProductBarcode[0].Barcode;
+                        if (HasRelatedBarcode(barCode))
+                        {
+                            string supplierProductCode = _supplierBarcodeAssociationService.FindBarcode(barCode, out string message);
+                            if (string.IsNullOrWhiteSpace(supplierProductCode))
+                            {
+                                SelectBarcode();
+                            }
+                        }
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// Add product barcode if the product lookup finds no existing code.
+        /// </summary>
+        public bool AddProductBarcode(string addBarcode, out string message)
+        {
+            string code = _supplierBarcodeAssociationService.LookUpProduct(addBarcode, out message);
+            if (string.IsNullOrWhiteSpace(code))
+            {
+                return _supplierBarcodeAssociationService.AddProductBarcode(addBarcode, out message);
+            }
+            return false;
+        }
+
+        private async void TxtBarcodeCamera_TextChanged(object sender, TextChangedEventArgs e)
+        {
+            if (sender is Entry txtBarcode)
+            {
+                {
+                    // When a supplier default exists, this branch always returns, so the
+                    // camera-scanned flag below is only checked without a default.
+                    if (!string.IsNullOrWhiteSpace(_supplierBarcodeAssociationService.SupplierSetupDefault))
+                    {
+                        Debug($"SetupDefault:{_supplierBarcodeAssociationService.SupplierSetupDefault}");
+                        if (!HasRelatedBarcode(txtBarcode.Text))
+                        {
+                            return;
+                        }
+                        else if (txtBarcode.Text.Length == _productCombinationSetup.Length - _barcodeCombinationSetup.IdentifierLength)
+                        {
+                            DoAddProductBarcode();
+                        }
+                        return;
+                    }
+                    if (_supplierBarcodeAssociationService.IsCameraScanned)
+                    {
+                        return;
+                    }
+
+                    if (!HasRelatedBarcode(txtBarcode.Text))
+                    {
+                        return;
+                    }
+                    else if (txtBarcode.Text.Length == _productCombinationSetup.Length - _barcodeCombinationSetup.IdentifierLength)
+                    {
+                        // The camera-scan flag is set before adding, so ButCameraAdd_Clicked skips
+                        // its own add for the same scan.
+                        _supplierBarcodeAssociationService.SetCameraScan(true);
+                        DoAddProductBarcode();
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// Shared add path for both text handlers. The length is checked first, then duplicates,
+        /// then the supplier match, before anything is saved.
+        /// </summary>
+        private void DoAddProductBarcode()
+        {
+            if (!IsFullProductBarcode())
+            {
+                Toast($"Full barcode must be {_barcodeCombinationSetup.TotalLength.ToString()}");
+                return;
+            }
+            if (_supplierBarcodeAssociationService.IsDuplicateBarcode(txtBarcodeCamera.Text))
+            {
+                Toast("Barcode already exists.");
+                SetFocus(txtBarcodeCamera);
+            }
+            else
+            {
+                string newBarcode = txtBarcodeCamera.Text;
+                if (!string.IsNullOrWhiteSpace(_supplierBarcodeAssociationService.SupplierSetupDefault))
+                {
+                    // With a supplier default, the supplier search text must match the identifier
+                    // segment of the default barcode. The service's combined result is then saved
+                    // instead of the typed text.
+                    if (!IsSelected(eSearchSupplierCamera.Text, string.Format("{0}", _supplierBarcodeAssociationService.SupplierSetupDefault)))
+                        return;
+                    if (!HasRelatedBarcode(txtBarcodeCamera.Text))
+                    {
+                        return;
+                    }
+                    else
+                        newBarcode = _supplierBarcodeAssociationService.BarcodeResult;
+                }
+                else
+                {
+                    if (!IsSelected())
+                        return;
+                }
+                string message;
+                var addNewBarcode = AddProductBarcode(newBarcode, out message);
+                if (addNewBarcode)
+                {
+                    txtBarcode.Text = _supplierBarcodeAssociationService.GetBarcode();
+                }
+                else
+                {
+                    if (!string.IsNullOrWhiteSpace(message))
+                    {
+                        ToastLong($"{message}");
+                    }
+                }
+                // The camera field is always cleared after an attempt. The supplier search and
+                // selection are kept when a default exists, so the next scan reuses that supplier.
+                txtBarcodeCamera.Text = "";
+                if (string.IsNullOrWhiteSpace(_supplierBarcodeAssociationService.SupplierSetupDefault))
+                {
+                    eSearchSupplierCamera.Text = "";
+                    _supplierBarcodeAssociationService.SetFinalBarcode("");
+                    _supplierBarcodeAssociationService.SetSelectedSupplierProduct("");
+                }
+            }
+        }
+
+        private void ButCameraAdd_Clicked(object sender, EventArgs e)
+        {
+            if (_supplierBarcodeAssociationService.IsCameraScanned)
+            {
+                return;
+            }
+
+            if (!string.IsNullOrWhiteSpace(_supplierBarcodeAssociationService.SupplierSetupDefault))
+            {
+                if (!this._supplierBarcodeAssociationService.IsCameraScan)
+                {
+                    // The flag is set before validation, so a failed length check still blocks a
+                    // second add by the same path.
+                    _supplierBarcodeAssociationService.SetCameraScan(true);
+                    if (!IsFullProductBarcode())
+                    {
+                        Toast($"Full barcode must be {_barcodeCombinationSetup.TotalLength.ToString()}");
+                        return;
+                    }
+                    string newBarcode = txtBarcodeCamera.Text;
+                    if (!IsSelected(eSearchSupplierCamera.Text, string.Format("{0}", _supplierBarcodeAssociationService.SupplierSetupDefault)))
+                        return;
+                    if (!HasRelatedBarcode(txtBarcodeCamera.Text))
+                    {
+                        return;
+                    }
+                    else
+                        newBarcode = _supplierBarcodeAssociationService.BarcodeResult;
+                    string message;
+                    // The prefix is checked again on the service result, because that value can
+                    // differ from the typed text checked just above.
+                    if (!HasRelatedBarcode(newBarcode))
+                    {
+                        ToastLong($"Barcode prefix is not match with setup.");
+                        return;
+                    }
+                    var addNewBarcode = AddProductBarcode(newBarcode, out message);
+                    if (addNewBarcode)
+                    {
+                        txtBarcode.Text = _supplierBarcodeAssociationService.GetBarcode();
+                    }
+                    else
+                    {
+                        if (!string.IsNullOrWhiteSpace(message))
+                        {
+                            ToastLong($"{message}");
+                        }
+                    }
+                    txtBarcodeCamera.Text = "";
+                }
+            }
+            else
+            {
+                if (!this._supplierBarcodeAssociationService.IsCameraScan)
+                {
+                    if (!IsFullProductBarcode())
+                    {
+                        Toast($"Full barcode must be {_barcodeCombinationSetup.TotalLength.ToString()}");
+                        return;
+                    }
+                    string newBarcode = txtBarcodeCamera.Text;
+                    if (!HasRelatedBarcode(newBarcode))
+                    {
+                        ToastLong($"Barcode prefix is not match with setup.");
+                        return;
+                    }
+                    string message;
+                    var addNewBarcode = AddProductBarcode(newBarcode, out message);
+                    if (addNewBarcode)
+                    {
+                        txtBarcode.Text = _supplierBarcodeAssociationService.GetBarcode();
+                    }
+                    else
+                    {
+                        if (!string.IsNullOrWhiteSpace(message))
+                        {
+                            // Without a supplier default, a failed add shows an alert rather than
+                            // a toast, so the message stays until it is dismissed.
+                            DisplayAlert(Constant.APP_NAME, message, Constant.MESSAGE_CLOSE);
+                        }
+                    }
+                    txtBarcodeCamera.Text = "";
+                    eSearchSupplierCamera.Text = "";
+                    _supplierBarcodeAssociationService.SetFinalBarcode("");
+                    _supplierBarcodeAssociationService.SetSelectedSupplierProduct("");
+                }
+            }
+        }
+
+        /// <summary>
+        /// Both arguments null means no supplier was scanned. With only the supplier given, the
+        /// service's combined barcode is split. With both given, the input barcode is split. The
+        /// split must give one part fewer than the number of combinations, and the part at
+        /// IdentifierOrder must equal the supplier text. For example, with 3 combinations and
+        /// separator "|", "S1|123" gives 2 parts, and order 0 must equal "S1".
+        /// </summary>
+        private bool IsSelected(String searchSupplier = null, String inputBarcode = null)
+        {
+            //supplier vs barcode
+            if (_supplierBarcodeAssociationService.IsSupplierProductValid())
+            {
+                if (inputBarcode == null)
+                {
+                    if (searchSupplier == null)
+                    {
+                        ToastLong($"Please scan {_supplierBarcodeAssociationService.ProductCodeText}.");
+                        SetFocus(txtBarcode);
+                        return false;
+                    }
+                    else
+                    {
+                        var _barCode = _supplierBarcodeAssociationService.BarcodeResult;
+                        var _barCodes = _barCode.Split(new[] { _barcodeCombinationSetup.Separator }, StringSplitOptions.None);
+                        int count = _barCodes.Count();
+                        if (count == _barcodeCombinationSetup.Combinations.Count - 1)
+                        {
+                            if (searchSupplier == _barCodes[_productCombinationSetup.IdentifierOrder])
+                            {
+                                txtBarcode.Text = "";
+                                return true;
+                            }
+                        }
+                    }
+                }
+                else
+                {
+                    var _barCode = inputBarcode;
+                    var _barCodes = _barCode.Split(new[] { _barcodeCombinationSetup.Separator }, StringSplitOptions.None);
+                    int count = _barCodes.Count();
+                    if (count == _barcodeCombinationSetup.Combinations.Count - 1)
+                    {
+                        if (searchSupplier == _barCodes[_productCombinationSetup.IdentifierOrder])
+                        {
+                            txtBarcode.Text = "";
+                            return true;
+                        }
+                    }
+                    // A wrong barcode returns early with its own message and skips the
+                    // select-supplier prompt below.
+                    Toast("You have selected wrong barcode.");
+                    return false;
+                }
+            }
+            ToastLong($"Please select {_supplierBarcodeAssociationService.ProductCodeText}.");
+            SetFocus(eSearchSupplier);
+            return false;
+        }
+
+        /// <summary>
+        /// True when the trimmed manual barcode is exactly TotalLength long, or when it is empty or
+        /// whitespace. Any other non-empty text returns false. A blank separator is always false.
+        /// </summary>
+        private bool IsFullProductBarcode()
+        {
+            if (_barcodeCombinationSetup.Separator.Trim() == "")
+                return false;
+            var length = _barcodeCombinationSetup.TotalLength;
+            if (txtBarcode.Text.Trim().Length == length)
+            {
+                return true;
+            }
+            var viewCellValue = txtBarcode.Text;
+            if (!string.IsNullOrWhiteSpace(viewCellValue))
+            {
+                //split the barcode base on configuration delimiter
+                var barcodes = Barcoding.Symbologies.CodeLib.ParseBarcode(
+                    _barcodeCombinationSetup.Barcode
+                    , _barcodeCombinationSetup.Separator
+                    , false
+                    , _barcodeCombinationSetup.Identifier, _barcodeCombinationSetup.IdentifierOrder, _barcodeCombinationSetup.IdentifierLength
+                    );
+                return false;
+            }
+            return true;
+        }
+
+        private void ButSearch_Clicked(object sender, EventArgs e)
+        {
+        }
+
+        void productBarcodeList_SwipeEnded(object sender, Syncfusion.ListView.XForms.SwipeEndedEventArgs e)
+        {
+            // Only a right swipe loads the item, which matches the right-swipe template on the
+            // list.
+            if (e.Direction == Syncfusion.ListView.XForms.SwipeDirection.Right)
+            {
+                _supplierBarcodeAssociationService.GetItem(e.ItemIndex);
+            }
+        }
+
+        /// <summary>
+        /// This copies the item's barcode to the clipboard and does not delete anything.
+        /// </summary>
+        void menuDelete_Clicked(object sender, System.EventArgs e)
+        {
+            Clipboard.SetTextAsync(((MenuItem)sender).CommandParameter.ToString());
+            this.Toast("Copied barcode - " + ((MenuItem)sender).CommandParameter.ToString());
+        }
+
+        private static Label CreateCaptionLabel()
+        {
+            return new Label
+            {
+                Style = (Style)Application.Current.Resources["LabelBoldStyle"],
+                FontSize = Device.GetNamedSize(NamedSize.Small, typeof(Label)),
+                HorizontalOptions = LayoutOptions.StartAndExpand,
+                VerticalOptions = LayoutOptions.Center
+            };
+        }
+
+        /// <summary>
+        /// Builds the page in code. Manual and camera panels share row 0 and are switched by the
+        /// IsCameraScanDisabled and IsCameraScanEnabled bindings. Both entries bind to the same
+        /// Barcode and SearchSupplier properties, so typing in one also raises the other's
+        /// TextChanged handler.
+        /// </summary>
+        private void InitializeComponent()
+        {
+            Resources = new ResourceDictionary();
+            Resources.Add("indexToColorConverter", new IndexToColorConverter());
+            Title = "Supplier Barcode Association";
+
+            // product search
+            searchBar = new SearchBar
+            {
+                Placeholder = "Search Code/Description",
+                HorizontalOptions = LayoutOptions.FillAndExpand
+            };
+            searchBar.SetBinding(SearchBar.SearchCommandProperty, "SearchCommand");
+            searchBar.SetBinding(SearchBar.SearchCommandParameterProperty, new Binding("Text", source: searchBar));
+
+            var totalLabel = new Label
+            {
+                Style = (Style)Application.Current.Resources["LabelBoldStyle"],
+                VerticalOptions = LayoutOptions.StartAndExpand,
+                HorizontalOptions = LayoutOptions.EndAndExpand
+            };
+            totalLabel.SetBinding(Label.TextProperty, "TotalProducts", stringFormat: "Total: {0}");
+            var totalPanel = new StackLayout { Padding = new Thickness(10, 0, 10, 0) };
+            totalPanel.Children.Add(totalLabel);
+
+            lvItems = new Syncfusion.ListView.XForms.SfListView
+            {
+                AutoFitMode = Syncfusion.ListView.XForms.AutoFitMode.Height,
+                ItemSize = 60,
+                ItemTemplate = new DataTemplate(LoadProductItemTemplate)
+            };
+            lvItems.ItemTapped += LvItems_ItemTapped;
+            lvItems.SetBinding(Syncfusion.ListView.XForms.SfListView.ItemsSourceProperty, "ProductList");
+
+            var productPanel = new StackLayout { VerticalOptions = LayoutOptions.FillAndExpand };
+            productPanel.Children.Add(searchBar);
+            productPanel.Children.Add(totalPanel);
+            productPanel.Children.Add(lvItems);
+
+            var productGrid = new Grid();
+            productGrid.Children.Add(productPanel);
+
+            // popup header
+            var descriptionLabel = new Label
+            {
+                TextColor = Color.White,
+                FontAttributes = FontAttributes.Bold,
+                FontSize = Device.GetNamedSize(NamedSize.Medium, typeof(Label)),
+                VerticalOptions = LayoutOptions.Center,
+                HorizontalTextAlignment = TextAlignment.Center
+            };
+            descriptionLabel.SetBinding(Label.TextProperty, "ProductDescription");
+            var descriptionPanel = new StackLayout
+            {
+                BackgroundColor = (Color)Application.Current.Resources["NavigationBarBackgroundColor"],
+                Padding = new Thickness(5, 5, 5, 5)
+            };
+            descriptionPanel.Children.Add(descriptionLabel);
+
+            // manual entry
+            var manualGrid = new Grid { Padding = new Thickness(5, 0, 5, 5) };
+            manualGrid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
+            manualGrid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
+            manualGrid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
+            manualGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = 100 });
+            manualGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = GridLength.Star });
+
+            var barcodeLabel = CreateCaptionLabel();
+            barcodeLabel.Text = "Barcode:";
+            manualGrid.Children.Add(barcodeLabel, 0, 0);
+
+            txtBarcode = new Entry
+            {
+                FontSize = Device.GetNamedSize(NamedSize.Small, typeof(Entry)),
+                Keyboard = Keyboard.Numeric,
+                HorizontalOptions = LayoutOptions.StartAndExpand,
+                WidthRequest = 200
+            };
+            txtBarcode.SetBinding(Entry.TextProperty, "Barcode");
+            txtBarcode.TextChanged += TxtBarcode_TextChanged;
+            manualGrid.Children.Add(txtBarcode, 1, 0);
+
+            var productCodeLabel = CreateCaptionLabel();
+            productCodeLabel.SetBinding(Label.TextProperty, "ProductCodeText", stringFormat: "{0}:");
+            manualGrid.Children.Add(productCodeLabel, 0, 1);
+
+            var supplierProductCodeEntry = new Entry
+            {
+                FontSize = Device.GetNamedSize(NamedSize.Small, typeof(Entry)),
+                Keyboard = Keyboard.Text,
+                HorizontalOptions = LayoutOptions.StartAndExpand,
+                WidthRequest = 200
+            };
+            supplierProductCodeEntry.SetBinding(Entry.TextProperty, "SupplierProductCode");
+            manualGrid.Children.Add(supplierProductCodeEntry, 1, 1);
+
+            eSearchSupplier = new Entry
+            {
+                FontSize = Device.GetNamedSize(NamedSize.Small, typeof(Entry)),
+                Placeholder = "Search Supplier"
+            };
+            eSearchSupplier.SetBinding(Entry.TextProperty, "SearchSupplier");
+            eSearchSupplier.TextChanged += ESearchSupplier_TextChanged;
+            eSearchSupplier.SetBinding(VisualElement.IsVisibleProperty, "IsShowSupplier");
+            manualGrid.Children.Add(eSearchSupplier, 0, 2, 2, 3);
+
+            var supplierPicker = new Picker
+            {
+                FontSize = Device.GetNamedSize(NamedSize.Small, typeof(Picker)),
+                ItemDisplayBinding = new Binding("Display")
+            };
+            supplierPicker.SetBinding(Picker.ItemsSourceProperty, "FilteredSuppliers");
+            supplierPicker.SetBinding(Picker.SelectedItemProperty, "Supplier");
+            supplierPicker.SetBinding(VisualElement.IsVisibleProperty, "IsShowSupplier");
+            manualGrid.Children.Add(supplierPicker, 0, 2, 3, 4);
+
+            var manualPanel = new StackLayout { Orientation = StackOrientation.Vertical };
+            manualPanel.SetBinding(VisualElement.IsVisibleProperty, "IsCameraScanDisabled");
+            manualPanel.Children.Add(manualGrid);
+
+            // camera entry
+            var cameraGrid = new Grid { Padding = new Thickness(5, 0, 5, 5) };
+            cameraGrid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
+            cameraGrid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
+            cameraGrid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
+            cameraGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = 100 });
+            cameraGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = GridLength.Star });
+            cameraGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = GridLength.Auto });
+
+            var cameraBarcodeLabel = CreateCaptionLabel();
+            cameraBarcodeLabel.Text = "Barcode:";
+            cameraGrid.Children.Add(cameraBarcodeLabel, 0, 0);
+
+            txtBarcodeCamera = new Entry
+            {
+                FontSize = Device.GetNamedSize(NamedSize.Small, typeof(Entry)),
+                Keyboard = Keyboard.Numeric,
+                HorizontalOptions = LayoutOptions.StartAndExpand,
+                WidthRequest = 200
+            };
+            txtBarcodeCamera.SetBinding(Entry.TextProperty, "Barcode");
+            txtBarcodeCamera.TextChanged += TxtBarcodeCamera_TextChanged;
+            cameraGrid.Children.Add(txtBarcodeCamera, 1, 0);
+
+            btnAddBarcode = new Button { Text = "Add" };
+            btnAddBarcode.SetBinding(Button.CommandProperty, "AddProductBarcode");
+            cameraGrid.Children.Add(btnAddBarcode, 2, 0);
+
+            var cameraProductCodeLabel = CreateCaptionLabel();
+            cameraProductCodeLabel.SetBinding(Label.TextProperty, "ProductCodeText", stringFormat: "{0}:");
+            cameraGrid.Children.Add(cameraProductCodeLabel, 0, 1);
+
+            var cameraSupplierProductCodeEntry = new Entry
+            {
+                FontSize = Device.GetNamedSize(NamedSize.Small, typeof(Entry)),
+                Keyboard = Keyboard.Text,
+                HorizontalOptions = LayoutOptions.StartAndExpand,
+                WidthRequest = 200
+            };
+            cameraSupplierProductCodeEntry.SetBinding(Entry.TextProperty, "SupplierProductCode");
+            cameraGrid.Children.Add(cameraSupplierProductCodeEntry, 1, 1);
+
+            eSearchSupplierCamera = new Entry
+            {
+                FontSize = Device.GetNamedSize(NamedSize.Small, typeof(Entry)),
+                Placeholder = "Search Supplier"
+            };
+            eSearchSupplierCamera.SetBinding(Entry.TextProperty, "SearchSupplier");
+            eSearchSupplierCamera.TextChanged += ESearchSupplierCamera_TextChanged;
+            eSearchSupplierCamera.SetBinding(VisualElement.IsVisibleProperty, "IsShowSupplier");
+            cameraGrid.Children.Add(eSearchSupplierCamera, 0, 3, 2, 3);
+
+            var cameraSupplierPicker = new Picker
+            {
+                FontSize = Device.GetNamedSize(NamedSize.Small, typeof(Picker)),
+                ItemDisplayBinding = new Binding("Display")
+            };
+            cameraSupplierPicker.SetBinding(Picker.ItemsSourceProperty, "FilteredSuppliers");
+            cameraSupplierPicker.SetBinding(Picker.SelectedItemProperty, "Supplier");
+            cameraSupplierPicker.SetBinding(VisualElement.IsVisibleProperty, "IsShowSupplier");
+            cameraGrid.Children.Add(cameraSupplierPicker, 0, 3, 3, 4);
+
+            var cameraPanel = new StackLayout { Orientation = StackOrientation.Vertical };
+            cameraPanel.SetBinding(VisualElement.IsVisibleProperty, "IsCameraScanEnabled");
+            cameraPanel.Children.Add(cameraGrid);
+
+            // barcode list
+            productBarcodeList = new Syncfusion.ListView.XForms.SfListView
+            {
+                AllowSwiping = true,
+                ItemSize = 60,
+                AutoFitMode = Syncfusion.ListView.XForms.AutoFitMode.Height,
+                HeaderTemplate = new DataTemplate(LoadBarcodeHeaderTemplate),
+                ItemTemplate = new DataTemplate(LoadBarcodeItemTemplate),
+                RightSwipeTemplate = new DataTemplate(LoadBarcodeSwipeTemplate)
+            };
+            productBarcodeList.SwipeEnded += productBarcodeList_SwipeEnded;
+            productBarcodeList.SetBinding(Syncfusion.ListView.XForms.SfListView.ItemsSourceProperty, "ProductBarcodeList");
+
+            var listPanel = new StackLayout { VerticalOptions = LayoutOptions.CenterAndExpand };
+            listPanel.Children.Add(productBarcodeList);
+
+            var bodyGrid = new Grid { Padding = new Thickness(5, 0, 5, 5) };
+            bodyGrid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
+            bodyGrid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Star });
+            bodyGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = GridLength.Star });
+            bodyGrid.Children.Add(manualPanel, 0, 0);
+            bodyGrid.Children.Add(cameraPanel, 0, 0);
+            bodyGrid.Children.Add(listPanel, 0, 1);
+
+            // footer
+            var footerGrid = new Grid { Padding = new Thickness(5, 10, 5, 5) };
+            footerGrid.RowDefinitions.Add(new RowDefinition { Height = 50 });
+
+            butCancel = new Button { Text = "Cancel" };
+            butCancel.Clicked += ButCancel_Clicked;
+            footerGrid.Children.Add(butCancel, 0, 0);
+
+            var addButton = new Button { Text = "Add" };
+            addButton.SetBinding(Button.CommandProperty, "AddProductBarcode");
+            addButton.SetBinding(VisualElement.IsVisibleProperty, "IsCameraScanDisabled");
+
+            var scanButton = new Button { Text = "Scan", BackgroundColor = Color.Red };
+            scanButton.SetBinding(Button.CommandProperty, "CameraScanCommand");
+            scanButton.SetBinding(VisualElement.IsVisibleProperty, "IsCameraScanEnabled");
+
+            var actionPanel = new StackLayout { Orientation = StackOrientation.Horizontal };
+            actionPanel.Children.Add(addButton);
+            actionPanel.Children.Add(scanButton);
+            footerGrid.Children.Add(actionPanel, 1, 0);
+
+            var modalContent = new StackLayout();
+            modalContent.Children.Add(descriptionPanel);
+            modalContent.Children.Add(bodyGrid);
+            modalContent.Children.Add(footerGrid);
+
+            var barcodeModal = new Modals.Modal
+            {
+                IsVisible = false,
+                BackgroundColor = Color.White
+            };
+            barcodeModal.SetBinding(Modals.Modal.PopupShowProperty, "IsPopup");
+            RelativeLayout.SetXConstraint(barcodeModal, Constraint.RelativeToParent(parent => parent.Width * 0));
+            RelativeLayout.SetYConstraint(barcodeModal, Constraint.RelativeToParent(parent => parent.Height * 0));
+            RelativeLayout.SetWidthConstraint(barcodeModal, Constraint.RelativeToParent(parent => parent.Width * 0));
+            RelativeLayout.SetHeightConstraint(barcodeModal, Constraint.RelativeToParent(parent => parent.Height * 0));
+            barcodeModal.Content = modalContent;
+
+            var rootGrid = new Grid();
+            rootGrid.Children.Add(productGrid);
+            rootGrid.Children.Add(new Controls.Loading());
+            rootGrid.Children.Add(barcodeModal);
+
+            Content = rootGrid;
+        }
+    }
+}

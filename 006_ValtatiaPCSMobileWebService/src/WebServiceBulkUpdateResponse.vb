@@ -1,0 +1,3 @@
+Public Class WebServiceBulkUpdateResponse
+    Public Property RowsAffected As Integer
+End Class

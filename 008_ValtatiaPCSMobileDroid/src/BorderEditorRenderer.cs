@@ -1,0 +1,104 @@
+using System.ComponentModel;
+using Android.Content;
+using Android.Views;
+using Valtatia.PCS.Mobile.Controls.Renderers;
+using Xamarin.Forms;
+using Xamarin.Forms.Platform.Android;
+
+[assembly: ExportRenderer(typeof(Editor), typeof(Valtatia.PCS.Mobile.Droid.BorderEditorRenderer))]
+namespace Valtatia.PCS.Mobile.Droid
+{
+    /// <summary>
+    /// Renders every Forms Editor, taking border and padding from BorderedEditor properties.
+    /// </summary>
+    public class BorderEditorRenderer : EditorRenderer
+    {
+        private BorderRenderer _renderer;
+        const GravityFlags DefaultGravity = GravityFlags.CenterVertical;
+
+        public BorderEditorRenderer(Context context) : base(context)
+        {
+        }
+
+        protected override void OnElementChanged(ElementChangedEventArgs<Editor> e)
+        {
+            base.OnElementChanged(e);
+
+            // Setup runs only when an element is attached for the first time. It is skipped when
+            // an element is replaced or detached.
+            if (e.OldElement != null || Element == null)
+            {
+                return;
+            }
+
+            Control.Gravity = GravityFlags.CenterVertical;
+
+            BorderedEditor entryEx = Element as BorderedEditor;
+            UpdateBackground(entryEx);
+            UpdatePadding(entryEx);
+        }
+
+        protected override void OnElementPropertyChanged(object sender, PropertyChangedEventArgs e)
+        {
+            base.OnElementPropertyChanged(sender, e);
+
+            if (Element == null)
+            {
+                return;
+            }
+
+            BorderedEditor entryEx = Element as BorderedEditor;
+
+            // Any border or background change rebuilds the whole drawable. Padding changes only
+            // reset the padding.
+            if (e.PropertyName == BorderedEditor.BorderWidthProperty.PropertyName ||
+                e.PropertyName == BorderedEditor.BorderColorProperty.PropertyName ||
+                e.PropertyName == BorderedEditor.BorderRadiusProperty.PropertyName ||
+                e.PropertyName == VisualElement.BackgroundColorProperty.PropertyName)
+            {
+                UpdateBackground(entryEx);
+            }
+            else if ((e.PropertyName == BorderedEntry.LeftPaddingProperty.PropertyName) ||
+                     (e.PropertyName == BorderedEntry.RightPaddingProperty.PropertyName))
+            {
+                UpdatePadding(entryEx);
+            }
+        }
+
+        protected override void Dispose(bool disposing)
+        {
+            base.Dispose(disposing);
+
+            if (disposing)
+            {
+                // Disposing the BorderRenderer also releases the drawable it owns.
+                if (_renderer != null)
+                {
+                    _renderer.Dispose();
+                    _renderer = null;
+                }
+            }
+        }
+
+        private void UpdateBackground(BorderedEditor entryEx)
+        {
+            // The previous renderer is disposed before replacement so its drawable is released.
+            if (_renderer != null)
+            {
+                _renderer.Dispose();
+                _renderer = null;
+            }
+
+            _renderer = new BorderRenderer();
+            Control.Background = _renderer.GetBorderBackground(entryEx.BorderColor, entryEx.BackgroundColor,
+                                    entryEx.BorderWidth, entryEx.BorderRadius);
+        }
+
+        private void UpdatePadding(BorderedEditor entryEx)
+        {
+            // Padding is converted from device-independent units to pixels; at density 2,
+            // LeftPadding 8 gives 16 px. Top and bottom are always 0.
+            Control.SetPadding((int)Android.App.Application.Context.ToPixels(entryEx.LeftPadding), 0, (int)Android.App.Application.Context.ToPixels(entryEx.RightPadding), 0);
+        }
+    }
+}

@@ -1,0 +1,19 @@
+Imports System.Math
+Public Class Rounding
+
+    ''' <summary>
+    ''' Rounds half away from zero, so RoundCommon(-2.345, 2) gives -2.35.
+    ''' </summary>
+    Public Shared Function RoundCommon(decValue As Decimal, intPrecision As Integer) As Decimal
+        Dim decBuff As Decimal
+        Dim decTwoTimesBuff As Decimal
+        Dim intSign As Integer
+
+        intSign = Math.Sign(decValue)
+        decBuff = CDec(10 ^ intPrecision)
+        decTwoTimesBuff = System.Math.Floor(System.Math.Abs(decValue) * decBuff + 0.5D)
+
+        Return CDec(intSign * decTwoTimesBuff / decBuff)
+    End Function
+
+End Class
