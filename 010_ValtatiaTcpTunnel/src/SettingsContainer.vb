@@ -92,9 +92,14 @@ Public Class SettingsContainer
         End Get
     End Property
 
+    ''' <summary>
+    ''' Folder given by -configfolder; when set, the settings file lives there instead of SettingsPath.
+    ''' </summary>
+    Public Shared Property ConfigFolder As String
+
     Public Shared ReadOnly Property SettingsFile As String
         Get
-            Return Path.Combine(SettingsPath, "settings.xml")
+            Return Path.Combine(If(ConfigFolder, SettingsPath), "settings.xml")
         End Get
     End Property
 End Class

@@ -25,6 +25,7 @@ Module modMain
          ' service at Info level.
          clCommand = New CommandLine With {.LogLevel = LogLevel.Info, .AppMode = AppMode.Service, .LogFolder = SettingsContainer.LogPath}
          clCommand.Populate()
+         SettingsContainer.ConfigFolder = clCommand.ConfigFolder
       Catch ex As Exception
          ' Parsing runs before any log listener exists, so errors reach only the console and the
          ' program exits.
@@ -113,9 +114,9 @@ Module modMain
 
          asCmdLine = System.Environment.GetCommandLineArgs()
 
-         ' Index 0 holds the executable path, so parsing starts at 1. Options are
-         ' case-insensitive, and when repeated the last one wins.
-         iCtr = 1
+         ' Parsing starts after the executable's own path (index 0, or later when mono-service put
+         ' its own arguments first). Options are case-insensitive, and when repeated the last one wins.
+         iCtr = Math.Max(1, Array.FindIndex(asCmdLine, Function(s) IO.Path.GetFileName(s).Equals(IO.Path.GetFileName(Reflection.Assembly.GetExecutingAssembly().Location), StringComparison.OrdinalIgnoreCase)) + 1)
          Do While iCtr < asCmdLine.Length
             If asCmdLine(iCtr).ToLower = "-service" OrElse
                asCmdLine(iCtr).ToLower = "/service" Then

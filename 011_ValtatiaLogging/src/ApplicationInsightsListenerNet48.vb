@@ -44,7 +44,7 @@ Public Class ApplicationInsightsListenerNet48
         _tSubmitThread.Start()
     End Sub
 
-    Public ReadOnly Property MinLogLevel() As LogLevel
+    Public ReadOnly Property MinLogLevel() As LogLevel Implements ILogListener.MinLogLevel
         Get
             Return _MinLogLevel
         End Get
@@ -54,7 +54,7 @@ Public Class ApplicationInsightsListenerNet48
     ''' A tag with no stored level reads as MinLogLevel. Setting a level adds or overwrites it.
     ''' A Nothing tag throws, because ConcurrentDictionary rejects null keys.
     ''' </summary>
-    Public Property LogLevelForTag(tag As String) As LogLevel
+    Public Property LogLevelForTag(tag As String) As LogLevel Implements ILogListener.LogLevelForTag
         Get
             Dim val As LogLevel
             If Not _tagLogLevels.TryGetValue(tag, val) Then
@@ -139,7 +139,7 @@ Public Class ApplicationInsightsListenerNet48
                     .Exception = leLog.Exception,
                     .Message = leLog.Text
                 }
-                For Each kvpCustomProperty As KeyValuePair(Of String, String) In leLog.CustomProperties
+                For Each kvpCustomProperty As KeyValuePair(Of String, String) In If(leLog.CustomProperties, New Dictionary(Of String, String))
                     exTelemetry.Properties.Add(kvpCustomProperty.Key, kvpCustomProperty.Value)
                 Next
                 _traceTelemetry.TrackException(exTelemetry)
@@ -153,7 +153,7 @@ Public Class ApplicationInsightsListenerNet48
                     .SeverityLevel = SetSeverityLevel(leLog.Level),
                     .Message = leLog.Text
                 }
-                For Each kvpCustomProperty As KeyValuePair(Of String, String) In leLog.CustomProperties
+                For Each kvpCustomProperty As KeyValuePair(Of String, String) In If(leLog.CustomProperties, New Dictionary(Of String, String))
                     trcTelemetry.Properties.Add(kvpCustomProperty.Key, kvpCustomProperty.Value)
                 Next
                 _traceTelemetry.TrackTrace(trcTelemetry)

@@ -82,11 +82,11 @@ Public NotInheritable Class Log
     End Sub
 
     Public Shared Sub LogDebug(ByVal [text] As String)
-        DispatchLog(New LogEntry(LogLevel.Debug, [text], Nothing))
+        DispatchLog(New LogEntry(LogLevel.Debug, [text], DirectCast(Nothing, Dictionary(Of String, String))))
     End Sub
 
     Public Shared Sub LogDebug(ByVal tag As String, ByVal [text] As String)
-        DispatchLog(New LogEntry(tag, LogLevel.Debug, [text], Nothing))
+        DispatchLog(New LogEntry(tag, LogLevel.Debug, [text], DirectCast(Nothing, Dictionary(Of String, String))))
     End Sub
 
     Public Shared Sub LogDebug(ByVal [text] As String, ByVal customProperties As Dictionary(Of String, String))
@@ -98,11 +98,11 @@ Public NotInheritable Class Log
     End Sub
 
     Public Shared Sub LogInfo(ByVal [text] As String)
-        DispatchLog(New LogEntry(LogLevel.Info, [text], Nothing))
+        DispatchLog(New LogEntry(LogLevel.Info, [text], DirectCast(Nothing, Dictionary(Of String, String))))
     End Sub
 
     Public Shared Sub LogInfo(ByVal tag As String, ByVal [text] As String)
-        DispatchLog(New LogEntry(tag, LogLevel.Info, [text], Nothing))
+        DispatchLog(New LogEntry(tag, LogLevel.Info, [text], DirectCast(Nothing, Dictionary(Of String, String))))
     End Sub
 
     Public Shared Sub LogInfo(ByVal [text] As String, ByVal customProperties As Dictionary(Of String, String))
@@ -114,11 +114,11 @@ Public NotInheritable Class Log
     End Sub
 
     Public Shared Sub LogWarning(ByVal [text] As String)
-        DispatchLog(New LogEntry(LogLevel.Warning, [text], Nothing))
+        DispatchLog(New LogEntry(LogLevel.Warning, [text], DirectCast(Nothing, Dictionary(Of String, String))))
     End Sub
 
     Public Shared Sub LogWarning(ByVal tag As String, ByVal [text] As String)
-        DispatchLog(New LogEntry(tag, LogLevel.Warning, [text], Nothing))
+        DispatchLog(New LogEntry(tag, LogLevel.Warning, [text], DirectCast(Nothing, Dictionary(Of String, String))))
     End Sub
 
     Public Shared Sub LogWarning(ByVal [text] As String, ByVal customProperties As Dictionary(Of String, String))
@@ -130,11 +130,11 @@ Public NotInheritable Class Log
     End Sub
 
     Public Shared Sub LogError(ByVal [text] As String)
-        DispatchLog(New LogEntry(LogLevel.Error, [text], Nothing))
+        DispatchLog(New LogEntry(LogLevel.Error, [text], DirectCast(Nothing, Dictionary(Of String, String))))
     End Sub
 
     Public Shared Sub LogError(ByVal tag As String, ByVal [text] As String)
-        DispatchLog(New LogEntry(tag, LogLevel.Error, [text], Nothing))
+        DispatchLog(New LogEntry(tag, LogLevel.Error, [text], DirectCast(Nothing, Dictionary(Of String, String))))
     End Sub
 
     Public Shared Sub LogError(ByVal [text] As String, ByVal ex As Exception)
@@ -162,11 +162,11 @@ Public NotInheritable Class Log
     End Sub
 
     Public Shared Sub LogFatal(ByVal [text] As String)
-        DispatchLog(New LogEntry(LogLevel.Fatal, [text], Nothing))
+        DispatchLog(New LogEntry(LogLevel.Fatal, [text], DirectCast(Nothing, Dictionary(Of String, String))))
     End Sub
 
     Public Shared Sub LogFatal(ByVal tag As String, ByVal [text] As String)
-        DispatchLog(New LogEntry(tag, LogLevel.Fatal, [text], Nothing))
+        DispatchLog(New LogEntry(tag, LogLevel.Fatal, [text], DirectCast(Nothing, Dictionary(Of String, String))))
     End Sub
 
     Public Shared Sub LogFatal(ByVal [text] As String, ByVal ex As Exception)
@@ -211,7 +211,7 @@ Public NotInheritable Class Log
                     End If
                 Else
                     ' if there's a tag, find out the minimum log level for this tag on this listener
-                    If listener(entry.Tag) <= entry.Level Then
+                    If listener.LogLevelForTag(entry.Tag) <= entry.Level Then
                         ' if the listener's minimum log level for a certain tag
                         ' is less or equal than the log level of the log entry,
                         ' we send the log to the listener

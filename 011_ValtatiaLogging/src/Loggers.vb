@@ -78,7 +78,7 @@ Public Class ConsoleLogListener
     ''' </summary>
     Private Sub AddText(ByVal lines As List(Of String), ByVal prefix As String, ByVal indentSize As Integer, ByVal text As String, Optional customProperties As Dictionary(Of String, String) = Nothing)
         For Each line In text.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
-            lines.Add(prefix & ": " & New String(" "c, indentSize) & line)
+            lines.Add(prefix & New String(" "c, indentSize) & line)
         Next
         If customProperties IsNot Nothing AndAlso customProperties.Count > 0 Then
             Dim sb As New StringBuilder
@@ -90,9 +90,9 @@ Public Class ConsoleLogListener
         End If
     End Sub
 
-    Public ReadOnly Property MinLogLevel As LogLevel
+    Public ReadOnly Property MinLogLevel As LogLevel Implements ILogListener.MinLogLevel
 
-    Public Property LogLevelForTag(tag As String) As LogLevel
+    Public Property LogLevelForTag(tag As String) As LogLevel Implements ILogListener.LogLevelForTag
         Get
             Dim tagLevel As LogLevel
             If _tagLogLevels.TryGetValue(tag, tagLevel) Then
@@ -272,9 +272,9 @@ Public Class FileLogListener
     ''' <summary>
     ''' Unlike the other listeners, this level can be changed after construction.
     ''' </summary>
-    Public Property MinLogLevel As LogLevel
+    Public Property MinLogLevel As LogLevel Implements ILogListener.MinLogLevel
 
-    Public Property LogLevelForTag(tag As String) As LogLevel
+    Public Property LogLevelForTag(tag As String) As LogLevel Implements ILogListener.LogLevelForTag
         Get
             Dim tagLevel As LogLevel
             If _tagLogLevels.TryGetValue(tag, tagLevel) Then

@@ -371,13 +371,13 @@ Public Class WebListener
         Return "{" & String.Join(",", metaLines) & "}"
     End Function
 
-    Public ReadOnly Property MinLogLevel As LogLevel
+    Public ReadOnly Property MinLogLevel As LogLevel Implements ILogListener.MinLogLevel
 
     ''' <summary>
     ''' tag must not be Nothing, because ConcurrentDictionary rejects null keys. Setting a tag
     ''' again replaces its earlier level.
     ''' </summary>
-    Public Property LogLevelForTag(tag As String) As LogLevel
+    Public Property LogLevelForTag(tag As String) As LogLevel Implements ILogListener.LogLevelForTag
         Get
             Dim tagLevel As LogLevel
             If _tagLogLevels.TryGetValue(tag, tagLevel) Then
