@@ -667,7 +667,7 @@ namespace Valtatia.Barcoding.Parsing
         {
             foreach (var identifier in GS1ApplicationIdentifier.Identifiers)
             {
-                if (strData.StartsWith(identifier.AICode))
+                if (strData.StartsWith(identifier.AICode, StringComparison.Ordinal))
                     return identifier;
             }
             return null;

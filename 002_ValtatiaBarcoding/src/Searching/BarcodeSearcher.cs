@@ -303,9 +303,11 @@ namespace Valtatia.Barcoding.Searching
               weights = weights + barcodeChar;
               break;
             default:
-              // Fixed digits in the format are part of the product code
+              // Fixed digits in the format must match and are part of the product code
               if (formatChar >= '0' && formatChar <= '9')
               {
+                if (barcodeChar != formatChar)
+                  return null;
                 number = number + barcodeChar;
               }
               break;
