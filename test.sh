@@ -31,7 +31,7 @@ if [ -f stubs/SqlServer/SqlServer.csproj ]; then
 fi
 
 # SMTP server
-python3 -m aiosmtpd -n -l "127.0.0.1:$VALTATIA_SMTP_PORT" >/dev/null 2>&1 & pids+=($!)
+/usr/bin/python3 -m aiosmtpd -n -l "127.0.0.1:$VALTATIA_SMTP_PORT" >/dev/null 2>&1 & pids+=($!)
 
 # PostgreSQL with the MoPro PUB schema, reached through the ODBC DSN that .ci/run sets up
 if [ -x stubs/MoPro/start.sh ]; then stubs/MoPro/start.sh; fi
