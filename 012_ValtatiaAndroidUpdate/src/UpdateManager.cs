@@ -84,7 +84,15 @@ namespace Valtatia.AndroidUpdate
             }
         }
 
-        public static string UpdateUrlOverride { get; set; }
+        /// <summary>
+        /// Base URL of the update service (ending in '/'); null uses the built-in address. The log
+        /// upload goes to the same service.
+        /// </summary>
+        public static string UpdateUrlOverride
+        {
+            get { return Log.UploadUrlOverride; }
+            set { Log.UploadUrlOverride = value; }
+        }
 
         #endregion
 

@@ -24,7 +24,7 @@ namespace Valtatia.AndroidUpdate
 
         #region Public Constructors
 
-        public UpdateUIPage() : this(null)
+        public UpdateUIPage() : this(UpdateManager.UpdateUrlOverride)
         {
         }
 
@@ -156,7 +156,7 @@ namespace Valtatia.AndroidUpdate
             }
             catch (Exception ex)
             {
-                Logger.Instance?.Write("Error updating application: " + ex.GetType().Name + ": " + ex.Message);
+                Log.Error("Error updating application: " + ex.GetType().Name + ": " + ex.Message);
 
                 // Notify the user something went wrong and allow them to try again
                 Device.BeginInvokeOnMainThread(() =>

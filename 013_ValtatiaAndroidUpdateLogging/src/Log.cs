@@ -107,6 +107,11 @@ namespace Valtatia.AndroidUpdate.Logging {
         }
 
         /// <summary>
+        /// Base URL of the log upload service (ending in '/'); null uses the built-in address.
+        /// </summary>
+        public static string UploadUrlOverride { get; set; }
+
+        /// <summary>
         /// The log files and crash flag all live in the app's private data folder.
         /// </summary>
         internal static string LogPath => Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData);

@@ -113,7 +113,7 @@ namespace Valtatia.AndroidUpdate.Logging {
                 WebClient lcWC = new WebClient();
                 // Attachment byte arrays serialise as base64 strings in the JSON.
                 byte[] lbyBuffer = System.Text.UTF8Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(lsLog));
-                Uri luUri = new Uri(new Uri(LOG_UPLOAD_ROOT), "API/Logs");
+                Uri luUri = new Uri(new Uri(Log.UploadUrlOverride ?? LOG_UPLOAD_ROOT), "API/Logs");
                 lcWC.Headers.Add("Content-Type", "application/json");
                 lcWC.UploadData(luUri, lbyBuffer);
             }

@@ -57,9 +57,8 @@ static class DeviceDetect
             var aFiles = Directory.EnumerateFiles("/vendor/lib");
             foreach (var file in aFiles)
             {
-                // EnumerateFiles yields full paths such as "/vendor/lib/x.so", so a bare library
-                // name never matches at the start; callers must pass a path prefix.
-                if (file.StartsWith(strLibraryName))
+                // EnumerateFiles yields full paths, so the file name is compared.
+                if (Path.GetFileName(file).StartsWith(strLibraryName))
                     return true;
             }
         }
@@ -71,7 +70,7 @@ static class DeviceDetect
             var aFiles = Directory.EnumerateFiles("/vendor/lib64");
             foreach (var file in aFiles)
             {
-                if (file.StartsWith(strLibraryName))
+                if (Path.GetFileName(file).StartsWith(strLibraryName))
                     return true;
             }
         }
@@ -83,7 +82,7 @@ static class DeviceDetect
             var aFiles = Directory.EnumerateFiles("/system/lib");
             foreach (var file in aFiles)
             {
-                if (file.StartsWith(strLibraryName))
+                if (Path.GetFileName(file).StartsWith(strLibraryName))
                     return true;
             }
         }
@@ -95,7 +94,7 @@ static class DeviceDetect
             var aFiles = Directory.EnumerateFiles("/system/lib64");
             foreach (var file in aFiles)
             {
-                if (file.StartsWith(strLibraryName))
+                if (Path.GetFileName(file).StartsWith(strLibraryName))
                     return true;
             }
         }

@@ -10,6 +10,18 @@ namespace Valtatia.Xamarin.HardwareBarcode
 		Zebra,
 		BluetoothSerial,
 		MSPointOfService,
-		ScanSKU
+		ScanSKU,
+
+		// Names the app uses (written against another version of this library), each standing for
+		// the driver that serves that device: the built-in imagers the app looks for first, then the
+		// types it offers for a manual choice.
+		AxiomTC = ScanSKU,
+		DatalogicHeron = Datalogic,
+		ZebraTC51 = Zebra,
+		Motorola = Zebra,
+		DolphinDevKit = Honeywell,
+		HoneywellRFD = Honeywell,
+		ZebraIT40XXX = Zebra,
+		ZebraRing = BluetoothSerial
 	}
 }

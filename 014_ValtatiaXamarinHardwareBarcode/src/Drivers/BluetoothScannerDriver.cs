@@ -180,20 +180,21 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 		public override Task CloseAsync()
 		{
 			//Stop the comms thread
-			if(m_ctsCancel != null)
+			// The comms loop calls this too when its read fails on close, so each field is taken
+			// once (Interlocked) and the two callers never dispose the same object.
+			CancellationTokenSource ctsCancel = Interlocked.Exchange(ref m_ctsCancel, null);
+			if(ctsCancel != null)
 			{
-				// Cancelling the token interrupts the pending ReadAsync, which lets the comms loop
-				// exit.
-				m_ctsCancel.Cancel();
-				m_ctsCancel.Dispose();
-				m_ctsCancel = null;
+				// Cancelling the token stops the comms loop before its next read.
+				ctsCancel.Cancel();
+				ctsCancel.Dispose();
 			}
 			//Close the device communications
-			if(m_bsSocket != null)
+			BluetoothSocket bsSocket = Interlocked.Exchange(ref m_bsSocket, null);
+			if(bsSocket != null)
 			{
-				m_bsSocket.Close();
-				m_bsSocket.Dispose();
-				m_bsSocket = null;
+				bsSocket.Close();
+				bsSocket.Dispose();
 			}
 			m_bdDevice = null;
 			return Task.CompletedTask;

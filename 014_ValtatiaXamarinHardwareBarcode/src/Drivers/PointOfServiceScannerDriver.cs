@@ -12,7 +12,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
     /// </summary>
     internal class PointOfServiceScannerDriver : ScannerDriver
     {
-        private BarcodeScanner m_wbsScanner;
+        private Windows.Devices.PointOfService.BarcodeScanner m_wbsScanner;
         private ClaimedBarcodeScanner m_cbsClaimedScanner;
 
         public static async System.Threading.Tasks.Task<List<DeviceInfo>> GetDevicesAsync()
@@ -20,7 +20,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 			var infos = new List<DeviceInfo>();
 
             //Scan for it
-            var devices = await DeviceInformation.FindAllAsync(BarcodeScanner.GetDeviceSelector(PosConnectionTypes.Local | PosConnectionTypes.Bluetooth));
+            var devices = await DeviceInformation.FindAllAsync(Windows.Devices.PointOfService.BarcodeScanner.GetDeviceSelector(PosConnectionTypes.Local | PosConnectionTypes.Bluetooth));
 
             //Add to list
             foreach (var device in devices)
@@ -35,9 +35,9 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
         {
             //Get the scanner
             if (string.IsNullOrEmpty(DeviceID))
-                m_wbsScanner = await BarcodeScanner.GetDefaultAsync();
+                m_wbsScanner = await Windows.Devices.PointOfService.BarcodeScanner.GetDefaultAsync();
             else
-                m_wbsScanner = await BarcodeScanner.FromIdAsync(DeviceID);
+                m_wbsScanner = await Windows.Devices.PointOfService.BarcodeScanner.FromIdAsync(DeviceID);
 
             //Connect
             if (m_wbsScanner != null)
@@ -77,7 +77,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
             //Send back if good scan
             if (!string.IsNullOrEmpty(scannedData))
             {
-                OnScan(scannedData, null);
+                OnScan(scannedData, string.Empty);
             }
         }
 

@@ -95,7 +95,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 		/// <summary>
 		/// Barcode type settings are not applied on this driver.
 		/// </summary>
-		public override Task UpdateConfig(Proxy.ScannerSettings ssSettings)
+		public override Task UpdateConfig(ScannerSettings ssSettings)
 		{
 			return Task.CompletedTask;
 		}

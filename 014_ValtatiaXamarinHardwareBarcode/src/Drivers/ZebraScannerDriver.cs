@@ -14,7 +14,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 	/// </summary>
 	internal class ZebraScannerDriver : ScannerDriver, EMDKManager.IEMDKListener
 	{
-		private Proxy.ScannerSettings _settings = new Proxy.ScannerSettings();
+		private ScannerSettings _settings = new ScannerSettings();
 		public override string? DeviceID { get; set; }
 
 		private EMDKManager? _emdkManager;
@@ -27,7 +27,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 
 		public static bool IsValidDevice()
 		{
-			return Valtatia.Xamarin.HardwareBarcode.Drivers.DeviceDetect.DoesSharedLibraryExist("com.symbol.emdk");
+			return DeviceDetect.DoesSharedLibraryExist("com.symbol.emdk");
 		}
 
 		public override Task OpenAsync()
@@ -107,7 +107,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 			return Task.CompletedTask;
 		}
 
-		public override Task UpdateConfig(Proxy.ScannerSettings ssSettings)
+		public override Task UpdateConfig(ScannerSettings ssSettings)
 		{
 			// A copy is kept so later changes by the caller do not affect the stored settings.
 			_settings = ssSettings.Clone();
@@ -354,7 +354,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 			}
 		}
 
-		private void SetConfig(Proxy.ScannerSettings ssSettings)
+		private void SetConfig(ScannerSettings ssSettings)
 		{
 			if (_scanner != null)
 			{

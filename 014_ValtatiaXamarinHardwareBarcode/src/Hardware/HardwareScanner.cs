@@ -82,9 +82,11 @@ namespace Valtatia.Xamarin.HardwareBarcode.Hardware
 				case DeviceType.BluetoothSerial:
 					ms_sdDriver = new BluetoothScannerDriver();
 					break;
+				case DeviceType.MSPointOfService:
+					ms_sdDriver = new PointOfServiceScannerDriver();
+					break;
 			}
-			// Any other type, or a failed detection check, leaves the driver null, so the
-			// exception below is thrown.
+			// A failed detection check leaves the driver null, so the exception below is thrown.
 			if(ms_sdDriver != null)
 			{
 				// The device ID must be set before OpenAsync, because the Bluetooth driver looks

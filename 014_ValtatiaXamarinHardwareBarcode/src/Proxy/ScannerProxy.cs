@@ -3,6 +3,8 @@ using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 
+[assembly: global::Xamarin.Forms.Dependency(typeof(Valtatia.Xamarin.HardwareBarcode.Proxy.ScannerProxy))]
+
 namespace Valtatia.Xamarin.HardwareBarcode.Proxy
 {
 	/// <summary>
