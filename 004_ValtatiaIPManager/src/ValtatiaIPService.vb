@@ -117,7 +117,7 @@ Public Class ValtatiaIPService
         ' document whether args are supplied.
         Try
             LoadLocalVariables()
-            Log.AddListener(New FileLogListener(LogLevel.All, m_strLoggingFolder, m_strLoggingFileName))
+            Log.AddListener(New FileLogListener(LogLevel.Debug, m_strLoggingFolder, m_strLoggingFileName))
 
             If m_Timer Is Nothing Then
                 m_Timer = New System.Timers.Timer

@@ -48,7 +48,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' the field is met if it starts with the value.
   ''' </remarks>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataTableLike( _
+  Friend Shared Function GetDataTableLike( _
     ByVal scConnection As SqlConnection, _
     ByVal ParamArray aspParams As SqlParameter()) As clsDbWorkOrders.clsDtWorkOrders
 
@@ -142,7 +142,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' the field is met if it starts with the value.
   ''' </remarks>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataTableLikeSort( _
+  Friend Shared Function GetDataTableLikeSort( _
     ByVal strOrderBy As String, _
     ByVal scConnection As SqlConnection, _
     ByVal ParamArray aspParams As SqlParameter()) As clsDbWorkOrders.clsDtWorkOrders
@@ -210,7 +210,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' <param name="scConnection">Connection to SQL Server</param>
   ''' <param name="guidID">[ID], Primary Key</param>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataTable( _
+  Friend Shared Function GetDataTable( _
     ByVal scConnection As SqlConnection, _
     ByVal guidID As Guid) As clsDbWorkOrders.clsDtWorkOrders
 
@@ -257,7 +257,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' <param name="scConnection">Connection to SQL Server</param>
   ''' <param name="guidID">[ID], Primary Key</param>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataTableSort( _
+  Friend Shared Function GetDataTableSort( _
     ByVal strOrderBy As String, _
     ByVal scConnection As SqlConnection, _
     ByVal guidID As Guid) As clsDbWorkOrders.clsDtWorkOrders
@@ -305,7 +305,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' </summary>
   ''' <param name="scConnection">Connection to SQL Server</param>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataSet( _
+  Friend Shared Function GetDataSet( _
     ByVal scConnection As SqlConnection) As clsDsWorkOrders
 
     Try
@@ -351,7 +351,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' <param name="strOrderBy">Order By clause, for example: "DateCreated DESC, Name ASC"</param>
   ''' <param name="scConnection">Connection to SQL Server</param>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataSetSort( _
+  Friend Shared Function GetDataSetSort( _
     ByVal strOrderBy As String, _
     ByVal scConnection As SqlConnection) As clsDsWorkOrders
 
@@ -398,7 +398,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' <param name="scConnection">Connection to SQL Server</param>
   ''' <param name="aspParams">Array of SQL parameters to filter table</param>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataSet( _
+  Friend Shared Function GetDataSet( _
     ByVal scConnection As SqlConnection, _
     ByVal ParamArray aspParams As SqlParameter()) As clsDsWorkOrders
 
@@ -459,7 +459,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' <param name="scConnection">Connection to SQL Server</param>
   ''' <param name="aspParams">Array of SQL parameters to filter table</param>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataSetSort( _
+  Friend Shared Function GetDataSetSort( _
     ByVal strOrderBy As String, _
     ByVal scConnection As SqlConnection, _
     ByVal ParamArray aspParams As SqlParameter()) As clsDsWorkOrders
@@ -525,7 +525,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' the field is met if it starts with the value.
   ''' </remarks>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataSetLike( _
+  Friend Shared Function GetDataSetLike( _
     ByVal scConnection As SqlConnection, _
     ByVal ParamArray aspParams As SqlParameter()) As clsDsWorkOrders
 
@@ -594,7 +594,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' the field is met if it starts with the value.
   ''' </remarks>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataSetLikeSort( _
+  Friend Shared Function GetDataSetLikeSort( _
     ByVal strOrderBy As String, _
     ByVal scConnection As SqlConnection, _
     ByVal ParamArray aspParams As SqlParameter()) As clsDsWorkOrders
@@ -658,7 +658,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' <param name="scConnection">Connection to SQL Server</param>
   ''' <param name="guidID">[ID], Primary Key</param>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataSet( _
+  Friend Shared Function GetDataSet( _
     ByVal scConnection As SqlConnection, _
     ByVal guidID As Guid) As clsDsWorkOrders
 
@@ -704,7 +704,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' <param name="scConnection">Connection to SQL Server</param>
   ''' <param name="guidID">[ID], Primary Key</param>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetDataSetSort( _
+  Friend Shared Function GetDataSetSort( _
     ByVal strOrderBy As String, _
     ByVal scConnection As SqlConnection, _
     ByVal guidID As Guid) As clsDsWorkOrders
@@ -751,7 +751,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' <param name="scConnection">Connection to SQL Server</param>
   ''' <param name="guidID">[ID], Primary Key</param>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetRecord( _
+  Friend Shared Function GetRecord( _
     ByVal scConnection As SqlConnection, _
     ByVal guidID As Guid) As clsDsWorkOrders
 
@@ -797,7 +797,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' <param name="scConnection">Connection to SQL Server</param>
   ''' <param name="aspParams">Array of SQL parameters to filter table</param>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetRecord( _
+  Friend Shared Function GetRecord( _
     ByVal scConnection As SqlConnection, _
     ByVal ParamArray aspParams As SqlParameter()) As clsDsWorkOrders
 
@@ -860,7 +860,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
   ''' the field is met if it starts with the value.
   ''' </remarks>
   '''--------------------------------------------------------------------------------
-  Friend Overloads Shared Function GetRecordLike( _
+  Friend Shared Function GetRecordLike( _
     ByVal scConnection As SqlConnection, _
     ByVal ParamArray aspParams As SqlParameter()) As clsDsWorkOrders
 

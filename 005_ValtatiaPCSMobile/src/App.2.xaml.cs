@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using Valtatia.PCS.Mobile.Databases.SQLite;
-using Valtatia.PCS.Mobile.Logons;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 

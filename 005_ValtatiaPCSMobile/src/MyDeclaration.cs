@@ -1,4 +1,3 @@
-using Valtatia.PCS.Mobile.Declarations;
 using System;
 using System.Collections.Generic;
 using System.Text;

@@ -190,6 +190,8 @@ Partial Friend Class Company
         ' Ordinal 73 is the last column read. Columns returned after it are ignored, but the
         ' reader must return at least 74 columns or Item throws IndexOutOfRangeException.
         m_strIntegrationSystemCompanySource = CType(If(drReader.IsDBNull(73), Nothing, drReader.Item(73)), String) 'IntegrationSystemCompanySource
+        ' A record read from the table is not new, so Save updates it.
+        m_blnIsNew = False
     End Sub
 #End Region
 

@@ -1164,8 +1164,8 @@ Partial Friend Class Company
 #Region " Private properties "
 
     ''' <summary>
-    ''' Initialised to True, so every instance starts out treated as new. None of the setters above
-    ''' changes it, and an edit does not make the record stop being new.
+    ''' Initialised to True; the reader constructor clears it, since a record read from the table
+    ''' is not new. None of the setters above changes it.
     ''' </summary>
     Private m_blnIsNew As Boolean = True
 

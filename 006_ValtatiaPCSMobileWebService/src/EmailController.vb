@@ -5,6 +5,10 @@ Imports Valtatia.Logging
 
 Public Class EmailController
     Inherits ApiController
+
+    Private Shared ReadOnly m_objFileLogLock As New Object
+    Private Shared m_fllFileLog As FileLogListener
+
     <Route("api/TestEmailApi")>
     <HttpGet>
     Public Function TestEmailApi(ByVal ApiKey As String) As IHttpActionResult
@@ -22,13 +26,13 @@ Public Class EmailController
         ' One content ID ties the [SignatureID] placeholder in the body to the signature
         ' attachment, so the body can refer to the inline image.
         Dim gSignatureContentID As String = Guid.NewGuid.ToString
-        Dim bytSignature As Byte() = esrRequest.Signature
         Dim strReportPath As String = HostingEnvironment.MapPath("~/bin/App_Data/Reports")
         Dim srResponse As New EmailServiceResponse
 
         If esrRequest Is Nothing Then
             Throw New NullReferenceException("Request body is null")
         End If
+        Dim bytSignature As Byte() = esrRequest.Signature
 
         If esrRequest.ApiKey <> My.Settings.ApiKey Then
             Return Me.Unauthorized()
@@ -38,8 +42,14 @@ Public Class EmailController
             Dim lngOrderID As Long
             Dim lngCreditID As Long
 
-            ' A file listener at Debug level is added on every call, before any database work.
-            Log.AddListener(New FileLogListener(LogLevel.Debug, My.Settings.LogPath, "Log.txt"))
+            ' One file listener at Debug level serves every call; the first call adds it, before
+            ' any database work.
+            SyncLock m_objFileLogLock
+                If m_fllFileLog Is Nothing Then
+                    m_fllFileLog = New FileLogListener(LogLevel.Debug, My.Settings.LogPath, "Log.txt")
+                    Log.AddListener(m_fllFileLog)
+                End If
+            End SyncLock
 
             lngOrderID = esrRequest.OrderID
             lngCreditID = esrRequest.CreditID

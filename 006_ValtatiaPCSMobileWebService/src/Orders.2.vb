@@ -138,6 +138,8 @@ Partial Friend Class Orders
         Me.m_blnExportedQuickb2b = If(Not drReader.IsDBNull(100), CBool(drReader(100)), New Boolean?)
         Me.m_dExportedQuickb2bDate = If(Not drReader.IsDBNull(101), CDate(drReader(101)), New Date?)
         Me.m_blnQuickb2bOrderLocked = If(Not drReader.IsDBNull(102), CBool(drReader(102)), New Boolean?)
+        ' A record read from the table is not new, so Save updates it.
+        Me.m_blnIsNew = False
     End Sub
 #End Region
 

@@ -45,8 +45,8 @@ Partial Friend Class Orders
     Private m_dExportedQuickb2bDate As Date?
     Private m_blnQuickb2bOrderLocked As Boolean?
     ''' <summary>
-    ''' A new instance starts as new and not dirty. None of the setters in this class change the
-    ''' new flag.
+    ''' An instance starts as new and not dirty; the reader constructor clears the new flag, since
+    ''' a record read from the table is not new. None of the setters in this class change it.
     ''' </summary>
     Private m_blnIsNew As Boolean = True
     Private m_blnIsDirty As Boolean

@@ -142,9 +142,11 @@ Public MustInherit Class SqlBulkOperations
         Return strSql
     End Function
     Private Shared Function GenerateBulkUpdateSql(ByVal strSourceTable As String, ByVal strDestTable As String, ByVal astrFields As String(), ByVal astrJoinFields As String()) As String
-        ' Every source column is assigned, join columns included. astrJoinFields must be
-        ' non-empty, otherwise the ON clause is left blank and the statement fails.
-        Dim strSql As String = "UPDATE d" & vbNewLine & String.Format("SET {0}", String.Join("," & vbNewLine, astrFields.Select(Function(f) String.Format("d.[{0}] = s.[{0}]", f)))) & vbNewLine & String.Format("FROM {0} d", strDestTable) & vbNewLine & String.Format("INNER JOIN {0} s ON {1}", strSourceTable, String.Join(" AND ", astrJoinFields.Select(Function(f) String.Format("d.[{0}] = s.[{0}]", EscapeName(f)))))
+        ' Every source column except the join columns is assigned, as the app's direct mode does
+        ' (a join column may be an identity key, which SQL Server refuses to update).
+        ' astrJoinFields must be non-empty, otherwise the ON clause is left blank and the
+        ' statement fails.
+        Dim strSql As String = "UPDATE d" & vbNewLine & String.Format("SET {0}", String.Join("," & vbNewLine, astrFields.Where(Function(f) Not astrJoinFields.Select(Function(j) EscapeName(j)).Contains(f)).Select(Function(f) String.Format("d.[{0}] = s.[{0}]", f)))) & vbNewLine & String.Format("FROM {0} d", strDestTable) & vbNewLine & String.Format("INNER JOIN {0} s ON {1}", strSourceTable, String.Join(" AND ", astrJoinFields.Select(Function(f) String.Format("d.[{0}] = s.[{0}]", EscapeName(f)))))
 
         Return strSql
     End Function

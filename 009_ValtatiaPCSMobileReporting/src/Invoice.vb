@@ -318,7 +318,7 @@ Public Class Invoice
                                                     strOrderType As String, blnIsWeightBased As Boolean?, blnIsTaxble As Boolean?, intDefaultAccountingAccuracyDigits As Integer, ByRef decLineTaxAmount As Decimal?,
                                                     Optional intLineTotalDecimalPlaces As Integer = 2, Optional intUnitPriceDecimalPlaces As Integer = 0) As Decimal
 
-        intOrderItemPieces = Conversion.ParseInteger(intOrderItemPieces, 1)
+        intOrderItemPieces = ConversionUtils.ParseInteger(intOrderItemPieces, 1)
 
         ' Zero means "not given", so a caller cannot request zero unit-price decimals. It
         ' falls back to the configured value.

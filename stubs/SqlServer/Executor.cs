@@ -31,11 +31,12 @@ namespace Valtatia.Stubs.SqlServer
 				foreach (var st in Parse(sql)) Statement(st);
 			}
 			catch (ReturnSignal) { }
-			catch (Exception ex) when (ex is SqlError or InvalidOperationException or NotSupportedException or FormatException or OverflowException or ArgumentException)
+			catch (Exception ex) when (ex is not LoopSignal)
 			{
 				if (Program.Trace) Console.Error.WriteLine("error> " + ex.Message);
 				W.Error(ex is SqlError se ? se.Number : 50000, 16, ex.Message);
 				W.Done(inProc ? (byte)0xFF : (byte)0xFD, TokenWriter.DoneError | TokenWriter.DoneMore, CmdOther, 0);
+				if (XactAbort && TranCount > 0) { try { RollbackTran(); } catch { } W.EnvChangeBytes(10, [], BitConverter.GetBytes(TransactionId)); }
 			}
 			finally
 			{
@@ -80,10 +81,21 @@ namespace Valtatia.Stubs.SqlServer
 		/// <summary>Runs statements in a savepoint so a failing statement leaves nothing behind.</summary>
 		void Atomic(Action a)
 		{
-			Exec("SAVEPOINT __stmt");
-			try { a(); Exec("RELEASE __stmt"); }
-			catch { try { Exec("ROLLBACK TO __stmt"); Exec("RELEASE __stmt"); } catch { } throw; }
+			if (SQLitePCL.raw.sqlite3_get_autocommit(Connection.Handle) != 0)
+			{
+				// Outside a transaction take the write lock first, so a waiting writer never works on an old snapshot.
+				Exec("BEGIN IMMEDIATE");
+				try { a(); Exec("COMMIT"); }
+				catch { try { Exec("ROLLBACK"); } catch { } throw; }
+				return;
+			}
+			int n = ++m_savepointDepth;
+			Exec($"SAVEPOINT __stmt{n}");
+			try { a(); Exec($"RELEASE __stmt{n}"); }
+			catch { try { Exec($"ROLLBACK TO __stmt{n}"); Exec($"RELEASE __stmt{n}"); } catch { } throw; }
+			finally { m_savepointDepth--; }
 		}
+		int m_savepointDepth;
 
 		#region Statements
 		void Statement(TSqlStatement st)
@@ -92,11 +104,11 @@ namespace Valtatia.Stubs.SqlServer
 			switch (st)
 			{
 				case SelectStatement s: Select(s); break;
-				case InsertStatement i: if (!FmtOnly) Insert(i.InsertSpecification, i.WithCtesAndXmlNamespaces); break;
-				case UpdateStatement u: if (!FmtOnly) Update(u.UpdateSpecification, u.WithCtesAndXmlNamespaces); break;
-				case DeleteStatement d: if (!FmtOnly) Delete(d.DeleteSpecification, d.WithCtesAndXmlNamespaces); break;
-				case MergeStatement m: if (!FmtOnly) Merge(m.MergeSpecification); break;
-				case CreateTableStatement c: CreateTable(Translator.TableName(c.SchemaObjectName), c.Definition); break;
+				case InsertStatement i: if (!FmtOnly) Atomic(() => Insert(i.InsertSpecification, i.WithCtesAndXmlNamespaces)); break;
+				case UpdateStatement u: if (!FmtOnly) Atomic(() => Update(u.UpdateSpecification, u.WithCtesAndXmlNamespaces)); break;
+				case DeleteStatement d: if (!FmtOnly) Atomic(() => Delete(d.DeleteSpecification, d.WithCtesAndXmlNamespaces)); break;
+				case MergeStatement m: if (!FmtOnly) Atomic(() => Merge(m.MergeSpecification)); break;
+				case CreateTableStatement c: Atomic(() => CreateTable(Translator.TableName(c.SchemaObjectName), c.Definition)); break;
 				case DeclareTableVariableStatement dt:
 					{
 						string name = dt.Body.VariableName.Value;
@@ -113,10 +125,10 @@ namespace Valtatia.Stubs.SqlServer
 							if (d.IsIfExists) continue;
 							throw new SqlError($"Cannot drop the table '{name}', because it does not exist or you do not have permission.", 3701);
 						}
-						Exec($"DROP TABLE {(TempTables.ContainsKey(name) ? "temp." : "")}{Q(name)}"); DropTableInfo(name);
+						Atomic(() => { Exec($"DROP TABLE {(TempTables.ContainsKey(name) ? "temp." : "")}{Q(name)}"); DropTableInfo(name); });
 					}
 					break;
-				case AlterTableAddTableElementStatement a: AlterAdd(Translator.TableName(a.SchemaObjectName), a.Definition); break;
+				case AlterTableAddTableElementStatement a: Atomic(() => AlterAdd(Translator.TableName(a.SchemaObjectName), a.Definition)); break;
 				case AlterTableAlterColumnStatement a:
 					{
 						var ti = Table(Translator.TableName(a.SchemaObjectName)) ?? throw new SqlError($"Invalid object name '{a.SchemaObjectName.BaseIdentifier.Value}'.", 208);
@@ -151,7 +163,18 @@ namespace Valtatia.Stubs.SqlServer
 				case CreateViewStatement cv:
 					Exec($"CREATE VIEW {Q(Translator.TableName(cv.SchemaObjectName))} AS " + T.Ctes(cv.SelectStatement.WithCtesAndXmlNamespaces) + T.Query(cv.SelectStatement.QueryExpression)); break;
 				case DropViewStatement dv: foreach (var o in dv.Objects) Exec($"DROP VIEW IF EXISTS {Q(Translator.TableName(o))}"); break;
-				case CreateDatabaseStatement: case AlterDatabaseStatement: case DropDatabaseStatement: break;
+				case CreateDatabaseStatement: case AlterDatabaseStatement: break;
+				case DropDatabaseStatement dd:
+					foreach (var id in dd.Databases)
+					{
+						if (id.Value.Equals(Database.Name, StringComparison.OrdinalIgnoreCase)) throw new SqlError($"Cannot drop database \"{id.Value}\" because it is currently in use.", 3702);
+						using var other = new Session(id.Value);
+						foreach (var r in other.Query("SELECT type, name FROM sqlite_master WHERE type IN ('table','view') AND name NOT LIKE 'sqlite%' AND name NOT LIKE '\\_\\_tsql%' ESCAPE '\\' AND name NOT LIKE 'INFORMATION_SCHEMA.%' AND name NOT LIKE 'sys.%'").Rows)
+							other.Exec($"DROP {((string)r[0]).ToUpperInvariant()} IF EXISTS {Q((string)r[1])}");
+						other.Exec("DELETE FROM __tsql_columns"); other.Exec("DELETE FROM __tsql_identity");
+						lock (other.Database.Identity) other.Database.Identity.Clear();
+					}
+					break;
 				case UseStatement u:
 					{
 						string old = Database.Name; Open(u.DatabaseName.Value);
@@ -175,6 +198,7 @@ namespace Valtatia.Stubs.SqlServer
 				case PredicateSetStatement ps:
 					if (ps.Options.HasFlag(SetOptions.NoCount)) NoCount = ps.IsOn;
 					if (ps.Options.HasFlag(SetOptions.FmtOnly)) FmtOnly = ps.IsOn;
+					if (ps.Options.HasFlag(SetOptions.XactAbort)) XactAbort = ps.IsOn;
 					break;
 				case SetIdentityInsertStatement si:
 					{
@@ -199,7 +223,7 @@ namespace Valtatia.Stubs.SqlServer
 				case BeginEndBlockStatement b: foreach (var s in b.StatementList.Statements) Statement(s); break;
 				case TryCatchStatement tc:
 					try { foreach (var s in tc.TryStatements.Statements) Statement(s); }
-					catch (SqlError) { foreach (var s in tc.CatchStatements.Statements) Statement(s); }
+					catch (SqlError e) { LastError = e; foreach (var s in tc.CatchStatements.Statements) Statement(s); }
 					break;
 				case ReturnStatement: throw new ReturnSignal();
 				case PrintStatement p: W.Info(0, Values.ToText(Eval(p.Expression)) ?? ""); break;
@@ -244,9 +268,12 @@ namespace Valtatia.Stubs.SqlServer
 				string name = Translator.TableName(s.Into);
 				var ti = new TableInfo { Name = name, Temp = name.StartsWith('#') };
 				ti.Columns.AddRange(rs.Columns.Select(c => new Column(c.Name, c.Type)));
-				Exec($"CREATE {(ti.Temp ? "TEMP " : "")}TABLE {Q(name)} ({string.Join(", ", ti.Columns.Select(ColumnSql))})");
-				SaveTable(ti);
-				InsertRows(ti, ti.Columns.Select(c => c.Name).ToList(), rs.Rows, null, null);
+				Atomic(() =>
+				{
+					Exec($"CREATE {(ti.Temp ? "TEMP " : "")}TABLE {Q(name)} ({string.Join(", ", ti.Columns.Select(ColumnSql))})");
+					SaveTable(ti);
+					InsertRows(ti, ti.Columns.Select(c => c.Name).ToList(), rs.Rows, null, null);
+				});
 				Done(CmdSelect, rs.Rows.Count); return;
 			}
 			var spec = First(s.QueryExpression);
@@ -300,6 +327,10 @@ namespace Valtatia.Stubs.SqlServer
 		static string ColumnSql(Column c) =>
 			Q(c.Name) + " " + c.Type.ToString().Replace("(max)", "(2147483647)") + (c.Type.IsText || c.Type.Name == "uniqueidentifier" ? " COLLATE NOCASE" : "") + (c.Nullable ? "" : " NOT NULL");
 
+		/// <summary>A column default, converted to the column's storage form (dates, GUIDs, bit) when rows take it.</summary>
+		string DefaultSql(Column c, DefaultConstraintDefinition d) => d == null ? "" : c.Type.IsText || c.Type.IsBinary ? " DEFAULT (" + T.Expr(d.Expression) + ")"
+			: " DEFAULT (__cast(" + Translator.Lit(c.Type.ToString()) + ", " + T.Expr(d.Expression) + ", -1, ''))";
+
 		void CreateTable(string name, TableDefinition def, bool temp = false)
 		{
 			var ti = new TableInfo { Name = name, Temp = temp || name.StartsWith('#') };
@@ -321,7 +352,7 @@ namespace Valtatia.Stubs.SqlServer
 					if (cd.IdentityOptions.IdentityIncrement != null) ti.Increment = Values.ToLong(Eval(cd.IdentityOptions.IdentityIncrement));
 				}
 				ti.Columns.Add(c);
-				parts.Add(ColumnSql(c) + (cd.DefaultConstraint != null ? " DEFAULT (" + T.Expr(cd.DefaultConstraint.Expression) + ")" : "") + (pk ? " PRIMARY KEY" : "") + (unique ? " UNIQUE" : ""));
+				parts.Add(ColumnSql(c) + DefaultSql(c, cd.DefaultConstraint) + (pk ? " PRIMARY KEY" : "") + (unique ? " UNIQUE" : ""));
 			}
 			foreach (var k in def.TableConstraints.OfType<UniqueConstraintDefinition>())
 				parts.Add((k.IsPrimaryKey ? "PRIMARY KEY (" : "UNIQUE (") + string.Join(", ", k.Columns.Select(c => Q(c.Column.MultiPartIdentifier.Identifiers[^1].Value))) + ")");
@@ -336,7 +367,7 @@ namespace Valtatia.Stubs.SqlServer
 			{
 				var c = new Column(cd.ColumnIdentifier.Value, Translator.TypeOfRef(cd.DataType));
 				foreach (var n in cd.Constraints.OfType<NullableConstraintDefinition>()) c.Nullable = n.Nullable;
-				string dflt = cd.DefaultConstraint != null ? " DEFAULT (" + T.Expr(cd.DefaultConstraint.Expression) + ")" : "";
+				string dflt = DefaultSql(c, cd.DefaultConstraint);
 				bool nullable = c.Nullable; if (dflt == "") c.Nullable = true;
 				Exec($"ALTER TABLE {(ti.Temp ? "temp." : "")}{Q(name)} ADD COLUMN {ColumnSql(c)}{dflt}");
 				c.Nullable = nullable; ti.Columns.Add(c);
@@ -391,11 +422,11 @@ namespace Valtatia.Stubs.SqlServer
 		}
 
 		/// <summary>Inserts rows of storage values, giving identity values and collecting OUTPUT rows.</summary>
-		public long InsertRows(TableInfo ti, List<string> cols, List<object[]> rows, OutputClause oc, OutputIntoClause oic, IList<Column> bulkTypes = null)
+		public long InsertRows(TableInfo ti, List<string> cols, List<object[]> rows, OutputClause oc, OutputIntoClause oic, bool bulk = false)
 		{
 			var idc = ti.IdentityColumn;
 			bool explicitId = idc != null && cols.Contains(idc.Name, StringComparer.OrdinalIgnoreCase);
-			if (explicitId && !IdentityInsert.Contains(ti.Name) && bulkTypes == null)
+			if (explicitId && !IdentityInsert.Contains(ti.Name) && !bulk)
 				throw new SqlError($"Cannot insert explicit value for identity column in table '{ti.Name}' when IDENTITY_INSERT is set to OFF.", 544);
 			var colInfo = cols.Select(c => ti.Find(c) ?? throw new SqlError($"Invalid column name '{c}'.", 207)).ToList();
 			if (idc != null) LoadIdentity(ti);
@@ -677,8 +708,6 @@ namespace Valtatia.Stubs.SqlServer
 												var cols = ia.Columns.Count > 0 ? ia.Columns.Select(c => c.MultiPartIdentifier.Identifiers[^1].Value).ToList() : ti.Columns.Where(c => !c.Identity).Select(c => c.Name).ToList();
 												var vals = ia.Source is ValuesInsertSource vs && !vs.IsDefaultValues ? Query("SELECT " + string.Join(", ", vs.RowValues[0].ColumnValues.Select(T.Expr)) + $" {from} WHERE {where}").Rows[0] : [];
 												if (vals.Length == 0) cols.Clear();
-												var ins = new Output(this, ti, null, null);
-												long before = raw_last_rowid();
 												InsertRows(ti, cols, [vals], null, null);
 												if (output.Wanted) output.Add(RowById(table, raw_last_rowid()), null, "INSERT");
 												break;

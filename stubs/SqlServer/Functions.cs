@@ -29,6 +29,7 @@ namespace Valtatia.Stubs.SqlServer
 				if (a is long x && b is long y) return x + y;
 				return (object)(Values.ToDouble(a) + Values.ToDouble(b));
 			}, true);
+			c.CreateFunction("__replace", (object s, object f, object r) => N(s) == null || N(f) == null || N(r) == null ? null : Values.ToText(N(f)) == "" ? Values.ToText(N(s)) : Values.ToText(N(s)).Replace(Values.ToText(N(f)), Values.ToText(N(r)), StringComparison.OrdinalIgnoreCase), true);
 			c.CreateFunction("__right", (object s, object n) => N(s) == null || N(n) == null ? null : Right(Values.ToText(N(s)), (int)Values.ToLong(n)), true);
 			c.CreateFunction("__charindex", (object f, object s) => N(f) == null || N(s) == null ? null : (object)(long)(Values.ToText(N(s)).IndexOf(Values.ToText(N(f)), StringComparison.OrdinalIgnoreCase) + 1), true);
 			c.CreateFunction("__charindex", (object f, object s, object start) =>

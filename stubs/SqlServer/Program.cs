@@ -59,16 +59,26 @@ namespace Valtatia.Stubs.SqlServer
 					if (msg == null) break;
 					if ((status & 0x18) != 0 && m_session != null) m_session.Reset();
 					var w = new TokenWriter(m_tdsVersion);
-					switch (type)
+					try
 					{
-						case 0x12: m_tds.Send(0x04, PreLogin()); continue;
-						case 0x10: Login(msg); continue;
-						case 0x01: Batch(msg, w); break;
-						case 0x03: Rpc(msg, w); break;
-						case 0x0E: TransactionManager(msg, w); break;
-						case 0x07: BulkLoad(msg, w); break;
-						case 0x06: w.Done(0xFD, TokenWriter.DoneAttn, 0, 0); break;
-						default: w.Error(50000, 16, $"Packet type {type} is not supported by the SQL Server stand-in."); w.Done(0xFD, TokenWriter.DoneError, 0, 0); break;
+						switch (type)
+						{
+							case 0x12: m_tds.Send(0x04, PreLogin()); continue;
+							case 0x10: Login(msg); continue;
+							case 0x01: Batch(msg, w); break;
+							case 0x03: Rpc(msg, w); break;
+							case 0x0E: TransactionManager(msg, w); break;
+							case 0x07: BulkLoad(msg, w); break;
+							case 0x06: w.Done(0xFD, TokenWriter.DoneAttn, 0, 0); break;
+							default: w.Error(50000, 16, $"Packet type {type} is not supported by the SQL Server stand-in."); w.Done(0xFD, TokenWriter.DoneError, 0, 0); break;
+						}
+					}
+					catch (Exception ex) when (ex is not IOException && m_session != null)
+					{
+						// A request the stand-in cannot read or run fails as an error, the connection stays.
+						w = new TokenWriter(m_tdsVersion);
+						w.Error(ex is SqlError se ? se.Number : 50000, 16, ex.Message);
+						w.Done(0xFD, TokenWriter.DoneError, 0, 0);
 					}
 					m_tds.Send(0x04, w.ToArray());
 				}
@@ -261,7 +271,7 @@ namespace Valtatia.Stubs.SqlServer
 					rows.Add(row);
 				}
 				var table = m_session.Table(m_session.BulkTable) ?? throw new SqlError($"Invalid object name '{m_session.BulkTable}'.", 208);
-				long count = m_session.InsertRows(table, names, rows, null, null, new List<Column>());
+				long count = m_session.InsertRows(table, names, rows, null, null, true);
 				w.Done(0xFD, TokenWriter.DoneCount, 0xF0, count);
 			}
 			catch (SqlError e) { w.Error(e.Number, 16, e.Message); w.Done(0xFD, TokenWriter.DoneError, 0, 0); }

@@ -65,8 +65,8 @@ namespace Valtatia.Stubs.SqlServer
 		public readonly HashSet<string> IdentityInsert = new(StringComparer.OrdinalIgnoreCase);
 		Dictionary<string, TableInfo> m_schema; long m_schemaVersion = -1;
 		public int TranCount; public long TransactionId;
-		public object ScopeIdentity, LastIdentity; public long RowCount;
-		public bool NoCount, FmtOnly;
+		public object ScopeIdentity, LastIdentity; public long RowCount; public SqlError LastError;
+		public bool NoCount, FmtOnly, XactAbort;
 		static long s_nextTran = 1;
 
 		public Session(string database)
@@ -100,7 +100,7 @@ namespace Valtatia.Stubs.SqlServer
 		{
 			if (TranCount > 0) { try { Exec("ROLLBACK"); } catch { } TranCount = 0; }
 			foreach (var t in TempTables.Keys.ToList()) { try { Exec($"DROP TABLE IF EXISTS temp.{Q(t)}"); } catch { } }
-			TempTables.Clear(); Vars.Clear(); VarTypes.Clear(); IdentityInsert.Clear(); NoCount = false; FmtOnly = false;
+			TempTables.Clear(); Vars.Clear(); VarTypes.Clear(); IdentityInsert.Clear(); NoCount = FmtOnly = XactAbort = false;
 		}
 
 		public static string Q(string name) => "\"" + name.Replace("\"", "\"\"") + "\"";
@@ -256,6 +256,8 @@ namespace Valtatia.Stubs.SqlServer
 			"@__identity" => LastIdentity,
 			"@__rowcount" => RowCount,
 			"@__trancount" => (long)TranCount,
+			"@__error_message" => LastError?.Message,
+			"@__error_number" => (long?)LastError?.Number,
 			_ => null
 		};
 

@@ -303,6 +303,7 @@ namespace Valtatia.Stubs.SqlServer
 			switch (b.BinaryExpressionType)
 			{
 				case BinaryExpressionType.Add:
+					if ((ta?.IsText == true && tb?.IsNumeric == true) || (ta?.IsNumeric == true && tb?.IsText == true)) return "(" + x + " + " + y + ")";
 					if (ta?.IsText == true || tb?.IsText == true) return "(" + x + " || " + y + ")";
 					if (ta?.IsDate == true && tb?.IsNumeric == true) return "__dateadd('day', " + y + ", " + x + ")";
 					if (ta?.IsNumeric == true && tb?.IsNumeric == true) return "(" + x + " + " + y + ")";
@@ -342,7 +343,7 @@ namespace Valtatia.Stubs.SqlServer
 			string name = f.FunctionName.Value.ToUpperInvariant();
 			var p = f.Parameters;
 			string A(int i) => Expr(p[i]);
-			string Part() => Lit(p[0] is ColumnReferenceExpression c ? c.MultiPartIdentifier.Identifiers[^1].Value.ToLowerInvariant() : p[0] is StringLiteral sl ? sl.Value.ToLowerInvariant() : "day");
+			string Part() => Lit((p[0] switch { ColumnReferenceExpression c => c.MultiPartIdentifier.Identifiers[^1].Value, Literal l => l.Value, _ => "day" }).ToLowerInvariant());
 			if (f.OverClause != null)
 			{
 				string over = " OVER (" + (f.OverClause.Partitions.Count > 0 ? "PARTITION BY " + string.Join(", ", f.OverClause.Partitions.Select(Expr)) + " " : "") +
@@ -365,7 +366,8 @@ namespace Valtatia.Stubs.SqlServer
 				case "LEN": return "length(rtrim(" + A(0) + "))";
 				case "DATALENGTH": return "length(CAST(" + A(0) + " AS BLOB))";
 				case "SUBSTRING": return "substr(" + A(0) + ", " + A(1) + ", " + A(2) + ")";
-				case "UPPER": case "LOWER": case "LTRIM": case "RTRIM": case "REPLACE": case "ABS": case "TRIM":
+				case "REPLACE": return "__replace(" + A(0) + ", " + A(1) + ", " + A(2) + ")";
+				case "UPPER": case "LOWER": case "LTRIM": case "RTRIM": case "ABS": case "TRIM":
 					return name.ToLowerInvariant() + "(" + string.Join(", ", p.Select(Expr)) + ")";
 				case "ROUND": return p.Count > 2 ? "__round(" + A(0) + ", " + A(1) + ", " + A(2) + ")" : "__round(" + A(0) + ", " + A(1) + ", 0)";
 				case "CHARINDEX": return "__charindex(" + string.Join(", ", p.Select(Expr)) + ")";
@@ -383,6 +385,12 @@ namespace Valtatia.Stubs.SqlServer
 				case "OBJECT_ID": return "__object_id(" + A(0) + ")";
 				case "COL_LENGTH": return "__col_length(" + A(0) + ", " + A(1) + ")";
 				case "DB_NAME": return Lit(S.Database.Name);
+				case "DB_ID": return "1";
+				case "ERROR_MESSAGE": return "@__error_message";
+				case "ERROR_NUMBER": return "@__error_number";
+				case "ERROR_SEVERITY": return "16";
+				case "ERROR_STATE": case "ERROR_LINE": return "1";
+				case "XACT_STATE": return "(CASE WHEN @__trancount > 0 THEN 1 ELSE 0 END)";
 				case "HOST_NAME": return "'localhost'";
 				case "SUSER_NAME": case "SUSER_SNAME": case "USER_NAME": case "CURRENT_USER": return "'dbo'";
 				case "CHAR": return "char(" + A(0) + ")";
@@ -420,6 +428,8 @@ namespace Valtatia.Stubs.SqlServer
 				case BinaryExpression b:
 					{
 						SqlType ta = TypeOf(b.FirstExpression), tb = TypeOf(b.SecondExpression);
+						if (ta?.IsText == true && tb?.IsNumeric == true) return tb;
+						if (ta?.IsNumeric == true && tb?.IsText == true) return ta;
 						if (b.BinaryExpressionType == BinaryExpressionType.Add && (ta?.IsText == true || tb?.IsText == true))
 						{
 							bool uni = ta?.IsUnicode == true || tb?.IsUnicode == true;
@@ -456,6 +466,7 @@ namespace Valtatia.Stubs.SqlServer
 						var p = f.Parameters; SqlType T0() => p.Count > 0 ? TypeOf(p[0]) : null;
 						switch (f.FunctionName.Value.ToUpperInvariant())
 						{
+							case "ERROR_NUMBER": case "ERROR_SEVERITY": case "ERROR_STATE": case "ERROR_LINE": case "XACT_STATE": case "DB_ID":
 							case "COUNT": case "LEN": case "CHARINDEX": case "DATEDIFF": case "DATEPART": case "YEAR": case "MONTH": case "DAY": case "ISNUMERIC": case "ISDATE": case "OBJECT_ID": case "DATALENGTH": case "ASCII": case "UNICODE": case "PATINDEX": case "SIGN": return SqlType.Int;
 							case "COUNT_BIG": case "ROW_NUMBER": case "RANK": case "DENSE_RANK": return SqlType.BigInt;
 							case "SUM": { var t = T0(); if (t?.Name is "decimal" or "numeric") return new SqlType("decimal", 0, 38, t.Scale); if (t?.Name is "tinyint" or "smallint" or "bit") return SqlType.Int; return t; }
@@ -465,11 +476,11 @@ namespace Valtatia.Stubs.SqlServer
 							case "ISNULL": return T0() ?? (p.Count > 1 ? TypeOf(p[1]) : null);
 							case "GETDATE": case "GETUTCDATE": case "CURRENT_TIMESTAMP": return SqlType.DateTime;
 							case "SYSDATETIME": case "SYSUTCDATETIME": return new SqlType("datetime2", 0, 0, 7);
-							case "DATEADD": return p.Count > 2 ? TypeOf(p[2]) ?? SqlType.DateTime : SqlType.DateTime;
+							case "DATEADD": return p.Count > 2 && TypeOf(p[2]) is { IsDate: true } t2 ? t2 : SqlType.DateTime;
 							case "EOMONTH": case "DATEFROMPARTS": return SqlType.Date;
 							case "NEWID": case "NEWSEQUENTIALID": return SqlType.Guid;
 							case "SCOPE_IDENTITY": case "IDENT_CURRENT": return SqlType.Identity;
-							case "CONCAT": case "FORMAT": case "DATENAME": case "STR": case "SPACE": return new SqlType("nvarchar", 4000);
+							case "ERROR_MESSAGE": case "CONCAT": case "FORMAT": case "DATENAME": case "STR": case "SPACE": return new SqlType("nvarchar", 4000);
 							case "DB_NAME": case "HOST_NAME": case "SUSER_NAME": case "SUSER_SNAME": case "USER_NAME": return new SqlType("nvarchar", 128);
 							case "POWER": case "SQRT": case "SQUARE": return SqlType.Float;
 							case "CHAR": case "NCHAR": return new SqlType("char", 1);

@@ -50,11 +50,11 @@ namespace Valtatia.PCS.Mobile.Controls
                 {
                     Device.BeginInvokeOnMainThread(() =>
                     {
-                        if (Xamarin.Forms.Application.Current.MainPage.Navigation.NavigationStack.Count >= 1)
+                        if (global::Xamarin.Forms.Application.Current.MainPage.Navigation.NavigationStack.Count >= 1)
                         {
                             // The top of the navigation stack is the current page; only a binding
                             // context implementing IBarcodeListener receives the code.
-                            IBarcodeListener il = Xamarin.Forms.Application.Current.MainPage.Navigation.NavigationStack[Xamarin.Forms.Application.Current.MainPage.Navigation.NavigationStack.Count - 1].BindingContext as IBarcodeListener;
+                            IBarcodeListener il = global::Xamarin.Forms.Application.Current.MainPage.Navigation.NavigationStack[global::Xamarin.Forms.Application.Current.MainPage.Navigation.NavigationStack.Count - 1].BindingContext as IBarcodeListener;
                             if (il != null)
                                 il.BarcodeScanned(result.Text, result.BarcodeFormat.ToString());
 

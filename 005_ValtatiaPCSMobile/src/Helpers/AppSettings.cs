@@ -613,10 +613,9 @@ namespace Valtatia.PCS.Mobile.Helpers
 
         public string SelectedTare
         {
-            // The key comes from nameof(MyDeclaration.SelectedTare), which yields "SelectedTare".
-            // Renaming either member changes the stored key.
-            get { return Settings.GetValueOrDefault(nameof(MyDeclaration.SelectedTare), string.Empty, null); }
-            set { Settings.AddOrUpdateValue(nameof(MyDeclaration.SelectedTare), value); }
+            // The key comes from nameof(SelectedTare), which yields "SelectedTare".
+            get { return Settings.GetValueOrDefault(nameof(SelectedTare), string.Empty, null); }
+            set { Settings.AddOrUpdateValue(nameof(SelectedTare), value); }
         }
 
 

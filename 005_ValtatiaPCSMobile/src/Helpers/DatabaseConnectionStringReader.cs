@@ -19,11 +19,11 @@ namespace Valtatia.PCS.Mobile.Helpers
         {
             m_sqcBuilder.ConnectionString = strData;
 
-            // When PCSReducePacketSize is set, the packet size is forced to 1000 before the string
-            // is stored.
+            // When PCSReducePacketSize is set, the packet size is set to PCSReducePacketSizeValue
+            // before the string is stored.
             if (AppSettings.Instance.PCSReducePacketSize)
             {
-                m_sqcBuilder.PacketSize = 1000;
+                m_sqcBuilder.PacketSize = AppSettings.Instance.PCSReducePacketSizeValue;
             }
 
             AppSettings.Instance.SQLDBServerName = m_sqcBuilder.DataSource;
@@ -40,9 +40,9 @@ namespace Valtatia.PCS.Mobile.Helpers
         {
             m_sqcBuilder.ConnectionString = strData;
 
-            if (AppSettings.Instance.PCSReducePacketSize)
+            if (AppSettings.Instance.SMSReducePacketSize)
             {
-                m_sqcBuilder.PacketSize = 1000;
+                m_sqcBuilder.PacketSize = AppSettings.Instance.SMSReducePacketSizeValue;
             }
 
             AppSettings.Instance.SQLSMSDBServerName = m_sqcBuilder.DataSource;

@@ -57,7 +57,7 @@ namespace Valtatia.PCS.Mobile.Helpers
                 catch (Exception)
                 {
 
-                    AppSettings.Instance.LogSqliteError(ex);
+                    AppSettings.Instance.LogSqliteError(ex, "LicensingData.Init");
                 }
             }
         }

@@ -33,7 +33,7 @@ namespace Valtatia.PCS.Mobile.Helpers
             {
                 // Application.Current must be set and must hold this resource key; a missing key
                 // makes the indexer throw KeyNotFoundException.
-                using (var command = new SqlCommand(Xamarin.Forms.Application.Current.Resources["ReceiveNonTraceableTransaction3"].ToString(), scConnection))
+                using (var command = new SqlCommand(global::Xamarin.Forms.Application.Current.Resources["ReceiveNonTraceableTransaction3"].ToString(), scConnection))
                 {
                     command.Parameters.Add("@ProductCode", SqlDbType.NVarChar).Value                = pbeBarcode.ProductCode;
                     command.Parameters.Add("@GradeCode", SqlDbType.NVarChar).Value                  = pbeBarcode.GradeCode;

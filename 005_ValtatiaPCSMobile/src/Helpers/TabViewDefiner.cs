@@ -154,7 +154,7 @@ namespace Valtatia.PCS.Mobile.Helpers
 			public static async System.Threading.Tasks.Task CreateTable(SqlConnection scConnection)
 			{
 				string strSQL = "CREATE TABLE MobileMenuTab (MobileMenuTabID UNIQUEIDENTIFIER,MobileMenuTabTitle VARCHAR(200),MobileMenuTabIcon VARCHAR(200),MobileMenuTabHeader VARCHAR(200),MobileMenuTabOrder INT,MobileMenuTabEnabled BIT,MobileMenuTabVisible BIT, CONSTRAINT PK_MobileMenuTabID PRIMARY KEY (MobileMenuTabID));";
-				await RunSQLAsync(scConnection, strSQL);
+				await RunSQL(scConnection, strSQL);
 			}
 
 			public static async System.Threading.Tasks.Task<DataTable> GetMenuTabs(SqlConnection scConnection)
@@ -238,7 +238,7 @@ namespace Valtatia.PCS.Mobile.Helpers
 			public static async System.Threading.Tasks.Task CreateTable(SqlConnection scConnection)
 			{
 				string strSQL = "CREATE TABLE MobileMenuItem (MobileMenuItemID UNIQUEIDENTIFIER,MobileMenuItemName VARCHAR(200),MobileMenuItemText VARCHAR(200),MobileMenuItemOrder INT,MobileMenuItemEnabled BIT,MobileMenuItemVisible BIT,MobileMenuItemTabID UNIQUEIDENTIFIER,CONSTRAINT PK_MobileMenuItemID PRIMARY KEY (MobileMenuItemID));";
-				await RunSQLAsync(scConnection, strSQL);
+				await RunSQL(scConnection, strSQL);
 			}
 
 			public static async System.Threading.Tasks.Task<DataTable> GetMenuItems(SqlConnection scConnection)

@@ -3,7 +3,7 @@ using Xamarin.Forms.Xaml;
 namespace Valtatia.PCS.Mobile.Modals
 {
     [XamlCompilation(XamlCompilationOptions.Compile)]
-    public partial class ModalDatePicker : Xamarin.Forms.DatePicker
+    public partial class ModalDatePicker : global::Xamarin.Forms.DatePicker
     {
         public ModalDatePicker()
         {

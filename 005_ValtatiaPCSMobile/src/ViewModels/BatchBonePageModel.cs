@@ -1,15 +1,12 @@
-using Valtatia.PCS.Mobile.Cache;
 using Valtatia.PCS.Mobile.Databases;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Exceptions;
-using Valtatia.PCS.Mobile.Extensions;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Helpers.Barcode;
 
 
-using Valtatia.PCS.Mobile.Helpers.Enums;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
 using System;

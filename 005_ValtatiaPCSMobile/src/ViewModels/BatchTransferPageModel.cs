@@ -8,7 +8,6 @@ using Valtatia.PCS.Mobile.Models;
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
-using Valtatia.PCS.Mobile.Helpers.Enums;
 using System.Runtime.CompilerServices;
 using Xamarin.Forms.Internals;
 

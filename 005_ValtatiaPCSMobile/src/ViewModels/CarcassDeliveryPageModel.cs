@@ -5,14 +5,13 @@ using System.Text.RegularExpressions;
 
 using System.Threading.Tasks;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Helpers.HelperClasses;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Xamarin.Forms;
 using Valtatia.PCS.Mobile.Helpers.Barcode;
 using Valtatia.PCS.Mobile.Databases.Models;
 using static Valtatia.PCS.Mobile.Databases.SQLServer.DBSQLGeneral;
 
-using static Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
+using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Interfaces;
 
 namespace Valtatia.PCS.Mobile.ViewModels

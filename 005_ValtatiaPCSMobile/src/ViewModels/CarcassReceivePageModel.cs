@@ -5,7 +5,6 @@ using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Helpers.Barcode;
-using Valtatia.PCS.Mobile.Helpers.Messages;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
 using Syncfusion.SfDataGrid.XForms;

@@ -7,7 +7,6 @@ using Newtonsoft.Json;
 using Syncfusion.Data.Extensions;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
-using Valtatia.PCS.Mobile.Databases.SQLServer.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Helpers;

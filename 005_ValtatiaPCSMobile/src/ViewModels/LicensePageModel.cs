@@ -1,6 +1,6 @@
 using Valtatia.Licensing;
 using Valtatia.PCS.Mobile.Exceptions;
-using Valtatia.PCS.Mobile.Helpers.LicensingData;
+using static Valtatia.PCS.Mobile.Helpers.LicensingData;
 using System;
 using Xamarin.Forms;
 

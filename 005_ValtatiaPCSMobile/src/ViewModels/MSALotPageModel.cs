@@ -19,7 +19,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         private int intMinTabIndex = 1;
         private int intMaxTabIndex = 6;
-        private Xamarin.Forms.Grid m_objMainGrid;
+        private global::Xamarin.Forms.Grid m_objMainGrid;
         private int m_intTabIndex = 1;
         private object m_objControl;
         private long m_lngLotID;
@@ -43,7 +43,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         #region Public Variables
 
-        public Xamarin.Forms.Grid MainGrid
+        public global::Xamarin.Forms.Grid MainGrid
         {
             get { return m_objMainGrid; }
             set { m_objMainGrid = value; RaisePropertyChanged(nameof(MainGrid)); }

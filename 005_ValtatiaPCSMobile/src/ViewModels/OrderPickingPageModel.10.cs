@@ -2,7 +2,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
 {
     using Acr.UserDialogs;
     using Valtatia.PCS.Mobile.Databases.Models;
-    using Valtatia.PCS.Mobile.Databases.PCEntities;
     using Valtatia.PCS.Mobile.Databases.SQLServer;
     using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
     using Valtatia.PCS.Mobile.Exceptions;
@@ -16,8 +15,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
     using System.Data;
     using System.Linq;
     using System.Threading.Tasks;
-    using Xamarin.Essentials;
-    using Xamarin.Forms;
+    using global::Xamarin.Essentials;
+    using global::Xamarin.Forms;
     public partial class OrderPickingPageModel : BasePageModel, IBarcodeListener
     {
         #region Models

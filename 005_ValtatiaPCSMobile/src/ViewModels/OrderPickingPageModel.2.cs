@@ -1,6 +1,5 @@
 using Acr.UserDialogs;
 using Valtatia.Barcoding;
-using Valtatia.License;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Exceptions;
@@ -8,7 +7,6 @@ using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Helpers.Barcode;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Services;
 using Valtatia.PCS.Mobile.Views;
 using Valtatia.Xamarin.HardwareBarcode;
 using FreshMvvm;

@@ -12,7 +12,6 @@ using Xamarin.Essentials;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using System.Linq;
-using Valtatia.PCS.Mobile.Databases.SQLServer.WebService.Extensions;
 
 namespace Valtatia.PCS.Mobile.ViewModels
 {

@@ -1,16 +1,13 @@
 using Valtatia.Common;
 using Valtatia.PCS.Mobile.Databases;
 using Valtatia.PCS.Mobile.Databases.Models;
-using Valtatia.PCS.Mobile.Databases.PrepackEM;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Enums;
 using Valtatia.PCS.Mobile.Exceptions;
-using Valtatia.PCS.Mobile.Extensions;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Resources.Resx;
 using FreshMvvm;
 using Syncfusion.DataSource.Extensions;
 using Syncfusion.ListView.XForms;

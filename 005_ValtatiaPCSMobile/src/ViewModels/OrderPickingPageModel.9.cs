@@ -1,4 +1,3 @@
-using Valtatia.PCS.Mobile.Configs;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;

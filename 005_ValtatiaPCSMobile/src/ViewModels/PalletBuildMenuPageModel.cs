@@ -3,7 +3,6 @@ using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Helpers.Barcode;
-using Valtatia.PCS.Mobile.Helpers.ViewModel;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.Properties;

@@ -9,7 +9,6 @@ using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Exceptions;
-using Valtatia.PCS.Mobile.Helpers.ConfigObjects;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Helpers.Barcode;

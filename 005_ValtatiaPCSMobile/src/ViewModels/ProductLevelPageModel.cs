@@ -1,14 +1,11 @@
-using Valtatia.PCS.Mobile.Database;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Helpers.Barcode;
-using Valtatia.PCS.Mobile.Helpers.DataFiles;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.PopupPages;
 using FreshMvvm;
 using Xamarin.Forms;
 using System;

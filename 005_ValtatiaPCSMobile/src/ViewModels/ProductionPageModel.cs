@@ -6,7 +6,6 @@ using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Helpers.Barcode;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Popups;
 using FreshMvvm;
 using System;
 using System.Collections.Generic;

@@ -11,7 +11,6 @@ using Xamarin.Forms;
 
 using SQLite;
 
-using Valtatia.PCS.Mobile.Bluetooth;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
@@ -20,7 +19,6 @@ using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.ViewModels;
-using Valtatia.PCS.Mobile.Extensions;
 using Syncfusion.SfAutoComplete.XForms;
 using Newtonsoft.Json;
 using Valtatia.Common;
@@ -905,8 +903,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private Xamarin.Forms.Entry m_SelectedEntry;
-        public Xamarin.Forms.Entry SelectedEntry
+        private global::Xamarin.Forms.Entry m_SelectedEntry;
+        public global::Xamarin.Forms.Entry SelectedEntry
         {
             get { return m_SelectedEntry; }
             set

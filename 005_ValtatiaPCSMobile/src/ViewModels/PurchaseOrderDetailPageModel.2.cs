@@ -5,17 +5,13 @@ using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Enums;
 using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.CoreModels;
 using Valtatia.PCS.Mobile.Models;
 using Versioning = Valtatia.PCS.Mobile.Helpers.VersioningHelper;
-using Valtatia.PCS.Mobile.Views.Popups;
-using Valtatia.PCS.Mobile.Extensions;
 using Valtatia.PCS.Mobile.Interfaces;
 using System;
 using System.Data;
 using System.Linq;
 using Xamarin.CommunityToolkit.ObjectModel;
-using Valtatia.PCS.Mobile.Databases.SQLServer.Extensions;
 
 namespace Valtatia.PCS.Mobile.ViewModels
 {
@@ -90,7 +86,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        public Xamarin.Forms.Command SelectProductCommand
+        public global::Xamarin.Forms.Command SelectProductCommand
         {
             get;
         }
@@ -102,7 +98,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         }
 
 
-        public Xamarin.Forms.Command DoneOrderDetailCommand
+        public global::Xamarin.Forms.Command DoneOrderDetailCommand
         {
             get;
         }

@@ -9,7 +9,6 @@ using System.Data;
 using Xamarin.CommunityToolkit.Helpers;
 using Xamarin.Forms;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
-using Valtatia.PCS.Mobile.Helpers.Enums;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Interfaces;
 

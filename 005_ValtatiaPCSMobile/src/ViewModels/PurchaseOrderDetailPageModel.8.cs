@@ -10,10 +10,8 @@ using Xamarin.Essentials;
 
 using FreshMvvm;
 
-using Valtatia.PCS.Mobile.Pages;
 using Valtatia.PCS.Mobile.Databases;
 using Valtatia.PCS.Mobile.Databases.Models;
-using Valtatia.PCS.Mobile.Databases.Misc;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Helpers;

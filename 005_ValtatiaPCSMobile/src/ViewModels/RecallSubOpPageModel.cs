@@ -9,7 +9,6 @@ using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
-using Valtatia.PCS.Mobile.PrintLabels;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Interfaces;
@@ -41,7 +40,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         private string m_strNonTraceableQty = "1";
         private bool m_blnIsPopupNonTraceable;
         private ProductBarcodeEntity m_pbeCurrentBarcode;
-        private Xamarin.Forms.Entry m_eSelectedEntry;
+        private global::Xamarin.Forms.Entry m_eSelectedEntry;
         private bool m_blnIsPopup;
         private string m_strPopupTitle = "";
         private int m_intPopupHeight = 450;
@@ -53,8 +52,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             m_blnScannerBusy = false;
             m_lstSubOperation = new ObservableRangeCollection<SubOperationEntity>();
-            SerialCommand = new Xamarin.Forms.Command(OpenSerialPopup);
-            NonTraceableCommand = new Xamarin.Forms.Command(NonTraceableSubOp, () => { return m_blnNonTraceableCommandCanExecute; });
+            SerialCommand = new global::Xamarin.Forms.Command(OpenSerialPopup);
+            NonTraceableCommand = new global::Xamarin.Forms.Command(NonTraceableSubOp, () => { return m_blnNonTraceableCommandCanExecute; });
         }
 
         #region Public Methods
@@ -127,11 +126,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// while typed input is processed; a null argument makes Trim throw, and the outer catch
         /// reports it.
         /// </summary>
-        public Xamarin.Forms.Command<string> BarcodeEnteredCommand
+        public global::Xamarin.Forms.Command<string> BarcodeEnteredCommand
         {
             get
             {
-                return new Xamarin.Forms.Command<string>(async (strBarcode) =>
+                return new global::Xamarin.Forms.Command<string>(async (strBarcode) =>
                 {
                     try
                     {
@@ -154,8 +153,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        public Xamarin.Forms.Command SerialCommand { get; }
-        public Xamarin.Forms.Command NonTraceableCommand { get; }
+        public global::Xamarin.Forms.Command SerialCommand { get; }
+        public global::Xamarin.Forms.Command NonTraceableCommand { get; }
 
         #endregion Commands
 
@@ -245,7 +244,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        public Xamarin.Forms.Entry SelectedEntry
+        public global::Xamarin.Forms.Entry SelectedEntry
         {
             get
             {

@@ -3,7 +3,6 @@ using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Helpers.Definitions;
 using FreshMvvm;
 using System;
 using System.Collections.Generic;

@@ -5,7 +5,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Services;
 using FreshMvvm;
 using Xamarin.Forms;
 using Syncfusion.ListView.XForms;

@@ -1,5 +1,3 @@
-using Valtatia.Barcoding.Labels;
-using Valtatia.PCS.Mobile.Databases.Abstract;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;

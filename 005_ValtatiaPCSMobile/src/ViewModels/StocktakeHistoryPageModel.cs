@@ -1,4 +1,3 @@
-using Valtatia.Common.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Helpers;

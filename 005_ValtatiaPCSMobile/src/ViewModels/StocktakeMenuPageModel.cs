@@ -1,5 +1,3 @@
-using Valtatia.Common.Databases.SQLServer;
-using Valtatia.Common.DynamicUpdates.Helper;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Helpers;

@@ -10,13 +10,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
     using Valtatia.PCS.Mobile.Helpers.Barcode;
     using Valtatia.PCS.Mobile.Interfaces;
     using Valtatia.PCS.Mobile.Models;
-    using Valtatia.PCS.Mobile.Views.Popups;
     using FreshMvvm;
     using System;
     using System.Collections.Generic;
     using System.Linq;
     using System.Threading.Tasks;
-    using Xamarin.Forms;
+    using global::Xamarin.Forms;
 
     public class StocktakePageModel : BasePageModel, IBarcodeListener
     {

@@ -1,5 +1,4 @@
 using Valtatia.Barcoding;
-using Valtatia.PCS.Mobile.Constants;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLite;
 using Valtatia.PCS.Mobile.Databases.SQLServer;

@@ -1,5 +1,4 @@
 using Acr.UserDialogs;
-using Valtatia.PCS.Mobile.Databases.Local;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Exceptions;

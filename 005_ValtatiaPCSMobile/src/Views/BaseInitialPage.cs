@@ -137,7 +137,7 @@ namespace Valtatia.PCS.Mobile.Views
                 {
                     // Runs the scanner open off the UI thread and discards the task, so a failure
                     // there is not observed here.
-                    _ = System.Threading.Tasks.Task.Run(Helpers.HardwareScanner.OpenAsync);
+                    _ = global::System.Threading.Tasks.Task.Run(Helpers.HardwareScanner.OpenAsync);
                 }
             }
         }

@@ -110,7 +110,7 @@ namespace Valtatia.PCS.Mobile.Views
                 {
                     // Fire-and-forget on a pool thread keeps the UI responsive; exceptions from
                     // opening are not observed.
-                    _ = System.Threading.Tasks.Task.Run(Helpers.HardwareScanner.OpenAsync);
+                    _ = global::System.Threading.Tasks.Task.Run(Helpers.HardwareScanner.OpenAsync);
                 }
             }
         }

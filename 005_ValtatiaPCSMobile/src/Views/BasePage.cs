@@ -1,6 +1,6 @@
 namespace Valtatia.PCS.Mobile.Views
 {
-    using System.Threading.Tasks;
+    using global::System.Threading.Tasks;
     using Helpers;
     using global::Xamarin.Forms;
 

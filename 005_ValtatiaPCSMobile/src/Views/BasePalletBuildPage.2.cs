@@ -8,8 +8,6 @@ using Syncfusion.XForms.Buttons;
 using Syncfusion.XForms.TabView;
 using Valtatia.PCS.Mobile.Custom_Classes;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.PageModels;
-using Valtatia.PCS.Mobile.Services;
 
 namespace Valtatia.PCS.Mobile.Views
 {

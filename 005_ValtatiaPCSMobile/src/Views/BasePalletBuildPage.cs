@@ -104,7 +104,7 @@ namespace Valtatia.PCS.Mobile.Views
                 {
                     // Fire-and-forget; an exception while opening the scanner is not observed
                     // here.
-                    _ = System.Threading.Tasks.Task.Run(Helpers.HardwareScanner.OpenAsync);
+                    _ = global::System.Threading.Tasks.Task.Run(Helpers.HardwareScanner.OpenAsync);
                 }
             }
         }

@@ -103,7 +103,7 @@ namespace Valtatia.PCS.Mobile.Views
                 else
                 {
                     // Opened on a pool thread and not awaited, so failures do not surface here.
-                    _ = System.Threading.Tasks.Task.Run(Helpers.HardwareScanner.OpenAsync);
+                    _ = global::System.Threading.Tasks.Task.Run(Helpers.HardwareScanner.OpenAsync);
                 }
             }
         }

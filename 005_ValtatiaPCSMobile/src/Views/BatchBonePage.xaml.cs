@@ -39,7 +39,7 @@ namespace Valtatia.PCS.Mobile.Views
             if (rightDeleteImage == null)
             {
                 rightDeleteImage = sender as Image;
-                (rightDeleteImage.Parent.Parent as Xamarin.Forms.View).GestureRecognizers.Add(new TapGestureRecognizer()
+                (rightDeleteImage.Parent.Parent as global::Xamarin.Forms.View).GestureRecognizers.Add(new TapGestureRecognizer()
                 {
                     Command = ViewModel.DeleteItemCommand
                 });

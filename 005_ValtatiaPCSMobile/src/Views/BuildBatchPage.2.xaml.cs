@@ -1,9 +1,3 @@
-using Valtatia.PCS.Mobile.Core.Enums;
-using Valtatia.PCS.Mobile.Core.Helpers;
-using Valtatia.PCS.Mobile.Core.Models;
-using Valtatia.PCS.Mobile.Core.PageModels;
-using Valtatia.PCS.Mobile.Core.Services;
-using Valtatia.PCS.Mobile.Core.Services.LocalData;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

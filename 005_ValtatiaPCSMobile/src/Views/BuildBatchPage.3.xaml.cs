@@ -1,8 +1,6 @@
 using Valtatia.PCS.Mobile.Custom_Classes;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Models.Control;
-using Valtatia.PCS.Mobile.ViewModels.Base;
 using Valtatia.PCS.Mobile.Views;
 using Syncfusion.ListView.XForms;
 using Xamarin.Forms;

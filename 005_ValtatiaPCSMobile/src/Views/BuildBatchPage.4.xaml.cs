@@ -1,6 +1,5 @@
 using Valtatia.Barcoding;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Utilities;
 using Valtatia.PCS.Mobile.ViewModels;
 using Syncfusion.XForms.Picker;
 using Xamarin.Essentials;

@@ -1,12 +1,6 @@
-using Valtatia.DataAccess.Notification;
 using Valtatia.Licensing;
-using Valtatia.PCS.Common;
-using Valtatia.PCS.Common.DataAccess;
-using Valtatia.PCS.Common.Utilities;
-using Valtatia.PCS.Mobile.BusinessObject;
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.DataAccess;
 using FreshMvvm;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

@@ -151,9 +151,9 @@ namespace Valtatia.PCS.Mobile.Views
             BuildBatchModel.Scan(barcodeText);
             // The fibre type flag has three states: missing, true or false. Missing and false both
             // show the fibre mix controls, and true hides them once further details exist.
-            if (Xamarin.Forms.Application.Current.Properties.ContainsKey("IsFiberTypeVirginSelect"))
+            if (global::Xamarin.Forms.Application.Current.Properties.ContainsKey("IsFiberTypeVirginSelect"))
             {
-                if (Convert.ToBoolean(Xamarin.Forms.Application.Current.Properties["IsFiberTypeVirginSelect"]) == true)
+                if (Convert.ToBoolean(global::Xamarin.Forms.Application.Current.Properties["IsFiberTypeVirginSelect"]) == true)
                 {
                     if ((BuildBatchModel.SelectedFiberTypeFurther != null) && (BuildBatchModel.FurtherDetails != null))
                     {
@@ -166,7 +166,7 @@ namespace Valtatia.PCS.Mobile.Views
                         }
                     }
                 }
-                else if (Convert.ToBoolean(Xamarin.Forms.Application.Current.Properties["IsFiberTypeVirginSelect"]) == false)
+                else if (Convert.ToBoolean(global::Xamarin.Forms.Application.Current.Properties["IsFiberTypeVirginSelect"]) == false)
                 {
                     // These fields are read later by Further_Tapped. Setting them here decides
                     // which stacks appear when Further is tapped.
@@ -188,7 +188,7 @@ namespace Valtatia.PCS.Mobile.Views
 
                 }
             }
-            else if (!Xamarin.Forms.Application.Current.Properties.ContainsKey("IsFiberTypeVirginSelect"))
+            else if (!global::Xamarin.Forms.Application.Current.Properties.ContainsKey("IsFiberTypeVirginSelect"))
             {
                 isFiberMixVisible = isFiberMixScaCompRecVisible = scaCompRecFurtherStack.IsVisible = true;
                 YesStatusVirginYes.IsVisible = false;
@@ -211,13 +211,13 @@ namespace Valtatia.PCS.Mobile.Views
             if ((BuildBatchModel.SelectedFiberTypeFurther != null)
                && (BuildBatchModel.FurtherDetails != null))
             {
-                if (!Xamarin.Forms.Application.Current.Properties.ContainsKey("IsFiberTypeVirginSelect"))
+                if (!global::Xamarin.Forms.Application.Current.Properties.ContainsKey("IsFiberTypeVirginSelect"))
                 {
                     YesStatus.IsVisible = true;
                 }
-                else if (Xamarin.Forms.Application.Current.Properties.ContainsKey("IsFiberTypeVirginSelect"))
+                else if (global::Xamarin.Forms.Application.Current.Properties.ContainsKey("IsFiberTypeVirginSelect"))
                 {
-                    if (Convert.ToBoolean(Xamarin.Forms.Application.Current.Properties["IsFiberTypeVirginSelect"]) == true)
+                    if (Convert.ToBoolean(global::Xamarin.Forms.Application.Current.Properties["IsFiberTypeVirginSelect"]) == true)
                     {
                         // With the virgin flag true, only NoStatus is hidden and YesStatus is left
                         // unchanged.
@@ -243,7 +243,7 @@ namespace Valtatia.PCS.Mobile.Views
 
             // With no mill code, either mill's Yes marker enables the add button. With a mill
             // code, only that mill's marker counts.
-            if (!Xamarin.Forms.Application.Current.Properties.ContainsKey("MillCode"))
+            if (!global::Xamarin.Forms.Application.Current.Properties.ContainsKey("MillCode"))
             {
                 // The button is only ever enabled here, never disabled, so once enabled it stays
                 // enabled for the life of the page.

@@ -1,6 +1,4 @@
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Enum;
-using Valtatia.PCS.Mobile.Services;
 using Valtatia.PCS.Mobile.ViewModels;
 using Syncfusion.ListView.XForms;
 using System;

@@ -1,5 +1,4 @@
 using Valtatia.Barcoding;
-using Valtatia.PCS.Mobile.Handler;
 using FreshMvvm;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

@@ -65,7 +65,7 @@ namespace Valtatia.PCS.Mobile.Views
 		/// <summary>
 		/// Set the selected Picker
 		/// </summary>
-		void Picker_Focused(Xamarin.Forms.Picker sender, FocusEventArgs e)
+		void Picker_Focused(global::Xamarin.Forms.Picker sender, FocusEventArgs e)
 		{
 			// Remembers the picker that has focus so the view model knows which picker it is
 			// working with.

@@ -1,5 +1,4 @@
 using Valtatia.AndroidUpdate;
-using Valtatia.PCS.Mobile.Constants;
 using Valtatia.PCS.Mobile.ViewModels;
 using System;
 using Xamarin.Essentials;

@@ -1,10 +1,7 @@
 using Valtatia.Barcoding;
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Models.Enums;
-using Valtatia.PCS.Mobile.Services;
 using Valtatia.PCS.Mobile.ViewModels;
-using Valtatia.PCS.Mobile.ViewModels.Products;
 using FreshMvvm;
 using Syncfusion.SfPopupLayout.XForms;
 using Xamarin.Essentials;

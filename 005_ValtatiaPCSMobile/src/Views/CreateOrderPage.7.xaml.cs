@@ -1,15 +1,9 @@
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.Constants;
-using Valtatia.PCS.Mobile.Utils;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.PageModels.Orders;
 using Xamarin.Forms;
-using Valtatia.PCS.Mobile.Services;
 using Syncfusion.SfPicker.XForms;
 using Syncfusion.SfAutoComplete.XForms;
 using Syncfusion.ListView.XForms;
-using Valtatia.PCS.Mobile.Interface;
-using Valtatia.PCS.Mobile.Resx;
 using Xamarin.Essentials;
 
 namespace Valtatia.PCS.Mobile.Views

@@ -3,14 +3,7 @@ using FreshMvvm;
 using Plugin.Settings;
 using Xamarin.Forms;
 using Syncfusion.XForms.Buttons;
-using GarviRio.Helpers;
-using static Valtatia.PCS.Mobile.Constants.PCSCommon;
 using Plugin.Settings.Abstractions;
-using Valtatia.PCS.Mobile.AppSettings;
-using Valtatia.PCS.Mobile.Constants;
-using Valtatia.PCS.Mobile.Repository.Database;
-using Valtatia.PCS.Mobile.Repository.DB_SMS;
-using Valtatia.PCS.Mobile.Repository.DB_MP;
 using Syncfusion.XForms.TabView;
 using Xamarin.Essentials;
 

@@ -38,12 +38,12 @@ namespace Valtatia.PCS.Mobile.Views
 
         public DeliveryPageModel ViewModel => (DeliveryPageModel)BindingContext;
 
-        void ButCancel_Clicked(object sender, System.EventArgs e)
+        void ButCancel_Clicked(object sender, global::System.EventArgs e)
         {
             ViewModel.PopupClose();
         }
 
-        void ButOk_Clicked(object sender, System.EventArgs e)
+        void ButOk_Clicked(object sender, global::System.EventArgs e)
         {
             // The selected bin is taken before the popup closes.
             ViewModel.SelectPallet();
@@ -62,7 +62,7 @@ namespace Valtatia.PCS.Mobile.Views
         /// Both date pickers share this handler, so changing either the delivery date or the popup
         /// date reloads the list.
         /// </summary>
-        void DpkSelectedDate_Unfocused(System.Object sender, Xamarin.Forms.FocusEventArgs e)
+        void DpkSelectedDate_Unfocused(global::System.Object sender, global::Xamarin.Forms.FocusEventArgs e)
         {
             ViewModel.GetDeliveryList();
         }

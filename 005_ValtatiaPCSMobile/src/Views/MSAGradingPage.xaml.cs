@@ -1,4 +1,3 @@
-using Valtatia.PCS.Mobile.Common;
 using Valtatia.PCS.Mobile.Models;
 using Syncfusion.XForms.Buttons;
 using Syncfusion.XForms.ComboBox;

@@ -1,5 +1,4 @@
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.Model;
 using Valtatia.PCS.Mobile.ViewModels;
 using Syncfusion.XForms.TabView;
 using System.Collections.Generic;

@@ -1,17 +1,9 @@
 using Valtatia.Barcoding;
-using Valtatia.Barcoding.ReturnValues;
-using Valtatia.Barcoding.Special_Types;
-using Valtatia.CustomExceptions;
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Custom_Classes;
 using Valtatia.PCS.Mobile.Modals;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Models.Extensions;
 using Valtatia.PCS.Mobile.ViewModels;
-using Valtatia.SettingsManagement;
-using Valtatia.Utilities.Alerts;
-using Valtatia.WPL.Common.Enums;
-using Valtatia.WPL.Mobile.Enums;
 using FreshMvvm;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

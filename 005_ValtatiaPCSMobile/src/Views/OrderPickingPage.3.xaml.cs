@@ -1,10 +1,7 @@
 using Acr.UserDialogs;
 using Valtatia.Common;
-using Valtatia.Common.Models;
-using Valtatia.Common.Responses;
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Custom_Classes;
-using PCS.Service.Services;
 using System.ComponentModel;
 using Xamarin.Essentials;
 using Xamarin.Forms;

@@ -1,18 +1,13 @@
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.Classes;
 using Syncfusion.XForms.Picker;
 using Newtonsoft.Json;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.Views;
 using Valtatia.PCS.Mobile.Custom_Classes;
 using Xamarin.Essentials;
-using static Valtatia.PCS.Mobile.Models.OrderPickingModel;
-using Valtatia.Common.Classes;
 using Syncfusion.Licensing;
 using ZXing.QrCode;
 using Xamarin.Forms;
-using Valtatia.PCS.Mobile.Custom_Classes.Picking___Loading;
-using Valtatia.PCS.Mobile.Shared;
 using Valtatia.PCS.Mobile.Modals;
 
 namespace Valtatia.PCS.Mobile.Views

@@ -1,5 +1,3 @@
-using Valtatia.PCS.Mobile.Controls.Popups;
-using Valtatia.PCS.Mobile.Controls.Popups.IntegerInput;
 using Xamarin.Forms;
 
 namespace Valtatia.PCS.Mobile.Views

@@ -1,7 +1,5 @@
 using Acr.UserDialogs;
-using Valtatia.PCS.Mobile.Common;
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.Service.PalletBuildService;
 using Syncfusion.ListView.XForms;
 using Syncfusion.XForms.PopupLayout;
 using System;

@@ -227,8 +227,8 @@ namespace Valtatia.PCS.Mobile.Views
             // The names registered here let FindByName on the returned root reach these controls,
             // since a template built in code gets no name scope from XAML; a name left out here
             // cannot be looked up later.
-            Xamarin.Forms.Internals.INameScope nameScope = new Xamarin.Forms.Internals.NameScope();
-            Xamarin.Forms.Internals.NameScope.SetNameScope(root, nameScope);
+            global::Xamarin.Forms.Internals.INameScope nameScope = new global::Xamarin.Forms.Internals.NameScope();
+            global::Xamarin.Forms.Internals.NameScope.SetNameScope(root, nameScope);
             nameScope.RegisterName("lblDate", lblDate);
             nameScope.RegisterName("pkrLocation", pkrLocation);
             nameScope.RegisterName("txtPalletNote", txtPalletNote);

@@ -1,4 +1,3 @@
-using Valtatia.PCS.Mobile.Views.Receive;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 

@@ -1,10 +1,6 @@
 using Acr.UserDialogs;
-using Valtatia.PCS.Mobile.Common;
-using Valtatia.PCS.Mobile.Common.Services;
-using Valtatia.PCS.Mobile.Common.Services.Pallet;
 using Valtatia.PCS.Mobile.ViewModels;
 using Valtatia.Xamarin.HardwareBarcode;
-using Models.Command;
 using Xamarin.Forms;
 
 namespace Valtatia.PCS.Mobile.Views

@@ -1,6 +1,5 @@
 using Valtatia.Barcoding;
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.ViewModels.Pallets;
 using Xamarin.CommunityToolkit.Extensions;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

@@ -1,5 +1,3 @@
-using Valtatia.PCS.Mobile.Common;
-using Valtatia.PCS.Mobile.ViewModels.Pallets;
 using Xamarin.Forms;
 
 namespace Valtatia.PCS.Mobile.Views

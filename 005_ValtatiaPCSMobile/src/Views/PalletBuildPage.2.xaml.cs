@@ -1,10 +1,7 @@
 using Valtatia.Barcoding;
-using Valtatia.PCS.Mobile.Common;
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Model;
 using Valtatia.PCS.Mobile.ViewModels;
-using Valtatia.PCS.Mobile.ViewModels.Pallets;
 using FreshMvvm;
 using Syncfusion.ListView.XForms;
 using Syncfusion.XForms.PopupLayout;

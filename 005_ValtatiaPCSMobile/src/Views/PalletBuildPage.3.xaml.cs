@@ -1,7 +1,4 @@
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Models.Shirt;
-using Valtatia.PCS.Mobile.Views.Shirt;
-using Valtatia.PCS.Mobile.Views.Shirt.Components;
 using Syncfusion.SfPicker.XForms;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

@@ -1,9 +1,4 @@
-using Valtatia.AndroidUpdate.HelperClasses;
-using Valtatia.AndroidUpdate.ViewModels;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Services;
-using Valtatia.PCS.Mobile.Services.Interfaces;
-using Valtatia.PCS.Mobile.Services.Logging.Model;
 using Valtatia.Xamarin.HardwareBarcode;
 using Plugin.Settings;
 using Syncfusion.XForms.Popup;
@@ -11,7 +6,6 @@ using Xamarin.Essentials;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 using ZXing.Net.Mobile.Forms;
-using static Valtatia.PCS.Mobile.Helpers.StaticMethods;
 
 namespace Valtatia.PCS.Mobile.Views
 {

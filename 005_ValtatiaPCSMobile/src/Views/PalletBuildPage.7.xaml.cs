@@ -1,8 +1,6 @@
 using Acr.UserDialogs;
 using FreshMvvm;
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.ViewModel;
-using Valtatia.PCS.Mobile.Services.Database.Repositories;
 using Syncfusion.XForms.PopupLayout;
 using Xamarin.Essentials;
 using Xamarin.Forms;

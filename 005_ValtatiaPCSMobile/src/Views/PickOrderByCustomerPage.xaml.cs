@@ -20,13 +20,13 @@ namespace Valtatia.PCS.Mobile.Views
         /// Orders are reloaded and re-sorted when a date picker loses focus, not on each date
         /// change.
         /// </summary>
-        private void DatePickerPurchaseOrderStartDate_Unfocused(object sender, Xamarin.Forms.FocusEventArgs e)
+        private void DatePickerPurchaseOrderStartDate_Unfocused(object sender, global::Xamarin.Forms.FocusEventArgs e)
         {
             ViewModel.GetOrders();
             ViewModel.SortOrders();
         }
 
-        private void DatePickerPurchaseOrderEndDate_Unfocused(object sender, Xamarin.Forms.FocusEventArgs e)
+        private void DatePickerPurchaseOrderEndDate_Unfocused(object sender, global::Xamarin.Forms.FocusEventArgs e)
         {
             ViewModel.GetOrders();
             ViewModel.SortOrders();

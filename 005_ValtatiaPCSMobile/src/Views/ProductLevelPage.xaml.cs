@@ -1,16 +1,10 @@
 using System;
 using System.Text.RegularExpressions;
 using Acr.UserDialogs;
-using Valtatia.PCS.Mobile.ApiReferences;
-using Valtatia.PCS.Mobile.ApiReferences.GoodsInReferences;
-using Valtatia.PCS.Mobile.ApiReferences.OrderReferences;
-using Valtatia.PCS.Mobile.ApiReferences.ReceivingOrderReferences;
-using Valtatia.PCS.Mobile.Controllers;
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Custom_Classes;
 using Valtatia.PCS.Mobile.Enums;
 using Valtatia.PCS.Mobile.Interfaces;
-using Valtatia.PCS.Mobile.Utilities;
 using Plugin.SimpleAudioPlayer;
 using Syncfusion.XForms.PopupLayout;
 using Syncfusion.XForms.TextInputLayout;

@@ -1,16 +1,9 @@
-using Valtatia.PCS.Mobile.Controllers.ProductionController;
 using Xamarin.Forms;
-using Valtatia.PCS.Mobile.CustomClasses;
 using Valtatia.PCS.Mobile.Modals;
 using FreshMvvm;
 using System;
-using Valtatia.Common.Controller;
-using Valtatia.PCS.Mobile.PageModels;
-using Valtatia.PCS.Mobile.ServerUpdates;
-using Valtatia.PCS.Mobile.Util;
 using Plugin.Settings;
 using Syncfusion.XForms.Buttons;
-using Valtatia.PCS.Model;
 using Xamarin.Essentials;
 using Valtatia.PCS.Mobile.Controls;
 

@@ -1,8 +1,5 @@
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Custom_Classes.API_RequestResponse;
-using Valtatia.PCS.Mobile.Extensions;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Localization.LanguagePack;
 using Valtatia.PCS.Mobile.Modals;
 using Valtatia.PCS.Mobile.ViewModels;
 using FreshMvvm;

@@ -1,5 +1,4 @@
 using Acr.UserDialogs;
-using Valtatia.PCS.Common;
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Helpers;
 using FreshMvvm;

@@ -1,7 +1,4 @@
-using Valtatia.Licensing.Xamarin;
-using Valtatia.PCS.Mobile.Data.Mobile.Models;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Resx;
 using Valtatia.PCS.Mobile.ViewModels;
 using Newtonsoft.Json;
 using Xamarin.CommunityToolkit.Extensions;

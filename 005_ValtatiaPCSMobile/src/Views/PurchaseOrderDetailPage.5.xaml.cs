@@ -1,9 +1,5 @@
 using Acr.UserDialogs;
-using Valtatia.Common.ViewModels;
-using Valtatia.Licensing.Constants;
-using Valtatia.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Sql.Tables;
 using Syncfusion.SfDataGrid.XForms;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

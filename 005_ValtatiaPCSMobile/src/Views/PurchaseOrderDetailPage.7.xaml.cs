@@ -1,4 +1,3 @@
-using Valtatia.PCS.Mobile.Api.Models.Receiving;
 using Syncfusion.SfDataGrid.XForms;
 using Syncfusion.Data.Extensions;
 using Syncfusion.SfDataGrid;

@@ -1,11 +1,8 @@
-using SyncfusionSampleApp.FreshMVVM;
 using Xamarin.Forms;
 using Xamarin.Forms.PlatformConfiguration;
 using Xamarin.Forms.PlatformConfiguration.AndroidSpecific;
 using Syncfusion.XForms.Buttons;
-using Valtatia.Scanner;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Models.ProductClasses;
 using Valtatia.PCS.Mobile.Controls;
 
 namespace Valtatia.PCS.Mobile.Views

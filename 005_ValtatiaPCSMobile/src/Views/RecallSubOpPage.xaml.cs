@@ -1,5 +1,4 @@
 using System;
-using Valtatia.PCS.Mobile.Utils;
 using Valtatia.PCS.Mobile.ViewModels;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

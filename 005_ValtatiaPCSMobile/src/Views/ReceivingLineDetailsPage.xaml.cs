@@ -1,5 +1,3 @@
-using Valtatia.PCS.Mobile.Configurations;
-using Valtatia.PCS.Mobile.Databases.SQLite.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.ViewModels;
 using Syncfusion.ListView.XForms;

@@ -1,10 +1,8 @@
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using Valtatia.PCS.Mobile.Infrastructure;
 using Syncfusion.XForms.PopupLayout;
 using Valtatia.Xamarin.HardwareBarcode;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Repository;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.ViewModels;
 using Valtatia.PCS.Mobile.Custom_Classes;
@@ -12,7 +10,6 @@ using Newtonsoft.Json;
 using Valtatia.Barcoding;
 using Syncfusion.DataSource.Extensions;
 using Syncfusion.SfDataGrid.XForms;
-using Valtatia.Common.Models;
 
 namespace Valtatia.PCS.Mobile.Views
 {

@@ -1,11 +1,5 @@
 using Valtatia.AndroidUpdate;
-using Valtatia.BL;
-using Valtatia.BL.Reporting;
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Generic_Classes;
-using MobileBL.BL;
-using MobileBL.Entity;
-using MobileBL.Enum;
 using Plugin.SimpleAudioPlayer;
 using Syncfusion.GridCommon.ScrollAxis;
 using Syncfusion.SfDataGrid;

@@ -1,17 +1,12 @@
 using System;
 using System.Threading.Tasks;
 using FreshMvvm;
-using Valtatia.PCS.Mobile.PageModels;
 
-using static Valtatia.PCS.Mobile.Languages.LanguageValues.StockTransfer;
 
 using Xamarin.Forms;
-using Valtatia.Barcoding.Barcode_ScanningEngine.Barcode_ScanningEngines;
 
 using BarcodeScanType = Valtatia.Barcoding.Barcode_ScanningEngine.BarcodeScanningTypeEnums.ScanType;
 
-using PCS_Sync_Database.Utility;
-using Valtatia.Common.Forms_Utility;
 using System.Collections.Generic;
 
 namespace Valtatia.PCS.Mobile.Views
@@ -272,7 +267,7 @@ namespace Valtatia.PCS.Mobile.Views
 
         #region Events Overrides
 
-        protected override void ListView_PullToRefresh(System.Collections.IList pageSource)
+        protected override void ListView_PullToRefresh(global::System.Collections.IList pageSource)
         {
             try
             {

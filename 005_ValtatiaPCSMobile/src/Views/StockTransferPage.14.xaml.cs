@@ -1,12 +1,8 @@
 using Xamarin.Forms;
-using Valtatia.PCS.Mobile.Interface;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Services;
 using Syncfusion.SfDataGrid;
-using Valtatia.DataBean;
 using Valtatia.PCS.Mobile.Custom_Classes;
 using Valtatia.Barcoding;
-using HardwareMobile;
 using Plugin.SimpleAudioPlayer;
 using Syncfusion.Data;
 using Valtatia.PCS.Mobile.Controls;

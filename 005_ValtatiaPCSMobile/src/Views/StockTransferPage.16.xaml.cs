@@ -13,7 +13,7 @@ namespace Valtatia.PCS.Mobile.Views
             InitializeComponent();
             // Switches the whole Android app, not just this page, to resize the window when the
             // soft keyboard opens, so inputs stay visible above it.
-            App.Current.On<Xamarin.Forms.PlatformConfiguration.Android>().UseWindowSoftInputModeAdjust(Xamarin.Forms.PlatformConfiguration.AndroidSpecific.WindowSoftInputModeAdjust.Resize);
+            App.Current.On<global::Xamarin.Forms.PlatformConfiguration.Android>().UseWindowSoftInputModeAdjust(global::Xamarin.Forms.PlatformConfiguration.AndroidSpecific.WindowSoftInputModeAdjust.Resize);
         }
 
         /// <summary>

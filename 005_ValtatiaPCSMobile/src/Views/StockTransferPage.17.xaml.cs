@@ -1,5 +1,4 @@
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.PCSWebServices;
 using Valtatia.PCS.Mobile.ViewModels;
 using Syncfusion.XForms.Buttons;
 using Xamarin.Forms;

@@ -9,7 +9,7 @@ namespace Valtatia.PCS.Mobile.Views
         public  object LoadDataTemplate()
         {
             // The factory runs once per row, so every row gets its own views and bindings.
-            return new Xamarin.Forms.DataTemplate(() =>
+            return new global::Xamarin.Forms.DataTemplate(() =>
             {
                 var grid = new Grid { };
                 grid.ColumnDefinitions.Add(new ColumnDefinition { Width = 80 });

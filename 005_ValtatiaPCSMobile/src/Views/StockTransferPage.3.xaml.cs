@@ -1,13 +1,4 @@
-using Valtatia.PCS.Mobile.API;
-using Valtatia.PCS.Mobile.Common;
-using Valtatia.PCS.Mobile.Common.Model;
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.CustomClasses;
-using Valtatia.PCS.Mobile.MessagingUtilities;
-using Valtatia.PCS.Mobile.Resx;
-using Valtatia.PCS.Mobile.Services.REST;
-using Valtatia.PCS.Mobile.Views.Popups;
-using PCS.Mobile.Messages;
 using Plugin.Settings;
 using Syncfusion.DataSource;
 using Syncfusion.DataSource.Extensions;

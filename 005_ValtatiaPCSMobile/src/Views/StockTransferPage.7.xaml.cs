@@ -1,5 +1,3 @@
-using Valtatia.PCS.Mobile.Classes;
-using Valtatia.PCS.Mobile.Resources.Languages;
 using Syncfusion.SfPicker.XForms;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

@@ -1,6 +1,6 @@
 namespace Valtatia.PCS.Mobile.Views
 {
-    using Xamarin.Forms;
+    using global::Xamarin.Forms;
 
     public partial class StockTransferPage : BaseStockTransferPage
     {

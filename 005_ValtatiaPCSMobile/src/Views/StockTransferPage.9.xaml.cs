@@ -1,9 +1,5 @@
 using Valtatia.Common;
-using Valtatia.Licensing.Xamarin;
-using Valtatia.PCS.Client.Mobile;
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Services;
-using Valtatia.PCS.Mobile.Services.Online;
 using Newtonsoft.Json;
 using Plugin.SimpleAudioPlayer;
 using System;

@@ -1,5 +1,4 @@
 using Valtatia.PCS.Mobile.Databases.Models;
-using Valtatia.PCS.Mobile.Resources;
 using Valtatia.PCS.Mobile.ViewModels;
 
 using Syncfusion.ListView.XForms;

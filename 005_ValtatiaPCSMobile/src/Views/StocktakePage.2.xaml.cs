@@ -1,13 +1,7 @@
 using Acr.UserDialogs;
 using Valtatia.Barcoding;
 using Valtatia.Common;
-using Valtatia.Common.PCS.Mobile.Interface;
-using Valtatia.PCS.Mobile.Common;
-using Valtatia.PCS.Mobile.Common.PCS.Mobile.Common;
-using Valtatia.PCS.Mobile.Common.PCS.Mobile.Common.Modules;
-using Valtatia.PCS.Mobile.Controls.ESLButtons;
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Interface;
 using Valtatia.PCS.Mobile.ViewModels;
 using Valtatia.Xamarin.HardwareBarcode;
 using FreshMvvm;
@@ -18,7 +12,6 @@ using Syncfusion.ListView.XForms;
 using Syncfusion.XForms.PopupLayout;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using static Valtatia.PCS.Mobile.ViewModels.StocktakeViewModel;
 
 namespace Valtatia.PCS.Mobile.Views
 {

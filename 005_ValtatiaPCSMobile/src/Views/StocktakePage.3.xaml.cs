@@ -5,13 +5,8 @@ using ZXing.Net.Mobile.Forms;
 using Valtatia.Xamarin.HardwareBarcode;
 
 using Xamarin.Essentials;
-using Valtatia.PCS.Mobile.Services.Misc;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Messages;
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.ApiLibrary.Requests;
-using Valtatia.PCS.Mobile.ApiLibrary.Responses;
-using Valtatia.PCS.Mobile.ApiLibrary.RequestBodies;
 using Syncfusion.ListView.XForms;
 using Plugin.SimpleAudioPlayer;
 using FreshMvvm;

@@ -1,8 +1,4 @@
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Utilities;
-using Valtatia.PCS.Mobile.ViewModels.Stocktake;
-using Valtatia.PCS.Mobile.ViewModels.WHPOOReceive;
-using Valtatia.PCS.Mobile.Webservice.Model;
 using Xamarin.CommunityToolkit.Extensions;
 using Xamarin.Forms;
 

@@ -1,16 +1,12 @@
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Global;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.PageModels;
-using Valtatia.PCS.Mobile.Widgets;
 using Syncfusion.XForms.PopupLayout;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 using Xamarin.Essentials;
 using Valtatia.PCS.Mobile.Modals;
 using ZXing.QrCode.Internal;
-using Valtatia.Common.Features.BarcodeParser;
 
 namespace Valtatia.PCS.Mobile.Views
 {

@@ -47,7 +47,7 @@ namespace Valtatia.PCS.Mobile.Views
 				HorizontalOptions = LayoutOptions.FillAndExpand
 			};
 			var innerStackLayout = new StackLayout();
-			innerStackLayout.SetBinding(Xamarin.Forms.Layout.PaddingProperty, "MyPadding");
+			innerStackLayout.SetBinding(global::Xamarin.Forms.Layout.PaddingProperty, "MyPadding");
 			innerStackLayout.VerticalOptions = LayoutOptions.Start;
 			innerStackLayout.Spacing = 8;
 
@@ -280,7 +280,7 @@ namespace Valtatia.PCS.Mobile.Views
 
 			lvItems.ItemTemplate = new DataTemplate(() =>
 			{
-				var cachedImage1 = new Xamarin.Forms.Image()
+				var cachedImage1 = new global::Xamarin.Forms.Image()
 				{
 					Source = "done.png",
 					WidthRequest = new GridLength(16).Value,
@@ -288,9 +288,9 @@ namespace Valtatia.PCS.Mobile.Views
 					VerticalOptions = LayoutOptions.Center,
 					HorizontalOptions = LayoutOptions.Center
 				};
-				cachedImage1.SetBinding(Xamarin.Forms.Image.SourceProperty, "ReceiveImageSource");
+				cachedImage1.SetBinding(global::Xamarin.Forms.Image.SourceProperty, "ReceiveImageSource");
 
-				var cachedImage2 = new Xamarin.Forms.Image()
+				var cachedImage2 = new global::Xamarin.Forms.Image()
 				{
 					Source = "minus.png",
 					WidthRequest = new GridLength(16).Value,
@@ -300,30 +300,30 @@ namespace Valtatia.PCS.Mobile.Views
 				};
 
 
-				cachedImage2.SetBinding(Xamarin.Forms.Image.SourceProperty, "QuantityImageSource");
+				cachedImage2.SetBinding(global::Xamarin.Forms.Image.SourceProperty, "QuantityImageSource");
 
-				var lblProductCode = new Xamarin.Forms.Label()
+				var lblProductCode = new global::Xamarin.Forms.Label()
 				{
 					FontSize = 16,
 					TextColor = Color.DarkSlateGray
 				};
-				lblProductCode.SetBinding(Xamarin.Forms.Label.TextProperty, "ProductCode");
+				lblProductCode.SetBinding(global::Xamarin.Forms.Label.TextProperty, "ProductCode");
 
-				var lblProductName = new Xamarin.Forms.Label()
+				var lblProductName = new global::Xamarin.Forms.Label()
 				{
 					FontSize = 16,
 					TextColor = Color.DarkSlateGray
 				};
-				lblProductName.SetBinding(Xamarin.Forms.Label.TextProperty, "ProductName");
+				lblProductName.SetBinding(global::Xamarin.Forms.Label.TextProperty, "ProductName");
 
-				var lblQuantity = new Xamarin.Forms.Label()
+				var lblQuantity = new global::Xamarin.Forms.Label()
 				{
 					FontSize = 16,
 					VerticalOptions = LayoutOptions.CenterAndExpand,
 					HorizontalOptions = LayoutOptions.CenterAndExpand,
 					TextColor = Color.DarkSlateGray
 				};
-				lblQuantity.SetBinding(Xamarin.Forms.Label.TextProperty, "QtyPickedFormat");
+				lblQuantity.SetBinding(global::Xamarin.Forms.Label.TextProperty, "QtyPickedFormat");
 
 				var grdQuantity = new Grid
 				{
@@ -336,17 +336,17 @@ namespace Valtatia.PCS.Mobile.Views
 				grdQuantity.Children.Add(lblQuantity, 0, 0);
 				grdQuantity.Children.Add(cachedImage2, 0, 1);
 
-				var barcodeLabel = new Xamarin.Forms.Label()
+				var barcodeLabel = new global::Xamarin.Forms.Label()
 				{
 					FontSize = 16,
 					TextColor = Color.DarkSlateGray,
 					VerticalOptions = LayoutOptions.CenterAndExpand,
 					HorizontalOptions = LayoutOptions.CenterAndExpand
 				};
-				barcodeLabel.SetBinding(Xamarin.Forms.Label.TextProperty, "UOM");
+				barcodeLabel.SetBinding(global::Xamarin.Forms.Label.TextProperty, "UOM");
 
-				var barcodeImageView = new Xamarin.Forms.Image();
-				barcodeImageView.SetBinding(Xamarin.Forms.Image.SourceProperty, "BarcodeImage");
+				var barcodeImageView = new global::Xamarin.Forms.Image();
+				barcodeImageView.SetBinding(global::Xamarin.Forms.Image.SourceProperty, "BarcodeImage");
 				barcodeImageView.VerticalOptions = LayoutOptions.FillAndExpand;
 				barcodeImageView.WidthRequest = 50;
 

@@ -8,7 +8,6 @@ using Valtatia.PCS.Mobile.Models;
 using Valtatia.Common;
 using Acr.UserDialogs;
 using Syncfusion.ListView.XForms;
-using Valtatia.PCS.Mobile.PageModels;
 using Valtatia.PCS.Mobile.Custom_Classes;
 
 
@@ -202,7 +201,7 @@ namespace Valtatia.PCS.Mobile.Views
 
         }
 
-        void ButClearBatch_Clicked(System.Object sender, System.EventArgs e)
+        void ButClearBatch_Clicked(global::System.Object sender, global::System.EventArgs e)
         {
             // Both the multi-selection list and the single selected item are cleared, so no
             // highlight is left.
@@ -210,7 +209,7 @@ namespace Valtatia.PCS.Mobile.Views
             batchNumbers.SelectedItem = null;
         }
 
-        void ButOkBatch_Clicked(System.Object sender, System.EventArgs e)
+        void ButOkBatch_Clicked(global::System.Object sender, global::System.EventArgs e)
         {
             //transfer data back to the calling page
             var transferData = new TransferData()
@@ -245,7 +244,7 @@ namespace Valtatia.PCS.Mobile.Views
             ButSerialOk_Clicked(sender, e);
         }
 
-        void BtnOkQtyWgt_Clicked(System.Object sender, System.EventArgs e)
+        void BtnOkQtyWgt_Clicked(global::System.Object sender, global::System.EventArgs e)
         {
             // Empty text or the exact text "0" counts as no quantity.
             if (string.IsNullOrEmpty((this.BindingContext as SubOpPageModel).Qty)

@@ -1,32 +1,10 @@
-using Valtatia.Common.Logging;
-using Valtatia.Common.Network;
-using Valtatia.Common.Others;
-using Valtatia.Common.UI;
-using Valtatia.Common.Values;
-using Valtatia.PCS.Entities.Abstract.API;
-using Valtatia.PCS.Entities.Abstract.Models;
-using Valtatia.PCS.Entities.Concrete.API;
-using Valtatia.PCS.Entities.Concrete.Database;
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Custom_Classes.DataTemplateSelector.SuboperrationDataTemplateSelector;
-using Valtatia.PCS.Mobile.Custom_Events;
-using Valtatia.PCS.Mobile.Custom_Events.ACW;
-using Valtatia.PCS.Mobile.Custom_Events.Operations;
-using Valtatia.PCS.Mobile.Custom_Events.SubOperations;
-using Valtatia.PCS.Mobile.Extensions;
 using Valtatia.PCS.Mobile.Interfaces;
-using Valtatia.PCS.Mobile.Services.Concrete_Services.API;
-using Valtatia.PCS.Mobile.Services.Concrete_Services.Database;
-using Valtatia.PCS.Mobile.Validations.SubOperation;
-using Valtatia.PCS.Mobile.Views.Base;
-using Valtatia.PCSAndroid;
 using Plugin.SimpleAudioPlayer;
 using Syncfusion.SfDataGrid.XForms;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 using Exceptions = Valtatia.Common.Logging.Exceptions;
-using Valtatia.Common.Exceptions;
-using Valtatia.Common.Languages;
 using Valtatia.Barcoding;
 
 namespace Valtatia.PCS.Mobile.Views

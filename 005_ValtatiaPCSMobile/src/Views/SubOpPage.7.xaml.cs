@@ -1,10 +1,5 @@
 using Acr.UserDialogs;
 using Valtatia.Barcoding;
-using Valtatia.Elements;
-using Valtatia.PCS.Mobile.Services;
-using Valtatia.PCS.Mobile.Views.Pickings;
-using Valtatia.Preferences;
-using ValtatiaWS;
 using FreshMvvm;
 using Syncfusion.XForms.TextInputLayout;
 using Xamarin.Essentials;

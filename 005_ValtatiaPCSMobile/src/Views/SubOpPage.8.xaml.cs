@@ -1,4 +1,3 @@
-using Valtatia.PCS.Mobile.General;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 

@@ -72,30 +72,30 @@ namespace Valtatia.PCS.Mobile.Views
         /// </summary>
         public SubOpPageModel ViewModel => (SubOpPageModel)BindingContext;
 
-        void ButCancel_Clicked(System.Object sender, System.EventArgs e)
+        void ButCancel_Clicked(global::System.Object sender, global::System.EventArgs e)
         {
             ViewModel.IsPopup = false;
         }
 
-        void ButOk_Clicked(System.Object sender, System.EventArgs e)
+        void ButOk_Clicked(global::System.Object sender, global::System.EventArgs e)
         {
             ViewModel.IsPopup = false;
 
             ViewModel.SelectPallet();
         }
 
-        void ButWeightOk_Clicked(System.Object sender, System.EventArgs e)
+        void ButWeightOk_Clicked(global::System.Object sender, global::System.EventArgs e)
         {
             ViewModel.IsPopup = false;
             ViewModel.CheckWeight();
         }
 
-        void LblSelectedDate_Unfocused(System.Object sender, FocusEventArgs e)
+        void LblSelectedDate_Unfocused(global::System.Object sender, FocusEventArgs e)
         {
             ViewModel.GetPallets();
         }
 
-        void ButOkBatch_Clicked(System.Object sender, System.EventArgs e)
+        void ButOkBatch_Clicked(global::System.Object sender, global::System.EventArgs e)
         {
             ViewModel.IsPopup = false;
         }
@@ -124,7 +124,7 @@ namespace Valtatia.PCS.Mobile.Views
             }
         }
 
-        void ButClearBatch_Clicked(System.Object sender, System.EventArgs e)
+        void ButClearBatch_Clicked(global::System.Object sender, global::System.EventArgs e)
         {
             // Clearing the batch and closing the popup together leaves no batch selected once the
             // popup is gone.
@@ -132,19 +132,19 @@ namespace Valtatia.PCS.Mobile.Views
             ViewModel.IsPopup = false;
         }
 
-        void ButSerialOk_Clicked(System.Object sender, System.EventArgs e)
+        void ButSerialOk_Clicked(global::System.Object sender, global::System.EventArgs e)
         {
             ViewModel.ProcessEnteredSerial();
         }
 
-        void TxtSerialNo_Focused(System.Object sender, FocusEventArgs e)
+        void TxtSerialNo_Focused(global::System.Object sender, FocusEventArgs e)
         {
             // The focused serial entry is remembered so that focusing the location picker can
             // unfocus it.
             ViewModel.SelectedEntry = (Entry)sender;
         }
 
-        void PkrLocation_Focused(System.Object sender, FocusEventArgs e)
+        void PkrLocation_Focused(global::System.Object sender, FocusEventArgs e)
         {
             if (ViewModel.SelectedEntry != null)
                 ViewModel.SelectedEntry.Unfocus();

@@ -1,15 +1,4 @@
-using Valtatia.Barcoding.Symbologies;
 using Valtatia.Common;
-using Valtatia.PCS.Mobile.Dto.System.Order;
-using Valtatia.PCS.Mobile.Dto.System.Setup;
-using Valtatia.PCS.Mobile.Dto.System.Setup.BarcodeSetup;
-using Valtatia.PCS.Mobile.Dto.System.Setup.BarcodeSetup.Combination;
-using Valtatia.PCS.Mobile.Services.System;
-using Valtatia.PCS.Mobile.Services.System.Base;
-using Valtatia.PCS.Mobile.Services.System.Core;
-using Valtatia.PCS.Mobile.Services.System.Interface;
-using Valtatia.PCS.Mobile.Services.System.SetupBarcode;
-using Valtatia.PCS.Mobile.Validation;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -47,7 +36,7 @@ namespace Valtatia.PCS.Mobile.Views
         {
         }
 
-        private async System.Threading.Tasks.Task InitialSetup()
+        private async global::System.Threading.Tasks.Task InitialSetup()
         {
             searchBar.SearchCommand = new Command<string>(async (text) =>
             {
@@ -86,7 +75,7 @@ namespace Valtatia.PCS.Mobile.Views
             txtBarcodeCamera.Focus();
         }
 
-        private async System.Threading.Tasks.Task SetUp()
+        private async global::System.Threading.Tasks.Task SetUp()
         {
             _supplierBarcodeAssociationService.SetupControls(productBarcodeList, txtBarcode, eSearchSupplier, txtBarcodeCamera, btnAddBarcode, eSearchSupplierCamera);
         }
@@ -107,7 +96,7 @@ namespace Valtatia.PCS.Mobile.Views
         /// Same setup as the default constructor, but it keeps the passed product barcodes and ends
         /// with one search so the list is filled on open.
         /// </summary>
-        private async System.Threading.Tasks.Task InitialSetup(List<productBarcodeDTO> productBarcodeDTO)
+        private async global::System.Threading.Tasks.Task InitialSetup(List<productBarcodeDTO> productBarcodeDTO)
         {
             this._productBarcodeDTO = productBarcodeDTO;
             searchBar.SearchCommand = new Command<string>(async (text) =>
@@ -142,7 +131,7 @@ namespace Valtatia.PCS.Mobile.Views
             await SearchInformation(null);
         }
 
-        private async System.Threading.Tasks.Task SearchInformation(string text)
+        private async global::System.Threading.Tasks.Task SearchInformation(string text)
         {
             _supplierBarcodeAssociationService.SearchProductBarcode(text, _productBarcodeDTO);
         }
@@ -638,7 +627,7 @@ namespace Valtatia.PCS.Mobile.Views
         /// <summary>
         /// This copies the item's barcode to the clipboard and does not delete anything.
         /// </summary>
-        void menuDelete_Clicked(object sender, System.EventArgs e)
+        void menuDelete_Clicked(object sender, global::System.EventArgs e)
         {
             Clipboard.SetTextAsync(((MenuItem)sender).CommandParameter.ToString());
             this.Toast("Copied barcode - " + ((MenuItem)sender).CommandParameter.ToString());

@@ -1,6 +1,4 @@
 using System;
-using Valtatia.PCS.Mobile.ViewModels.System;
-using Valtatia.PCS.Shared.Models;
 using Syncfusion.ListView.XForms;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

@@ -8,7 +8,6 @@ using Xamarin.CommunityToolkit.UI.Views.Options;
 using Xamarin.Essentials;
 using ZXing;
 using Barcode = Valtatia.Barcoding.Barcode;
-using Valtatia.PCS.Mobile.ScreenBase.BusinessPartner;
 using Valtatia.Xamarin.HardwareBarcode;
 using Syncfusion.SfDataGrid.XForms;
 

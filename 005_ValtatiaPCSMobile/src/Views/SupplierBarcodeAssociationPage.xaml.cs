@@ -1,6 +1,4 @@
 using System;
-using Valtatia.PCS.Mobile.DataContracts;
-using Valtatia.PCS.Mobile.DataContracts.Documents;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.ViewModels;
 using Syncfusion.ListView.XForms;

@@ -1,7 +1,5 @@
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.PageModels.Validate;
-using Valtatia.PCS.Mobile.Resx;
 using Newtonsoft.Json;
 using System;
 using Xamarin.Forms;

@@ -1,22 +1,13 @@
 #pragma warning disable CS0108 // Member hides inherited member; missing new keyword
 using FreshMvvm;
 using Syncfusion.ListView.XForms;
-using Valtatia.Common.Utilities;
-using Valtatia.PCS.Mobile.Services.Interfaces;
-using Valtatia.PCS.Services.Messages;
 using Acr.UserDialogs;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 using Xamarin.Essentials;
-using Valtatia.PCS.Barcoding.Parsers;
-using Valtatia.PCS.Barcoding;
-using Valtatia.PCS.Views.Controls;
-using Valtatia.PCS.Messages;
-using Valtatia.PCS.Resources;
 using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Helpers;
 using Syncfusion.XForms.PopupLayout;
-using Valtatia.PCS.Entities;
 
 namespace Valtatia.PCS.Mobile.Views
 {

@@ -1,10 +1,3 @@
-using Valtatia.Common.Entities;
-using Valtatia.Common.IoT.Entities;
-using Valtatia.PCS.Common.Wrappers;
-using Valtatia.PCS.Mobile.Core;
-using Valtatia.PCS.Mobile.Services.IoT;
-using Valtatia.Xamarin.Behaviors;
-using ValtatiaLib.Models;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

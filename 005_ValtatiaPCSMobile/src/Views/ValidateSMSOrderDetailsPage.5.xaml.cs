@@ -1,8 +1,5 @@
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.CoreBase;
-using Valtatia.PCS.Mobile.DTO.DataContracts;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Repositories;
 using Syncfusion.SfAutoComplete.XForms;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

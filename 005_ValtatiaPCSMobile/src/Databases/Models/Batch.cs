@@ -1,4 +1,3 @@
-using Valtatia.PCS.Mobile.Databases.PC5000;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using System;
 using System.Collections.Generic;

@@ -9,7 +9,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
     using Valtatia.PCS.Mobile.Databases.SQLServer;
     using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
     using Valtatia.PCS.Mobile.Helpers;
-    using Xamarin.Forms;
+    using global::Xamarin.Forms;
 
     public partial class BatchProductTemplateItems : DBSQLGeneral, INotifyPropertyChanged
     {

@@ -70,7 +70,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
                 using (WebService.SqlConnection scConnection = new WebService.SqlConnection(strConnection))
                 {
                     await scConnection.OpenAsync();
-                    await RunSQLAsync(scConnection, "UPDATE TransactionPC SET TransactionPCLastLoggedOn = GETDATE() WHERE fldTransactionPC = '" + (strDeviceName ?? "").Replace("'", "''") + "';");
+                    await RunSQL(scConnection, "UPDATE TransactionPC SET TransactionPCLastLoggedOn = GETDATE() WHERE fldTransactionPC = '" + (strDeviceName ?? "").Replace("'", "''") + "';");
                     scConnection.Close();
                 }
             }

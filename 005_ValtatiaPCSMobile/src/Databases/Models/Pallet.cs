@@ -603,7 +603,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
             // A batch number below 0 means no batch, and every carton gets batch ID 0.
             if (lngBatchNo > -1)
             {
-                lngStockBatchID = DBSQLBatch.CheckForBatchNo(scConnection, lngBatchNo);
+                lngStockBatchID = DBSQLBatch.CheckForBatchNo(scConnection, lngBatchNo, string.Empty);
             }
 
             // All cartons in one call share the same production time, expiry, operator and device

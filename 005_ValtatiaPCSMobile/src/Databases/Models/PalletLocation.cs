@@ -119,11 +119,11 @@ namespace Valtatia.PCS.Mobile.Databases.Models
             if (!string.IsNullOrWhiteSpace(strSite))
             {
                 // A non-blank site picks the site-filtered query; whitespace counts as no site.
-                strSql = Xamarin.Forms.Application.Current.Resources["InStockLocationsBySite"].ToString();
+                strSql = global::Xamarin.Forms.Application.Current.Resources["InStockLocationsBySite"].ToString();
             }
             else
             {
-                strSql = Xamarin.Forms.Application.Current.Resources["InStockLocations"].ToString();
+                strSql = global::Xamarin.Forms.Application.Current.Resources["InStockLocations"].ToString();
             }
             using (SqlCommand cmd = new SqlCommand(strSql, cnn, stTransaction))
             {

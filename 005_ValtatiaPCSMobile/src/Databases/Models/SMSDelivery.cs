@@ -1,6 +1,5 @@
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
-using Valtatia.PCS.Mobile.Databases.SQLServer.WebService.ExtensionMethods;
 using System;
 using System.Data;
 using System.Data.Common;

@@ -128,7 +128,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
             }
         }
         public decimal OrderDetailPackageSize { get; set; }
-        public Xamarin.Forms.Color TextColour
+        public global::Xamarin.Forms.Color TextColour
         {
             get => m_colTextColour;
             set
@@ -137,7 +137,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
                 NotifyChanged();
             }
         }
-        public Xamarin.Forms.Color BackgroundColour
+        public global::Xamarin.Forms.Color BackgroundColour
         {
             get => m_colBackgroundColour;
             set
@@ -197,16 +197,16 @@ namespace Valtatia.PCS.Mobile.Databases.Models
         }
         public void Deselect()
         {
-            BackgroundColour = Xamarin.Forms.Color.Transparent;
+            BackgroundColour = global::Xamarin.Forms.Color.Transparent;
         }
         public void GreyOut()
         {
-            TextColour = Xamarin.Forms.Color.Gray;
-            BackgroundColour = Xamarin.Forms.Color.Transparent;
+            TextColour = global::Xamarin.Forms.Color.Gray;
+            BackgroundColour = global::Xamarin.Forms.Color.Transparent;
         }
         public void Changed()
         {
-            TextColour = Xamarin.Forms.Color.Green;
+            TextColour = global::Xamarin.Forms.Color.Green;
         }
         /// <summary>
         /// A lock held by this device does not count, so the device can reopen its own lines.

@@ -409,6 +409,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
                 }
             }
 
+            private Color m_cTextColour;
             public Color TextColour
             {
                 get { return m_cTextColour; }

@@ -10,7 +10,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
     /// Static data-access class for the KILL table. It holds no state, and each call opens and
     /// disposes its own connection.
     /// </summary>
-    public class DBSQLKill
+    public partial class DBSQLKill
     {
         #region Methods
 

@@ -9,7 +9,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
     /// <summary>
     /// Writes new carcass records to the central database through the web service connection types.
     /// </summary>
-    public class DBSQLKill
+    public partial class DBSQLKill
     {
         /// <summary>
         /// Saves one carcass record and returns the number the database assigns to it. Every

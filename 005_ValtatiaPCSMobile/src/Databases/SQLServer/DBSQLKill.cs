@@ -14,7 +14,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
     /// take a SqlConnection expect the caller to have opened it, and leave it open for the caller
     /// to manage.
     /// </summary>
-    public class DBSQLKill
+    public partial class DBSQLKill
     {
         /// <summary>
         /// Returns kills that have no matching row in DELIVERYITEMS and whose kill date falls

@@ -1,7 +1,5 @@
-using Valtatia.PCS.Mobile.CustomViews;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
-using Valtatia.PCS.Mobile.GlobalFunctions;
 using Valtatia.PCS.Mobile.Helpers;
 using System;
 using System.Data;

@@ -1218,7 +1218,7 @@ INNER JOIN [cteLevel] cl ON cl.[Code] = p.[fldProductCode];";
             // appended below to be valid, that text must end in a GROUP BY that includes
             // t.fldProductCode. It must also return fldProductCode, fldPalletLocationDescription
             // and SOH.
-            var strSelect = Xamarin.Forms.Application.Current.Resources["ProductStockOnHandByLocation"].ToString();
+            var strSelect = global::Xamarin.Forms.Application.Current.Resources["ProductStockOnHandByLocation"].ToString();
             // Filtering in HAVING means rows are grouped first and the list of codes is applied
             // afterwards.
             strSelect += " HAVING t.fldProductCode IN (" + strCodeParams + ");";

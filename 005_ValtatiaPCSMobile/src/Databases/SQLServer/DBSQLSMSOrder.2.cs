@@ -1,13 +1,10 @@
 using Valtatia.Common;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
-using Valtatia.PCS.Mobile.Domain.Entities.Masters;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Services;
 using System;
 using System.Collections.Generic;
-using static Valtatia.Common.Enumerations;
 
 #nullable enable
 

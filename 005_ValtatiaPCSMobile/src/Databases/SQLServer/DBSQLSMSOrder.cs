@@ -12,7 +12,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
     /// Loads pick orders from the SQL Server database as SMSOrder rows. Each query returns one row
     /// per grouped order and an empty list, never null, when nothing matches.
     /// </summary>
-    public class DBSQLSMSOrder
+    public partial class DBSQLSMSOrder
     {
         /// <summary>
         /// Keeps only letters and digits, because the result is pasted into a column name rather

@@ -2069,7 +2069,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 
             try
             {
-                using (SqlConnection cn = new SqlConnection(Databases.SQLServer.MyDeclaration.SQLSMSConnectionString))
+                using (SqlConnection cn = new SqlConnection(MyDeclaration.SQLSMSConnectionString))
                 {
                     cn.Open();
                     using (SqlCommand cm = new SqlCommand("SELECT [ProductID],[ProductPLUCode],[ProductDescription],[ProductPrice],[ProductWeightBased],[ProductWeight],[ProductTypeOrder], [ProductCost] FROM [Product] WHERE [ProductPLUCode] = @ProductCode;", cn))
@@ -2106,7 +2106,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 
                 if (objOrderDetail != null)
                 {
-                    using (SqlConnection cn = new SqlConnection(Databases.SQLServer.MyDeclaration.SQLSMSConnectionString))
+                    using (SqlConnection cn = new SqlConnection(MyDeclaration.SQLSMSConnectionString))
                     {
                         cn.Open();
                         // The lowest exception price for this company wins, because the prices are
@@ -2342,7 +2342,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             try
             {
                 string strSql = "UPDATE od SET [OrderItemQuantity] = [OrderItemQuantity] + @PickQty FROM [OrdersDetails] od INNER JOIN [Product] p ON p.[ProductID] = od.[ProductID] WHERE od.[OrderID] = @OrderNo AND p.ProductPLUCode = @ProductCode;";
-                using (SqlConnection scConnection = new SqlConnection(Databases.SQLServer.MyDeclaration.SQLSMSConnectionString))
+                using (SqlConnection scConnection = new SqlConnection(MyDeclaration.SQLSMSConnectionString))
                 {
                     scConnection.Open();
                     try
@@ -2380,7 +2380,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             {
                 string strSql = "UPDATE od SET od.[OrderItemQuantity] = (od.[OrderItemQuantity] + @PickQty) FROM [OrdersDetails] od INNER JOIN [Product] p ON p.[ProductID] = od.[ProductID] INNER JOIN [Orders] o ON o.[OrderID] = od.[OrderID] WHERE o.[OrderNo] = @OrderNo AND p.ProductPLUCode = @ProductCode;";
 
-                using (SqlConnection scConnection = new SqlConnection(Databases.SQLServer.MyDeclaration.SQLSMSConnectionString))
+                using (SqlConnection scConnection = new SqlConnection(MyDeclaration.SQLSMSConnectionString))
                 {
                     await scConnection.OpenAsync();
                     try

@@ -1223,7 +1223,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             int affected = 0;
             // This needs Application.Current to exist and the resource key to be present, or the
             // lookup throws before any SQL runs.
-            string strQuery = Xamarin.Forms.Application.Current.Resources["SubopWasteDefault"].ToString();
+            string strQuery = global::Xamarin.Forms.Application.Current.Resources["SubopWasteDefault"].ToString();
             using (SqlCommand scCommand = new SqlCommand(strQuery, scConnection))
             {
                 affected = await scCommand.ExecuteNonQueryAsync();

@@ -2,9 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Threading.Tasks;
-using Valtatia.PCS.Mobile.Databases.ARGB_Italia;
 using Valtatia.PCS.Mobile.Databases.Models;
-using Valtatia.PCS.Mobile.Databases.Requests;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Helpers;
 

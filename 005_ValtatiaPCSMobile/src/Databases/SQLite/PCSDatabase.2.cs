@@ -8,7 +8,7 @@ using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Helpers;
 
 using SQLite;
-using Valtatia.PCS.Mobile.Helpers.TabViewDefiner;
+using static Valtatia.PCS.Mobile.Helpers.TabViewDefiner;
 
 namespace Valtatia.PCS.Mobile.Databases.SQLite
 {

@@ -9,7 +9,6 @@ using System.Linq;
 
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Resx;
 using Valtatia.PCS.Mobile.Databases.Models;
 
 namespace Valtatia.PCS.Mobile.Databases.SQLite

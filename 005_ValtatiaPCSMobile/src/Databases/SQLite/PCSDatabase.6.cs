@@ -5,9 +5,7 @@ using System;
 using System.Threading.Tasks;
 using Valtatia.PCS.Mobile.Helpers;
 using System.Linq;
-using static Barcoding.Formatting.Constants;
-using MultiSelector.TabView;
-using Valtatia.PCS.Mobile.Helpers.TabViewDefiner;
+using static Valtatia.PCS.Mobile.Helpers.TabViewDefiner;
 
 namespace Valtatia.PCS.Mobile.Databases.SQLite
 {

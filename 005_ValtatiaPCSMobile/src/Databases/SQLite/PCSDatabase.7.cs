@@ -5,7 +5,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Databases.Models;
-using Valtatia.PCS.Mobile.Databases.PC5000;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using System.Data;
 

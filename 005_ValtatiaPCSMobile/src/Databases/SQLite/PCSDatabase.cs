@@ -5,7 +5,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Helpers.TabViewDefiner;
+using static Valtatia.PCS.Mobile.Helpers.TabViewDefiner;
 using SQLite;
 using Xamarin.Forms;
 

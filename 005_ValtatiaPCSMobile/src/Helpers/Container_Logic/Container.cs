@@ -102,7 +102,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Container_Logic
                         intOrderID, intProductID,
                         "Each", 0, intCount, 0, true, "", true, false, "", intCount, 99,
                         "N/A", "", false,
-                        null, null, null, null
+                        null, null, null, null, null
                     );
                 }
                 else

@@ -7,18 +7,13 @@ using FreshMvvm;
 using Xamarin.Forms;
 using Valtatia.PCS.Mobile.ViewModels;
 using Acr.UserDialogs;
-using Valtatia.PCS.Mobile.Context;
 using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
-using Valtatia.PCS.Mobile.Custom.Attributes;
-using Valtatia.PCS.Mobile.Services;
-using Valtatia.PCS.Mobile.Assets.Responses;
 using Valtatia.PCS.Mobile.Helpers.Barcode;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Interfaces;
-using Valtatia.Common.Extensions;
 
 namespace Valtatia.PCS.Mobile.Views.Barcode_Association
 {

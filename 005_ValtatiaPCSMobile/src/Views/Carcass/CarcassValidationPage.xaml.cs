@@ -1,14 +1,10 @@
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 using ZXing.Net.Mobile.Forms;
-using Valtatia.PCS.Mobile.ViewModels.Carcass;
 using Valtatia.PCS.Mobile.Controls;
 using FreshMvvm;
 using Valtatia.PCS.Mobile.ViewModels;
-using Valtatia.PCS.Mobile.PageModels;
 using Syncfusion.ListView.XForms;
-using Valtatia.PCS.Mobile.Views.Boning;
-using Valtatia.PCS.Mobile.Common;
 
 
 namespace Valtatia.PCS.Mobile.Views.Carcass 

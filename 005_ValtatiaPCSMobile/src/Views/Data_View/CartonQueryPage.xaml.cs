@@ -1,6 +1,4 @@
-using Valtatia.PCS.Mobile.Common;
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.Services;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 

@@ -1,7 +1,4 @@
-using Valtatia.PCS.Mobile.Constants;
 using Valtatia.PCS.Mobile.Enums;
-using Valtatia.PCS.Mobile.Services;
-using Valtatia.PCS.Mobile.ViewModels.Data_View;
 using FreshMvvm;
 using Xamarin.CommunityToolkit.Extensions;
 using Xamarin.Forms;

@@ -5,7 +5,7 @@ using System.Threading.Tasks;
 
 namespace Valtatia.PCS.Mobile.Views.Data_View
 {
-    using Xamarin.Forms;
+    using global::Xamarin.Forms;
     using FreshMvvm;
 
     // Custom

@@ -1,9 +1,7 @@
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Services;
 using Valtatia.PCS.Mobile.ViewModels;
-using Valtatia.PCS.Mobile.ViewModels.Deliveries;
 using Syncfusion.ListView.XForms;
 using Syncfusion.XForms.ComboBox;
 using Xamarin.Forms;

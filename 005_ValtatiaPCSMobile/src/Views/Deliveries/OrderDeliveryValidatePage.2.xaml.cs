@@ -35,7 +35,7 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
             PopupStyle psPopup = new PopupStyle();
             psPopup.HeaderBackgroundColor = (Color)Application.Current.Resources["NavigationBarBackgroundColor"];
             psPopup.HeaderFontAttribute = FontAttributes.Bold;
-            psPopup.HeaderTextAlignment = Xamarin.Forms.TextAlignment.Center;
+            psPopup.HeaderTextAlignment = global::Xamarin.Forms.TextAlignment.Center;
             psPopup.HeaderTextColor = (Color)Application.Current.Resources["NavigationBarTextColor"];
             pvPopup.PopupStyle = psPopup;
             pvPopup.ContentTemplate = new DataTemplate();

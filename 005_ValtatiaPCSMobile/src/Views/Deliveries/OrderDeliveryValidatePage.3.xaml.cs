@@ -1,11 +1,7 @@
-using Valtatia.PCS.Mobile.ViewModels.Deliveries;
 using Xamarin.Forms;
 using Xamarin.Forms.Internals;
 using Acr.UserDialogs;
-using Valtatia.Common.Models.SalesModels;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Resources.Strings;
-using Valtatia.PCS.Common.Helpers;
 using Valtatia.PCS.Mobile.Custom_Classes;
 using Syncfusion.ListView.XForms;
 using Syncfusion.SfAutoComplete.XForms;

@@ -1,14 +1,6 @@
-using Valtatia.Barcoding.CodeProvider;
-using Valtatia.Barcoding.Enums;
-using Valtatia.Barcoding.ParamSets;
-using Valtatia.PCS.Mobile.Controllers;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Logics;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.Properties;
-using Valtatia.PCS.Mobile.Utils;
-using Valtatia.PCS.Mobile.Views.Shared;
-using Valtatia.Xamarin.Barcoding.PDA;
 using FreshMvvm;
 using Newtonsoft.Json;
 using Syncfusion.Data.Extensions;

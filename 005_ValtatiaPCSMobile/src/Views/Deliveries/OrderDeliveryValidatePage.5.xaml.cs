@@ -1,17 +1,11 @@
 namespace Valtatia.PCS.Mobile.Views.Deliveries
 {
     using Acr.UserDialogs;
-    using Valtatia.Barcoding.Models;
-    using Valtatia.Barcoding.Services;
-    using Valtatia.PCS.Mobile.Custom_Classes.Deliveries;
-    using Valtatia.PCS.Mobile.Domain;
     using Valtatia.PCS.Mobile.Exceptions;
-    using Valtatia.PCS.Mobile.Infrastructure;
-    using Valtatia.PCS.Mobile.PageModels.Deliveries;
     using FreshMvvm;
     using Syncfusion.Licensing;
-    using Xamarin.Forms;
-    using Xamarin.Forms.Xaml;
+    using global::Xamarin.Forms;
+    using global::Xamarin.Forms.Xaml;
 
     [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class OrderDeliveryValidatePage : BaseScannerPage

@@ -1,6 +1,3 @@
-using Valtatia.PCS.Mobile.Code.Base.ViewModels;
-using Valtatia.PCS.Mobile.Code.Common;
-using Valtatia.PCS.Mobile.Code.Deliveries.ViewModels;
 using Valtatia.PCS.Mobile.Helpers;
 using Syncfusion.XForms.PopupLayout;
 using Xamarin.Essentials;

@@ -1,15 +1,10 @@
-using Valtatia.Controls;
-using Valtatia.Mobile;
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Resources;
 using Valtatia.PCS.Mobile.ViewModels;
-using Valtatia.PCS.Mobile.Views.BaseViews;
-using Valtatia.Scanning;
 using FreshMvvm;
 using Xamarin.Essentials;
 using Xamarin.Forms;
-[assembly: Xamarin.Forms.Xaml.XamlCompilation(Xamarin.Forms.Xaml.XamlCompilationOptions.Compile)]
+[assembly: global::Xamarin.Forms.Xaml.XamlCompilation(global::Xamarin.Forms.Xaml.XamlCompilationOptions.Compile)]
 namespace Valtatia.PCS.Mobile.Views.Deliveries
 {
     public partial class OrderDeliveryValidatePage : BaseScannerPage

@@ -1,10 +1,4 @@
-using Valtatia.Barcoding.Interfaces;
-using Valtatia.PCS.Mobile.Classes;
 using Valtatia.PCS.Mobile.Enums;
-using Valtatia.PCS.Mobile.Model.PCS;
-using Valtatia.PCS.Mobile.SQLiteDatabase;
-using Valtatia.PCS.Mobile.Utils;
-using Valtatia.XamarinHardwareBarcode.HardwareBarcode;
 using FreshMvvm;
 using Plugin.SimpleAudioPlayer;
 using Syncfusion.Data;
@@ -15,7 +9,6 @@ using Syncfusion.XForms.PopupLayout;
 using Syncfusion.XForms.TextInputLayout;
 using Xamarin.Essentials;
 using Xamarin.Forms;
-using static Valtatia.PCS.Mobile.Settings.Settings;
 
 namespace Valtatia.PCS.Mobile.Views.Deliveries
 {

@@ -1,4 +1,3 @@
-using Valtatia.PCS.Mobile.Views.Common;
 using System;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

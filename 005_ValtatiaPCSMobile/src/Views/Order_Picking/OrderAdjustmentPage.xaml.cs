@@ -1,5 +1,4 @@
 using Valtatia.PCS.Mobile.Databases.Models;
-using Valtatia.PCS.Mobile.Services;
 using Syncfusion.Data;
 using Syncfusion.SfDataGrid.XForms;
 using Xamarin.Forms;

@@ -9,12 +9,10 @@ using Valtatia.PCS.Mobile.ViewModels;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
-using Valtatia.PCS.Mobile.Database;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Interfaces;
-using Valtatia.PCS.Mobile.Reports.Generation;
 
 namespace Valtatia.PCS.Mobile.Views.Order_Picking
 {

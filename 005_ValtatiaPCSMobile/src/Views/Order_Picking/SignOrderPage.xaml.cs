@@ -1,10 +1,8 @@
 using System;
 using System.IO;
-using Valtatia.Common.Pages;
 using Valtatia.PCS.Mobile.ViewModels;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using Valtatia.WinDesktop.Common.ITS;
 using Valtatia.Common;
 using Syncfusion.XForms.SignaturePad;
 
@@ -42,7 +40,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             spPad.Save();
             // Save must run first so that ImageSource holds the drawn signature; the cast throws
             // if the pad exposes any other image source type.
-            Stream stream = await ((StreamImageSource)spPad.ImageSource).Stream(new System.Threading.CancellationToken());
+            Stream stream = await ((StreamImageSource)spPad.ImageSource).Stream(new global::System.Threading.CancellationToken());
             // The buffer is sized to the whole stream and filled by one Read call.
             m_bySignature = new byte[stream.Length];
             stream.Read(m_bySignature, 0, m_bySignature.Length);

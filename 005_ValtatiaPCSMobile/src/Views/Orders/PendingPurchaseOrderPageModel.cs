@@ -2,7 +2,6 @@ using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.ViewModels;
-using Valtatia.PCS.Mobile.Widgets;
 using Plugin.Settings;
 using System;
 using System.Collections.Generic;

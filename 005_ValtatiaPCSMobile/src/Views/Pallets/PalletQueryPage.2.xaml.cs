@@ -1,7 +1,5 @@
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using Valtatia.PCS.Mobile.Classes;
-using Valtatia.PCS.Mobile.ViewModels.Pallets;
 
 namespace Valtatia.PCS.Mobile.Views.Pallets
 {

@@ -1,12 +1,10 @@
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Exceptions;
-using Valtatia.PCS.Mobile.Extensions;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Helpers.Barcode;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.Utilities;
 using Valtatia.PCS.Mobile.ViewModels;
 using System;
 using System.Threading.Tasks;

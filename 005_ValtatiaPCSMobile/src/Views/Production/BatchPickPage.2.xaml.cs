@@ -1,12 +1,4 @@
-using Valtatia.DataContracts;
-using Valtatia.DataContracts.DictionaryModels;
-using Valtatia.DataContracts.Models.DictionaryModels;
-using Valtatia.DataContracts.ProductionModels;
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.ValtatiaStorage;
-using Valtatia.PCS.Mobile.Infrastructure;
-using Valtatia.PCS.Mobile.ServiceReferenceASP;
-using Valtatia.Web.DataHelpers;
 using FreshMvvm;
 using Newtonsoft.Json;
 using System.Linq;

@@ -1,12 +1,7 @@
-using Valtatia.Common.Services;
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.Controls.DataGridCustomised;
-using Valtatia.PCS.Mobile.Converters;
 using Valtatia.PCS.Mobile.Enums;
-using Valtatia.PCS.Mobile.HelperMethods;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.ViewModels;
-using Valtatia.PCS.Mobile.Views.Scanning;
 using Syncfusion.SfDataGrid.XForms;
 using System;
 using System.Collections.ObjectModel;

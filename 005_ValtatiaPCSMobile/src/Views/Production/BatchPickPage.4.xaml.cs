@@ -1,5 +1,4 @@
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.ViewModels.Production;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 

@@ -4,7 +4,6 @@ using System.Linq;
 using Valtatia.PCS.Mobile.Databases;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Models;
-using Valtatia.PCS.Mobile.ViewModels.Production;
 
 using Syncfusion.SfDataGrid.XForms;
 

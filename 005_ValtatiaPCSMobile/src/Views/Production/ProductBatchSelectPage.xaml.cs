@@ -1,4 +1,3 @@
-using Valtatia.PCS.Mobile.Services;
 using FreshMvvm;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

@@ -41,7 +41,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
 
             public ProductBatch() { }
 
-            public ProductBatch(System.Data.DataRow drRow)
+            public ProductBatch(global::System.Data.DataRow drRow)
             {
                 SetProperties(drRow);
             }
@@ -90,7 +90,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
 
                 // Both parameters are always passed. @fldBatchNo is compared against the number in
                 // either query branch.
-                foreach (System.Data.DataRow drRow in (await GetDataTable(scConnection, strSQL, new SqlParameter("@fldBatchProductTemplateID", intBatchProductTemplateID), new SqlParameter("@fldBatchNo", lngBatchID))).Rows)
+                foreach (global::System.Data.DataRow drRow in (await GetDataTable(scConnection, strSQL, new SqlParameter("@fldBatchProductTemplateID", intBatchProductTemplateID), new SqlParameter("@fldBatchNo", lngBatchID))).Rows)
                 {
                     lstProductBatches.Add(new ProductBatch(drRow));
                 }
@@ -244,7 +244,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
         #endregion
         #region NewBatchPopupCancel
 
-        public Xamarin.Forms.Command NewBatchPopupCancelCommand
+        public global::Xamarin.Forms.Command NewBatchPopupCancelCommand
         {
             get;
         }
@@ -309,7 +309,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
 
         private Boolean m_blnSelectCommandCanExecute = true;
 
-        public Xamarin.Forms.Command SelectCommand
+        public global::Xamarin.Forms.Command SelectCommand
         {
             get;
         }
@@ -349,7 +349,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
 
         private Boolean m_blnSearchCommandCanExecute = true;
 
-        public Xamarin.Forms.Command SearchCommand
+        public global::Xamarin.Forms.Command SearchCommand
         {
             get;
         }
@@ -371,7 +371,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
 
         private Boolean m_blnNewCommandCanExecute = true;
 
-        public Xamarin.Forms.Command NewCommand
+        public global::Xamarin.Forms.Command NewCommand
         {
             get;
         }
@@ -421,9 +421,9 @@ namespace Valtatia.PCS.Mobile.Views.Production
 
         public ProductBatchSelectPageModel()
         {
-            SelectCommand = new Xamarin.Forms.Command(() => Select(), () => m_blnSelectCommandCanExecute);
-            SearchCommand = new Xamarin.Forms.Command(() => Search(), () => m_blnSearchCommandCanExecute);
-            NewCommand = new Xamarin.Forms.Command(() => New(), () => m_blnNewCommandCanExecute);
+            SelectCommand = new global::Xamarin.Forms.Command(() => Select(), () => m_blnSelectCommandCanExecute);
+            SearchCommand = new global::Xamarin.Forms.Command(() => Search(), () => m_blnSearchCommandCanExecute);
+            NewCommand = new global::Xamarin.Forms.Command(() => New(), () => m_blnNewCommandCanExecute);
             NewBatchPopupCancelCommand = new Command(new Action(NewBatchPopupCancel));
             NewBatchPopupOkCommand = new Command(new Action(NewBatchPopupOk));
         }

@@ -1,14 +1,12 @@
 namespace Valtatia.PCS.Mobile.Views.Production
 {
     using Valtatia.PCS.Mobile.Interfaces;
-    using Valtatia.PCS.Mobile.Models.Production;
-    using Valtatia.PCS.Mobile.ViewModels.Production;
 
     using FreshMvvm;
 
     using System;
-    using Xamarin.Forms;
-    using Xamarin.Forms.Xaml;
+    using global::Xamarin.Forms;
+    using global::Xamarin.Forms.Xaml;
 
     /// <summary>
     /// ProductionStockPage is a class that handle the screen of Production Stock which contains the logics and UI.

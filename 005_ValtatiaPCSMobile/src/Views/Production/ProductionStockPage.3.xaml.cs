@@ -1,10 +1,5 @@
-using Valtatia.POSMobile.Infrastructure;
-using Valtatia.POSMobile.PCL;
-using Valtatia.POSMobile.Rest;
 using Valtatia.PCS.Mobile.Controls;
-using Valtatia.PCS.Mobile.Model.Report;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.POSMobile.PCL.Model;
 using Valtatia.PCS.Mobile.ViewModels;
 
 using Syncfusion.SfDataGrid.XForms;

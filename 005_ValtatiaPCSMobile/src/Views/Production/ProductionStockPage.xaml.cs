@@ -1,6 +1,5 @@
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using Valtatia.PCS.Mobile.Navigation;
 using Syncfusion.ListView.XForms;
 
 namespace Valtatia.PCS.Mobile.Views.Production

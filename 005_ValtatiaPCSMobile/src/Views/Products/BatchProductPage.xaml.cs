@@ -1,4 +1,3 @@
-using Valtatia.Common.Helpers;
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Views.Products;

@@ -1,4 +1,3 @@
-using Valtatia.PCS.Mobile.Core;
 using System.Data;
 using Syncfusion.SfDataGrid.XForms;
 using Xamarin.Forms;

@@ -38,7 +38,7 @@ namespace Valtatia.PCS.Mobile.Views.Products
 
         #region OverrideMethod
 
-        protected override void ViewIsAppearing(object sender, System.EventArgs e)
+        protected override void ViewIsAppearing(object sender, global::System.EventArgs e)
         {
             base.ViewIsAppearing(sender, e);
             FocusAndEditCell();

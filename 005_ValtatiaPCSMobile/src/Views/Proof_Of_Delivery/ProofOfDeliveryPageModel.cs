@@ -163,7 +163,7 @@ namespace Valtatia.PCS.Mobile.Views.Proof_Of_Delivery
                     }
                 }
             }
-            catch (System.Exception ex)
+            catch (global::System.Exception ex)
             {
                 await ManageExceptions(ex);
             }
@@ -208,7 +208,7 @@ namespace Valtatia.PCS.Mobile.Views.Proof_Of_Delivery
                     await PrintInvoice(OrderID);
                 }
             }
-            catch (System.Exception ex)
+            catch (global::System.Exception ex)
             {
                 await ManageExceptions(ex);
             }
@@ -272,12 +272,12 @@ namespace Valtatia.PCS.Mobile.Views.Proof_Of_Delivery
                 spPad.Save();
 
                 ImageSource imageSource = spPad.ImageSource;
-                Stream stream = await (imageSource as StreamImageSource).Stream(System.Threading.CancellationToken.None);
+                Stream stream = await (imageSource as StreamImageSource).Stream(global::System.Threading.CancellationToken.None);
 
                 m_bySignature = new byte[stream.Length];
                 stream.Read(m_bySignature, 0, m_bySignature.Length);
             }
-            catch (System.Exception)
+            catch (global::System.Exception)
             {
                 // Setting this to null makes the next POD or email attempt stop with "Signature
                 // required!".
@@ -338,7 +338,7 @@ namespace Valtatia.PCS.Mobile.Views.Proof_Of_Delivery
                 connection.Open();
 
                 // The delivery is stamped with the device's local time.
-                SMSDelivery smsDelivery = new SMSDelivery(intVehicleID, intDriverID, System.DateTime.Now, false, string.Empty);
+                SMSDelivery smsDelivery = new SMSDelivery(intVehicleID, intDriverID, global::System.DateTime.Now, false, string.Empty);
                 smsDelivery.Load(connection, true);
 
                 // The order ID is narrowed to int here because this type takes an int.
@@ -348,7 +348,7 @@ namespace Valtatia.PCS.Mobile.Views.Proof_Of_Delivery
                 // The event takes its delivery and order IDs from the detail record after Load,
                 // not from the values passed in. Carton and hook counts are always zero on this
                 // screen.
-                DeliveryEvent deliveryEvent = new DeliveryEvent(smsDeliveryDetail.DeliveryID, smsDeliveryDetail.OrderID, AcceptedBy, m_bySignature, string.Empty, 0, System.DateTime.Now, intDriverID, intCartonCount, intHookCount, 0, 0, 0);
+                DeliveryEvent deliveryEvent = new DeliveryEvent(smsDeliveryDetail.DeliveryID, smsDeliveryDetail.OrderID, AcceptedBy, m_bySignature, string.Empty, 0, global::System.DateTime.Now, intDriverID, intCartonCount, intHookCount, 0, 0, 0);
                 deliveryEvent.Save(connection);
 
                 DBSQLSMSOrder.SetAsDelivery(connection, lngOrderID, true);

@@ -1,5 +1,4 @@
 using Syncfusion.XForms.TextInputLayout;
-using Valtatia.PCS.Mobile.ViewModels.Supplier;
 using Syncfusion.ListView.XForms;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

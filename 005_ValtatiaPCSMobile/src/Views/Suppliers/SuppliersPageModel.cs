@@ -2,8 +2,8 @@ namespace Valtatia.PCS.Mobile.Views.Suppliers
 {
     // Libraries
     using System;
-    using System.Collections.Generic;
-    using Xamarin.Forms;
+    using global::System.Collections.Generic;
+    using global::Xamarin.Forms;
     // Databases
     using Valtatia.PCS.Mobile.Databases.Models;
     // ViewModels

@@ -1,8 +1,6 @@
 using System;
 using Xamarin.Forms;
 
-using Valtatia.PCS.Mobile.Repositories;
-using Valtatia.PCS.Mobile.Databases.Repositories;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.ViewModels;
 using Xamarin.Forms.Xaml;

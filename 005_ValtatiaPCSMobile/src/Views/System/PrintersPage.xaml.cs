@@ -7,7 +7,6 @@ using System;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 using Valtatia.PCS.Mobile.Helpers;
-using Valtatia.PCS.Mobile.Helpers.Device;
 using Valtatia.PCS.Mobile.Enums;
 using Newtonsoft.Json;
 

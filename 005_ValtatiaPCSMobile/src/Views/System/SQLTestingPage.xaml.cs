@@ -1,5 +1,3 @@
-using Valtatia.PCS.Mobile.Popups;
-using Valtatia.PCS.Mobile.Services;
 
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

@@ -61,7 +61,6 @@ Public Class ReportsController
     <HttpPost>
     Public Function GetInvoiceReport(<FromBody> rsrRequest As ReportServiceRequest) As IHttpActionResult
         Dim strReportPath As String = HostingEnvironment.MapPath("~/bin/App_Data/Reports")
-        Dim srResponse As New ReportServiceResponse(rsrRequest.ExportFileType)
 
         Dim liReport As Reporting.Invoice
         Dim intReportPrimaryKey As Long
@@ -70,6 +69,7 @@ Public Class ReportsController
         If rsrRequest Is Nothing Then
             Throw New NullReferenceException("Request body is null")
         End If
+        Dim srResponse As New ReportServiceResponse(rsrRequest.ExportFileType)
 
         If rsrRequest.ApiKey <> My.Settings.ApiKey Then
             Return Me.Unauthorized()

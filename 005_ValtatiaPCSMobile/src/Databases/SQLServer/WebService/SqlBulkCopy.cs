@@ -12,6 +12,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 	public partial class SqlBulkCopy : IDisposable
 	{
 		private SqlConnection m_scConnection;
+		private System.Data.SqlClient.SqlBulkCopy m_sbcRealCopy;
 		public SqlRowsCopiedEventHandler SqlRowsCopiedEventHandler;
 
 		public int BatchSize { get; set; } = 1000;
@@ -42,7 +43,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			{
 				// The transaction is only dereferenced when a live connection exists, so on the
 				// web service path it may be null.
-				m_sbcRealCopy = new System.Data.SqlClient.SqlBulkCopy(m_scConnection.m_scRealConnection, SqlBulkCopyOptions.Default, stTransaction.m_stRealTransaction);
+				m_sbcRealCopy = new System.Data.SqlClient.SqlBulkCopy(m_scConnection.m_scRealConnection, System.Data.SqlClient.SqlBulkCopyOptions.Default, stTransaction.m_stRealTransaction);
 			}
 		}
 
@@ -52,7 +53,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 
 			if (m_scConnection.m_scRealConnection != null)
 			{
-				m_sbcRealCopy = new System.Data.SqlClient.SqlBulkCopy(m_scConnection.m_scRealConnection, SqlBulkCopyOptions.Default, stTransaction.m_stRealTransaction);
+				m_sbcRealCopy = new System.Data.SqlClient.SqlBulkCopy(m_scConnection.m_scRealConnection, System.Data.SqlClient.SqlBulkCopyOptions.Default, stTransaction.m_stRealTransaction);
 				// The progress handler and NotifyAfter only take effect on the direct path; web
 				// service writes never raise SqlRowsCopied.
 				m_sbcRealCopy.SqlRowsCopied += new SqlRowsCopiedEventHandler(ehHandler);

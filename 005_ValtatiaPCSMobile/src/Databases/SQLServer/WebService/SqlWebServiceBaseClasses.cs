@@ -546,7 +546,8 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 				case "byte":
 					return Convert.ToByte(objSource);
 				case "bytearray":
-					return (byte[])objSource;
+					// JSON carries binary values as Base64 text.
+					return objSource is string strBase64 ? Convert.FromBase64String(strBase64) : (byte[])objSource;
 				case "char":
 					return Convert.ToChar(objSource);
 				case "datetime":

@@ -322,7 +322,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
             DataSource = scs.DataSource;
             // The connection method is read once, here. Changing the setting later does not switch
             // an existing connection or the commands built on it.
-            if (AppSettings.Instance.DatabaseConnectionMethod == DatabaseConnectionMethodEnum.Direct)
+            if (AppSettings.Instance.DatabaseConnectionMethod == Enums.DataConnectionMethod.SQLDirect)
                 m_scRealConnection = new System.Data.SqlClient.SqlConnection(strConnectionString);
         }
         public void Open()
