@@ -13,7 +13,7 @@ namespace Valtatia.Stubs.SqlServer
 		readonly List<string> m_tableVars = new();
 		readonly HashSet<string> m_savepoints = new(StringComparer.OrdinalIgnoreCase);
 		public string BulkTable; public List<string> BulkColumns;
-		sealed class ReturnSignal : Exception { }
+		sealed class ReturnSignal : Exception { public long Value; }
 		sealed class LoopSignal : Exception { public bool Break; }
 		sealed class DefaultValue { public static readonly DefaultValue Instance = new(); }
 
@@ -22,13 +22,30 @@ namespace Valtatia.Stubs.SqlServer
 		/// <summary>Runs a T-SQL batch, writing its results to w. Parameters (name, type, value) become variables.</summary>
 		public void RunBatch(string sql, TokenWriter w, bool inProc, IList<(string Name, SqlType Type, object Value)> parameters = null)
 		{
-			W = w; m_inProc = inProc; T = new Translator(this);
 			Vars.Clear(); VarTypes.Clear();
 			if (parameters != null) foreach (var p in parameters) { Vars[p.Name] = Values.ToStorage(p.Value); VarTypes[p.Name] = p.Type; }
 			if (Program.Trace) Console.Error.WriteLine("batch> " + sql);
+			Run(w, inProc, () => { foreach (var st in Parse(sql)) Statement(st); });
+		}
+
+		/// <summary>Runs a stored procedure called by RPC; gives its RETURN value and output parameters.</summary>
+		public long RunProcedureRpc(string name, List<(string Name, object Value, bool Output)> args, TokenWriter w, out List<(string Name, object Value)> outputs)
+		{
+			long rc = 0; List<(string Name, object Value)> outs = null;
+			Vars.Clear(); VarTypes.Clear();
+			Run(w, true, () => rc = RunProcedure(name, args, out outs));
+			outputs = outs ?? new();
+			return rc;
+		}
+
+		void Run(TokenWriter w, bool inProc, Action body)
+		{
+			W = w; m_inProc = inProc; T = new Translator(this); m_tryDepth = 0;
+			ScopeIdentity = null; // SCOPE_IDENTITY() sees inserts of this batch only; @@IDENTITY the whole session's
+
 			try
 			{
-				foreach (var st in Parse(sql)) Statement(st);
+				body();
 			}
 			catch (ReturnSignal) { }
 			catch (Exception ex) when (ex is not LoopSignal)
@@ -98,7 +115,24 @@ namespace Valtatia.Stubs.SqlServer
 		int m_savepointDepth;
 
 		#region Statements
+		static readonly HashSet<int> s_statementErrors = [515, 544, 547, 2601, 2627, 8102, 8134];
+		int m_tryDepth;
+
+		/// <summary>Runs one statement. As in SQL Server, a constraint error ends only its statement: the error
+		/// goes to the client and the batch goes on (outside TRY).</summary>
 		void Statement(TSqlStatement st)
+		{
+			if (st is not (InsertStatement or UpdateStatement or DeleteStatement or MergeStatement) || m_tryDepth > 0) { RunStatement(st); return; }
+			try { RunStatement(st); }
+			catch (SqlError e) when (s_statementErrors.Contains(e.Number))
+			{
+				W.Error(e.Number, 16, e.Message);
+				W.Done(m_inProc ? (byte)0xFF : (byte)0xFD, TokenWriter.DoneError | TokenWriter.DoneMore, CmdOther, 0);
+				if (XactAbort) throw;
+			}
+		}
+
+		void RunStatement(TSqlStatement st)
 		{
 			_ = Schema;
 			switch (st)
@@ -222,10 +256,15 @@ namespace Valtatia.Stubs.SqlServer
 				case ContinueStatement: throw new LoopSignal();
 				case BeginEndBlockStatement b: foreach (var s in b.StatementList.Statements) Statement(s); break;
 				case TryCatchStatement tc:
-					try { foreach (var s in tc.TryStatements.Statements) Statement(s); }
-					catch (SqlError e) { LastError = e; foreach (var s in tc.CatchStatements.Statements) Statement(s); }
+					{
+						SqlError error = null; m_tryDepth++;
+						try { foreach (var s in tc.TryStatements.Statements) Statement(s); }
+						catch (SqlError e) { error = e; }
+						finally { m_tryDepth--; }
+						if (error != null) { LastError = error; foreach (var s in tc.CatchStatements.Statements) Statement(s); }
+					}
 					break;
-				case ReturnStatement: throw new ReturnSignal();
+				case ReturnStatement r: throw new ReturnSignal { Value = r.Expression != null ? Values.ToLong(Eval(r.Expression)) : 0 };
 				case PrintStatement p: W.Info(0, Values.ToText(Eval(p.Expression)) ?? ""); break;
 				case ThrowStatement th:
 					if (th.Message == null) throw new SqlError("THROW without arguments is not supported by the SQL Server stand-in.");
@@ -252,6 +291,14 @@ namespace Valtatia.Stubs.SqlServer
 					break;
 				case SaveTransactionStatement sp: Exec($"SAVEPOINT {Q(sp.Name.Value)}"); m_savepoints.Add(sp.Name.Value); break;
 				case ExecuteStatement e: Execute(e.ExecuteSpecification); break;
+				case CreateProcedureStatement cp: CreateProcedure(cp, false); break;
+				case CreateOrAlterProcedureStatement cap: CreateProcedure(cap, true); break;
+				case AlterProcedureStatement ap: CreateProcedure(ap, true); break;
+				case DropProcedureStatement dp:
+					foreach (var o in dp.Objects)
+						if (Procedures && Exec("DELETE FROM __tsql_procs WHERE name = @n", ("@n", o.BaseIdentifier.Value)) == 0 && !dp.IsIfExists)
+							throw new SqlError($"Cannot drop the procedure '{o.BaseIdentifier.Value}', because it does not exist or you do not have permission.", 3701);
+					break;
 				case InsertBulkStatement ib:
 					BulkTable = Translator.TableName(ib.To);
 					BulkColumns = ib.ColumnDefinitions.Select(c => c.Column.ColumnIdentifier.Value).ToList();
@@ -786,8 +833,67 @@ namespace Valtatia.Stubs.SqlServer
 						return;
 					}
 			}
-			throw new SqlError($"Could not find stored procedure '{name}'.", 2812);
+			var procArgs = proc.Parameters.Select((p, i) => (p.Variable?.Name, args[i], p.IsOutput)).ToList();
+			long rc = RunProcedure(name, procArgs, out var outputs);
+			for (int i = 0; i < proc.Parameters.Count; i++)
+				if (proc.Parameters[i].IsOutput && proc.Parameters[i].ParameterValue is VariableReference v)
+				{
+					int k = proc.Parameters[i].Variable == null ? i : outputs.FindIndex(o => o.Name.Equals(proc.Parameters[i].Variable.Name, StringComparison.OrdinalIgnoreCase));
+					if (k >= 0 && k < outputs.Count) Vars[v.Name] = VarTypes.TryGetValue(v.Name, out var vt) ? Values.Coerce(vt, outputs[k].Value) : outputs[k].Value;
+				}
+			if (spec.Variable != null) Vars[spec.Variable.Name] = rc;
 		}
+
+		#region Stored procedures
+		bool Procedures => QueryValue("SELECT count(*) FROM sqlite_master WHERE name = '__tsql_procs'") is 1L;
+
+		void CreateProcedure(ProcedureStatementBody p, bool replace)
+		{
+			new Sql160ScriptGenerator().GenerateScript(p, out string text);
+			string name = p.ProcedureReference.Name.BaseIdentifier.Value;
+			Exec("CREATE TABLE IF NOT EXISTS __tsql_procs (name TEXT PRIMARY KEY COLLATE NOCASE, body TEXT)");
+			if (!replace && QueryValue("SELECT count(*) FROM __tsql_procs WHERE name = @n", ("@n", name)) is 1L)
+				throw new SqlError($"There is already an object named '{name}' in the database.", 2714);
+			Exec("INSERT OR REPLACE INTO __tsql_procs VALUES (@n, @b)", ("@n", name), ("@b", text));
+		}
+
+		/// <summary>Runs a stored procedure in its own variable scope: arguments by name, else by position.</summary>
+		long RunProcedure(string name, List<(string Name, object Value, bool Output)> args, out List<(string Name, object Value)> outputs)
+		{
+			string text = Procedures ? QueryValue("SELECT body FROM __tsql_procs WHERE name = @n", ("@n", name)) as string : null;
+			if (text == null) throw new SqlError($"Could not find stored procedure '{name}'.", 2812);
+			var body = (ProcedureStatementBody)Parse(text)[0];
+			var values = new List<(string, SqlType, object)>();
+			for (int i = 0; i < body.Parameters.Count; i++)
+			{
+				var p = body.Parameters[i]; string pn = p.VariableName.Value;
+				int k = args.FindIndex(a => pn.Equals(a.Name, StringComparison.OrdinalIgnoreCase));
+				if (k < 0 && i < args.Count && args[i].Name == null) k = i;
+				object v = k >= 0 ? args[k].Value : p.Value != null ? Eval(p.Value)
+					: throw new SqlError($"Procedure or function '{name}' expects parameter '{pn}', which was not supplied.", 201);
+				var t = Translator.TypeOfRef(p.DataType);
+				values.Add((pn, t, Values.Coerce(t, Values.ToStorage(v))));
+			}
+			var savedVars = new Dictionary<string, object>(Vars, StringComparer.OrdinalIgnoreCase);
+			var savedTypes = new Dictionary<string, SqlType>(VarTypes, StringComparer.OrdinalIgnoreCase);
+			Vars.Clear(); VarTypes.Clear();
+			foreach (var (pn, t, v) in values) { Vars[pn] = v; VarTypes[pn] = t; }
+			try
+			{
+				long rc = 0;
+				try { foreach (var st in body.StatementList.Statements) Statement(st); }
+				catch (ReturnSignal r) { rc = r.Value; }
+				outputs = body.Parameters.Select(p => (p.VariableName.Value, Vars.GetValueOrDefault(p.VariableName.Value))).ToList();
+				return rc;
+			}
+			finally
+			{
+				Vars.Clear(); VarTypes.Clear();
+				foreach (var kv in savedVars) Vars[kv.Key] = kv.Value;
+				foreach (var kv in savedTypes) VarTypes[kv.Key] = kv.Value;
+			}
+		}
+		#endregion
 
 		/// <summary>Parses an sp_executesql declaration list: "@p1 int, @p2 nvarchar(50) output".</summary>
 		public static List<(string Name, SqlType Type, bool Output)> ParseDeclarations(string decl)

@@ -183,8 +183,18 @@ namespace Valtatia.Stubs.SqlServer
 				case "sp_execute": (sql, decl) = m_prepared[(int)Values.ToLong(ps[0].Value)]; first = 1; break;
 				case "sp_unprepare": m_prepared.Remove((int)Values.ToLong(ps[0].Value)); break;
 				default:
-					w.Error(2812, 16, $"Could not find stored procedure '{proc}'.");
-					w.Done(0xFE, TokenWriter.DoneError, 0, 0); return;
+					{
+						long rc = m_session.RunProcedureRpc(proc, ps.Select(p => (p.Name == "" ? null : p.Name, p.Value, (p.Status & 1) != 0)).ToList(), w, out var outputs);
+						w.ReturnStatus((int)rc);
+						for (int i = 0; i < ps.Count; i++)
+							if ((ps[i].Status & 1) != 0)
+							{
+								int k = ps[i].Name == "" ? i : outputs.FindIndex(o => o.Name.Equals(ps[i].Name, StringComparison.OrdinalIgnoreCase));
+								if (k >= 0 && k < outputs.Count) w.ReturnValue((ushort)i, ps[i].Name, ps[i].Info.Type, outputs[k].Value);
+							}
+						w.Done(0xFE, (ushort)(m_session.TranCount > 0 ? TokenWriter.DoneInXact : 0), 0, 0);
+						return;
+					}
 			}
 			var declared = Session.ParseDeclarations(decl);
 			var args = new List<(string, SqlType, object)>();

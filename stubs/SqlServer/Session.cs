@@ -137,7 +137,7 @@ namespace Valtatia.Stubs.SqlServer
 
 		public void SaveTable(TableInfo t)
 		{
-			if (t.Temp) { TempTables[t.Name] = t; return; }
+			if (t.Temp) { TempTables[t.Name] = t; m_tempIdentity.Remove(t.Name); return; }
 			Exec("DELETE FROM __tsql_columns WHERE tbl = @t", ("@t", t.Name));
 			int i = 1;
 			foreach (var c in t.Columns)

@@ -451,7 +451,7 @@ namespace Valtatia.Stubs.SqlServer
 				case "decimal": case "numeric":
 					{
 						decimal d = decimal.Round(Values.ToDecimal(v), t.Scale);
-						var mag = BigInteger.Abs(new BigInteger(d * Pow10(t.Scale)));
+						var mag = BigInteger.Parse(Math.Abs(d).ToString("F" + t.Scale, System.Globalization.CultureInfo.InvariantCulture).Replace(".", ""));
 						var bytes = new byte[16]; mag.TryWriteBytes(bytes, out _, isUnsigned: true);
 						m_w.Write((byte)17); m_w.Write((byte)(d < 0 ? 0 : 1)); m_w.Write(bytes);
 						break;

@@ -169,6 +169,16 @@ namespace Valtatia.Stubs.SqlServer
 						if (d.Columns.Count > 0) sql = "WITH \"__d\"(" + string.Join(", ", d.Columns.Select(c => Q(c.Value))) + ") AS (" + sql + ") SELECT * FROM \"__d\"";
 						return "(" + sql + ")" + (d.Alias != null ? " AS " + Q(d.Alias.Value) : "");
 					}
+				case BulkOpenRowset bo:
+					{
+						// OPENROWSET(BULK 'file', SINGLE_BLOB): the file is read on this machine, as SQL Server reads it on its own.
+						string file = bo.DataFiles[0].Value;
+						if (!File.Exists(file.Replace('\\', '/'))) throw new SqlError($"Cannot bulk load. The file \"{file}\" does not exist or you don't have file access rights.", 4860);
+						var bytes = File.ReadAllBytes(file.Replace('\\', '/'));
+						string kind = string.Join(",", bo.Options.Select(o => o.OptionKind.ToString()));
+						string value = kind.Contains("NClob") ? Lit(System.Text.Encoding.Unicode.GetString(bytes)) : kind.Contains("Clob") ? Lit(TdsTypes.Ansi.GetString(bytes)) : "X'" + Convert.ToHexString(bytes) + "'";
+						return "(SELECT " + value + " AS \"BulkColumn\")" + (bo.Alias != null ? " AS " + Q(bo.Alias.Value) : "");
+					}
 				case InlineDerivedTable iv:
 					{
 						var rows = iv.RowValues.Select(r => "SELECT " + string.Join(", ", r.ColumnValues.Select((c, i) => Expr(c) + " AS " + Q(iv.Columns.Count > i ? iv.Columns[i].Value : "column" + (i + 1)))));
@@ -238,6 +248,8 @@ namespace Valtatia.Stubs.SqlServer
 		{
 			if (other != null && e is StringLiteral s && (other.IsDate || other.Name == "uniqueidentifier"))
 				try { return Lit(Values.ToText(Values.Coerce(other, s.Value))); } catch (InvalidOperationException) { }
+			if (other?.IsDate == true && e is VariableReference && TypeOf(e)?.IsDate != true)
+				return "__trycast(" + Lit(other.ToString()) + ", " + Expr(e) + ", -1, '')";
 			return Expr(e);
 		}
 		#endregion

@@ -1,0 +1,1 @@
+<%@ Application Inherits="Valtatia.PCS.Mobile.WebService.WebApiApplication" %>
