@@ -342,7 +342,7 @@ CREATE TABLE [Order] (
 CREATE TABLE [OrderDetail] (
     [OrderID] INT NULL,
     [ProductCode] NVARCHAR(MAX) NULL,
-    [OrderDetailID] UNIQUEIDENTIFIER NOT NULL PRIMARY KEY,
+    [OrderDetailID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY,
     [OrderDetailsUnitPrice] DECIMAL(18,4) NULL,
     [OrderDetailsQTY] DECIMAL(18,4) NULL,
     [OrderDetailsQTYReceived] DECIMAL(18,4) NULL,
@@ -758,7 +758,7 @@ CREATE TABLE [StockTakeLocation] (
 );
 
 CREATE TABLE [StockTransfer] (
-    [StockTransferID] UNIQUEIDENTIFIER NOT NULL PRIMARY KEY,
+    [StockTransferID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY,
     [PalletID] BIGINT NULL,
     [StockTransferDate] DATE NULL,
     [FromPalletLocationID] BIGINT NULL,
@@ -840,7 +840,7 @@ CREATE TABLE [TransactionAdditional] (
     [fldPalletLocationID] BIGINT NULL,
     [ModifiedDateTime] DATETIME NULL,
     [CreatedDateTime] DATETIME NULL,
-    [TransactionAdditionalID] UNIQUEIDENTIFIER NOT NULL PRIMARY KEY
+    [TransactionAdditionalID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY
 );
 
 CREATE TABLE [TransactionLnk] (
@@ -865,11 +865,6 @@ CREATE TABLE [TransactionPC] (
 CREATE TABLE [TRANSACTIONSTATE] (
     [fldTransactionStateID] BIGINT IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [fldTransactionStateDescription] NVARCHAR(MAX) NULL,
-    [fldTransactionSold] BIT NULL,
-    [fldTransactionCustomer] NVARCHAR(MAX) NULL,
-    [fldTrasnactionNote] NVARCHAR(MAX) NULL,
-    [fldTransactionOrderID] INT NULL,
-    [fldProductCode] NVARCHAR(MAX) NULL,
     [fldTransactionStateActive] BIT NULL
 );
 

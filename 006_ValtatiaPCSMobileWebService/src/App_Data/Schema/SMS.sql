@@ -138,17 +138,32 @@ CREATE TABLE [DeliveryDestination] (
 );
 
 CREATE TABLE [DeliveryDetails] (
+    [DeliveryDetailsID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [DeliveryID] BIGINT NULL,
     [OrderID] INT NULL,
     [DeliveryPriority] SMALLINT NULL,
     [DeliveryInstructions] NVARCHAR(MAX) NULL,
     [Uploaded] BIT NULL,
-    [Updated] BIT NULL
+    [Updated] BIT NULL,
+    [DeliveryDetailsNote] NVARCHAR(MAX) NULL,
+    [DeliveryComplete] BIT NULL
 );
 
 CREATE TABLE [DeliveryEvent] (
+    [DeliveryEventID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [DeliveryID] BIGINT NULL,
-    [OrderID] INT NULL
+    [OrderID] INT NULL,
+    [DeliveryAcceptPerson] NVARCHAR(MAX) NULL,
+    [DeliveryAcceptSignature] VARBINARY(MAX) NULL,
+    [PaymentType] NVARCHAR(MAX) NULL,
+    [PaymentAmount] DECIMAL(18,4) NULL,
+    [DeliveryAcceptTimestamp] DATETIME NULL,
+    [DeliverEmployeeID] INT NULL,
+    [DeliveredCartonCount] INT NULL,
+    [DeliveredHookCount] INT NULL,
+    [HooksUsed] INT NULL,
+    [HooksReturned] INT NULL,
+    [DeviceID] INT NULL
 );
 
 CREATE TABLE [DeliveryPallet] (

@@ -1,0 +1,91 @@
+using System;
+using System.Data;
+using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
+
+namespace Valtatia.PCS.Mobile.Databases.Models
+{
+    /// <summary>
+    /// A sales order (SMS Orders table) with its customer, sales person and carton counts, as the
+    /// order lists read it.
+    /// </summary>
+    public class SMSOrder
+    {
+        public int OrderID { get; set; }
+        public string OrderNo { get; set; } = string.Empty;
+        public bool ShowOrderNo { get; set; }
+        public int CompanyID { get; set; }
+        public string CompanyCode { get; set; } = string.Empty;
+        public string CompanyName { get; set; } = string.Empty;
+        public int EmployeeCode { get; set; }
+        public string EmployeeFirstName { get; set; } = string.Empty;
+        public string EmployeeLastName { get; set; } = string.Empty;
+        public DateTime OrderedDate { get; set; }
+        public DateTime OrderCheckoutDate { get; set; }
+        public string Orderinstructions { get; set; } = string.Empty;
+        public string OrderNote { get; set; } = string.Empty;
+        public string OrderSource { get; set; } = string.Empty;
+        public bool OrderInactive { get; set; }
+        public int OrderCartonCount { get; set; }
+        public int OrderHookCount { get; set; }
+        public int OrderFreshCount { get; set; }
+        public int OrderFrozenCount { get; set; }
+        public int OrderPalletCount { get; set; }
+        /// <summary>
+        /// Set for an order made on the device without a sales order.
+        /// </summary>
+        public bool IsNoSO { get; set; }
+        /// <summary>
+        /// The stock location the order is picked from, when one was chosen.
+        /// </summary>
+        public ProductLocation ProductLocation { get; set; }
+
+        public SMSOrder Clone()
+        {
+            return (SMSOrder)MemberwiseClone();
+        }
+
+        /// <summary>
+        /// Reads the order's carton, hook, fresh, frozen and pallet counts again from the Orders
+        /// row (NULL as 0). Returns 1 when the row was found; otherwise the counts are kept.
+        /// </summary>
+        public int GetLatestCounts(string strConnection)
+        {
+            using (SqlConnection scConnection = new SqlConnection(strConnection))
+            {
+                scConnection.Open();
+                using (SqlCommand scCommand = new SqlCommand("SELECT ISNULL([OrderCartonCount], 0), ISNULL([OrderHookCount], 0), ISNULL([OrderFreshCarton], 0), ISNULL([OrderFrozenCarton], 0), ISNULL([OrderPalletCount], 0) FROM [Orders] WHERE [OrderID] = @OrderID;", scConnection))
+                {
+                    scCommand.Parameters.Add("@OrderID", SqlDbType.Int).Value = OrderID;
+                    using (SqlDataReader sdrReader = scCommand.ExecuteReader())
+                    {
+                        if (!sdrReader.Read())
+                            return 0;
+                        OrderCartonCount = Convert.ToInt32(sdrReader.GetValue(0));
+                        OrderHookCount = Convert.ToInt32(sdrReader.GetValue(1));
+                        OrderFreshCount = Convert.ToInt32(sdrReader.GetValue(2));
+                        OrderFrozenCount = Convert.ToInt32(sdrReader.GetValue(3));
+                        OrderPalletCount = Convert.ToInt32(sdrReader.GetValue(4));
+                        return 1;
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// True once the order has been exported from the sales system (Orders.OrderExported).
+        /// </summary>
+        public bool IsExported(string strConnection)
+        {
+            using (SqlConnection scConnection = new SqlConnection(strConnection))
+            {
+                scConnection.Open();
+                using (SqlCommand scCommand = new SqlCommand("SELECT ISNULL([OrderExported], 0) FROM [Orders] WHERE [OrderID] = @OrderID;", scConnection))
+                {
+                    scCommand.Parameters.Add("@OrderID", SqlDbType.Int).Value = OrderID;
+                    object objResult = scCommand.ExecuteScalar();
+                    return objResult != null && objResult != DBNull.Value && Convert.ToBoolean(objResult);
+                }
+            }
+        }
+    }
+}
