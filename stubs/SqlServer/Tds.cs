@@ -200,7 +200,7 @@ namespace Valtatia.Stubs.SqlServer
 				case 0xA7: case 0xAF: case 0xE7: case 0xEF: case 0xA5: case 0xAD: case 0xF1:
 					if (ti.Plp) b = ReadPlp(r);
 					else { int n = r.ReadUInt16(); b = n == 0xFFFF ? null : r.ReadBytes(n); }
-					return b == null ? null : ti.Type.IsBinary ? b : ti.Type.IsUnicode ? Encoding.Unicode.GetString(b) : Ansi.GetString(b);
+					return b == null ? null : ti.Type.IsBinary ? b : ti.Type.IsUnicode ? Encoding.Unicode.GetString(b).TrimStart('\uFEFF') : Ansi.GetString(b);
 				case 0x22: case 0x23: case 0x63:
 					if (bulkText) { int p = r.ReadByte(); if (p == 0) return null; r.ReadBytes(p + 8); }
 					{ int n = r.ReadInt32(); if (n == -1) return null; b = r.ReadBytes(n); }
@@ -225,7 +225,7 @@ namespace Valtatia.Stubs.SqlServer
 				case 0x28: return ReadDate(r);
 				case 0x29: return new System.DateTime(ReadTime(r, len, ti.Scale)).TimeOfDay;
 				case 0x2A: { long t = ReadTime(r, len - 3, ti.Scale); return ReadDate(r).AddTicks(t); }
-				case 0x2B: { long t = ReadTime(r, len - 5, ti.Scale); var d = ReadDate(r).AddTicks(t); r.ReadInt16(); return d; }
+				case 0x2B: { long t = ReadTime(r, len - 5, ti.Scale); var d = ReadDate(r).AddTicks(t); return d.AddMinutes(r.ReadInt16()); }
 				case 0x2F: case 0x27: return Ansi.GetString(r.ReadBytes(len));
 				case 0x2D: case 0x25: return r.ReadBytes(len);
 			}
