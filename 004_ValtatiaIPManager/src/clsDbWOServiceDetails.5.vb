@@ -317,7 +317,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
         Dim strSQL As String
 
         Try
-            ' CheckOrderBy runs while the string is built, so an invalid sort throws before any
+            ' CheckOrderBy5 runs while the string is built, so an invalid sort throws before any
             ' command is created or any query is sent.
             strSQL = "SELECT [ID], [WOServiceID], [ItemID], [ItemNumber], [ItemDescription], [Qty], [DateCreated] FROM [WOServiceDetails] ORDER BY " & CheckOrderBy5(strOrderBy)
 
@@ -643,7 +643,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
     End Function
 
     ''' <summary>
-    ''' A sort string that fails CheckOrderBy surfaces as an ApplicationException wrapping the
+    ''' A sort string that fails CheckOrderBy5 surfaces as an ApplicationException wrapping the
     ''' ArgumentException.
     ''' </summary>
     Friend Shared Function GetDataSetSort(ByVal strOrderBy As String, _

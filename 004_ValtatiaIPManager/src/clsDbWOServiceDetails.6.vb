@@ -33,7 +33,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
 				strSqlStatement = strSqlStatement & " WHERE " & Join(aryWhere.ToArray, " AND ")
 			End If
 
-			' BuildOrderBy throws ArgumentException on an empty or invalid sort. The catch below
+			' BuildOrderBy6 throws ArgumentException on an empty or invalid sort. The catch below
 			' wraps it in ApplicationException, so the sorted variants always need a valid order.
 			strSqlStatement = strSqlStatement & " ORDER BY " & BuildOrderBy6(strOrderBy)
 

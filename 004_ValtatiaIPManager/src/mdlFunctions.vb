@@ -1,0 +1,6 @@
+''' <summary>
+''' Shared helper functions module; clsDbWorkOrders.7 imports it. The helpers it once held now sit
+''' in clsMethods, so it holds none.
+''' </summary>
+Public Module mdlFunctions
+End Module
