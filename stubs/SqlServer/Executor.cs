@@ -12,7 +12,7 @@ namespace Valtatia.Stubs.SqlServer
 		Translator T;
 		readonly List<string> m_tableVars = new();
 		readonly HashSet<string> m_savepoints = new(StringComparer.OrdinalIgnoreCase);
-		public string BulkTable; public List<string> BulkColumns;
+		public string BulkTable; public List<string> BulkColumns; public bool BulkKeepNulls;
 		sealed class ReturnSignal : Exception { public long Value; }
 		sealed class LoopSignal : Exception { public bool Break; }
 		sealed class DefaultValue { public static readonly DefaultValue Instance = new(); }
@@ -486,7 +486,8 @@ namespace Valtatia.Stubs.SqlServer
 					var names = new List<string>(); var args = new List<(string, object)>();
 					for (int j = 0; j < cols.Count; j++)
 					{
-						if (row[j] is DefaultValue) continue;
+						// Without KEEP_NULLS a bulk row's NULL takes the column's DEFAULT, as in SQL Server.
+						if (row[j] is DefaultValue || (bulk && !BulkKeepNulls && row[j] is null or DBNull)) continue;
 						names.Add(Q(colInfo[j].Name));
 						args.Add(("@v" + args.Count, Values.Coerce(colInfo[j].Type, row[j], -1, null, false)));
 					}

@@ -6,6 +6,7 @@
 using System.Net;
 using System.Net.Sockets;
 using System.Text;
+using System.Text.RegularExpressions;
 
 namespace Valtatia.Stubs.SqlServer
 {
@@ -57,7 +58,8 @@ namespace Valtatia.Stubs.SqlServer
 				{
 					var msg = m_tds.ReadMessage(out byte type, out byte status);
 					if (msg == null) break;
-					if ((status & 0x18) != 0 && m_session != null) m_session.Reset();
+					// RESETCONNECTION (0x08) rolls back an open transaction as SQL Server does; RESETCONNECTIONSKIPTRAN (0x10) keeps it.
+					if ((status & 0x18) != 0 && m_session != null) m_session.Reset((status & 0x08) != 0);
 					var w = new TokenWriter(m_tdsVersion);
 					try
 					{
@@ -143,6 +145,10 @@ namespace Valtatia.Stubs.SqlServer
 		{
 			int at = SkipHeaders(msg);
 			string sql = Encoding.Unicode.GetString(msg, at, msg.Length - at);
+			// SqlBulkCopy's "insert bulk T (...) with (KEEP_NULLS, TABLOCK, ...)": the parser takes no options, so they are read here.
+			var bulk = Regex.Match(sql, @"^\s*insert\s+bulk\b.*?\)\s*(with\s*\((?<opts>.*)\))\s*$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+			if (bulk.Success) sql = sql.Remove(bulk.Groups[1].Index, bulk.Groups[1].Length);
+			m_session.BulkKeepNulls = bulk.Success && bulk.Groups["opts"].Value.Contains("KEEP_NULLS", StringComparison.OrdinalIgnoreCase);
 			m_session.RunBatch(sql, w, false);
 			w.Done(0xFD, (ushort)(m_session.TranCount > 0 ? TokenWriter.DoneInXact : 0), 0, 0);
 		}
@@ -182,6 +188,7 @@ namespace Valtatia.Stubs.SqlServer
 					break;
 				case "sp_execute": (sql, decl) = m_prepared[(int)Values.ToLong(ps[0].Value)]; first = 1; break;
 				case "sp_unprepare": m_prepared.Remove((int)Values.ToLong(ps[0].Value)); break;
+				case "sp_reset_connection": m_session.Reset(); break;
 				default:
 					{
 						long rc = m_session.RunProcedureRpc(proc, ps.Select(p => (p.Name == "" ? null : p.Name, p.Value, (p.Status & 1) != 0)).ToList(), w, out var outputs);

@@ -96,9 +96,9 @@ namespace Valtatia.Stubs.SqlServer
 		public void Dispose() { try { if (TranCount > 0) Exec("ROLLBACK"); } catch { } Connection?.Dispose(); }
 
 		/// <summary>Resets the session as a pooled connection's reuse asks (temp tables, variables, transaction).</summary>
-		public void Reset()
+		public void Reset(bool rollback = true)
 		{
-			if (TranCount > 0) { try { Exec("ROLLBACK"); } catch { } TranCount = 0; }
+			if (rollback && TranCount > 0) { try { Exec("ROLLBACK"); } catch { } TranCount = 0; }
 			foreach (var t in TempTables.Keys.ToList()) { try { Exec($"DROP TABLE IF EXISTS temp.{Q(t)}"); } catch { } }
 			TempTables.Clear(); Vars.Clear(); VarTypes.Clear(); IdentityInsert.Clear(); NoCount = FmtOnly = XactAbort = false;
 		}

@@ -6,8 +6,10 @@
 -- SET IDENTITY_INSERT). Left out on purpose: the columns 005 adds itself at run time (TRANSACTION.NonTraceableNote,
 -- TransactionAdditional fldPreviousLocationID, fldOperatorCode, TransactionAdditionalGroup and
 -- TransactionAdditionalStatus) and the tables it creates when missing (MobileMenuTab, MobileMenuItem).
--- Tables the PCS and SMS code both name (Product, ProductType, ProductRetail*, Vehicle, Delivery) hold the
--- columns of both.
+-- Tables the PCS and SMS code both name (Product, ProductType, ProductRetail*, Vehicle) hold the columns of both.
+-- Delivery (PCS: [DELIVERY], fld* columns) and ProductLocation (PCS: bin numbers by product; SMS: the picking
+-- locations) are separate tables in each database. SynchronisedFile/SynchronisedFileException are 003's
+-- FileSyncManager's (desktop PCS program).
 
 CREATE TABLE [Batch] (
     [fldBatchNo] BIGINT NULL,
@@ -26,11 +28,7 @@ CREATE TABLE [Batch] (
     [fldBatchActive] BIT NULL,
     [fldBatchOperator] NVARCHAR(MAX) NULL,
     [fldBatchOverheads] DECIMAL(18,4) NULL,
-    [BatchProductCode] NVARCHAR(MAX) NULL,
-    [BatchDetail] NVARCHAR(MAX) NULL,
-    [BatchBuildProduct] NVARCHAR(MAX) NULL,
-    [BatchProductTemplat] NVARCHAR(MAX) NULL,
-    [BatchProductTemplate] NVARCHAR(MAX) NULL
+    [BatchProductCode] NVARCHAR(MAX) NULL
 );
 
 CREATE TABLE [BatchBuildProducts] (
@@ -52,7 +50,8 @@ CREATE TABLE [BatchDetails] (
     [fldBatchDetailsHideRabate] DECIMAL(18,4) NULL,
     [fldBatchDetailsOffalCharge] DECIMAL(18,4) NULL,
     [BatchDetailsStatus] NVARCHAR(MAX) NULL,
-    [BatchDetailsHotWgt] DECIMAL(18,4) NULL
+    [BatchDetailsHotWgt] DECIMAL(18,4) NULL,
+    [fldBatchDetailsNote] NVARCHAR(MAX) NULL
 );
 
 CREATE TABLE [BatchProductTemplate] (
@@ -111,7 +110,8 @@ CREATE TABLE [Chiller] (
     [ChillerDescription] NVARCHAR(MAX) NULL,
     [ChillerRefID] INT NULL,
     [ChillerCode] NVARCHAR(MAX) NULL,
-    [ChillerActive] BIT NULL
+    [ChillerActive] BIT NULL,
+    [ChillerID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY
 );
 
 CREATE TABLE [DELIVERYITEMS] (
@@ -250,7 +250,8 @@ CREATE TABLE [Log] (
     [fldLogDateTime] DATETIME NULL,
     [fldOperatorCode] SMALLINT NULL,
     [fldLogDescription] NVARCHAR(MAX) NULL,
-    [fldLogTypeID] INT NULL
+    [fldLogTypeID] INT NULL,
+    [fldLogID] BIGINT IDENTITY(1,1) NOT NULL PRIMARY KEY
 );
 
 CREATE TABLE [LogType] (
@@ -286,7 +287,10 @@ CREATE TABLE [MobileLabelPrintJobs] (
     [PrimaryKey] NVARCHAR(MAX) NULL,
     [CreatedDate] DATETIME NULL,
     [Copies] INT NULL,
-    [XMLData] NVARCHAR(MAX) NULL
+    [XMLData] NVARCHAR(MAX) NULL,
+    [MobileLabelPrintJobID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    [PrintedDate] DATETIME NULL,
+    [PrintError] NVARCHAR(MAX) NULL
 );
 
 CREATE TABLE [MobileLabelTypes] (
@@ -336,7 +340,8 @@ CREATE TABLE [Order] (
     [OrderBatchDescription] NVARCHAR(MAX) NULL,
     [OrderBatchComment] NVARCHAR(MAX) NULL,
     [OrderIsNoPO] NVARCHAR(MAX) NULL,
-    [OrderDetail] NVARCHAR(MAX) NULL
+    [OrderIsSent] BIT NULL,
+    [OrderLocation] BIGINT NULL
 );
 
 CREATE TABLE [OrderDetail] (
@@ -400,21 +405,19 @@ CREATE TABLE [PALLET] (
     [PalletInStorageDate] DATETIME NULL,
     [PalletOuStorageEnable] BIT NULL,
     [PalletOutStorageDate] DATETIME NULL,
-    [PalletLocation] NVARCHAR(MAX) NULL,
     [fldPalletUsedBy] DATETIME NULL,
-    [PalletDetail] NVARCHAR(MAX) NULL,
     [PalletTotalQty] DECIMAL(18,4) NULL,
     [PalletTotalWgt] DECIMAL(18,4) NULL,
     [PalletPackOnDate] DATETIME NULL,
-    [fldPalletBatchNo] NVARCHAR(MAX) NULL,
-    [PalletLocatio] NVARCHAR(MAX) NULL
+    [fldPalletBatchNo] NVARCHAR(MAX) NULL
 );
 
 CREATE TABLE [PalletDetails] (
     [fldPalletCartonSold] BIT NULL,
     [fldTransactionID] BIGINT NULL,
     [fldPalletID] BIGINT NULL,
-    [PalletDetailDatetime] DATETIME NULL
+    [PalletDetailDatetime] DATETIME NULL,
+    [PalletDetailNote] NVARCHAR(MAX) NULL
 );
 
 CREATE TABLE [PalletLocation] (
@@ -577,18 +580,9 @@ CREATE TABLE [Product] (
     [fldProductRetailReadyPackage] NVARCHAR(MAX) NULL,
     [fldProductRetailReadyDescription] NVARCHAR(MAX) NULL,
     [ProductIsSynch] BIT NULL,
-    [ProductSubstitute] NVARCHAR(MAX) NULL,
-    [ProductAdditiona] NVARCHAR(MAX) NULL,
-    [ProductAdditional] NVARCHAR(MAX) NULL,
     [ProductExceptio] NVARCHAR(MAX) NULL,
     [ProductException] NVARCHAR(MAX) NULL,
-    [ProductFamilyBarcode] NVARCHAR(MAX) NULL,
-    [ProductCategory] NVARCHAR(MAX) NULL,
-    [ProductCategor] NVARCHAR(MAX) NULL,
-    [ProductSupplier] NVARCHAR(MAX) NULL,
-    [PRODUCTEXPIR] NVARCHAR(MAX) NULL,
-    [PRODUCTEXPIRY] DATETIME NULL,
-    [ProductBarcode] NVARCHAR(MAX) NULL
+    [ProductFamilyBarcode] NVARCHAR(MAX) NULL
 );
 
 CREATE TABLE [ProductAdditional] (
@@ -627,11 +621,10 @@ CREATE TABLE [ProductExpiry] (
 CREATE TABLE [ProductLocation] (
     [fldProductLocationID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [fldProductLocationDescription] NVARCHAR(MAX) NULL,
-    [ProductLocationID] BIGINT NULL,
-    [ProductLocationDescription] NVARCHAR(MAX) NULL,
-    [ProductLocationActive] BIT NULL,
     [fldPalletLocationID] BIGINT NULL,
-    [fldProductLocationActive] BIT NULL
+    [fldProductLocationActive] BIT NULL,
+    [fldProductCode] NVARCHAR(100) NULL,
+    [BinNo] NVARCHAR(MAX) NULL
 );
 
 CREATE TABLE [ProductRetail] (
@@ -683,7 +676,7 @@ CREATE TABLE [ProductSuppliers] (
     [fldSupplierCode] NVARCHAR(MAX) NULL,
     [ProductSuppliersOrder] INT NULL,
     [ProductSuppliersCode] NVARCHAR(MAX) NULL,
-    [ProductSuppliersID] UNIQUEIDENTIFIER NOT NULL PRIMARY KEY
+    [ProductSuppliersID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY
 );
 
 CREATE TABLE [ProductType] (
@@ -706,7 +699,8 @@ CREATE TABLE [ReceiveOrder] (
     [ReceiveOrderBatchNumber] NVARCHAR(MAX) NULL,
     [ReceiveOrderUsedBy] DATETIME NULL,
     [ReceiveOrderType] NVARCHAR(MAX) NULL,
-    [ReceiveOrderNote] NVARCHAR(MAX) NULL
+    [ReceiveOrderNote] NVARCHAR(MAX) NULL,
+    [ReceiveOrderID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY
 );
 
 CREATE TABLE [Size] (
@@ -749,7 +743,14 @@ CREATE TABLE [STOCKTAKE] (
     [StockTakeScannedCode] NVARCHAR(MAX) NULL,
     [fldStockTakeID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [StocktakeCommit] NVARCHAR(MAX) NULL,
-    [StocktakeCommitDateTime] DATETIME NULL
+    [StocktakeCommitDateTime] DATETIME NULL,
+    [fldStockTakeSerial] BIGINT NULL,
+    [fldStockTakeProductPrice] DECIMAL(18,4) NULL,
+    [fldStockTakeProductType] NVARCHAR(MAX) NULL,
+    [fldStockTakeProductSpecie] NVARCHAR(MAX) NULL,
+    [fldStockTakeProductQtyCurrent] INT NULL,
+    [fldStockTakeProductWeightCurrent] DECIMAL(18,4) NULL,
+    [StockTakeNote] NVARCHAR(MAX) NULL
 );
 
 CREATE TABLE [StockTakeLocation] (
@@ -825,14 +826,11 @@ CREATE TABLE [TRANSACTION] (
     [fldTransactionTareWeight] MONEY NULL,
     [fldTrasnactionMark] BIT NULL,
     [fldTransactionDeliveryValidatedOrderID] INT NULL,
-    [StockQty] INT NULL,
     [fldTransactionPickedDateTime] DATETIME NULL,
     [fldTransactionPickedDevice] NVARCHAR(MAX) NULL,
     [fldTransactionPickedOperatorCode] INT NULL,
-    [StockConsumed] DECIMAL(18,4) NULL,
-    [TransactionLnk] NVARCHAR(MAX) NULL,
-    [TransactionAdditional] NVARCHAR(MAX) NULL,
-    [TRANSACTIONSTATE] NVARCHAR(MAX) NULL
+    [StockQty] INT NULL,
+    [StockConsumed] DECIMAL(18,4) NULL
 );
 
 CREATE TABLE [TransactionAdditional] (
@@ -859,7 +857,8 @@ CREATE TABLE [TransactionPC] (
     [fldTransactionPCIsRequestPC] NVARCHAR(MAX) NULL,
     [TransactionPCOrderPickingAdjustLevel] INT NULL,
     [ApplicationVersion] NVARCHAR(MAX) NULL,
-    [fldTransactionPCDefaultSite] NVARCHAR(MAX) NULL
+    [fldTransactionPCDefaultSite] NVARCHAR(MAX) NULL,
+    [TransactionPCEnableOnSplitScreen] BIT NULL
 );
 
 CREATE TABLE [TRANSACTIONSTATE] (
@@ -954,4 +953,26 @@ CREATE TABLE [xStockTransactions] (
     [StockTransactionBatchQty] DECIMAL(18,4) NULL,
     [StockTransactionBatchWgt] DECIMAL(18,4) NULL,
     [BatchProductTemplateID] DECIMAL(18,4) NULL
+);
+
+CREATE TABLE [DELIVERY] (
+    [fldDeliveryID] BIGINT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    [fldDeliveryTruckRegNo] NVARCHAR(MAX) NULL,
+    [fldOperatorCode] SMALLINT NULL,
+    [fldCustomerID] BIGINT NULL,
+    [fldDeliveryNote] NVARCHAR(MAX) NULL,
+    [fldDeliveryDespatchDate] DATETIME NULL
+);
+
+CREATE TABLE [SynchronisedFile] (
+    [FileName] NVARCHAR(260) NOT NULL PRIMARY KEY,
+    [Type] NVARCHAR(50) NULL,
+    [SourcePath] NVARCHAR(MAX) NULL,
+    [FileHash] NVARCHAR(MAX) NULL
+);
+
+CREATE TABLE [SynchronisedFileException] (
+    [FileName] NVARCHAR(260) NOT NULL,
+    [HostName] NVARCHAR(100) NOT NULL,
+    [FileHash] NVARCHAR(MAX) NULL
 );

@@ -4,8 +4,8 @@
 -- 009's Invoice, and the mobile app's (005) SQL on SQLSMSConnectionString. Types follow how the code reads each
 -- column and the parameter types it sends; IDENTITY keys are those whose rows are inserted without the key.
 -- Left out on purpose: ValidateOrders, which 005 creates itself when it is missing.
--- Tables the PCS and SMS code both name (Product, ProductType, ProductRetail*, Vehicle, Delivery) hold the
--- columns of both.
+-- Tables the PCS and SMS code both name (Product, ProductType, ProductRetail*, Vehicle) hold the columns of both.
+-- Delivery and ProductLocation are separate tables in each database (see PCS.sql).
 
 CREATE TABLE [Company] (
     [CompanyID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
@@ -122,14 +122,7 @@ CREATE TABLE [Delivery] (
     [fldDeliveryLocation] NVARCHAR(MAX) NULL,
     [fldDeliveryTransportCompany] NVARCHAR(MAX) NULL,
     [fldDeliveryTemp] DECIMAL(18,4) NULL,
-    [fldDeliveryTrailerHygieneSatisfactory] BIT NULL,
-    [fldDeliveryID] BIGINT NULL,
-    [fldDeliveryTruckRegNo] NVARCHAR(MAX) NULL,
-    [fldOperatorCode] SMALLINT NULL,
-    [fldCustomerID] BIGINT NULL,
-    [fldDeliveryNote] NVARCHAR(MAX) NULL,
-    [fldDeliveryDespatchDate] DATETIME NULL,
-    [DELIVERYITEM] NVARCHAR(MAX) NULL
+    [fldDeliveryTrailerHygieneSatisfactory] BIT NULL
 );
 
 CREATE TABLE [DeliveryDestination] (
@@ -177,7 +170,8 @@ CREATE TABLE [DeliveryPallet] (
 CREATE TABLE [Employee] (
     [EmployeeID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [EmployeeFirstName] NVARCHAR(MAX) NULL,
-    [EmployeeLastName] NVARCHAR(MAX) NULL
+    [EmployeeLastName] NVARCHAR(MAX) NULL,
+    [EmployeeCode] INT NULL
 );
 
 CREATE TABLE [FreightCompany] (
@@ -385,7 +379,7 @@ CREATE TABLE [OrdersLocation] (
 CREATE TABLE [OrderTemplates] (
     [OrderTemplateID] INT NULL,
     [CompanyID] INT NULL,
-    [OrderTemplatesDetail] NVARCHAR(MAX) NULL
+    [OrderTemplateActive] BIT NULL
 );
 
 CREATE TABLE [OrderTemplatesDetails] (
@@ -540,8 +534,6 @@ CREATE TABLE [Product] (
     [ProductSubstitute] NVARCHAR(MAX) NULL,
     [ProductAdditiona] NVARCHAR(MAX) NULL,
     [ProductAdditional] NVARCHAR(MAX) NULL,
-    [ProductExceptio] NVARCHAR(MAX) NULL,
-    [ProductException] NVARCHAR(MAX) NULL,
     [ProductFamilyBarcode] NVARCHAR(MAX) NULL,
     [ProductCategory] NVARCHAR(MAX) NULL,
     [ProductCategor] NVARCHAR(MAX) NULL,
@@ -672,4 +664,10 @@ CREATE TABLE [xScanLog] (
     [ScanLogGroupID] DECIMAL(18,4) NULL,
     [ScanLogExpDate] DATETIME NULL,
     [fldSubOperationID] BIGINT NULL
+);
+
+CREATE TABLE [ProductLocation] (
+    [ProductLocationID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    [ProductLocationDescription] NVARCHAR(MAX) NULL,
+    [ProductLocationActive] BIT NULL
 );
