@@ -4,7 +4,7 @@ using System.Text;
 
 namespace Valtatia.PCS.Mobile
 {
-    public class MyDeclaration
+    public partial class MyDeclaration
     {
 
         public const string AndroidUpdateUrl = "https://updates.example/AndroidUpdate/VersionList.aspx?package=com.valtatia.pcs.mobile";

@@ -22,11 +22,23 @@ namespace Xamarin.CommunityToolkit.ObjectModel
 		/// </summary>
 		public void AddRange(IEnumerable<T> collection)
 		{
+			AddRange(collection, NotifyCollectionChangedAction.Reset);
+		}
+
+		/// <summary>
+		/// Adds every item, then raises one change: Add (with the added items and their start index)
+		/// or Reset.
+		/// </summary>
+		public void AddRange(IEnumerable<T> collection, NotifyCollectionChangedAction notificationMode)
+		{
+			int intStart = Count;
+			List<T> lstAdded = new List<T>();
 			CheckReentrancy();
 			bool blnAdded = false;
 			foreach (T item in collection)
 			{
 				Items.Add(item);
+				lstAdded.Add(item);
 				blnAdded = true;
 			}
 
@@ -35,7 +47,10 @@ namespace Xamarin.CommunityToolkit.ObjectModel
 
 			OnPropertyChanged(new PropertyChangedEventArgs(nameof(Count)));
 			OnPropertyChanged(new PropertyChangedEventArgs("Item[]"));
-			OnCollectionChanged(new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset));
+			if (notificationMode == NotifyCollectionChangedAction.Add)
+				OnCollectionChanged(new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Add, lstAdded, intStart));
+			else
+				OnCollectionChanged(new NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset));
 		}
 	}
 }

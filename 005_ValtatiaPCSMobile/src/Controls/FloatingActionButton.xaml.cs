@@ -1,5 +1,4 @@
 using Syncfusion.XForms.Buttons;
-using Xamarin.CommunityToolkit.Effects;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 

@@ -45,7 +45,7 @@ namespace Valtatia.PCS.Mobile.Models
         #region Quantities and dates
         public decimal ProductQty { get; set; }
         public decimal ProductWeight { get; set; }
-        public decimal BarcodePrice { get; set; }
+        public decimal? BarcodePrice { get; set; }
         public DateTime? UseBy { get; set; }
         public DateTime? PackedDate { get; set; }
         public DateTime? ProductionDate { get; set; }
@@ -61,5 +61,18 @@ namespace Valtatia.PCS.Mobile.Models
         public bool HasProductionDate { get; set; }
         public bool HasAmountPayable { get; set; }
         #endregion Flags
+
+        #region Methods
+        /// <summary>
+        /// Sets ProductQty by the parser's rules (BarcodeHelper): the count the barcode carries,
+        /// else the product's pieces for a pieces-dependent product, else 1.
+        /// </summary>
+        public void CalculateQty()
+        {
+            if (HasCount)
+                return;
+            ProductQty = PiecesDependant && Pieces > 0 ? Pieces : 1;
+        }
+        #endregion Methods
     }
 }

@@ -788,7 +788,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             await CoreMethods.DisplayAlert("Error", strMsg, "Ok");
         }
 
-        public async Task Error(string strTitle, string strMsg, string strOk)
+        public async Task Error(string strTitle, string strMsg, string strOk = "OK")
         {
             EmitFailure();
             await CoreMethods.DisplayAlert(strTitle, strMsg, strOk);
@@ -958,7 +958,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             var instance = new Prompt();
 
-            return await instance.PromptInputAsync(GetCurrentPage(), strTitle, strMsg, strOk, strCancel, strPlaceHolder, keyboard: kKeyboard, strInitial: strInitial);
+            return await instance.PromptInputAsync(GetCurrentPage(), strTitle, strMsg, strOk, strCancel, strPlaceHolder, keyboard: kKeyboard, initialValue: strInitial);
         }
 
         /// <summary>
@@ -980,7 +980,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// Cancel returns -1, so -1 cannot be accepted as a real input. Number holds whatever
         /// parsing Prompt applied to the text.
         /// </summary>
-        public async Task<int> InputNumber(string strTitle, string strMsg, string strPlaceHolder, string strOk = "Ok", string strCancel = "Cancel")
+        public async Task<int> InputNumber(string strTitle, string strMsg, string strPlaceHolder = "", string strOk = "Ok", string strCancel = "Cancel")
         {
             var strResult = await PromptInputAsync(strTitle, strMsg, strPlaceHolder, strOk, strCancel, Keyboard.Numeric, "");
 
@@ -1020,7 +1020,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// Cancel returns -1. ReprintReports relies on this, treating any value above -1 as an
         /// order id.
         /// </summary>
-        public async Task<long> InputLong(string strTitle, string strMsg, string strPlaceHolder, string strOk = "Ok", string strCancel = "Cancel")
+        public async Task<long> InputLong(string strTitle, string strMsg, string strPlaceHolder = "", string strOk = "Ok", string strCancel = "Cancel")
         {
             var strResult = await PromptInputAsync(strTitle, strMsg, strPlaceHolder, strOk, strCancel, Keyboard.Numeric, "");
 

@@ -1051,7 +1051,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             DeliveryCount = CarcassDeliveryItemList.Count;
         }
 
-        public void RefreshDeliveryItems(WebService.SqlConnection scConnection)
+        public void RefreshDeliveryItems(SqlConnection scConnection)
         {
             long lngDeliveryID = Converters.ConvertToLong(DeliveryID);
             CarcassDeliveryItemList = new ObservableRangeCollection<DeliveryItems>(DBSQLDeliveryItem.GetDeliveryItems(scConnection, lngDeliveryID));
@@ -1153,7 +1153,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// <summary>
         /// Same as the overload above, but it inserts and reloads on the caller's open connection.
         /// </summary>
-        public async void AddDeliveryItem(WebService.SqlConnection scConnection, string strKillNumber)
+        public async void AddDeliveryItem(SqlConnection scConnection, string strKillNumber)
         {
             try
             {

@@ -269,8 +269,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// </summary>
         int GetEmployee(SqlConnection scConnectionSMS)
         {
-            string strEmployeeUsername = AppSettings.Instance.Operator;
-            return DBSQLEmployee.GetEmployeeID(scConnectionSMS, strEmployeeUsername);
+            Operator oOperator = AppSettings.Instance.Operator;
+            return DBSQLEmployee.GetEmployeeID(scConnectionSMS, oOperator);
         }
 
         public async void SelectCustomerAsync()

@@ -4,7 +4,6 @@ using Xamarin.Forms;
 using FreshMvvm;
 using System;
 using Newtonsoft.Json;
-using Syncfusion.Data.Extensions;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;

@@ -40,17 +40,17 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     // Removes a license that is already started before activating a new key, so
                     // the old key is released first.
-                    if (Licensing.LicenseState == LicenseStatus.Started)
+                    if (Helpers.LicensingData.Licensing.LicenseState == LicenseStatus.Started)
                     {
-                        await Licensing.DeleteLicenseAsync();
+                        await Helpers.LicensingData.Licensing.DeleteLicenseAsync();
                     }
 
                     // Only a successful activation is saved. The failure results show an alert,
                     // and any other result is ignored without a message.
-                    switch (await Licensing.ActivateLicenseAsync(LicenseKey))
+                    switch (await Helpers.LicensingData.Licensing.ActivateLicenseAsync(LicenseKey))
                     {
                         case ResultStatus.Success:
-                            Licensing.Save();
+                            Helpers.LicensingData.Licensing.Save();
 
                             break;
                         case ResultStatus.NoFreeSeats:
@@ -89,14 +89,14 @@ namespace Valtatia.PCS.Mobile.ViewModels
             // Subscribes while the page is visible and unsubscribes when it disappears, so
             // handlers do not stack up across repeated visits. The UpdateLicenseState call after
             // subscribing refreshes the view when the page opens.
-            Licensing.LicenseUpdated += m_lLicensing_LicenseUpdated;
+            Helpers.LicensingData.Licensing.LicenseUpdated += m_lLicensing_LicenseUpdated;
             
             UpdateLicenseState();
         }
 
         protected override void ViewIsDisappearing(object sender, EventArgs e)
         {
-            Licensing.LicenseUpdated -= m_lLicensing_LicenseUpdated;
+            Helpers.LicensingData.Licensing.LicenseUpdated -= m_lLicensing_LicenseUpdated;
         }
     }
 }

@@ -11,7 +11,6 @@ using Valtatia.PCS.Mobile.Views;
 using Valtatia.Xamarin.HardwareBarcode;
 using FreshMvvm;
 using Syncfusion.ListView.XForms;
-using Syncfusion.ListView.XForms.Control.Helpers;
 using System;
 using System.Collections.Generic;
 using System.Linq;

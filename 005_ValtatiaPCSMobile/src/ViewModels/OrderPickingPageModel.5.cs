@@ -8,7 +8,6 @@ using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
-using Xamarin.CommunityToolkit.Helpers;
 using Xamarin.CommunityToolkit.ObjectModel;
 using Xamarin.Forms;
 using ZXing;

@@ -9,7 +9,6 @@ using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
 using FreshMvvm;
-using Syncfusion.DataSource.Extensions;
 using Syncfusion.ListView.XForms;
 using System;
 using System.Collections.Generic;

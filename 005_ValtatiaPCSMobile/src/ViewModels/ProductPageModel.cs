@@ -10,7 +10,6 @@ using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
 using System.Threading.Tasks;
-using Xamarin.CommunityToolkit.Extensions;
 using Syncfusion.ListView.XForms;
 
 namespace Valtatia.PCS.Mobile.ViewModels

@@ -109,7 +109,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 // Barcodes of 11 characters or fewer are rejected before any parsing is attempted.
                 if (strBarcode.Length > 11)
                 {
-                    ProductBarcodeEntity objProductBarcodeEntity = BarcodeHelper.ParseBarcode(strBarcode, strSymbolName, IsBarcodeCheckDigitValid: true);
+                    ProductBarcodeEntity objProductBarcodeEntity = BarcodeHelper.ParseBarcode(strBarcode, strSymbolName);
                     if (objProductBarcodeEntity != null)
                     {
                         ProcessBarcodeAsync(objProductBarcodeEntity);

@@ -67,7 +67,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-		private string m_strOrderDetailBatchNo;
 
         public string OrderDetailBatchNo
         {
@@ -83,7 +82,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-		private string m_strOrderDetailTemperature;
 	   /// TEMPERATURE
         public string OrderDetailTemperature
         {
@@ -122,7 +120,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private bool m_blnNormalMode;
         /// <summary>
         /// Drives the mode button label: true shows NORMAL and false shows CARCASS.
         /// </summary>
@@ -141,7 +138,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private string m_strModeButtonText;
         public string ModeButtonText
         {
             get { return m_strModeButtonText; }
@@ -679,7 +675,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private string m_strOrderInternalNote;
 
         public string OrderInternalNote
         {
@@ -699,7 +694,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         #region M
 
-        private string m_strOrderStatus;
         public string OrderStatus
         {
             get { return m_strOrderStatus; }
@@ -749,7 +743,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private string m_strExternalSerialNo;
         public string ExternalSerialNo
         {
             get { return m_strExternalSerialNo; }
@@ -783,7 +776,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
 			}
 		}
 
-        private string m_strEANQty;
         public string EANQty
         {
             get { return m_strEANQty; }
@@ -794,7 +786,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private bool m_blnIsCreatePallet;
         public bool IsCreatePallet
         {
             get { return m_blnIsCreatePallet; }
@@ -830,7 +821,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private List<PalletLocation> m_lstPalletLocationList;
         public List<PalletLocation> PalletLocationList
         {
             get { return m_lstPalletLocationList; }
@@ -841,7 +831,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private string m_strLocation;
         public string Location
         {
             get { return m_strLocation; }
@@ -891,7 +880,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private int m_intPrintQty;
         public int PrintQty
         {
             get { return m_intPrintQty; }
@@ -914,7 +902,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private int m_ItemIndex;
         public int ItemIndex
         {
             get { return m_ItemIndex; }
@@ -936,7 +923,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private bool m_blPalletUseByCartonExp;
         public bool PalletUseByCartonExp
         {
             get
@@ -951,7 +937,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private bool m_blGoodsReceivedPrintPalletOnComplete;
         public bool GoodsReceivedPrintPalletOnComplete
         {
             get
@@ -1071,7 +1056,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         #endregion
 
-        private bool m_IsOrderLocked;
         public bool IsOrderLocked
         {
             get { return m_IsOrderLocked; }
@@ -1083,7 +1067,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private string m_IsOrderLockedText;
         public string IsOrderLockedText
         {
             get { return m_IsOrderLockedText; }

@@ -774,7 +774,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                     con.Open();
                                     CheckOrderDetailNoPO(con,
                                         pProduct.ProductCode,
-                                        pProduct.IsWeightBased);
+                                        pProduct.IsWeightBased, 0, 0);
                                     con.Close();
                                 }
                             }

@@ -6,7 +6,6 @@ using Valtatia.PCS.Mobile.Enums;
 using Valtatia.PCS.Mobile.Exceptions;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Models;
-using Versioning = Valtatia.PCS.Mobile.Helpers.VersioningHelper;
 using Valtatia.PCS.Mobile.Interfaces;
 using System;
 using System.Data;
@@ -667,7 +666,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     // re-enables the command and closes the connection after the return.
                     if (await this.Error("Error", ex.Message, "Yes", "No"))
                     {
-                        PopupShow(PopupData.BatchPopup);
+                        PopupShow(1);
                         return;
                     }
                 }

@@ -6,7 +6,6 @@ using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Exceptions;
 using System.Data;
-using Xamarin.CommunityToolkit.Helpers;
 using Xamarin.Forms;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;

@@ -8,7 +8,6 @@ using Valtatia.PCS.Mobile.Helpers.Barcode;
 using Valtatia.PCS.Mobile.Interfaces;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.Views;
-using Syncfusion.DataSource.Extensions;
 using Syncfusion.SfDataGrid.XForms;
 using System;
 using System.Collections.Generic;
@@ -271,7 +270,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             ProductWeightException pwe = (ProductWeightException)objError;
                             if (await Error("Error", pwe.Message, "Yes", "No"))
                             {
-                                PopupShow(PopupType.Weight);
+                                PopupShow(4);
                             }
 
                             break;
@@ -280,7 +279,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             PurchaseOrderException poe = (PurchaseOrderException)objError;
                             if (await Error("Error", poe.Message, "Yes", "No"))
                             {
-                                PopupShow(PopupType.Batch);
+                                PopupShow(1);
                             }
 
                             break;
@@ -701,7 +700,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             ProductWeightException pwe = (ProductWeightException)objError;
                             if (await Error("Error", pwe.Message, "Yes", "No"))
                             {
-                                PopupShow(PopupType.Weight);
+                                PopupShow(4);
                             }
 
                             break;
@@ -710,7 +709,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             PurchaseOrderException poe = (PurchaseOrderException)objError;
                             if (await Error("Error", poe.Message, "Yes", "No"))
                             {
-                                PopupShow(PopupType.Batch);
+                                PopupShow(1);
                             }
 
                             break;

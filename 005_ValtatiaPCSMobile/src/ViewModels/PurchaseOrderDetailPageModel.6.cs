@@ -209,14 +209,14 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     if (await Error("Error", ex.Message, "Yes", "No"))
                     {
-                        this.PopupShow(FormDialog.ProductWeightDetail);
+                        this.PopupShow(4);
                     }
                 }
                 catch (PurchaseOrderException ex)
                 {
                     if (await Error("Error", ex.Message, "Yes", "No"))
                     {
-                        this.PopupShow(FormDialog.PurchaseOrderBatch);
+                        this.PopupShow(1);
                     }
                 }
                 catch (Exception ex)
@@ -644,7 +644,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     if (await Error("Error", ex.Message, "Yes", "No"))
                     {
-                        this.PopupShow(FormDialog.PurchaseOrderBatch);
+                        this.PopupShow(1);
                     }
                     // The finally block still closes the connection after these returns.
                     return;

@@ -16,7 +16,6 @@ using FreshMvvm;
 using Plugin.SimpleAudioPlayer;
 using System.Threading.Tasks;
 using Xamarin.Forms;
-using ZXing.Mobile;
 
 namespace Valtatia.PCS.Mobile.ViewModels
 {

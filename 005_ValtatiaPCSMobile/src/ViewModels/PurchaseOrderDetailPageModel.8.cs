@@ -107,7 +107,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         // Only transactions linked to a cached order detail (ID above 0) are
                         // checked against the server for existing barcodes.
                         List<string> lstBarcodes = m_lstCacheTransactions.Where(t =>
-                            t.CacheOrderDetailID > 0).Select(t => t.fldExternalSerial).ToList(); 
+                            t.CacheOrderDetailID != Guid.Empty).Select(t => t.fldExternalSerial).ToList(); 
 
                         if (lstBarcodes.Count > 0)
                         {

@@ -13,7 +13,6 @@ using System;
 using System.Data;
 using System.Linq;
 using System.Threading.Tasks;
-using Xamarin.CommunityToolkit.Extensions;
 using Xamarin.Forms;
 
 namespace Valtatia.PCS.Mobile.ViewModels
@@ -248,7 +247,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     // The location prompt is shown only for non-CyreBex setups, after the default
                     // has been chosen, so the default is the preselected value.
-                    PopupShow((int)PopupValues.Location);
+                    PopupShow(5);
                 }
             }
         }

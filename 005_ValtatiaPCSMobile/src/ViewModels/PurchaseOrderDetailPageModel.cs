@@ -22,7 +22,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// <summary>
         /// Bool value specifiying if the page is in receiving blank items mode.
         /// </summary>
-        private bool m_blnIsBlankRecieval;
 
         /// <summary>
         /// Bool value specifiying if the page is in site transfer move mode.
@@ -37,12 +36,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// <summary>
         /// Bool value specifiying if individual batches are being selected.
         /// </summary>
-        private bool m_blnSelectingIndividualBatch;
 
         /// <summary>
         /// Bool value specifiying if the page has been froozen, meaning the order has been completed or is inactive.
         /// </summary>
-        private bool m_blnIsFrozen;
 
         /// <summary>
         /// Tthe default price to use for receiving order details 
@@ -78,27 +75,22 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// <summary>
         /// Is this screen opened in fullscreen mode or not?
         /// </summary>
-        private bool m_blnIsFullScreen;
 
         /// <summary>
         /// Should scans be cached to save network writes.
         /// </summary>
         private bool m_blnCacheScans;
 
-        private SMSOrder m_soSelectedTransferOrder;
 
-        private Transfer m_tSelectedTransfer;
 
         /// <summary>
         /// Move selected items to the top of order details list.
         /// </summary>
         private bool m_blnMoveToTopOfList;
 
-        private bool m_blnIsPopupTraceableNoSerial;
         /// <summary>
         /// m_intCartonCountTotal
         /// </summary>
-        private int m_intCartonCountTotal;
 
         /// <summary>
         /// Holds Selected Product of items added within this form,
@@ -108,7 +100,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// <summary>
         /// Popup when adding traceable items.
         /// </summary>
-        private bool m_blnIsPopupTraceable;
 
         /// <summary>
         /// Popup when noop orders shows up
@@ -123,34 +114,24 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// <summary>
         /// Prompt the location whether to be used or not.
         /// </summary>
-        private bool m_blnIsPromptLocation;
 
         /// <summary>
         /// m_intTotal
         /// </summary>
-        private int m_intTotal;
 
         /// <summary>
         /// m_blnTransactionAdditional
         /// </summary>
-        private bool m_blnTransactionAdditional;
 
-        private PalletLocation m_objSelectedPalletLocation;
 
         /// <summary>
         /// Whether a printable stock label should be generated when adding a new item.
         /// </summary>
-        private bool m_blnIsPrintOnManual;
 
         /// <summary>
         /// Whether a printable stock label should be generated when adding a new item by scanning a barcode.
         /// </summary>
-        private bool m_blnIsPrintOnScan;
 
-        /// <summary>
-        /// The currently selected entry object.
-        /// </summary>
-        private Entry m_SelectedEntry;
 
         /// <summary>
         /// The currently selected item's index.
@@ -160,50 +141,38 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// <summary>
         /// The current barcode being processed.
         /// </summary>
-        private ProductBarcodeEntity m_CurrentBarcode;
 
         /// <summary>
         /// Whether a popup is being shown or not.
         /// </summary>
-        private bool m_IsPopup;
 
         /// <summary>
         /// Whether the product quantity/weight popup is being shown or not.
         /// </summary>
-        private bool m_blnIsPopupProductQtyWeight;
 
         /// <summary>
         /// Whether the select location popup is being shown or not.
         /// </summary>
-        private bool m_blnIsPopupSelectLocation;
 
         /// <summary>
         /// Whether the batch popup is being shown or not.
         /// </summary>
-        private bool m_IsPopupBatch;
 
-        private bool m_IsPopupAdd;
 
-        private bool m_IsPrintStockLabel;
 
-        private bool m_IsPopupSelectBatch;
 
-        private bool m_IsPopupProductWeight;
 
         /// <summary>
         /// the height of the popup.
         /// </summary>
-        private int m_PopupHeight;
 
         /// <summary>
         /// the title of the popups.
         /// </summary>
-        private string m_PopupTitle;
 
         /// <summary>
         /// The selected purchase order.
         /// </summary>
-        private Order m_SelectedPurchaseOrder;
 
         /// <summary>
         /// The selected purchase order number.

@@ -1332,7 +1332,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 strData = await DBSQLGeneral.ProcessSerialNo(SerialNo, EnterPalletID);
                 if (strData != string.Empty)
                 {
-                    CurrentBarcode = BarcodeHelper.ParseBarcode(strData);
+                    CurrentBarcode = BarcodeHelper.ParseBarcode(strData, "");
                     if (CurrentBarcode != null)
                     {
                         if (EnterPalletID)

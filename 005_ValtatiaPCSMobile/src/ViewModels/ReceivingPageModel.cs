@@ -472,7 +472,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     try
                     {
-                        ItemTappedEventArgs e = obj as ItemTappedEventArgs;
+                        Syncfusion.ListView.XForms.ItemTappedEventArgs e = obj as Syncfusion.ListView.XForms.ItemTappedEventArgs;
                         // A parameter that is not ItemTappedEventArgs makes e null. The
                         // dereference then throws, and the catch below reports it.
                         if (e.ItemData != null)
@@ -504,7 +504,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     try
                     {
-                        ItemTappedEventArgs e = obj as ItemTappedEventArgs;
+                        Syncfusion.ListView.XForms.ItemTappedEventArgs e = obj as Syncfusion.ListView.XForms.ItemTappedEventArgs;
                         if (e.ItemData != null)
                         {
                             this.SelectedPurchaseOrder = (Order)e.ItemData;

@@ -2166,7 +2166,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     ResetProductValue();
                 }
 
-                ProductBarcodeEntity pbeBarcode = BarcodeHelper.ParseBarcode(strBarcode, strSymbolName, processNonWeight: true);
+                ProductBarcodeEntity pbeBarcode = BarcodeHelper.ParseBarcode(strBarcode, strSymbolName);
                 if (pbeBarcode != null)
                 {
                     // The production date is preferred, then the packed date. If the barcode has

@@ -76,7 +76,7 @@ namespace Valtatia.PCS.Mobile.Views
             ViewModel.View();
         }
 
-        private void DgBatchBoneRecords_SwipeEnded(object sender, SwipeEndedEventArgs e)
+        private void DgBatchBoneRecords_SwipeEnded(object sender, Syncfusion.SfDataGrid.XForms.SwipeEndedEventArgs e)
         {
             // SfDataGrid row indices count the header row as row 0, so data row n maps to list
             // index n - 1; a swipe on the header gives -1, which ElementAtOrDefault turns into

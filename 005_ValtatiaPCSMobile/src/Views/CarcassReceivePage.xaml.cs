@@ -50,7 +50,7 @@ namespace Valtatia.PCS.Mobile.Views
             }
         }
 
-        private void DgBatchDetailItems_SwipeEnded(object sender, SwipeEndedEventArgs e)
+        private void DgBatchDetailItems_SwipeEnded(object sender, Syncfusion.SfDataGrid.XForms.SwipeEndedEventArgs e)
         {
             // required to be able to update/delete correct row
             try

@@ -3,14 +3,12 @@ using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.ViewModels;
 using FreshMvvm;
-using Syncfusion.SfPopupLayout.XForms;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class CreateOrderPage : BaseScannerPage
     {
         /// <summary>

@@ -1,7 +1,6 @@
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Models;
 using Xamarin.Forms;
-using Syncfusion.SfPicker.XForms;
 using Syncfusion.SfAutoComplete.XForms;
 using Syncfusion.ListView.XForms;
 using Xamarin.Essentials;

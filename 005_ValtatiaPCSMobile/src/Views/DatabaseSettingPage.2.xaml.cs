@@ -43,7 +43,7 @@ namespace Valtatia.PCS.Mobile.Views
             var mainLayout = new StackLayout();
 
             var connectionLayout = new StackLayout();
-            connectionLayout.SetBinding(Layout.PaddingProperty, "MyPadding");
+            connectionLayout.SetBinding(global::Xamarin.Forms.Layout.PaddingProperty, "MyPadding");
             pckDatabaseConnectionMethod = new Picker { StyleId = "pckDatabaseConnectionMethod" };
             pckDatabaseConnectionMethod.SetBinding(Picker.ItemsSourceProperty, "DatabaseConnectionMethods");
             pckDatabaseConnectionMethod.SetBinding(Picker.SelectedItemProperty, "DatabaseConnectionMethod");
@@ -76,7 +76,7 @@ namespace Valtatia.PCS.Mobile.Views
 
             rootScrollView.Content = mainLayout;
             rootGrid.Children.Add(rootScrollView);
-            rootGrid.Children.Add(new Loading());
+            rootGrid.Children.Add(new Controls.Loading());
 
             this.Content = rootGrid;
         }
@@ -88,7 +88,7 @@ namespace Valtatia.PCS.Mobile.Views
                 VerticalOptions = LayoutOptions.FillAndExpand,
                 HorizontalOptions = LayoutOptions.FillAndExpand
             };
-            layout.SetBinding(Layout.PaddingProperty, "MyPadding");
+            layout.SetBinding(global::Xamarin.Forms.Layout.PaddingProperty, "MyPadding");
 
             layout.Children.Add(new Label { Text = "SQL Web Service Url:", Style = GetStyle("LabelBoldStyle") });
             txtSQLWebServiceUrl = new Entry { StyleId = "txtSQLWebServiceUrl" };
@@ -202,7 +202,7 @@ namespace Valtatia.PCS.Mobile.Views
                 VerticalOptions = verticalOptions,
                 Spacing = 8
             };
-            form.SetBinding(Layout.PaddingProperty, "MyPadding");
+            form.SetBinding(global::Xamarin.Forms.Layout.PaddingProperty, "MyPadding");
 
             form.Children.Add(CreateEntry("Server Name", serverNamePath));
             form.Children.Add(CreateEntry("Database Name", databaseNamePath));
@@ -322,7 +322,7 @@ namespace Valtatia.PCS.Mobile.Views
             // The button block is padded with MyPadding like the form, so the buttons line up with
             // the fields above them.
             var layout = new StackLayout { VerticalOptions = LayoutOptions.End };
-            layout.SetBinding(Layout.PaddingProperty, "MyPadding");
+            layout.SetBinding(global::Xamarin.Forms.Layout.PaddingProperty, "MyPadding");
 
             var btnTestSave = new Button { Text = "Test & Save" };
             btnTestSave.SetBinding(Button.CommandProperty, testSaveCommandPath);

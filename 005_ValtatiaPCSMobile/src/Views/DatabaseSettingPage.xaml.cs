@@ -9,11 +9,6 @@ namespace Valtatia.PCS.Mobile.Views
     [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class DatabaseSettingPage : BaseDatabasePage
     {
-        public DatabaseSettingPage()
-        {
-            // Must run before any named XAML element is accessed.
-            InitializeComponent();
-        }
 
         /// <summary>
         /// Hard cast: throws InvalidCastException if BindingContext holds another type; returns

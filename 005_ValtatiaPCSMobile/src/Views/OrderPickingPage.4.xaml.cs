@@ -1,5 +1,4 @@
 using Valtatia.PCS.Mobile.Controls;
-using Syncfusion.XForms.Picker;
 using Newtonsoft.Json;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.Views;

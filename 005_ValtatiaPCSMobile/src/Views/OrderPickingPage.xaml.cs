@@ -14,7 +14,6 @@ using SwipeEndedEventArgs = Syncfusion.ListView.XForms.SwipeEndedEventArgs;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class OrderPickingPage : BaseOrderPickingPage
     {
         ToolbarItem tBarComplete;

@@ -1,12 +1,10 @@
 using Valtatia.Barcoding;
 using Valtatia.PCS.Mobile.Controls;
-using Xamarin.CommunityToolkit.Extensions;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PalletBuildMenuPage : BasePalletBuildPage
     {
         /// <summary>

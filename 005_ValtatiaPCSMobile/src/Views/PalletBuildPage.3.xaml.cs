@@ -1,9 +1,6 @@
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Syncfusion.SfPicker.XForms;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using static Valtatia.PCS.Mobile.Custom_Classes.CustomLabel;
-using static Valtatia.PCS.Mobile.Custom_Classes.RoundButton;
 
 namespace Valtatia.PCS.Mobile.Views
 {

@@ -1,7 +1,6 @@
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.Xamarin.HardwareBarcode;
 using Plugin.Settings;
-using Syncfusion.XForms.Popup;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
@@ -9,7 +8,6 @@ using ZXing.Net.Mobile.Forms;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PalletBuildPage : BasePalletBuildPage
     {
         /// <summary>

@@ -9,7 +9,6 @@ using Valtatia.PCS.Mobile.Custom_Classes;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PalletBuildPage : BasePalletBuildPage
     {
         /// <summary>

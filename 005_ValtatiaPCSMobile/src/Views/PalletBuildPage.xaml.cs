@@ -7,7 +7,6 @@ using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PalletBuildPage : BasePalletBuildPage
     {
         public PalletBuildPage()

@@ -6,7 +6,6 @@ using System.Net.NetworkInformation;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PurchaseOrderDetailPage : BasePurchaseOrderPage
     {
     }

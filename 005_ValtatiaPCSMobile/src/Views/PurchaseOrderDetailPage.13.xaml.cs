@@ -3,8 +3,6 @@ using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Modals;
 using Valtatia.PCS.Mobile.ViewModels;
 using FreshMvvm;
-using Syncfusion.DataSource.Extensions;
-using Syncfusion.DataSource.Portable;
 using Syncfusion.XForms.Buttons;
 using Syncfusion.XForms.PopupLayout;
 using Xamarin.Forms;

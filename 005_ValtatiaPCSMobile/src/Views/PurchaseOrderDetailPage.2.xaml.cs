@@ -10,7 +10,6 @@ using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PurchaseOrderDetailPage : BasePurchaseOrderPage
     {
         /// <summary>

@@ -1,7 +1,6 @@
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.ViewModels;
 using Newtonsoft.Json;
-using Xamarin.CommunityToolkit.Extensions;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 

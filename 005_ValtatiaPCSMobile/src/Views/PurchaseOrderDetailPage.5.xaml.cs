@@ -7,7 +7,6 @@ using Xamarin.Forms.Xaml.Diagnostics;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PurchaseOrderDetailPage : BasePurchaseOrderPage
     {
         private DataTemplate CreateLocationHeaderTemplate()

@@ -14,7 +14,6 @@ using Xamarin.Forms.Xaml;
 namespace Valtatia.PCS.Mobile.Views
 {
     [SuppressMessage("ReSharper", "RedundantExtendsListEntry")]
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PurchaseOrderDetailPage : BasePurchaseOrderPage
     {
         /// <summary>

@@ -7,7 +7,6 @@ using Valtatia.PCS.Mobile.Models;
 using Syncfusion.ListView.XForms;
 using Syncfusion.XForms.Buttons;
 using Valtatia.PCS.Mobile.Controls;
-using Syncfusion.ListView.XForms.Control;
 using System.Data.Common;
 
 namespace Valtatia.PCS.Mobile.Views
@@ -15,6 +14,9 @@ namespace Valtatia.PCS.Mobile.Views
     [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class SettingPage : BaseScannerPage
     {
-       
+        public SettingPage()
+        {
+            InitializeComponent();
+        }
     }
 }

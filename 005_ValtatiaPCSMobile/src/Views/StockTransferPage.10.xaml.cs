@@ -8,7 +8,6 @@ using Valtatia.PCS.Mobile.ViewModels;
 using Valtatia.PCS.Mobile.Custom_Classes;
 using Newtonsoft.Json;
 using Valtatia.Barcoding;
-using Syncfusion.DataSource.Extensions;
 using Syncfusion.SfDataGrid.XForms;
 
 namespace Valtatia.PCS.Mobile.Views

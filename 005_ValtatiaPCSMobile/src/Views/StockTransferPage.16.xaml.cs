@@ -5,7 +5,6 @@ using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class StockTransferPage : BaseStockTransferPage
     {
         public StockTransferPage()

@@ -1,16 +1,12 @@
 using Valtatia.PCS.Mobile.Controls;
 using Plugin.Settings;
 using Syncfusion.DataSource;
-using Syncfusion.DataSource.Extensions;
-using Xamarin.CommunityToolkit.Extensions;
-using Xamarin.CommunityToolkit.UI.Views.Options;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-	[XamlCompilation(XamlCompilationOptions.Compile)]
 	public partial class StockTransferPage : BaseStockTransferPage
 	{
 		#region Constructor

@@ -1,11 +1,9 @@
 using Timer = System.Timers.Timer;
-using Xamarin.CommunityToolkit.Extensions;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class StockTransferPage : BaseStockTransferPage
     {
     }

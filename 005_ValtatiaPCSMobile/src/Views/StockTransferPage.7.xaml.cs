@@ -1,10 +1,8 @@
-using Syncfusion.SfPicker.XForms;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class StockTransferPage : BaseStockTransferPage
     {
         private DataTemplate CreateStockTransferItemTemplate()

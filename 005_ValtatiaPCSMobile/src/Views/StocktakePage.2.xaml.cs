@@ -7,7 +7,6 @@ using Valtatia.Xamarin.HardwareBarcode;
 using FreshMvvm;
 using Plugin.Settings;
 using Plugin.SimpleAudioPlayer;
-using Syncfusion.DataSource.Extensions;
 using Syncfusion.ListView.XForms;
 using Syncfusion.XForms.PopupLayout;
 using Xamarin.Forms;

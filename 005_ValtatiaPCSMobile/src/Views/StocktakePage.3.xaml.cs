@@ -13,7 +13,6 @@ using FreshMvvm;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class StocktakePage : BaseScannerPage
     {
     }

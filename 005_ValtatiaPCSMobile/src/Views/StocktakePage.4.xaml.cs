@@ -1,5 +1,4 @@
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Xamarin.CommunityToolkit.Extensions;
 using Xamarin.Forms;
 
 namespace Valtatia.PCS.Mobile.Views

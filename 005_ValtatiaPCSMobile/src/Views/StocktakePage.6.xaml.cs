@@ -8,7 +8,6 @@ using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class StocktakePage : BaseScannerPage
     {
         // Row layout for one counted product: divider, code and quantity, description.

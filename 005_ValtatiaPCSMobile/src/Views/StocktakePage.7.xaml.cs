@@ -10,7 +10,6 @@ using ZXing.QrCode.Internal;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class StocktakePage : BaseScannerPage
     {
     }

@@ -404,7 +404,7 @@ namespace Valtatia.PCS.Mobile.Views
 
 			var pageGrid = new Grid();
 			pageGrid.Children.Add(popup);
-			pageGrid.Children.Add(new Loading());
+			pageGrid.Children.Add(new Controls.Loading());
 
 			Content = pageGrid;
 		}

@@ -4,12 +4,10 @@ using Plugin.SimpleAudioPlayer;
 using Syncfusion.SfDataGrid.XForms;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using Exceptions = Valtatia.Common.Logging.Exceptions;
 using Valtatia.Barcoding;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class SubOpPage : BaseScannerPage
     {
         #region Props

@@ -8,7 +8,6 @@ using Xamarin.Forms.Xaml;
 using Plugin.SimpleAudioPlayer;
 namespace Valtatia.PCS.Mobile.Views
 {
-	[XamlCompilation(XamlCompilationOptions.Compile)]
 	public partial class SubOpPage : BaseScannerPage
 	{
 	}

@@ -10,7 +10,6 @@ using System.Linq;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class SubOpPage : BaseScannerPage
     {
         public SubOpPage()
@@ -105,7 +104,7 @@ namespace Valtatia.PCS.Mobile.Views
             ViewModel.DownloadBatches();
         }
 
-        async void BatchNumbers_ItemTapped(object sender, ItemTappedEventArgs e)
+        async void BatchNumbers_ItemTapped(object sender, Syncfusion.ListView.XForms.ItemTappedEventArgs e)
         {
             try
             {

@@ -2,18 +2,14 @@ using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.Modals;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using Syncfusion.DataSource.Extensions;
 using ZXing.Net.Mobile.Forms;
-using Xamarin.CommunityToolkit.UI.Views.Options;
 using Xamarin.Essentials;
 using ZXing;
-using Barcode = Valtatia.Barcoding.Barcode;
 using Valtatia.Xamarin.HardwareBarcode;
 using Syncfusion.SfDataGrid.XForms;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class SupplierBarcodeAssociationPage : BaseScannerPage
     {
 		public SupplierBarcodeAssociationPage()

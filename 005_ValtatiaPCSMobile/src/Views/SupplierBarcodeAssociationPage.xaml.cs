@@ -2,13 +2,11 @@ using System;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.ViewModels;
 using Syncfusion.ListView.XForms;
-using Xamarin.CommunityToolkit.Helpers;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
 
     public partial class SupplierBarcodeAssociationPage : BaseScannerPage
     {

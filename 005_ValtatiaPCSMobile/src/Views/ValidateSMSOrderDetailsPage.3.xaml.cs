@@ -11,7 +11,6 @@ using Syncfusion.XForms.PopupLayout;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class ValidateSMSOrderDetailsPage : BasePage
     {
         #region Properties

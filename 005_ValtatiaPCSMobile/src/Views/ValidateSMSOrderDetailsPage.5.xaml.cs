@@ -6,7 +6,6 @@ using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class ValidateSMSOrderDetailsPage : BasePage
     {
         private DataTemplate CreateLineHeaderTemplate()

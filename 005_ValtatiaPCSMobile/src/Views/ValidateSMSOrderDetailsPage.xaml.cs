@@ -8,7 +8,6 @@ using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class ValidateSMSOrderDetailsPage : BasePage
     {
         public ValidateSMSOrderDetailsPage()

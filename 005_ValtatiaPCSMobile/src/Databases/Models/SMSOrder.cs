@@ -38,6 +38,23 @@ namespace Valtatia.PCS.Mobile.Databases.Models
         /// The stock location the order is picked from, when one was chosen.
         /// </summary>
         public ProductLocation ProductLocation { get; set; }
+        /// <summary>
+        /// The quantity still to pick of the product the order was read for (order picking by
+        /// product, receiving against a customer order).
+        /// </summary>
+        public decimal Qty { get; set; }
+        /// <summary>
+        /// The order as the order lists show and sort it: order number and customer.
+        /// </summary>
+        public string OrderDescription => OrderNo + " - " + CompanyName;
+
+        /// <summary>
+        /// Writes the order's carton, hook, fresh, frozen and pallet counts to its Orders row.
+        /// </summary>
+        public int UpdateCartonCounts(SqlConnection scConnection)
+        {
+            return SQLServer.DBSQLSMSOrder.UpdateCartonCounts(scConnection, this);
+        }
 
         public SMSOrder Clone()
         {
@@ -53,6 +70,16 @@ namespace Valtatia.PCS.Mobile.Databases.Models
             using (SqlConnection scConnection = new SqlConnection(strConnection))
             {
                 scConnection.Open();
+                return GetLatestCounts(scConnection);
+            }
+        }
+
+        /// <summary>
+        /// The same on an open connection.
+        /// </summary>
+        public int GetLatestCounts(SqlConnection scConnection)
+        {
+            {
                 using (SqlCommand scCommand = new SqlCommand("SELECT ISNULL([OrderCartonCount], 0), ISNULL([OrderHookCount], 0), ISNULL([OrderFreshCarton], 0), ISNULL([OrderFrozenCarton], 0), ISNULL([OrderPalletCount], 0) FROM [Orders] WHERE [OrderID] = @OrderID;", scConnection))
                 {
                     scCommand.Parameters.Add("@OrderID", SqlDbType.Int).Value = OrderID;

@@ -14,8 +14,9 @@ namespace Valtatia.PCS.Mobile.Databases.Models
         public long StocktakeLocationID { get; set; }
         public string StockTakeLocationDescription { get; set; } = string.Empty;
         public int OperatorCode { get; set; }
-        public DateTime DateEntered { get; set; }
+        public DateTime? DateEntered { get; set; }
         public DateTime DateUploaded { get; set; }
+        public DateTime? DateDeleted { get; set; }
         public bool SingleStocktake { get; set; }
         public bool IsDeleted { get; set; }
         public bool IsUploaded { get; set; }

@@ -14,7 +14,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
     /// Methods that take an SqlConnection never open, close or commit it, so the caller owns its
     /// lifetime and any transaction.
     /// </summary>
-    internal class DBSQLBatchDetails
+    internal partial class DBSQLBatchDetails
     {
         /// <summary>
         /// Deletes one detail row by its key. It returns the number of rows removed, which is 0

@@ -11,7 +11,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
     /// closes its own connection from a connection string and one that works on a connection the
     /// caller supplies.
     /// </summary>
-    public class DBSQLPalletLocation
+    public partial class DBSQLPalletLocation
     {
         public static DataTable GetPalletLocationTable(string strConnection)
         {

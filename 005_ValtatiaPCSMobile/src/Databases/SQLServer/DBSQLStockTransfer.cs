@@ -10,7 +10,7 @@ using Xamarin.Forms;
 
 namespace Valtatia.PCS.Mobile.Databases.SQLServer
 {
-    public class DBSQLStockTransfer
+    public partial class DBSQLStockTransfer
     {
         /// <summary>
         /// Lists the unprocessed transfers of one batch, newest first. This overload opens and

@@ -185,7 +185,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         /// Sets each column [Name] from parameter "@Name" on the TRANSACTION row with this ID.
         /// Returns the number of rows changed.
         /// </summary>
-        public static int Update(SqlConnection scConnection, long lngTransactionID, SqlParameter[] aspParams)
+        public static int Update(SqlConnection scConnection, long lngTransactionID, params SqlParameter[] aspParams)
         {
             string strSql = "UPDATE [TRANSACTION] SET " + string.Join(", ", aspParams.Select(p => "[" + p.ParameterName.TrimStart('@') + "] = " + p.ParameterName)) + " WHERE [fldTransactionID] = @UpdateTransactionID;";
             using (SqlCommand scCommand = new SqlCommand(strSql, scConnection))

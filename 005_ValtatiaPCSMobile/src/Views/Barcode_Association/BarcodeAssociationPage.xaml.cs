@@ -1,6 +1,5 @@
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.Xamarin.HardwareBarcode;
-using Syncfusion.ListView.XForms.Control.Helper;
 using Syncfusion.XForms.Buttons;
 using Xamarin.Essentials;
 using Xamarin.Forms;

@@ -1,6 +1,5 @@
 using Valtatia.PCS.Mobile.Enums;
 using FreshMvvm;
-using Xamarin.CommunityToolkit.Extensions;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 

@@ -18,7 +18,7 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
 
             // The delete button's ClearCommand has no parameter, so the swiped row's index is
             // stored here for it to know which order to remove.
-            lstScans.SwipeEnded += (object s, SwipeEndedEventArgs e) =>
+            lstScans.SwipeEnded += (object s, Syncfusion.ListView.XForms.SwipeEndedEventArgs e) =>
             {
                 ViewModel.ItemIndex = e.ItemIndex;
                 // Clears any selection the swipe made.

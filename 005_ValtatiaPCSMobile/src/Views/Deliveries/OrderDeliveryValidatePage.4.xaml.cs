@@ -3,7 +3,6 @@ using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.Properties;
 using FreshMvvm;
 using Newtonsoft.Json;
-using Syncfusion.Data.Extensions;
 using Syncfusion.XForms.PopupLayout;
 using Xamarin.Essentials;
 using Xamarin.Forms;

@@ -7,7 +7,6 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
     using global::Xamarin.Forms;
     using global::Xamarin.Forms.Xaml;
 
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class OrderDeliveryValidatePage : BaseScannerPage
     {
         /// <summary>

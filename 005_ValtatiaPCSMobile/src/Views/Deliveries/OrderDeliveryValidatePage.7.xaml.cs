@@ -82,14 +82,5 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
             return label;
         }
 
-        private Style FindStyle(string key)
-        {
-            // The page's own resources win; application resources are only consulted when the page
-            // lacks the key. A missing key or a non-Style value yields null, leaving the divider
-            // unstyled.
-            if (!Resources.TryGetValue(key, out var style) && Application.Current != null)
-                Application.Current.Resources.TryGetValue(key, out style);
-            return style as Style;
-        }
     }
 }

@@ -6,7 +6,6 @@ using Valtatia.PCS.Mobile.Databases.Models;
 
 namespace Valtatia.PCS.Mobile.Views.Deliveries
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class OrderDeliveryValidatePage : BaseScannerPage
     {
         public OrderDeliveryValidatePage()

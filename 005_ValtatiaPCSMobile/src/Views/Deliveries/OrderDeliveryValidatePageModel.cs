@@ -1864,7 +1864,7 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
 
             long lngPalletID = pbeBarcode.PalletNo;
 
-            DataRow drPallet = await DBSQLPallet.GetPalletAsync(scConnection, lngPalletID);
+            Pallet drPallet = await DBSQLPallet.GetPalletAsync(scConnection, lngPalletID);
 
             if (drPallet == null)
             {
@@ -1974,7 +1974,7 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
         {
             string strErrors = String.Empty;
 
-            DataRow drPallet = await DBSQLPallet.GetPalletAsync(scConnection, lngPalletID);
+            Pallet drPallet = await DBSQLPallet.GetPalletAsync(scConnection, lngPalletID);
 
             if (drPallet == null)
             {

@@ -8,7 +8,6 @@ using FreshMvvm;
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
-using Syncfusion.DataSource.Extensions;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 

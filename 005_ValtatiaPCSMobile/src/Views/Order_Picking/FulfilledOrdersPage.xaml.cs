@@ -26,13 +26,13 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             ViewModel.SelectOrderCommand.Execute(null);
         }
 
-        private void StartDate_DateSelected(object sender, Syncfusion.XForms.Pickers.DateChangedEventArgs e)
+        private void StartDate_DateSelected(object sender, DateChangedEventArgs e)
         {
             // Re-running the search on each date change keeps the grid in step with the chosen
             // range without pressing Search.
             ViewModel.GetOrdersCommand.Execute(null);
         }
-        private void EndDate_DateSelected(object sender, Syncfusion.XForms.Pickers.DateChangedEventArgs e)
+        private void EndDate_DateSelected(object sender, DateChangedEventArgs e)
         {
             ViewModel.GetOrdersCommand.Execute(null);
         }

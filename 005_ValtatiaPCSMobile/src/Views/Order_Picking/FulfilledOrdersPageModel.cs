@@ -242,7 +242,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking {
                 GetOrders();
             }
             catch (Exception ex) {
-                await ManageExceptions(ex, isHandled: false);
+                await ManageExceptions(ex);
             }
         }
 

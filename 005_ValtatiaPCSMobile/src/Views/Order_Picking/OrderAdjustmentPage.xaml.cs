@@ -78,14 +78,14 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             dgDataGrid.TableSummaryRows.Add(summaryRow);
         }
 
-        private void dgCredits_SwipeStarted(object sender, SwipeStartedEventArgs e)
+        private void dgCredits_SwipeStarted(object sender, Syncfusion.SfDataGrid.XForms.SwipeStartedEventArgs e)
         {
             // Swiping sets the selected credit line before the delete template is tapped, so
             // DeleteCommand works on the swiped row rather than on an older selection.
             ViewModel.SelectedCreditDetail = e.RowData as SMSOrderDetail;
         }
 
-        private void dgOrders_SwipeStarted(object sender, SwipeStartedEventArgs e)
+        private void dgOrders_SwipeStarted(object sender, Syncfusion.SfDataGrid.XForms.SwipeStartedEventArgs e)
         {
             ViewModel.SelectedOrderDetail = e.RowData as SMSOrderDetail;
         }

@@ -164,7 +164,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             decimal decWeight = 0;
             if (pbeBarcode.ProductFixedWeight.HasValue) decWeight = pbeBarcode.ProductFixedWeight.Value;
             int intPieces = pbeBarcode.Pieces;
-            int intQty = await InputNumber(pbeBarcode.ProductCode, "Enter qty...", validation: "Ok", cancel: "Cancel");
+            int intQty = await InputNumber(pbeBarcode.ProductCode, "Enter qty...", strOk: "Ok", strCancel: "Cancel");
             if (intQty > 0) ScanQty(strProductCode, blnWeightBased, intQty, decWeight, intPieces);
         }
         /// <summary>
@@ -280,7 +280,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
         private async Task AdjustPick(SqlConnection scConnection, SqlConnection scConnectionSMS)
         {
             if (SelectedOrderDetail == null) throw new AlertException("Invalid item selection!");
-            var intQty = await InputNumber("Adjust Pick", $"Do you wish to change the current picked qty ({SelectedOrderDetail.OrderItemQuantity:F0})?", validation: "Ok", cancel: "Cancel");
+            var intQty = await InputNumber("Adjust Pick", $"Do you wish to change the current picked qty ({SelectedOrderDetail.OrderItemQuantity:F0})?", strOk: "Ok", strCancel: "Cancel");
             if (intQty > -1)
             {
                 // The current pick must be cleared before ManualPick adds to the quantity.
@@ -292,7 +292,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
         private async Task AdjustCredit(SqlConnection scConnection, SqlConnection scConnectionSMS)
         {
             if (SelectedCreditDetail == null) throw new AlertException("Invalid item selection!");
-            var intQty = await InputNumber("Credit", $"Do you wish to change the current credit ({SelectedCreditDetail.OrderItemQuantity:F0})?", validation: "Ok", cancel: "Cancel");
+            var intQty = await InputNumber("Credit", $"Do you wish to change the current credit ({SelectedCreditDetail.OrderItemQuantity:F0})?", strOk: "Ok", strCancel: "Cancel");
             if (intQty > -1)
             {
                 // Credit quantities are held as negatives. Resetting to 0 and then subtracting the
@@ -355,7 +355,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
                 string strNote = "Order No: " + SelectedOrder.OrderID.ToString() + " / Customer: " + SelectedOrder.CompanyName;
                 string strCustomer = SelectedOrder.CompanyName;
                 lngBatchID = DBSQLBatch.CheckForBatchNo(scConnectionPCS, lngTransactionID, SelectedOrder.OrderID.ToString());
-                intExpiryOffset = DBSQLProductExpiry.GetOffset(scConnection: scConnectionPCS, strCode: strCode);
+                intExpiryOffset = DBSQLProductExpiry.GetOffset(scConnectionPCS, strCode);
                 dtExpiryDate = dtDateTime.AddDays(intExpiryOffset);
                 // Each unit becomes its own row. A quantity of 10 inserts 10 transactions and
                 // records 10 ids in the note.
@@ -614,13 +614,13 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             var od = DBSQLSMSOrderDetail.InsertOrAdd(
                 scConnection,
                 intOrderID,
-                intItemID: objSmsProduct.ProductID,
-                dPrice: decPrice, 
-                intItemWeight: decWgt,
-                bTradeWeightBased: blnWeightBased,
-                sPPCode: "", 
-                intQuantity: decQty,
-                sType: objSmsProduct.ProductTypeOrder);
+                objSmsProduct.ProductID,
+                decPrice, 
+                decWgt,
+                blnWeightBased,
+                "", 
+                decQty,
+                objSmsProduct.ProductTypeOrder);
             return od;
         }
         /// <summary>
@@ -660,13 +660,13 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             var od = DBSQLSMSOrderDetail.InsertOrAdd(
                 scConnection,
                 intOrderID,
-                intItemID: objSmsProduct.ProductID,
-                dPrice: decPrice, 
-                intItemWeight: decWgt,
-                bTradeWeightBased: blnWeightBased,
-                sPPCode: "", 
-                intQuantity: decQty,
-                sType: objSmsProduct.ProductTypeOrder);
+                objSmsProduct.ProductID,
+                decPrice, 
+                decWgt,
+                blnWeightBased,
+                "", 
+                decQty,
+                objSmsProduct.ProductTypeOrder);
             return od;
         }
         /// <summary>

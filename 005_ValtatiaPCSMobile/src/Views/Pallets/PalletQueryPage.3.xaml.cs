@@ -8,7 +8,6 @@ using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.ViewModels;
 using System;
 using System.Threading.Tasks;
-using Xamarin.CommunityToolkit.Extensions;
 using Xamarin.Forms;
 
 namespace Valtatia.PCS.Mobile.Views.Pallets

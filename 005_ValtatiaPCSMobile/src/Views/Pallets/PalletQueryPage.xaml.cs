@@ -7,7 +7,6 @@ using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views.Pallets
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PalletQueryPage : BasePage
     {
         /// <summary>

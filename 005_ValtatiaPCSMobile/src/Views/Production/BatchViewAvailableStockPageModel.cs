@@ -207,7 +207,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
                                                                                                 new SqlParameter("StockQtyUsed", decQty)
                                                                                                 );
 
-                            await xStockTransactions.InsertAsync(scConnection, stockID: Guid.Empty, DateTime.Now, Qty: decQty, weight: decWgt, "Waste");
+                            await xStockTransactions.InsertAsync(scConnection, Guid.Empty, DateTime.Now, decQty, decWgt, "Waste", null, null, null, null);
 
                             scConnection.Close();
 

@@ -60,7 +60,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
             }
             catch(Exception ex)
             {
-                await ManageExceptions(ex, string.Empty, pblnReturnToLogin: true);
+                await ManageExceptions(ex, string.Empty);
             }
         }
 
@@ -113,6 +113,8 @@ namespace Valtatia.PCS.Mobile.Views.Production
                 RaisePropertyChanged("Weight");
             }
         }
+
+        private Color m_cBatchNoColour;
 
         public Color BatchNoColour
         {
@@ -174,7 +176,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
             }
             catch(Exception ex)
             {
-                await ManageExceptions(ex, string.Empty, pblnReturnToLogin: true);
+                await ManageExceptions(ex, string.Empty);
             }
             finally
             {

@@ -36,7 +36,7 @@ namespace Valtatia.PCS.Mobile.Views.Products
         /// Stores the swiped row's index on the view model so the delete tapped in the swipe
         /// template can use it.
         /// </summary>
-        private void lvItems_SwipeEnded(object sender, SwipeEndedEventArgs e)
+        private void lvItems_SwipeEnded(object sender, Syncfusion.ListView.XForms.SwipeEndedEventArgs e)
         {
             ViewModel.ItemIndex = e.ItemIndex;
         }

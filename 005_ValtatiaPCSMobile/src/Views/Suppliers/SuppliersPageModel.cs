@@ -1,7 +1,7 @@
 namespace Valtatia.PCS.Mobile.Views.Suppliers
 {
     // Libraries
-    using System;
+    using global::System;
     using global::System.Collections.Generic;
     using global::Xamarin.Forms;
     // Databases

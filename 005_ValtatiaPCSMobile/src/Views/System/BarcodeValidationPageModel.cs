@@ -270,7 +270,7 @@ namespace Valtatia.PCS.Mobile.Views.System
             await ScreenLoading("Please wait");
             try
             {
-                ProductBarcodeEntity pbeProductBarcodeEntity = BarcodeHelper.ParseBarcode(strBarcode, strSymbolName, allowDecode: true);
+                ProductBarcodeEntity pbeProductBarcodeEntity = BarcodeHelper.ParseBarcode(strBarcode, strSymbolName);
                 if (pbeProductBarcodeEntity == null)
                 {
                     // A null parse result means the barcode was not recognised. Throwing sends it
