@@ -76,6 +76,9 @@ namespace Valtatia.PCS.Mobile
                 // Licensing Data
                 LicensingData.Init();
 
+                // The update manager's background check reports here.
+                Valtatia.AndroidUpdate.UpdateManager.UpdateAvailable += UpdateManager_UpdateAvailable;
+
                 // The loading page is shown only after configuration and settings have been
                 // applied, so it reads the values already loaded.
                 App.Current.MainPage = new LoadingPage();

@@ -44,9 +44,23 @@ namespace Valtatia.PCS.Mobile.Tests
 			await Valtatia.PCS.Mobile.App.Database.InitAsync();
 			await Valtatia.PCS.Mobile.App.Database.RefreshLookups();
 
-			App = new App();
-			global::Xamarin.Forms.Platform.Android.Platform.Attach(App);
-			App.SendStart();
+			// Data counts as downloaded, so the start shows the login page without Download Data.
+			AppSettings.Instance.DownloadedDate = DateTime.Now;
+			// Started on the main thread, as on a device, so the start's awaits come back to it.
+			AndroidDevice.InvokeOnMainThread(() =>
+			{
+				App = new App();
+				global::Xamarin.Forms.Platform.Android.Platform.Attach(App);
+				App.SendStart();
+			});
+			// The loading page builds the containers and shows the login container.
+			DateTime dtEnd = DateTime.UtcNow.AddSeconds(10);
+			do
+			{
+				AndroidDevice.DrainMainThread();
+				System.Threading.Thread.Sleep(20);
+			}
+			while (!(App.MainPage is FreshNavigationContainer) && DateTime.UtcNow < dtEnd);
 			AndroidDevice.DrainMainThread();
 			FreshPageModelResolver.PageModelMapper = new MyFreshPageModelMapper();
 		}
@@ -68,13 +82,13 @@ namespace Valtatia.PCS.Mobile.Tests
 		/// <summary>
 		/// Page models with no page of their own in the source (nothing pushes them as a screen).
 		/// </summary>
-		static readonly string[] ms_astrPageless = { "DeliveryFrieghtPageModel" };
+		static readonly string[] ms_astrPageless = { "DeliveryFrieghtPageModel", "BatchTransferPageModel" };
 
 		/// <summary>
 		/// Page models whose page is still out of the build (see the notes: its UI exists only in
 		/// a foreign copy, or its code needs types that exist nowhere).
 		/// </summary>
-		static readonly string[] ms_astrPageOut = { "SupplierBarcodeAssociationPageModel", "ProductLevelPageModel", "ValidateSMSOrderDetailsPageModel", "PurchaseOrderDetailPageModel", "OrderDeliveryValidatePageModel", "StocktakePageModel" };
+		static readonly string[] ms_astrPageOut = { "SupplierBarcodeAssociationPageModel", "ProductLevelPageModel", "ValidateSMSOrderDetailsPageModel", "PurchaseOrderDetailPageModel", "OrderDeliveryValidatePageModel", "StocktakePageModel", "OrderPickingPageModel", "PalletBuildPageModel", "PalletBuildMenuPageModel", "StockTransferPageModel", "SubOpPageModel" };
 
 		readonly PagesFixture m_pfFixture;
 

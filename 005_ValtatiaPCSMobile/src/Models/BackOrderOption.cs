@@ -1,10 +1,11 @@
 namespace Valtatia.PCS.Mobile.Models
 {
     /// <summary>
-    /// Values start at 1, so default(BackOrderOption), which is 0, matches no named option.
+    /// DEFAULT (0) is the value before any option was chosen: no back-order message.
     /// </summary>
     public enum BackOrderOption
     {
+        DEFAULT = 0,
         SameDayDelivery = 1,
         NextDayDelivery = 2,
         ContactWhenAvailable = 3,

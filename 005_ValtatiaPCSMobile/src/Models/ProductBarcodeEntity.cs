@@ -7,7 +7,7 @@ namespace Valtatia.PCS.Mobile.Models
     /// filled by the BarcodeHelper parsers together with the product's own details from the local
     /// cache. The Has* flags tell which values the barcode itself carried.
     /// </summary>
-    public class ProductBarcodeEntity
+    public partial class ProductBarcodeEntity
     {
         #region Barcode
         public string FullBarcode { get; set; } = string.Empty;

@@ -1655,13 +1655,13 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
             // Checked up front so a missing URL or key gives a clear alert instead of a web
             // service failure.
-            if (AppSettings.Instance.PCSMobileWebServiceUrl.IsEmpty() || AppSettings.Instance.PCSMobileWebServiceApiKey.IsEmpty())
+            if (AppSettings.Instance.PCSWebServiceUrl.IsEmpty() || AppSettings.Instance.PCSWebServiceApiKey.IsEmpty())
             {
                 await Alert("Error", "Web Service URL or API Key not configured!");
                 return;
             }
 
-            byte[] ReportData = await ReportServiceRequest.GetInvoiceCrystalReportPDF(AppSettings.Instance.PCSMobileWebServiceUrl, AppSettings.Instance.PCSMobileWebServiceApiKey, lngOrderID);
+            byte[] ReportData = await ReportServiceRequest.GetInvoiceCrystalReportPDF(AppSettings.Instance.PCSWebServiceUrl, AppSettings.Instance.PCSWebServiceApiKey, lngOrderID);
 
             if (ReportData != null)
             {
@@ -1713,7 +1713,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     // Unlike PrintInvoice, the URL and API key are not checked before this
                     // request.
-                    byte[] ReportData = await ReportServiceRequest.GetInvoiceCrystalReportPDF(AppSettings.Instance.PCSMobileWebServiceUrl, AppSettings.Instance.PCSMobileWebServiceApiKey, lngOrderID);
+                    byte[] ReportData = await ReportServiceRequest.GetInvoiceCrystalReportPDF(AppSettings.Instance.PCSWebServiceUrl, AppSettings.Instance.PCSWebServiceApiKey, lngOrderID);
 
                     if (ReportData != null)
                     {
@@ -1759,13 +1759,13 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// <returns></returns>
         public async Task EmailInvoice(long lngOrderID, byte[] abtSignature, string strAcceptedBy, long lngCreditID)
         {
-            if (AppSettings.Instance.PCSMobileWebServiceUrl.IsEmpty() || AppSettings.Instance.PCSMobileWebServiceApiKey.IsEmpty())
+            if (AppSettings.Instance.PCSWebServiceUrl.IsEmpty() || AppSettings.Instance.PCSWebServiceApiKey.IsEmpty())
             {
                 await Alert("Error", "Web Service URL or API Key not configured!");
                 return;
             }
 
-            await EmailServiceRequest.SendEmailInvoiceReport(AppSettings.Instance.PCSMobileWebServiceUrl, AppSettings.Instance.PCSMobileWebServiceApiKey, lngOrderID,
+            await EmailServiceRequest.SendEmailInvoiceReport(AppSettings.Instance.PCSWebServiceUrl, AppSettings.Instance.PCSWebServiceApiKey, lngOrderID,
                                                                         abtSignature, strAcceptedBy, lngCreditID);
 
         }

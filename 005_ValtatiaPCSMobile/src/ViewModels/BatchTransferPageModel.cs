@@ -73,7 +73,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 try
                 {
                     await ScreenLoading("Please wait");
-                    PCSBarcode objPCSBarcode = BarcodeHelper.ParseBarcode(strBarcode, strSymbolName);
+                    ProductBarcodeEntity objPCSBarcode = BarcodeHelper.ParseBarcode(strBarcode, strSymbolName);
                     // A null result ends processing here. Finally still runs and clears the
                     // loading screen.
                     if (objPCSBarcode == null)

@@ -506,7 +506,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         if (DBSQLSMSOrderDetail.Complete(
                                 MyDeclaration.SQLSMSConnectionString,
                                 objOrderDetail.OrderID,
-                                objOrderDetail.ProductID, null) < 1)
+                                objOrderDetail.ProductID) < 1)
                         {
                             throw new AlertException("Unable to pick the Order Detail row!");
                         }
@@ -535,7 +535,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     if (DBSQLSMSOrderDetail.Complete(
                             MyDeclaration.SQLSMSConnectionString,
                             objOrderDetail.OrderID,
-                            objOrderDetail.ProductID, null) < 1)
+                            objOrderDetail.ProductID) < 1)
                     {
                         throw new AlertException("Unable to pick the Order Detail row!");
                     }
@@ -582,7 +582,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         if (DBSQLSMSOrderDetail.Complete(
                                 MyDeclaration.SQLSMSConnectionString,
                                 objOrderDetail.OrderID,
-                                objOrderDetail.ProductID, null) < 1)
+                                objOrderDetail.ProductID) < 1)
                         {
                             throw new AlertException("Unable to pick the Order Detail row!");
                         }
@@ -609,7 +609,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     if (DBSQLSMSOrderDetail.Complete(
                             MyDeclaration.SQLSMSConnectionString,
                             objOrderDetail.OrderID,
-                            objOrderDetail.ProductID, null) < 1)
+                            objOrderDetail.ProductID) < 1)
                     {
                         throw new AlertException("Unable to pick the Order Detail row!");
                     }

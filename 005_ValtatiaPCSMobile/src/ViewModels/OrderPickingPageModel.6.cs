@@ -517,7 +517,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             {
                 if (await Alert("Alert", "Do you wish to print a customer label?", "Yes", "No"))
                 {                    
-                    PopupShow(EnumOrderPickingPopup.CustomerCustLabelQty.ReturnEnumValue());
+                    PopupShow(7);
                 }
             }
             else
@@ -528,12 +528,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         private void RemoveSerialPopup()
         {
-            PopupShow(EnumOrderPickingPopup.RemoveSerialNON.ReturnEnumValue());
+            PopupShow(8);
         }
 
         private void RemovePalletPopup()
         {
-            PopupShow(EnumOrderPickingPopup.RemovePalletNON.ReturnEnumValue());
+            PopupShow(9);
         }
 
         private int FindProduct(string strProductCode)

@@ -479,7 +479,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     throw new AlertException("Container Codes are empty!");
                 }
                 OrderContainers = await Container.GetOrderContainersAsync(AppSettings.Instance.SQLConnectionString, AppSettings.Instance.SQLSMSConnectionString, SelectedOrder.OrderID, m_strContainerCodes);
-                PopupShow(PopupTypes.AddContainer);
+                PopupShow(16);
             }
             catch (Exception ex)
             {

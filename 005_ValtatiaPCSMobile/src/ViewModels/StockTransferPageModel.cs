@@ -2480,7 +2480,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         decimal decProductWeight = 0;
                         if (product.ProductWeightBase.HasValue == true)
                         {
-                            decProductWeight = product.ProductWeightBase.Value;
+                            decProductWeight = Convert.ToDecimal(product.ProductWeightBase.Value);
                         }
 
                         #endregion
@@ -2606,7 +2606,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         decimal ProductWeightBase = 0;
                         if (barcodeEntity.ProductWeightBase.HasValue == true)
                         {
-                            ProductWeightBase = barcodeEntity.ProductWeightBase.Value;
+                            ProductWeightBase = Convert.ToDecimal(barcodeEntity.ProductWeightBase.Value);
                         }
 
                         DateTime dteToday = DateTime.Now;

@@ -1,5 +1,7 @@
 using System;
+using System.Collections.Generic;
 using System.Data;
+using System.Threading.Tasks;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 
 namespace Valtatia.PCS.Mobile.Databases.Models
@@ -54,6 +56,57 @@ namespace Valtatia.PCS.Mobile.Databases.Models
         public int UpdateCartonCounts(SqlConnection scConnection)
         {
             return SQLServer.DBSQLSMSOrder.UpdateCartonCounts(scConnection, this);
+        }
+
+        /// <summary>
+        /// The order with this ID (active or not), or null.
+        /// </summary>
+        public static async Task<SMSOrder> GetOrder(string strConnection, int intOrderID)
+        {
+            using (SqlConnection scConnection = new SqlConnection(strConnection))
+            {
+                await scConnection.OpenAsync();
+                return SQLServer.DBSQLSMSOrder.GetPickOrder(scConnection, intOrderID);
+            }
+        }
+
+        /// <summary>
+        /// Every order (active, picked or inactive) checked out from the day of dtStartDate to
+        /// the day of dtEndDate, newest first.
+        /// </summary>
+        public static Task<List<SMSOrder>> GetAllOrders(SqlConnection scConnection, DateTime dtStartDate, DateTime dtEndDate)
+        {
+            return Task.FromResult(SQLServer.DBSQLSMSOrder.GetOrdersByCheckoutDates(scConnection, dtStartDate.Date, dtEndDate.Date.AddDays(1)));
+        }
+
+        /// <summary>
+        /// Sets the order's carton count to the sum of its lines' carton counts (written to the
+        /// Orders row and kept on the order).
+        /// </summary>
+        public static int SumCartonCount(string strConnection, SMSOrder soOrder)
+        {
+            using (SqlConnection scConnection = new SqlConnection(strConnection))
+            {
+                scConnection.Open();
+                using (SqlCommand scCommand = new SqlCommand("UPDATE [Orders] SET [OrderCartonCount] = (SELECT ISNULL(SUM([OrdersDetailCartonCount]), 0) FROM [OrdersDetails] WHERE [OrderID] = @OrderID) WHERE [OrderID] = @OrderID;", scConnection))
+                {
+                    scCommand.Parameters.Add("@OrderID", SqlDbType.Int).Value = soOrder.OrderID;
+                    int intResult = scCommand.ExecuteNonQuery();
+                    soOrder.GetLatestCounts(scConnection);
+                    return intResult;
+                }
+            }
+        }
+
+        /// <summary>
+        /// The same for each order picked together.
+        /// </summary>
+        public static int SumCartonCount(string strConnection, List<SMSOrder> lstOrders)
+        {
+            int intResult = 0;
+            foreach (SMSOrder soOrder in lstOrders)
+                intResult += SumCartonCount(strConnection, soOrder);
+            return intResult;
         }
 
         public SMSOrder Clone()

@@ -94,14 +94,14 @@ CREATE TABLE [BucketPallet] (
 
 CREATE TABLE [CartonDetails] (
     [CartonID] BIGINT NULL,
-    [PaketID] INT NULL,
+    [PaketID] BIGINT NULL,
     [CartonDate] DATETIME NULL,
-    [Operator] NVARCHAR(MAX) NULL,
+    [Operator] INT NULL,
     [Machine] NVARCHAR(MAX) NULL,
     [ProductCode] NVARCHAR(MAX) NULL,
-    [CartonCurrentQuantity] DECIMAL(18,4) NULL,
+    [CartonCurrentQuantity] INT NULL,
     [CartonCurrentWeight] DECIMAL(18,4) NULL,
-    [CartonTotalQuantity] DECIMAL(18,4) NULL,
+    [CartonTotalQuantity] INT NULL,
     [CartonTotalWeight] DECIMAL(18,4) NULL,
     [CartonExpDate] DATETIME NULL
 );
