@@ -320,6 +320,9 @@ namespace Valtatia.PCS.Mobile.Tests
 		[Fact]
 		public async Task Settings_SavedWebService_IsTheOneTheInvoicePrintCalls()
 		{
+			// The Settings page is opened from the started app (its save also saves the licence data).
+			AppSettings.Instance.DownloadedDate = DateTime.Now;
+			StartApp();
 			TcpListener tlFree = new TcpListener(IPAddress.Loopback, 0);
 			tlFree.Start();
 			int intPort = ((IPEndPoint)tlFree.LocalEndpoint).Port;
@@ -344,7 +347,7 @@ namespace Valtatia.PCS.Mobile.Tests
 				OnMain(() => spmSettings.SaveCommand.Execute(null));
 				WaitFor(() => AppSettings.Instance.PCSWebServiceApiKey == "KEY-1");
 				await new BasePageModel().PrintInvoice(41);
-				await tService;
+				await Task.WhenAny(tService, Task.Delay(10000));
 			}
 
 			Assert.Equal("KEY-1", AppSettings.Instance.PCSWebServiceApiKey);

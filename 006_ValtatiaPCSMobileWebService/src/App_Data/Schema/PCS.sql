@@ -114,6 +114,12 @@ CREATE TABLE [Chiller] (
     [ChillerID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY
 );
 
+CREATE TABLE [CONFIG] (
+    [fldConfigKey] VARCHAR(100) NOT NULL PRIMARY KEY,
+    [fldConfigValue] VARCHAR(MAX) NULL,
+    [ConfigDescription] NVARCHAR(MAX) NULL
+);
+
 CREATE TABLE [DELIVERYITEMS] (
     [fldKillNumber] BIGINT NULL,
     [fldProductDeliveryQty] SMALLMONEY NULL,
