@@ -5,6 +5,8 @@ using Android.OS;
 using Valtatia.PCS.Mobile.Interfaces;
 using Xamarin.Forms;
 
+[assembly: Dependency(typeof(Valtatia.PCS.Mobile.Droid.AndroidMethods))]
+
 namespace Valtatia.PCS.Mobile.Droid
 {
     public class AndroidMethods: IAndroidMethods

@@ -5,11 +5,11 @@ using Valtatia.PCS.Mobile.Controls.Renderers;
 using Xamarin.Forms;
 using Xamarin.Forms.Platform.Android;
 
-[assembly: ExportRenderer(typeof(Editor), typeof(Valtatia.PCS.Mobile.Droid.BorderEditorRenderer))]
+[assembly: ExportRenderer(typeof(BorderedEditor), typeof(Valtatia.PCS.Mobile.Droid.BorderEditorRenderer))]
 namespace Valtatia.PCS.Mobile.Droid
 {
     /// <summary>
-    /// Renders every Forms Editor, taking border and padding from BorderedEditor properties.
+    /// Renders BorderedEditor, taking border and padding from its properties.
     /// </summary>
     public class BorderEditorRenderer : EditorRenderer
     {

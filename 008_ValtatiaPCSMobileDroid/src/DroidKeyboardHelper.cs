@@ -6,6 +6,8 @@ using Valtatia.PCS.Mobile.Interfaces;
 using System;
 using Xamarin.Forms;
 
+[assembly: Dependency(typeof(Valtatia.PCS.Mobile.Droid.DroidKeyboardHelper))]
+
 namespace Valtatia.PCS.Mobile.Droid
 {
     public class DroidKeyboardHelper : IKeyboardHelper

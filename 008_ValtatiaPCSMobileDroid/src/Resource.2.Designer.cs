@@ -228,12 +228,25 @@ namespace Valtatia.PCS.Mobile.Droid {
             public const int tooltip_frame_dark = 2131165408;
             public const int tooltip_frame_light = 2131165409;
             public const int UpButton = 2131165410;
+            public const int dropdown = 2131165411;
             
             static Drawable() {
                 global::Android.Runtime.ResourceIdManager.UpdateIdValues();
             }
             
             private Drawable() {
+            }
+        }
+        
+        public class Layout {
+            public const int Tabbar = 2131492864;
+            public const int Toolbar = 2131492865;
+            
+            static Layout() {
+                global::Android.Runtime.ResourceIdManager.UpdateIdValues();
+            }
+            
+            private Layout() {
             }
         }
     }

@@ -23,10 +23,15 @@ namespace Valtatia.PCS.Mobile.Droid
             if (Intent != null && Intent.Extras != null
                 && Intent.Extras.ContainsKey(Intent.ExtraText))
             {
-                // Only shared text is passed on. Without an ExtraText entry, the main screen
-                // starts with no extra.
+                // Shared text and backup settings are passed on; MainActivity gives the text
+                // priority. Without either entry, the main screen starts with no extra.
                 textIntent = Intent.Extras.GetString(Intent.ExtraText);
                 mainIntent.PutExtra(Intent.ExtraText, textIntent);
+            }
+            if (Intent != null && Intent.Extras != null
+                && Intent.Extras.ContainsKey("BACK_UP_SETTINGS"))
+            {
+                mainIntent.PutExtra("BACK_UP_SETTINGS", Intent.Extras.GetString("BACK_UP_SETTINGS"));
             }
             // The splash never calls Finish.
             StartActivity(mainIntent);

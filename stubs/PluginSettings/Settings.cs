@@ -43,7 +43,7 @@ namespace Plugin.Settings
 
 		static string GetPath(string fileName)
 		{
-			string strFolder = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
+			string strFolder = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData, Environment.SpecialFolderOption.Create);
 			Directory.CreateDirectory(strFolder);
 			return Path.Combine(strFolder, (string.IsNullOrEmpty(fileName) ? "Settings" : fileName) + ".json");
 		}

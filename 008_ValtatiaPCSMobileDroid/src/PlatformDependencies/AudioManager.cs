@@ -2,6 +2,8 @@ using Android.Media;
 using Valtatia.PCS.Mobile.Interfaces;
 using Application = Android.App.Application;
 
+[assembly: Xamarin.Forms.Dependency(typeof(Valtatia.PCS.Mobile.Droid.PlatformDependencies.AudioManager))]
+
 namespace Valtatia.PCS.Mobile.Droid.PlatformDependencies
 {
     /// <summary>

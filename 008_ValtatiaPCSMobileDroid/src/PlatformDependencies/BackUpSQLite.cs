@@ -4,6 +4,8 @@ using System.IO;
 
 using Valtatia.PCS.Mobile.Interfaces;
 
+[assembly: Xamarin.Forms.Dependency(typeof(Valtatia.PCS.Mobile.Droid.PlatformDependencies.BackUpSQLite))]
+
 namespace Valtatia.PCS.Mobile.Droid.PlatformDependencies
 {
     public class BackUpSQLite : IBackUpSQLite

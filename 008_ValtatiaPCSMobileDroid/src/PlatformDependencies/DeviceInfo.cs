@@ -2,6 +2,8 @@ using Android.Provider;
 using Valtatia.PCS.Mobile.Interfaces;
 using Android.App;
 
+[assembly: Xamarin.Forms.Dependency(typeof(Valtatia.PCS.Mobile.Droid.PlatformDependencies.DeviceInfo))]
+
 namespace Valtatia.PCS.Mobile.Droid.PlatformDependencies
 {
     public class DeviceInfo : IDeviceInfo

@@ -4,6 +4,8 @@ using System.Threading.Tasks;
 using Valtatia.PCS.Mobile.Interfaces;
 using PWS = Valtatia.PCS.Mobile.Droid.PWS;
 
+[assembly: Xamarin.Forms.Dependency(typeof(Valtatia.PCS.Mobile.Droid.PlatformDependencies.PCSWebService))]
+
 namespace Valtatia.PCS.Mobile.Droid.PlatformDependencies
 {
     public sealed class PCSWebService : IPCSWebService

@@ -404,8 +404,8 @@ namespace Xamarin.Forms.Platform.Android
 			{
 				foreach (ExportRendererAttribute eraAttribute in aAssembly.GetCustomAttributes<ExportRendererAttribute>())
 				{
-					if (eraAttribute.Target == tElement)
-						tFound = eraAttribute.Handler;
+					if (eraAttribute.Handler == tElement)
+						tFound = eraAttribute.Target;
 				}
 			}
 			return tFound;
