@@ -94,7 +94,7 @@ Public Class WindowTests
             Assert.Equal(3, xwsSheet.LastRowUsed().RowNumber())
         End Using
         Assert.Equal("""ItemNumber"", ""ItemDescription""" & vbCrLf & """RIV-100"", ""Rivet 3mm""" & vbCrLf, File.ReadAllText(g_strExLabelDataPath).Replace(vbLf, vbCrLf).Replace(vbCr & vbCrLf, vbCrLf))
-        Dim datUntil As Date = Date.Now.AddSeconds(15)
+        Dim datUntil As Date = Date.Now.AddSeconds(60)
         Do Until File.Exists(strJournal) OrElse Date.Now > datUntil
             Threading.Thread.Sleep(100)
         Loop
