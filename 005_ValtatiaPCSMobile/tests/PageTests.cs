@@ -88,7 +88,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		/// Page models whose page is still out of the build (see the notes: its UI exists only in
 		/// a foreign copy, or its code needs types that exist nowhere).
 		/// </summary>
-		static readonly string[] ms_astrPageOut = { "SupplierBarcodeAssociationPageModel", "ProductLevelPageModel", "ValidateSMSOrderDetailsPageModel", "PurchaseOrderDetailPageModel", "OrderDeliveryValidatePageModel", "StocktakePageModel", "OrderPickingPageModel", "PalletBuildPageModel", "PalletBuildMenuPageModel", "StockTransferPageModel", "SubOpPageModel" };
+		static readonly string[] ms_astrPageOut = { "SupplierBarcodeAssociationPageModel", "ProductLevelPageModel", "PurchaseOrderDetailPageModel", "OrderDeliveryValidatePageModel", "StocktakePageModel", "OrderPickingPageModel", "PalletBuildPageModel", "PalletBuildMenuPageModel", "StockTransferPageModel", "SubOpPageModel" };
 
 		readonly PagesFixture m_pfFixture;
 
@@ -129,9 +129,15 @@ namespace Valtatia.PCS.Mobile.Tests
 				new Product { ProductCode = "LAMBLEG", ProductEANBarcode = "950600013435", ProductDescription = "Lamb leg", ProductCustCode = "L1", ProductTraceble = true, ProductPieces = 1 },
 				new Product { ProductCode = "MINCE", ProductEANBarcode = "9300000000012", ProductDescription = "Mince 1kg", ProductCustCode = "M1", ProductFixWeight = 1m }
 			});
-			Page pgOrder = FreshPageModelResolver.ResolvePageModel<NewPurchaseOrderPageModel>();
-			FreshNavigationContainer fncMain = new FreshNavigationContainer(pgOrder, MyNavigationContainerNames.MainContainer);
-			m_pfFixture.App.MainPage = fncMain;
+			// on the main thread, as on a device: Init's awaits come back to it
+			Page pgOrder = null;
+			FreshNavigationContainer fncMain = null;
+			AndroidDevice.InvokeOnMainThread(() =>
+			{
+				pgOrder = FreshPageModelResolver.ResolvePageModel<NewPurchaseOrderPageModel>();
+				fncMain = new FreshNavigationContainer(pgOrder, MyNavigationContainerNames.MainContainer);
+				m_pfFixture.App.MainPage = fncMain;
+			});
 			AndroidDevice.DrainMainThread();
 			return (fncMain, (NewPurchaseOrderPageModel)pgOrder.BindingContext);
 		}
@@ -203,7 +209,8 @@ namespace Valtatia.PCS.Mobile.Tests
 		[Fact]
 		public async Task LogOut_AfterYes_SwitchesToTheLoginContainer()
 		{
-			FreshNavigationContainer fncLogin = new FreshNavigationContainer(new LogonPage(), MyNavigationContainerNames.LoginContainer);
+			FreshNavigationContainer fncLogin = null;
+			AndroidDevice.InvokeOnMainThread(() => fncLogin = new FreshNavigationContainer(new LogonPage(), MyNavigationContainerNames.LoginContainer));
 			var (fncMain, npoOrder) = await OpenNewPurchaseOrderAsync();
 			AndroidDevice.AlertAnswers.Enqueue(true);
 

@@ -12,6 +12,8 @@ namespace Valtatia.PCS.Mobile.Views
     {
         public ValidateSMSOrderDetailsPage()
         {
+            // the list's header and row templates, which the XAML reads as page resources
+            Resources = new ResourceDictionary { { "HeaderTemplate", CreateLineHeaderTemplate() }, { "ItemTemplate", CreateValidatedOrderItemTemplate() } };
             this.InitializeComponent();
             this.lvValidatedOrderItems.SwipeEnded += (s, e) =>
             {
