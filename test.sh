@@ -15,7 +15,7 @@ export VALTATIA_SMTP_PORT=${VALTATIA_SMTP_PORT:-2525}
 export VALTATIA_MOPRO_DSN=${VALTATIA_MOPRO_DSN:-MoPro}
 
 if [ -z "${DISPLAY:-}" ]; then
-  if [ -f /tmp/.X99-lock ] && ! kill -0 "$(tr -d ' ' </tmp/.X99-lock)" 2>/dev/null; then rm -f /tmp/.X99-lock /tmp/.X11-unix/X99; fi
+  if [ -f /tmp/.X99-lock ] && [ "$(cat "/proc/$(tr -d ' ' </tmp/.X99-lock)/comm" 2>/dev/null)" != Xvfb ]; then rm -f /tmp/.X99-lock /tmp/.X11-unix/X99; fi
   Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 & pids+=($!)
   for i in $(seq 1 50); do [ -S /tmp/.X11-unix/X99 ] && break; sleep 0.2; done
   export DISPLAY=:99
