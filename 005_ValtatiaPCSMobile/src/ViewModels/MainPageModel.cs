@@ -40,6 +40,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
 			// The session timer ends the session on this container.
 			SessionManager.Instance.SessionExpired += AutoLogout;
+
+			// The screens open the hardware scanner that is set up here, once the app reaches its menu.
+			_ = InitialiseScannerAsync();
 		}
 
 		protected override void ViewIsAppearing(object sender, EventArgs e)
