@@ -885,7 +885,7 @@ Public Class SMSPricings
                     If decTotalAmount_New >= 0 Then
                         strAccountID = strInvoiceNumberPrefix & lngOrderID.ToString
                     Else
-                        strAccountID = strInvoiceNumberPrefix & lngOrderID.ToString
+                        strAccountID = strCreditNumberPrefix & lngOrderID.ToString
                     End If
                 End If
                 ' Every row is rewritten so all lines carry the same account ID and discount.

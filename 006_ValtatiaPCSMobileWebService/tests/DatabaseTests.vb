@@ -53,6 +53,20 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
+    Public Sub GenerateInvoiceDataTable_NumbersACreditWithTheCreditPrefix()
+        Dim intOrderID As Integer = m_dbfDatabase.CreateOrderWithTwoLines()
+        Using scConnection As New SqlConnection(m_dbfDatabase.SMSConnectionString)
+            scConnection.Open()
+            DatabaseFixture.Execute(scConnection, "UPDATE [OrdersDetails] SET [ItemUnitPrice] = -[ItemUnitPrice] WHERE [OrderID] = @o", "@o", intOrderID)
+            DatabaseFixture.Execute(scConnection, "DELETE FROM [Config] WHERE [fldConfigKey] = 'CreditNoPrefix'")
+            DatabaseFixture.Execute(scConnection, "INSERT INTO [Config] ([fldConfigKey], [fldConfigValue]) VALUES ('CreditNoPrefix', 'CN')")
+        End Using
+        Dim dtCredit As DataTable = New SMSPricings(m_dbfDatabase.PCSConnectionString, m_dbfDatabase.SMSConnectionString).GenerateInvoiceDataTable(intOrderID)
+
+        Assert.Equal("CN" & intOrderID, dtCredit.Rows(0)("OrderAccountID"))
+    End Sub
+
+    <Fact>
     Public Sub Initialise_ReadsConfigAndWritesMissingDefaults()
         Using scConnection As New SqlConnection(m_dbfDatabase.SMSConnectionString)
             scConnection.Open()

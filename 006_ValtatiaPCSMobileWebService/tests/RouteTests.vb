@@ -1,7 +1,9 @@
 Imports System.Data.SqlClient
+Imports System.IO.Compression
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
@@ -38,6 +40,26 @@ Public Class RouteTests
         Assert.Equal("%PDF", Encoding.ASCII.GetString(hrmResponse.Content.ReadAsByteArrayAsync().Result, 0, 4))
     End Sub
 
+    ''' <summary>
+    ''' The text lines of a PDF the Crystal Reports stand-in writes: its streams inflated, each Tj
+    ''' string's glyph ids read back through the fonts' ToUnicode ranges.
+    ''' </summary>
+    Private Shared Function PdfText(abytPdf As Byte()) As String
+        Dim encLatin1 As Encoding = Encoding.GetEncoding(28591)
+        Dim sbStreams As New StringBuilder
+        For Each mStream As Match In Regex.Matches(encLatin1.GetString(abytPdf), "stream\r?\n(.*?)endstream", RegexOptions.Singleline)
+            Using srStream As New StreamReader(New DeflateStream(New MemoryStream(abytPdf, mStream.Groups(1).Index + 2, mStream.Groups(1).Length - 2), CompressionMode.Decompress), encLatin1)
+                sbStreams.AppendLine(srStream.ReadToEnd())
+            End Using
+        Next
+        Dim dicGlyphs As New Dictionary(Of String, Char)
+        For Each mRange As Match In Regex.Matches(sbStreams.ToString(), "<(\w{4})><\1><(\w{4})>")
+            dicGlyphs(mRange.Groups(1).Value) = ChrW(Convert.ToInt32(mRange.Groups(2).Value, 16))
+        Next
+        Return String.Join(vbLf, Regex.Matches(sbStreams.ToString(), "<([0-9A-F\s]+)> Tj").Cast(Of Match).Select(
+            Function(mText) New String(Regex.Matches(Regex.Replace(mText.Groups(1).Value, "\s", ""), "\w{4}").Cast(Of Match).Select(Function(mGlyph) dicGlyphs(mGlyph.Value)).ToArray())))
+    End Function
+
 #Region " Email and report routes "
 
     <Fact>
@@ -46,12 +68,17 @@ Public Class RouteTests
         Assert.Equal(HttpStatusCode.OK, hrmGood.StatusCode)
         Assert.Equal("""Test""", hrmGood.Content.ReadAsStringAsync().Result)
         Assert.Equal(HttpStatusCode.Unauthorized, [Get]("api/TestEmailApi?ApiKey=wrong").StatusCode)
+        ' A key with "<" is refused the same way, not stopped by request validation.
+        Assert.Equal(HttpStatusCode.Unauthorized, [Get]("api/TestEmailApi?ApiKey=%3CAPI_KEY%3E").StatusCode)
     End Sub
 
     <Fact>
     Public Sub GetInvoiceReport_ReturnsThePdfOfAnOrder()
         Dim intOrderID = m_hfHost.Database.CreateOrderWithTwoLines()
-        AssertPdf(Post("api/GetInvoiceReport", New With {.ApiKey = HostFixture.API_KEY, .ReportFileType = "CrystalReport", .ExportFileType = ".pdf", .ReportPrimaryKey = intOrderID.ToString()}))
+        Dim hrmResponse = Post("api/GetInvoiceReport", New With {.ApiKey = HostFixture.API_KEY, .ReportFileType = "CrystalReport", .ExportFileType = ".pdf", .ReportPrimaryKey = intOrderID.ToString()})
+        AssertPdf(hrmResponse)
+        ' The rate printed is the sale tax the lines are priced with.
+        Assert.Contains("Tax rate : 0.1", PdfText(hrmResponse.Content.ReadAsByteArrayAsync().Result).Split(CChar(vbLf)))
     End Sub
 
     <Fact>

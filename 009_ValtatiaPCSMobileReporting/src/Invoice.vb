@@ -44,6 +44,8 @@ Public Class Invoice
         DefaultCurrencyCode = GetConfigValue(scConnection, "DefaultCurrencyCode", "AUD")
         InvoiceNoPrefix = GetConfigValue(scConnection, "InvoiceNoPrefix", "")
         DefaultInvoiceComments = GetConfigValue(scConnection, "DefaultInvoiceComments", "")
+        ' The sale tax rate SMSPricings prices the invoice lines with (its decDefaultSaleTax, 0.1).
+        DefaultSaleTax = 0.1
         ' The stored text is converted implicitly to Integer, so a non-numeric Config value
         ' throws InvalidCastException here.
         DefaultAccountingAccuracyDigits = GetConfigValue(scConnection, "DefaultAccountingAccuracyDigits", "4")
@@ -83,8 +85,6 @@ Public Class Invoice
             crReport.SetReportTextValue(crReport.ReportDoc, "Text1", $"Tax {strHeader} No :")
         End If
 
-        ' Initialise never assigns DefaultSaleTax, so the caller must set it first. Otherwise
-        ' 0 is passed.
         crReport.SetReportParamValue(crReport.ReportDoc, "sngTaxValue", DefaultSaleTax)
         crReport.SetReportParamValue(crReport.ReportDoc, "strPrefix", InvoiceNoPrefix)
 
