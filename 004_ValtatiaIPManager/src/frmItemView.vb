@@ -183,8 +183,9 @@ Public Class frmItemView
             ' a second before the form closes.
             Application.DoEvents()
             Threading.Thread.Sleep(1000)
-            m_frmWatingStatus.Dispose()
+            ' Closed before it is disposed: a modal form disposed first leaves its owner disabled under Mono.
             m_frmWatingStatus.Close()
+            m_frmWatingStatus.Dispose()
         End If
         LoadData()
     End Sub

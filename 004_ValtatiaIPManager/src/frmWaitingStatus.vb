@@ -30,8 +30,9 @@ Public Class frmWaitingStatus
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         If MessageBox.Show("Are you sure you want to stop it?", "Confirm...", System.Windows.Forms.MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
             m_bgWorkerSyncData.CancelAsync()
-            Me.Dispose()
+            ' Closed before it is disposed: a modal form disposed first leaves its owner disabled under Mono.
             Me.Close()
+            Me.Dispose()
         End If
     End Sub
 

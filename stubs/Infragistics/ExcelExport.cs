@@ -18,7 +18,8 @@ namespace Infragistics.Win.UltraWinGrid.ExcelExport
 		public void Export(UltraGrid ugGrid, string strFileName)
 		{
 			DataGridViewColumn[] adgcColumns = ugGrid.Columns.Cast<DataGridViewColumn>().Where(c => c.Visible).OrderBy(c => c.DisplayIndex).ToArray();
-			PropertyDescriptorCollection pdcProperties = ((ITypedList)new BindingSource(ugGrid.ShownItems, null)).GetItemProperties(null);
+			// Read from the shown list itself: a new BindingSource over it would reset the grid's row filter under Mono.
+			PropertyDescriptorCollection pdcProperties = ListBindingHelper.GetListItemProperties(ugGrid.ShownItems);
 
 			using (XLWorkbook xwbBook = new XLWorkbook())
 			{

@@ -414,7 +414,6 @@ namespace Infragistics.Win.UltraWinGrid
 			Selected = new Selected(this);
 			AutoGenerateColumns = true;
 			AllowUserToAddRows = false;
-			CellMouseEnter += OnCellMouseEnter;
 			DataBindingComplete += (sender, e) => { foreach (UltraGridBand ugbBand in DisplayLayout.Bands) foreach (UltraGridColumn ugcColumn in ugbBand.Columns) ugcColumn.Apply(); };
 		}
 
@@ -522,19 +521,30 @@ namespace Infragistics.Win.UltraWinGrid
 			return sbValue.ToString();
 		}
 
-		private void OnCellMouseEnter(object sender, DataGridViewCellEventArgs e)
+		protected override void OnMouseMove(MouseEventArgs e)
+		{
+			TrackElement(e.X, e.Y);
+			base.OnMouseMove(e);
+		}
+
+		protected override void OnMouseDown(MouseEventArgs e)
+		{
+			TrackElement(e.X, e.Y);
+			base.OnMouseDown(e);
+		}
+
+		/// <summary>The element under the pointer at (x, y): a column's header, or else the grid's area (cell, row header, empty space).</summary>
+		private void TrackElement(int intX, int intY)
 		{
 			UIElement uieRoot = DisplayLayout.UIElement;
-			if (e.RowIndex == -1 && e.ColumnIndex >= 0 && DisplayLayout.Bands.Count > 0)
+			HitTestInfo htiHit = HitTest(intX, intY);
+			UltraGridColumn ugcColumn = null;
+			if (htiHit.Type == DataGridViewHitTestType.ColumnHeader && htiHit.ColumnIndex >= 0 && DisplayLayout.Bands.Count > 0)
 			{
-				string strKey = Columns[e.ColumnIndex].DataPropertyName;
-				UltraGridColumn ugcColumn = DisplayLayout.Bands[0].Columns.FirstOrDefault(c => string.Equals(c.Key, strKey, StringComparison.OrdinalIgnoreCase));
-				uieRoot.LastElementEntered = ugcColumn == null ? new UIElement(uieRoot) : new HeaderUIElement(uieRoot, ugcColumn.Header);
+				string strKey = Columns[htiHit.ColumnIndex].DataPropertyName;
+				ugcColumn = DisplayLayout.Bands[0].Columns.FirstOrDefault(c => string.Equals(c.Key, strKey, StringComparison.OrdinalIgnoreCase));
 			}
-			else
-			{
-				uieRoot.LastElementEntered = new UIElement(uieRoot);
-			}
+			uieRoot.LastElementEntered = ugcColumn == null ? new UIElement(uieRoot) : new HeaderUIElement(uieRoot, ugcColumn.Header);
 		}
 	}
 }
