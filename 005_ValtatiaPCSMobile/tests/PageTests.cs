@@ -220,7 +220,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Same(fncLogin, m_pfFixture.App.MainPage);
 		}
 
-		static IEnumerable<Element> Descendants(Element elParent)
+		internal static IEnumerable<Element> Descendants(Element elParent)
 		{
 			foreach (Element elChild in ((IElementController)elParent).LogicalChildren.Concat(elParent is Layout<View> lyt ? lyt.Children : Enumerable.Empty<View>()).Distinct())
 			{

@@ -64,6 +64,7 @@ namespace Valtatia.Stubs.SqlServer
 		readonly Dictionary<string, long> m_tempIdentity = new(StringComparer.OrdinalIgnoreCase);
 		public readonly HashSet<string> IdentityInsert = new(StringComparer.OrdinalIgnoreCase);
 		Dictionary<string, TableInfo> m_schema; long m_schemaVersion = -1;
+		readonly HashSet<string> m_attached = new(StringComparer.OrdinalIgnoreCase);
 		public int TranCount; public long TransactionId;
 		public object ScopeIdentity, LastIdentity; public long RowCount; public SqlError LastError;
 		public bool NoCount, FmtOnly, XactAbort;
@@ -76,7 +77,7 @@ namespace Valtatia.Stubs.SqlServer
 
 		public void Open(string database)
 		{
-			Connection?.Dispose(); TempTables.Clear(); m_schemaVersion = -1; TranCount = 0;
+			Connection?.Dispose(); TempTables.Clear(); m_attached.Clear(); m_schemaVersion = -1; TranCount = 0;
 			Database = Database.Get(database);
 			Connection = new SqliteConnection("Data Source=" + Database.Path + ";Pooling=False");
 			Connection.Open();
@@ -113,19 +114,46 @@ namespace Valtatia.Stubs.SqlServer
 				long v = (long)QueryValue("PRAGMA schema_version");
 				if (v != m_schemaVersion || m_schema == null)
 				{
-					var s = new Dictionary<string, TableInfo>(StringComparer.OrdinalIgnoreCase);
-					foreach (var r in Query("SELECT tbl, col, type, nullable, ident, seed, incr FROM __tsql_columns ORDER BY tbl, ord").Rows)
-					{
-						string t = (string)r[0];
-						if (!s.TryGetValue(t, out var ti)) s[t] = ti = new TableInfo { Name = t };
-						ti.Columns.Add(new Column((string)r[1], SqlType.Parse((string)r[2])) { Nullable = Values.ToLong(r[3]) != 0, Identity = Values.ToLong(r[4]) != 0 });
-						if (Values.ToLong(r[4]) != 0) { ti.Seed = Values.ToLong(r[5]); ti.Increment = Values.ToLong(r[6]); }
-					}
-					m_schema = s; m_schemaVersion = v;
+					m_schema = LoadSchema("main"); m_schemaVersion = v;
 				}
 				return m_schema;
 			}
 		}
+
+		/// <summary>The declared tables of an SQLite schema: "main" (this database) or an attached one.</summary>
+		Dictionary<string, TableInfo> LoadSchema(string schema)
+		{
+			var s = new Dictionary<string, TableInfo>(StringComparer.OrdinalIgnoreCase);
+			foreach (var r in Query($"SELECT tbl, col, type, nullable, ident, seed, incr FROM {Q(schema)}.__tsql_columns ORDER BY tbl, ord").Rows)
+			{
+				string t = (string)r[0];
+				if (!s.TryGetValue(t, out var ti)) s[t] = ti = new TableInfo { Name = t };
+				ti.Columns.Add(new Column((string)r[1], SqlType.Parse((string)r[2])) { Nullable = Values.ToLong(r[3]) != 0, Identity = Values.ToLong(r[4]) != 0 });
+				if (Values.ToLong(r[4]) != 0) { ti.Seed = Values.ToLong(r[5]); ti.Increment = Values.ToLong(r[6]); }
+			}
+			return s;
+		}
+
+		/// <summary>
+		/// The SQLite schema of a name's database part ([Database].[schema].[Table]): null for this database, else
+		/// that database's file, ATTACHed under the database's name on first use (one SQL Server instance holds both).
+		/// </summary>
+		public string DatabaseOf(Microsoft.SqlServer.TransactSql.ScriptDom.SchemaObjectName n)
+		{
+			string db = n.DatabaseIdentifier?.Value;
+			if (db == null || db.Equals(Database.Name, StringComparison.OrdinalIgnoreCase)) return null;
+			if (!m_attached.Contains(db))
+			{
+				if (raw.sqlite3_get_autocommit(m_db) == 0) throw new SqlError($"This SQL Server stand-in reaches database '{db}' only outside a transaction (SQLite ATTACH).");
+				Exec("ATTACH DATABASE @p AS " + Q(db), ("@p", Database.Get(db).Path));
+				Exec($"CREATE TABLE IF NOT EXISTS {Q(db)}.__tsql_columns (tbl TEXT COLLATE NOCASE, col TEXT COLLATE NOCASE, ord INTEGER, type TEXT, nullable INTEGER, ident INTEGER, seed INTEGER, incr INTEGER)");
+				m_attached.Add(db);
+			}
+			return db;
+		}
+
+		/// <summary>Finds a table of this database or (database given) of an attached one; null when unknown.</summary>
+		public TableInfo Table(string name, string database) => database == null ? Table(name) : LoadSchema(database).GetValueOrDefault(name);
 
 		/// <summary>Finds a table (temp tables first); null when unknown.</summary>
 		public TableInfo Table(string name)

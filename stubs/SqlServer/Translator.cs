@@ -36,7 +36,7 @@ namespace Valtatia.Stubs.SqlServer
 			{
 				case NamedTableReference n:
 					{
-						var ti = S.Table(TableName(n.SchemaObject));
+						var ti = S.Table(TableName(n.SchemaObject), S.DatabaseOf(n.SchemaObject));
 						if (ti != null) scope[n.Alias?.Value ?? TableName(n.SchemaObject)] = ti;
 						break;
 					}
@@ -151,8 +151,8 @@ namespace Valtatia.Stubs.SqlServer
 			{
 				case NamedTableReference n:
 					{
-						string name = TableName(n.SchemaObject);
-						return Q(name) + (n.Alias != null ? " AS " + Q(n.Alias.Value) : "");
+						string name = TableName(n.SchemaObject), db = S.DatabaseOf(n.SchemaObject);
+						return (db != null ? Q(db) + "." : "") + Q(name) + (n.Alias != null ? " AS " + Q(n.Alias.Value) : "");
 					}
 				case VariableTableReference v: return Q(v.Variable.Name) + (v.Alias != null ? " AS " + Q(v.Alias.Value) : "");
 				case QualifiedJoin j:

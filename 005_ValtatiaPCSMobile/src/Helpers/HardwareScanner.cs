@@ -13,6 +13,9 @@ namespace Valtatia.PCS.Mobile.Helpers
     {
         #region Variables
         static BarcodeScanner ms_bsBarcodeScanner;
+        // The menu's set-up and each page's appearance open the scanner on worker threads; one
+        // open or close at a time, so no second scanner (and second scan handler) is left open.
+        static readonly System.Threading.SemaphoreSlim ms_ssOpenClose = new System.Threading.SemaphoreSlim(1, 1);
         #endregion
 
 
@@ -87,7 +90,12 @@ namespace Valtatia.PCS.Mobile.Helpers
         /// </summary>
         public static async Task OpenAsync()
         {
-            await CloseAsync();
+            await ms_ssOpenClose.WaitAsync();
+            try { await CloseScannerAsync(); await OpenScannerAsync(); }
+            finally { ms_ssOpenClose.Release(); }
+        }
+        static async Task OpenScannerAsync()
+        {
 
             if (HardwareScannerDeviceType.HasValue)
             {
@@ -111,6 +119,12 @@ namespace Valtatia.PCS.Mobile.Helpers
                 HardwareScannerAvailable = false;
         }
         public static async Task CloseAsync()
+        {
+            await ms_ssOpenClose.WaitAsync();
+            try { await CloseScannerAsync(); }
+            finally { ms_ssOpenClose.Release(); }
+        }
+        static async Task CloseScannerAsync()
         {
             if (ms_bsBarcodeScanner != null)
             {

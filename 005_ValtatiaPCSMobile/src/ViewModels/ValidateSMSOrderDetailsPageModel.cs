@@ -928,7 +928,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                 if (!DBSQLGeneral.TableExists(MyDeclaration.SQLSMSConnectionString, "ValidateOrders"))
                 {
-                    if (DBSQLValidateSMSOrders.CreateTable(MyDeclaration.SQLSMSConnectionString) < 1)
+                    if (DBSQLValidateSMSOrders.CreateTable(MyDeclaration.SQLSMSConnectionString) < 1 && !DBSQLGeneral.TableExists(MyDeclaration.SQLSMSConnectionString, "ValidateOrders"))
                     {
                         throw new AlertException("Unable to create ValidateOrders Table!");
                     }

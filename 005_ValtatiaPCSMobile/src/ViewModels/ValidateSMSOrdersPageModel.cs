@@ -354,7 +354,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             try
             {
                 if (!DBSQLGeneral.TableExists(MyDeclaration.SQLSMSConnectionString, "ValidateOrders"))
-                    if (DBSQLValidateSMSOrders.CreateTable(MyDeclaration.SQLSMSConnectionString) < 1)
+                    if (DBSQLValidateSMSOrders.CreateTable(MyDeclaration.SQLSMSConnectionString) < 1 && !DBSQLGeneral.TableExists(MyDeclaration.SQLSMSConnectionString, "ValidateOrders"))
                         throw new AlertException("Unable to create ValidateOrders Table!");
                 // Must finish before the sub group check below, because that check reads
                 // BoningRoomSubGroupCustomText.

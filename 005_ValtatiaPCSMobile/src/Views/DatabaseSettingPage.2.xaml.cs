@@ -23,13 +23,8 @@ namespace Valtatia.PCS.Mobile.Views
         {
             InitializeComponent();
             this.Title = "Database Settings";
-            // The constructor sets these four BindingContexts after InitializeComponent, because
-            // these fields are created there and are null before it runs. Every binding path on
-            // the page resolves against ViewModel, the same object each control is given here.
-            pckDatabaseConnectionMethod.BindingContext = this.ViewModel;
-            sfTabView.BindingContext = this.ViewModel;
-            txtSQLWebServiceUrl.BindingContext = this.ViewModel;
-            txtSQLWebServiceApiKey.BindingContext = this.ViewModel;
+            // Every binding path on the page resolves against the page's page model, which the
+            // controls inherit from the page's BindingContext once it is set.
         }
         #endregion
 

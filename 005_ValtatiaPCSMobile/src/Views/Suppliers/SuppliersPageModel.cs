@@ -39,6 +39,17 @@ namespace Valtatia.PCS.Mobile.Views.Suppliers
             }
         }
 
+        private bool m_blnHasRecords = true;
+        public bool HasRecords
+        {
+            get => m_blnHasRecords;
+            set
+            {
+                m_blnHasRecords = value;
+                RaisePropertyChanged("HasRecords");
+            }
+        }
+
         #endregion
 
         #region Public Commands
@@ -57,6 +68,7 @@ namespace Valtatia.PCS.Mobile.Views.Suppliers
                 SupplierList = App.Database.GetSuppliers(strText);
                 // Set after the list so the count matches the result just shown.
                 TotalSuppliers = SupplierList.Count;
+                HasRecords = TotalSuppliers > 0;
             }
             catch (Exception exc)
             {
