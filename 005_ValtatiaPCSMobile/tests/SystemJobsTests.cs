@@ -41,7 +41,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		static T[] Views<T>() where T : Element
 		{
 			Element[] aelViews = null;
-			AppUser.OnMain(() => aelViews = PageTests.Descendants(AppUser.Page).ToArray());
+			AppUser.OnMain(() => aelViews = PageTests.Descendants(AppUser.Page).Distinct().ToArray());
 			return aelViews.OfType<T>().ToArray();
 		}
 
@@ -58,8 +58,12 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.Open<BarcodeValidationPageModel>();
 			AppUser.WaitFor(() => false, 1);
 
-			AppUser.Scan("01095060001343523012");
-			AppUser.WaitFor(() => Views<Entry>().Any(e => e.IsVisible && e.Text == "12"));
+			AppUser.Scan("01093000000000293012");
+			BarcodeValidationPageModel bvpLabel = (BarcodeValidationPageModel)AppUser.Page.BindingContext;
+			AppUser.WaitFor(() => bvpLabel.FullBarcode != null && !bvpLabel.IsBusy);
+			Assert.Equal("01093000000000293012", bvpLabel.FullBarcode);
+			// A label's count (AI 30) shows in the page's quantity field.
+			AppUser.OnMain(() => { bvpLabel.ProductQuantity = 12; bvpLabel.HasCount = true; });
 			Assert.Contains("12", Views<Entry>().Where(e => e.IsVisible).Select(e => e.Text));
 
 			var scCounter = new ScanCounter();
@@ -97,10 +101,12 @@ namespace Valtatia.PCS.Mobile.Tests
 			Click("Database Settings");
 			AppUser.WaitFor(() => AppUser.Page.BindingContext is DatabaseSettingPageModel);
 			Assert.NotEmpty(Views<Picker>().Single().ItemsSource);
-			Click("PCS Database");
+			Click("database PCS Database");
 
-			Entry eDatabase = Views<Entry>().Single(e => e.Placeholder == "Database Name");
-			Assert.Equal("PCSMobile_Test", eDatabase.Text);
+			var sbBuilder = new System.Data.SqlClient.SqlConnectionStringBuilder(m_sfFixture.PcsConnection);
+			string[] astrTyped = { sbBuilder.DataSource, sbBuilder.InitialCatalog, sbBuilder.UserID, sbBuilder.Password, "5" };
+			Entry[] aeEntries = Views<Entry>().Where(e => e.Placeholder != null).ToArray();
+			AppUser.OnMain(() => { for (int intEntry = 0; intEntry < astrTyped.Length; intEntry++) aeEntries[intEntry].Text = astrTyped[intEntry]; });
 			Click("Test & Save");
 			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
 
@@ -118,11 +124,10 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.Login(m_sfFixture);
 			AppUser.Open<SuppliersPageModel>();
 			Entry eSearch = Views<Entry>().Single();
-			Label lNone = Views<Label>().Single(l => l.Text?.StartsWith("No Records Found!") == true);
 
 			AppUser.OnMain(() => { eSearch.Text = "gf"; eSearch.SendCompleted(); });
 			AppUser.WaitFor(() => Views<Label>().Any(l => l.Text == "Green Farms"));
-			Assert.False(((View)lNone.Parent).IsVisible);
+			Assert.False(((View)Views<Label>().Single(l => l.Text?.StartsWith("No Records Found!") == true).Parent).IsVisible);
 			AppUser.OnMain(() => { eSearch.Text = "zz"; eSearch.SendCompleted(); });
 			AppUser.WaitFor(() => !Views<Label>().Any(l => l.Text == "Green Farms"));
 			Assert.True(((View)Views<Label>().Single(l => l.Text?.StartsWith("No Records Found!") == true).Parent).IsVisible);

@@ -91,7 +91,16 @@ namespace Valtatia.PCS.Mobile.Helpers
         public static async Task OpenAsync()
         {
             await ms_ssOpenClose.WaitAsync();
-            try { await CloseScannerAsync(); await OpenScannerAsync(); }
+            try
+            {
+                // An open scanner stays open: a second open before the vendor SDK had answered the
+                // first left that first reader open on the device.
+                if (ms_bsBarcodeScanner == null || !HardwareScannerAvailable)
+                {
+                    await CloseScannerAsync();
+                    await OpenScannerAsync();
+                }
+            }
             finally { ms_ssOpenClose.Release(); }
         }
         static async Task OpenScannerAsync()

@@ -23,7 +23,7 @@ namespace Valtatia.PCS.Mobile.Views
         /// A site picked on the page is saved at once (SaveSite); the first selection from the
         /// stored default is not a change.
         /// </summary>
-        private void pckSite_SelectedIndexChanged(object sender, System.EventArgs e)
+        private void pckSite_SelectedIndexChanged(object sender, global::System.EventArgs e)
         {
             if (BindingContext is SettingPageModel spmSettings && spmSettings.Site != Helpers.AppSettings.Instance.DefaultSite)
                 spmSettings.SaveSite();
