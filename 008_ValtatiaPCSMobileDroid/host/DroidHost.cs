@@ -137,7 +137,10 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 			"answer <yes|no|text>   answer the next dialog (queue answers before the action that asks)\n" +
 			"set <n> <text>         type text into field n (entry, editor), choose an item (picker), on/off (switch)\n" +
 			"enter <n>              press Enter in field n\n" +
-			"tap <n|text>           tap field n, or the button / menu item with that text\n" +
+			"tap <n|text>           tap field n (a list or grid row: selects it as the list does), or the button / menu item with that text\n" +
+			"swipe <n> [left|right] swipe the row of field n (default left: e.g. Pending Purchase Orders selects the row so)\n" +
+			"sign                   draw a stroke on the page's signature pad\n" +
+			"pick <file>            the next file picker answers with this file\n" +
 			"back                   press Back\n" +
 			"wait <seconds>         let the app work\n" +
 			"quit                   close the app";
@@ -207,6 +210,15 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 					});
 				case "tap":
 					return OnMain(() => Tap(int.TryParse(strRest, out _) ? Field(strRest) : FindByText(strRest)));
+				case "swipe":
+					return OnMain(() => Swipe(Field(astrArgs.Length > 0 ? astrArgs[0] : ""), astrArgs.Length > 1 && astrArgs[1].Equals("right", StringComparison.OrdinalIgnoreCase) ? SwipeDirection.Right : SwipeDirection.Left));
+				case "sign":
+					return OnMain(Sign);
+				case "pick":
+					if (!File.Exists(strRest))
+						return "no file " + strRest;
+					AndroidDevice.FilesToPick.Enqueue(Path.GetFullPath(strRest));
+					return "";
 				case "back":
 					return OnMain(() =>
 					{
@@ -262,7 +274,7 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 					return "";
 				case Picker pPicker:
 					int intIndex = int.TryParse(strValue, out int intNumber) ? intNumber - 1 : -1;
-					IList ilItems = pPicker.ItemsSource ?? (IList)pPicker.Items;
+					IList ilItems = pPicker.ItemsSource ?? pPicker.Items.ToList();
 					for (int intItem = 0; intIndex < 0 && intItem < ilItems.Count; intItem++)
 						if (string.Equals(PickerText(pPicker, ilItems[intItem]), strValue, StringComparison.OrdinalIgnoreCase))
 							intIndex = intItem;
@@ -324,6 +336,38 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 				return "";
 			}
 			return "nothing to tap on " + objField.GetType().Name;
+		}
+
+		/// <summary>A swipe over the row that holds the element (its nearest view with that swipe gesture).</summary>
+		private static string Swipe(object objField, SwipeDirection sdDirection)
+		{
+			for (Element elElement = objField as Element; elElement != null; elElement = elElement.Parent)
+			{
+				if (elElement is View vView && vView.GestureRecognizers.OfType<SwipeGestureRecognizer>().FirstOrDefault(s => s.Direction == sdDirection) is ISwipeGestureController sgcSwipe)
+				{
+					double dblX = sdDirection == SwipeDirection.Left ? -200 : 200;
+					sgcSwipe.SendSwipe(vView, dblX, 0);
+					sgcSwipe.DetectSwipe(vView, sdDirection);
+					return "";
+				}
+			}
+			return "nothing to swipe there";
+		}
+
+		/// <summary>A stroke across the page's signature pad (the view that takes a pan).</summary>
+		private string Sign()
+		{
+			var lstFound = new List<object>();
+			Collect(CurrentPage, lstFound);
+			View vPad = lstFound.OfType<View>().FirstOrDefault(v => v.GestureRecognizers.OfType<PanGestureRecognizer>().Any());
+			if (vPad == null)
+				return "no signature pad on the page";
+			IPanGestureController pgcPan = vPad.GestureRecognizers.OfType<PanGestureRecognizer>().First();
+			pgcPan.SendPanStarted(vPad, 1);
+			for (int intStep = 1; intStep <= 10; intStep++)
+				pgcPan.SendPan(vPad, intStep * 10, (intStep % 3) * 8, 1);
+			pgcPan.SendPanCompleted(vPad, 1);
+			return "";
 		}
 
 		#endregion
@@ -433,7 +477,7 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 					return "Button \"" + bButton.Text + "\"" + strState;
 				case Picker pPicker:
 					return "Picker" + Named(pPicker.Title) + ": " + (pPicker.SelectedItem != null ? "\"" + PickerText(pPicker, pPicker.SelectedItem) + "\"" : "(none)") +
-						" of " + (pPicker.ItemsSource ?? (IList)pPicker.Items).Count + strState;
+						" of " + (pPicker.ItemsSource?.Count ?? pPicker.Items.Count) + strState;
 				case DatePicker dpPicker:
 					return "Date: " + dpPicker.Date.ToShortDateString() + strState;
 				case Switch swSwitch:
