@@ -115,9 +115,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     {
                         await ScreenLoading("Please wait...");
 
-                        // A null or whitespace-only parameter never reaches the query: null throws
-                        // into the catch below, and blank text gets the alert.
-                        if (strText.Trim().Length >= 1)
+                        // A null or whitespace-only parameter never reaches the query: it gets
+                        // the alert.
+                        if ((strText ?? string.Empty).Trim().Length >= 1)
                         {
                             Search(strText);
                         }

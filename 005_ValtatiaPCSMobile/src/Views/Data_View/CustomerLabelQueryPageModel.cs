@@ -464,9 +464,10 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
             try
             {
                 // The navigation parameter selects the mode. "Recieving", spelt as in the
-                // comparisons, picks receiving; any other value means dispatch. A null parameter
-                // throws here and goes to the error handler.
-                Mode = initData.ToString();
+                // comparisons, picks receiving; any other value means dispatch. Opened from the
+                // menu (no parameter) it keeps its default mode.
+                if (initData != null)
+                    Mode = initData.ToString();
             }
             catch (Exception e)
             {

@@ -844,7 +844,10 @@ CREATE TABLE [TransactionAdditional] (
     [fldPalletLocationID] BIGINT NULL,
     [ModifiedDateTime] DATETIME NULL,
     [CreatedDateTime] DATETIME NULL,
-    [TransactionAdditionalID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY
+    [TransactionAdditionalID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY,
+    [fldPreviousLocationID] NUMERIC(18,0) NULL,
+    [fldOperatorCode] INT NULL,
+    [TransactionAdditionalStatus] NVARCHAR(50) NULL
 );
 
 CREATE TABLE [TransactionLnk] (

@@ -1,0 +1,109 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading.Tasks;
+using Valtatia.PCS.Mobile.ViewModels;
+using Valtatia.PCS.Mobile.Views.Data_View;
+using Xamarin.Forms;
+using Xunit;
+using WebService = Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
+
+namespace Valtatia.PCS.Mobile.Tests
+{
+	/// <summary>
+	/// StartFixture's databases with the stock rows the stock screens read: transaction states,
+	/// two pallet locations (one the default) and two stocktake locations.
+	/// </summary>
+	public class StockFixture : StartFixture, IAsyncLifetime
+	{
+		public new async Task InitializeAsync()
+		{
+			await base.InitializeAsync();
+			Run("INSERT INTO [TRANSACTIONSTATE] ([fldTransactionStateDescription], [fldTransactionStateActive]) VALUES ('Stock', 1), ('Sold', 1)");
+			Run("SET IDENTITY_INSERT [PalletLocation] ON; INSERT INTO [PalletLocation] ([fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationLabel], [fldPalletLocationActive]) VALUES (1, 'DEFAULT', 'DEF', 1), (2, 'CHILLER 2', 'CH2', 1); SET IDENTITY_INSERT [PalletLocation] OFF");
+			Run("INSERT INTO [StockTakeLocation] VALUES (1, 'FREEZER'), (2, 'DESPATCH')");
+			// The labels' GTIN 09310000000018 names the product by its EAN without check digit.
+			Run("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('LAMB1', '931000000001', 'Lamb leg', 'L1', 1); INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('LAMB1', '1')");
+		}
+
+		/// <summary>Runs a statement on the PCS (or SMS) database; returns the first value it selects.</summary>
+		public object Run(string strSql, bool blnSms = false)
+		{
+			using (var scConnection = new WebService.SqlConnection(blnSms ? SmsConnection : PcsConnection))
+			{
+				scConnection.Open();
+				using (var scCommand = new WebService.SqlCommand(strSql, scConnection))
+					return scCommand.ExecuteScalar();
+			}
+		}
+
+		/// <summary>A carton of LAMB1 in stock (its label's barcode as external serial); returns its ID.</summary>
+		public long Carton(int intSerial, decimal decKg = 12.5m, bool blnSold = false)
+		{
+			return Convert.ToInt64(Run("INSERT INTO [TRANSACTION] ([fldProductCode], [fldTransactionNetWeight], [fldTransactionSold], [fldExternalSerial], [fldTransactionExpiryDate], [fldTransactionDateTime], [fldTransactionPieces], [fldTransactionStateID], [fldTransactionOrderID]) VALUES ('LAMB1', "
+				+ decKg.ToString(System.Globalization.CultureInfo.InvariantCulture) + ", " + (blnSold ? 1 : 0) + ", '" + Label(intSerial, decKg) + "', '2030-01-01', GETDATE(), 1, " + (blnSold ? 2 : 1) + ", 0); SELECT SCOPE_IDENTITY();"));
+		}
+
+		/// <summary>The GS1-128 carton label of LAMB1: GTIN, net kg (3 decimals), serial.</summary>
+		public static string Label(int intSerial, decimal decKg = 12.5m) => "0109310000000018" + "3103" + ((int)(decKg * 1000)).ToString("D6") + "21" + intSerial;
+	}
+
+	[CollectionDefinition("Stock")]
+	public class StockCollection : ICollectionFixture<StockFixture>
+	{
+	}
+
+	/// <summary>
+	/// The stock jobs as an operator does them: from the main container, with rows made in the
+	/// SQL Server stand-in, through the pages and the hardware scanner.
+	/// </summary>
+	[Collection("Stock")]
+	public class StockJobsTests
+	{
+		readonly StockFixture m_sfFixture;
+
+		public StockJobsTests(StockFixture sfFixture)
+		{
+			m_sfFixture = sfFixture;
+			AppUser.Login(sfFixture);
+		}
+
+		/// <summary>The texts the page shows (labels, entries, buttons), in layout order.</summary>
+		static List<string> Texts(Element eElement)
+		{
+			var lstTexts = new List<string>();
+			AppUser.OnMain(() => Collect(eElement, lstTexts));
+			return lstTexts;
+		}
+
+		static void Collect(Element eElement, List<string> lstTexts)
+		{
+			if (eElement is Label lbl && lbl.IsVisible) lstTexts.Add(lbl.Text);
+			else if (eElement is InputView iv) lstTexts.Add(iv.GetType().GetProperty("Text")?.GetValue(iv) as string);
+			else if (eElement is Button btn) lstTexts.Add(btn.Text);
+			foreach (Element eChild in ((IElementController)eElement).LogicalChildren)
+				Collect(eChild, lstTexts);
+		}
+
+		/// <summary>Waits until the page on top shows the text; fails with the alerts the app gave.</summary>
+		static void Shows(string strText)
+		{
+			AppUser.WaitFor(() => Texts(AppUser.Page).Contains(strText));
+			Assert.True(Texts(AppUser.Page).Contains(strText), strText + " not shown; alerts: " + string.Join(" / ", Android.StandIn.AndroidDevice.AlertsShown) + "; texts: " + string.Join(" | ", Texts(AppUser.Page)));
+		}
+
+		[Fact]
+		public void CartonQuery_ScannedLabel_ShowsTheCarton()
+		{
+			long lngID = m_sfFixture.Carton(5001);
+			m_sfFixture.Run("INSERT INTO [PalletDetails] ([fldPalletID], [fldTransactionID], [fldPalletCartonSold]) VALUES (77, " + lngID + ", 0)");
+			AppUser.Open<CartonQueryPageModel>();
+
+			AppUser.Scan(StockFixture.Label(5001));
+
+			Shows(lngID.ToString());
+			Assert.Contains("LAMB1", Texts(AppUser.Page));
+			Assert.Contains("77", Texts(AppUser.Page));
+		}
+	}
+}
