@@ -4,6 +4,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using Valtatia.PCS.Mobile.ViewModels;
 using Valtatia.PCS.Mobile.Views.Data_View;
+using Valtatia.PCS.Mobile.Views.Pallets;
 using Xamarin.Forms;
 using Xunit;
 using WebService = Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
@@ -20,7 +21,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		{
 			await base.InitializeAsync();
 			Run("INSERT INTO [TRANSACTIONSTATE] ([fldTransactionStateDescription], [fldTransactionStateActive]) VALUES ('Stock', 1), ('Sold', 1)");
-			Run("SET IDENTITY_INSERT [PalletLocation] ON; INSERT INTO [PalletLocation] ([fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationLabel], [fldPalletLocationActive]) VALUES (1, 'DEFAULT', 'DEF', 1), (2, 'CHILLER 2', 'CH2', 1); SET IDENTITY_INSERT [PalletLocation] OFF");
+			Run("SET IDENTITY_INSERT [PalletLocation] ON; INSERT INTO [PalletLocation] ([fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationLabel], [fldPalletLocationActive]) VALUES (1, 'STOCK', 'STK', 1), (2, 'CHILLER 2', 'CH2', 1); SET IDENTITY_INSERT [PalletLocation] OFF");
 			Run("INSERT INTO [StockTakeLocation] VALUES (1, 'FREEZER'), (2, 'DESPATCH')");
 			// The labels' GTIN 09310000000018 names the product by its EAN without check digit.
 			Run("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('LAMB1', '931000000001', 'Lamb leg', 'L1', 1); INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('LAMB1', '1')");
@@ -78,11 +79,33 @@ namespace Valtatia.PCS.Mobile.Tests
 
 		static void Collect(Element eElement, List<string> lstTexts)
 		{
-			if (eElement is Label lbl && lbl.IsVisible) lstTexts.Add(lbl.Text);
-			else if (eElement is InputView iv) lstTexts.Add(iv.GetType().GetProperty("Text")?.GetValue(iv) as string);
-			else if (eElement is Button btn) lstTexts.Add(btn.Text);
-			foreach (Element eChild in ((IElementController)eElement).LogicalChildren)
-				Collect(eChild, lstTexts);
+			foreach (Element eChild in Descendants(eElement))
+			{
+				if (eChild is Label lbl && lbl.IsVisible) lstTexts.Add(lbl.Text);
+				else if (eChild is InputView iv) lstTexts.Add(iv.GetType().GetProperty("Text")?.GetValue(iv) as string);
+				else if (eChild is Button btn) lstTexts.Add(btn.Text);
+			}
+		}
+
+		static IEnumerable<Element> Descendants(Element eElement)
+		{
+			yield return eElement;
+			foreach (Element eChild in ((IElementController)eElement).LogicalChildren.ToList())
+				foreach (Element eDescendant in Descendants(eChild))
+					yield return eDescendant;
+		}
+
+		/// <summary>Swipes the first row of the named grid and taps its swipe view, answering Yes.</summary>
+		static void SwipeAndTap(string strGrid)
+		{
+			Android.StandIn.AndroidDevice.AlertAnswers.Enqueue(true);
+			AppUser.OnMain(() =>
+			{
+				var vwRow = Descendants(AppUser.Page.FindByName<View>(strGrid)).OfType<View>().First(v => v.GestureRecognizers.OfType<SwipeGestureRecognizer>().Any());
+				vwRow.GestureRecognizers.OfType<SwipeGestureRecognizer>().First(g => g.Direction == SwipeDirection.Left).SendSwiped(vwRow, SwipeDirection.Left);
+				var tgrTap = Descendants(AppUser.Page.FindByName<View>(strGrid)).OfType<View>().SelectMany(v => v.GestureRecognizers.OfType<TapGestureRecognizer>()).First(g => g.Command != null);
+				tgrTap.Command.Execute(tgrTap.CommandParameter);
+			});
 		}
 
 		/// <summary>Waits until the page on top shows the text; fails with the alerts the app gave.</summary>
@@ -104,6 +127,25 @@ namespace Valtatia.PCS.Mobile.Tests
 			Shows(lngID.ToString());
 			Assert.Contains("LAMB1", Texts(AppUser.Page));
 			Assert.Contains("77", Texts(AppUser.Page));
+		}
+
+		[Fact]
+		public void PalletLocationQuery_ClearPallet_MovesItToTheStockLocation()
+		{
+			long lngID = m_sfFixture.Carton(5101);
+			m_sfFixture.Run("SET IDENTITY_INSERT [PALLET] ON; INSERT INTO [PALLET] ([fldPalletID], [fldPalletLocationID], [fldPalletQuantity], [fldPalletWeight], [fldPalletBayCode], [fldPalletProductDescription]) VALUES (301, 2, 1, 12.5, '2-A-1', 'Lamb leg'); SET IDENTITY_INSERT [PALLET] OFF; "
+				+ "INSERT INTO [PalletDetails] ([fldPalletID], [fldTransactionID], [fldPalletCartonSold]) VALUES (301, " + lngID + ", 0); INSERT INTO [TransactionAdditional] ([fldTransactionID], [fldPalletLocationID]) VALUES (" + lngID + ", 2)");
+			AppUser.Open<PalletLocationQueryPageModel>();
+			AppUser.Scan("2-A-1", "CODE39");
+			Shows("CHILLER 2");
+			Shows("301");
+
+			SwipeAndTap("dgPallets");
+
+			AppUser.WaitFor(() => Convert.ToInt64(m_sfFixture.Run("SELECT [fldPalletLocationID] FROM [PALLET] WHERE [fldPalletID] = 301")) == 1);
+			Assert.Equal(1L, Convert.ToInt64(m_sfFixture.Run("SELECT [fldPalletLocationID] FROM [PALLET] WHERE [fldPalletID] = 301")));
+			Assert.Equal(2L, Convert.ToInt64(m_sfFixture.Run("SELECT [fldPreviousLocationID] FROM [TransactionAdditional] WHERE [fldTransactionID] = " + lngID)));
+			Assert.DoesNotContain("301", Texts(AppUser.Page));
 		}
 	}
 }
