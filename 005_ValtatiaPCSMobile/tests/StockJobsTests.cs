@@ -5,6 +5,8 @@ using System.Threading.Tasks;
 using Valtatia.PCS.Mobile.ViewModels;
 using Valtatia.PCS.Mobile.Views.Data_View;
 using Valtatia.PCS.Mobile.Views.Pallets;
+using Valtatia.PCS.Mobile.Views.Products;
+using Valtatia.PCS.Mobile.Views.Barcode_Association;
 using Xamarin.Forms;
 using Xunit;
 using WebService = Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
@@ -25,6 +27,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			Run("INSERT INTO [StockTakeLocation] VALUES (1, 'FREEZER'), (2, 'DESPATCH')");
 			// The labels' GTIN 09310000000018 names the product by its EAN without check digit.
 			Run("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('LAMB1', '931000000001', 'Lamb leg', 'L1', 1); INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('LAMB1', '1')");
+			Run("INSERT INTO [Supplier] ([fldSupplierName], [fldSupplierCode], [fldSupplierActive]) VALUES ('Smith Farms', 'SMI', 1)");
 		}
 
 		/// <summary>Runs a statement on the PCS (or SMS) database; returns the first value it selects.</summary>
@@ -108,6 +111,18 @@ namespace Valtatia.PCS.Mobile.Tests
 			});
 		}
 
+		/// <summary>Types into the named auto-complete box and taps the suggestion showing the text.</summary>
+		static void Pick(string strBox, string strTyped, string strSuggestion)
+		{
+			AppUser.OnMain(() =>
+			{
+				var sacBox = AppUser.Page.FindByName<Syncfusion.SfAutoComplete.XForms.SfAutoComplete>(strBox);
+				sacBox.Text = strTyped;
+				var vwSuggestion = Descendants(sacBox).OfType<View>().First(v => v.GestureRecognizers.OfType<TapGestureRecognizer>().Any() && Descendants(v).OfType<Label>().Any(l => l.Text == strSuggestion));
+				vwSuggestion.GestureRecognizers.OfType<TapGestureRecognizer>().First().SendTapped(vwSuggestion);
+			});
+		}
+
 		/// <summary>Waits until the page on top shows the text; fails with the alerts the app gave.</summary>
 		static void Shows(string strText)
 		{
@@ -146,6 +161,40 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal(1L, Convert.ToInt64(m_sfFixture.Run("SELECT [fldPalletLocationID] FROM [PALLET] WHERE [fldPalletID] = 301")));
 			Assert.Equal(2L, Convert.ToInt64(m_sfFixture.Run("SELECT [fldPreviousLocationID] FROM [TransactionAdditional] WHERE [fldTransactionID] = " + lngID)));
 			Assert.DoesNotContain("301", Texts(AppUser.Page));
+		}
+
+		[Fact]
+		public void ProductReturn_SoldCartonScanned_IsBackInStockAndOffItsPallet()
+		{
+			long lngID = m_sfFixture.Carton(5201, 10m, true);
+			m_sfFixture.Run("SET IDENTITY_INSERT [PALLET] ON; INSERT INTO [PALLET] ([fldPalletID], [fldPalletQuantity], [fldPalletWeight]) VALUES (401, 1, 10); SET IDENTITY_INSERT [PALLET] OFF; "
+				+ "INSERT INTO [PalletDetails] ([fldPalletID], [fldTransactionID], [fldPalletCartonSold]) VALUES (401, " + lngID + ", 1)");
+			AppUser.Open<ProductReturnPageModel>();
+
+			AppUser.Scan(StockFixture.Label(5201, 10m));
+
+			Shows(lngID.ToString());
+			Assert.False(Convert.ToBoolean(m_sfFixture.Run("SELECT [fldTransactionSold] FROM [TRANSACTION] WHERE [fldTransactionID] = " + lngID)));
+			Assert.Equal(0, Convert.ToInt32(m_sfFixture.Run("SELECT COUNT(*) FROM [PalletDetails] WHERE [fldPalletID] = 401")));
+			Assert.Equal(0d, Convert.ToDouble(m_sfFixture.Run("SELECT [fldPalletQuantity] FROM [PALLET] WHERE [fldPalletID] = 401")));
+		}
+
+		[Fact]
+		public void BarcodeAssociation_ProductPickedByName_GetsTheBarcode()
+		{
+			AppUser.Open<BarcodeAssociationPageModel>();
+
+			Pick("sacProduct", "lamb", "Lamb leg");
+			Pick("sacSupplier", "smith", "Smith Farms");
+			AppUser.OnMain(() =>
+			{
+				AppUser.Page.FindByName<Entry>("txtBarcode").Text = "5000000000012";
+				((IButtonController)AppUser.Page.FindByName<Button>("btnAdd")).SendClicked();
+			});
+
+			AppUser.WaitFor(() => Android.StandIn.AndroidDevice.AlertsShown.Count > 0);
+			Assert.Equal("Alert: Barcode has been added successfully!", Android.StandIn.AndroidDevice.AlertsShown.Last());
+			Assert.Equal("LAMB1", m_sfFixture.Run("SELECT [fldProductCode] FROM [ProductBarcodes] WHERE [fldProductAltBarcodes] = '5000000000012'"));
 		}
 	}
 }
