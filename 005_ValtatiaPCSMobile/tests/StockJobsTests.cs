@@ -196,5 +196,21 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal("Alert: Barcode has been added successfully!", Android.StandIn.AndroidDevice.AlertsShown.Last());
 			Assert.Equal("LAMB1", m_sfFixture.Run("SELECT [fldProductCode] FROM [ProductBarcodes] WHERE [fldProductAltBarcodes] = '5000000000012'"));
 		}
+
+		[Fact]
+		public void CartonTally_ScannedLabels_AddUpOncePerCarton()
+		{
+			AppUser.Open<CartonTallyPageModel>();
+
+			AppUser.Scan(StockFixture.Label(5301, 10m));
+			AppUser.Scan(StockFixture.Label(5302, 12.5m));
+			AppUser.Scan(StockFixture.Label(5302, 12.5m));
+
+			Shows("22.500");
+			Assert.Contains("2", Texts(AppUser.Page));
+			Assert.Contains("Lamb leg", Texts(AppUser.Page));
+			AppUser.OnMain(() => ((IButtonController)Descendants(AppUser.Page).OfType<Button>().First(b => b.Text == "Clear")).SendClicked());
+			Shows("0.000");
+		}
 	}
 }
