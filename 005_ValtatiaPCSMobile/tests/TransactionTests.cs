@@ -122,8 +122,8 @@ namespace Valtatia.PCS.Mobile.Tests
 		{
 			using (SqlConnection scConnection = Open())
 			{
-				// The schema leaves out the four columns the app adds itself at run time.
-				Assert.False(DBSQLGeneral.CheckColumnExists(scConnection, "TransactionAdditional", "fldPreviousLocationID"));
+				// The schema leaves out TransactionAdditionalGroup, which the app adds itself at run time.
+				Assert.False(DBSQLGeneral.CheckColumnExists(scConnection, "TransactionAdditional", "TransactionAdditionalGroup"));
 
 				DBSQLTransactionAdditional.Insert(m_dfFixture.PcsConnection, 42, 3, DateTime.Now, DateTime.Now);
 
