@@ -139,6 +139,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
 				Tuple.Create<string, bool, Func<SqlConnection, Task>>("SMS Config", true, c => CopyTable<SMSConfig>(c, SMSConfig.GetSMSConfigTableAsync, dt => { var o = new SMSConfig.Ordinals(dt); return dr => new SMSConfig(dr, o); }, db.DeleteAllSMSConfig, db.InsertSMSConfigs)),
 				Tuple.Create<string, bool, Func<SqlConnection, Task>>("Customers", true, c => CopyTable<Customer>(c, Customer.GetCustomerTableAsync, dt => { var o = new Customer.Ordinals(dt); return dr => new Customer(dr, o); }, db.DeleteAllCustomer, db.InsertCustomers)),
 				Tuple.Create<string, bool, Func<SqlConnection, Task>>("Companies", true, c => CopyTable<Company>(c, Company.GetCompanyTableAsync, dt => { var o = new Company.Ordinals(dt); return dr => new Company(dr, o); }, db.DeleteAllCompanies, db.InsertCompanies)),
+				Tuple.Create<string, bool, Func<SqlConnection, Task>>("Product Locations", true, c => CopyTable<ProductLocation>(c, ProductLocation.GetProductLocationTableAsync, dt => { var o = new ProductLocation.Ordinals(dt); return dr => new ProductLocation(dr, o); }, db.DeleteAllProductLocations, db.InsertProductLocations)),
+				Tuple.Create<string, bool, Func<SqlConnection, Task>>("Orders Locations", true, c => CopyTable<OrdersLocation>(c, OrdersLocation.GetOrdersLocationTableAsync, dt => { var o = new OrdersLocation.Ordinals(dt); return dr => new OrdersLocation(dr, o); }, db.DeleteAllOrdersLocations, db.InsertOrdersLocations)),
 			};
 		}
 

@@ -682,6 +682,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
         }
 
 
+        /// <summary>The picking page that resolved this page model (BaseOrderPickingPage).</summary>
+        public Page Page { get; set; }
+
         private SfListView m_ListView;
         public SfListView ListView
         {

@@ -1,15 +1,28 @@
 namespace Valtatia.PCS.Mobile.Views
 {
     using global::Xamarin.Forms;
+    using FreshMvvm;
+    using Valtatia.PCS.Mobile.ViewModels;
 
     /// <summary>
     /// Base for order picking screens; the menu is fixed when the page is constructed, so settings
     /// changed later only apply to new pages.
     /// </summary>
-    public class BaseOrderPickingPage : ContentPage
+    public partial class BaseOrderPickingPage : ContentPage
     {
         public BaseOrderPickingPage()
         {
+            // The page model is resolved and given this page before InitializeComponent, so XAML
+            // bindings find their context when they are created.
+            viewModel = FreshIOC.Container.Resolve<OrderPickingPageModel>();
+            viewModel.Page = this;
+            BindingContext = viewModel;
+            InitializeComponent();
+
+            // Runs after InitializeComponent, because the named grid and table exist only then.
+            // Width is not measured yet at this point (-1), which GridLength refuses: 0 until then.
+            grdPickListHeaders.ColumnDefinitions[0].Width = new GridLength(global::System.Math.Max(0d, tblLocation.Width), GridUnitType.Absolute);
+
             NavigationPage.SetHasNavigationBar(this, true);
 
             // Add Container is only offered when container management is enabled, and is then the

@@ -6,6 +6,7 @@ using Xamarin.CommunityToolkit.UI.Views;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 using Application = Xamarin.Forms.Application;
+using Valtatia.PCS.Mobile.ViewModels;
 
 namespace Valtatia.PCS.Mobile.Views
 {
@@ -19,19 +20,19 @@ namespace Valtatia.PCS.Mobile.Views
         public bool IsListView { get { return sfListViewPickList.IsVisible; } }
 
         /// <summary>
-        /// The page model is resolved and given this page before InitializeComponent, so XAML
-        /// bindings find their context when they are created.
+        /// The pick list's named parts; no XAML declares them for this base page, so they are built
+        /// here (the page's own XAML sets the content shown).
         /// </summary>
-        public BaseOrderPickingPage()
-        {
-            viewModel = FreshIOC.Container.Resolve<OrderPickingPageModel>();
-            viewModel.Page = this;
-            BindingContext = viewModel;
-            InitializeComponent();
+        private Syncfusion.ListView.XForms.SfListView sfListViewPickList;
+        private Grid grdPickListHeaders;
+        private Label tblLocation;
 
-            // Runs after InitializeComponent, because the named grid and table exist only then.
-            // Width may not be measured yet at this point.
-            grdPickListHeaders.ColumnDefinitions[0].Width = new GridLength(tblLocation.Width, GridUnitType.Absolute);
+        private void InitializeComponent()
+        {
+            sfListViewPickList = new Syncfusion.ListView.XForms.SfListView();
+            tblLocation = new Label();
+            grdPickListHeaders = new Grid();
+            grdPickListHeaders.ColumnDefinitions.Add(new ColumnDefinition());
         }
     }
 }

@@ -51,6 +51,16 @@ namespace Valtatia.PCS.Mobile.Databases.Models
         public string OrderDescription => OrderNo + " - " + CompanyName;
 
         /// <summary>
+        /// The orders fit to pick. No SMS column, setting or code marks an order approved (inactive
+        /// ones are already left out by the queries unless all orders are asked for), so every
+        /// order given is kept.
+        /// </summary>
+        public static List<SMSOrder> FilterApprovedOrders(List<SMSOrder> lstOrders)
+        {
+            return lstOrders;
+        }
+
+        /// <summary>
         /// Writes the order's carton, hook, fresh, frozen and pallet counts to its Orders row.
         /// </summary>
         public int UpdateCartonCounts(SqlConnection scConnection)

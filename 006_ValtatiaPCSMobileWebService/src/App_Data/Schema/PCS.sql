@@ -3,9 +3,8 @@
 -- (CONFIG, EmailQueue, EmailQueueAttachments, xDebugLog), 003's PCSDBProduct and SMSPricings (PCS side), and the
 -- mobile app's (005) SQL on SQLConnectionString. Types follow how the code reads each column and the parameter
 -- types it sends; IDENTITY keys are those whose rows are inserted without the key (SCOPE_IDENTITY, OUTPUT INSERTED,
--- SET IDENTITY_INSERT). Left out on purpose: the columns 005 adds itself at run time (TRANSACTION.NonTraceableNote,
--- TransactionAdditional fldPreviousLocationID, fldOperatorCode, TransactionAdditionalGroup and
--- TransactionAdditionalStatus) and the tables it creates when missing (MobileMenuTab, MobileMenuItem).
+-- SET IDENTITY_INSERT). Left out on purpose: the column 005 adds itself at run time (TRANSACTION.NonTraceableNote)
+-- and the tables it creates when missing (MobileMenuTab, MobileMenuItem).
 -- Tables the PCS and SMS code both name (Product, ProductType, ProductRetail*, Vehicle) hold the columns of both.
 -- Delivery (PCS: [DELIVERY], fld* columns) and ProductLocation (PCS: bin numbers by product; SMS: the picking
 -- locations) are separate tables in each database. SynchronisedFile/SynchronisedFileException are 003's
@@ -844,7 +843,11 @@ CREATE TABLE [TransactionAdditional] (
     [fldPalletLocationID] BIGINT NULL,
     [ModifiedDateTime] DATETIME NULL,
     [CreatedDateTime] DATETIME NULL,
-    [TransactionAdditionalID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY
+    [TransactionAdditionalID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY,
+    [fldPreviousLocationID] NUMERIC(18,0) NULL,
+    [fldOperatorCode] INT NULL,
+    [TransactionAdditionalGroup] UNIQUEIDENTIFIER NULL,
+    [TransactionAdditionalStatus] NVARCHAR(50) NULL
 );
 
 CREATE TABLE [TransactionLnk] (
@@ -981,4 +984,36 @@ CREATE TABLE [SynchronisedFileException] (
     [FileName] NVARCHAR(260) NOT NULL,
     [HostName] NVARCHAR(100) NOT NULL,
     [FileHash] NVARCHAR(MAX) NULL
+);
+
+CREATE TABLE [DeliveryDestination] (
+    [DeliveryDestinationID] BIGINT NOT NULL PRIMARY KEY,
+    [DeliveryDestinationName] NVARCHAR(MAX) NULL
+);
+
+CREATE TABLE [DeliveryPallet] (
+    [DeliveryID] BIGINT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    [VehicleName] NVARCHAR(MAX) NULL,
+    [PalletID] BIGINT NULL,
+    [DeliveryDate] DATE NULL,
+    [DeliveryDestinationID] BIGINT NULL
+);
+
+CREATE TABLE [xScanLog] (
+    [ScanLogReceived] BIT NULL,
+    [ScanLogBarcode] NVARCHAR(MAX) NULL,
+    [ScanLogID] UNIQUEIDENTIFIER NULL,
+    [ScanLogDispatched] NVARCHAR(MAX) NULL,
+    [ScanLogValidated] DATETIME NULL,
+    [OrderID] INT NULL,
+    [ScanLogDate] DATETIME NULL,
+    [ScanLogMachine] NVARCHAR(MAX) NULL,
+    [ProductCode] NVARCHAR(MAX) NULL,
+    [fldTransactionID] BIGINT NULL,
+    [ProductQty] DECIMAL(18,4) NULL,
+    [ProductWgt] DECIMAL(18,4) NULL,
+    [ScanLogGroup] UNIQUEIDENTIFIER NULL,
+    [ScanLogGroupID] DECIMAL(18,4) NULL,
+    [ScanLogExpDate] DATETIME NULL,
+    [fldSubOperationID] BIGINT NULL
 );
