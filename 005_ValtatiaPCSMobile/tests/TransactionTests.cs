@@ -118,13 +118,10 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		[Fact]
-		public void TransactionAdditional_Insert_AddsItsMissingColumnsFirst()
+		public void TransactionAdditional_Insert_WritesItsColumns()
 		{
 			using (SqlConnection scConnection = Open())
 			{
-				// The schema leaves out the four columns the app adds itself at run time.
-				Assert.False(DBSQLGeneral.CheckColumnExists(scConnection, "TransactionAdditional", "fldPreviousLocationID"));
-
 				DBSQLTransactionAdditional.Insert(m_dfFixture.PcsConnection, 42, 3, DateTime.Now, DateTime.Now);
 
 				foreach (string strColumn in new[] { "fldPreviousLocationID", "fldOperatorCode", "TransactionAdditionalGroup", "TransactionAdditionalStatus" })

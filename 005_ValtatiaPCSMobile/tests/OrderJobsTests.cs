@@ -1,0 +1,94 @@
+using System;
+using System.Linq;
+using System.Threading.Tasks;
+using Android.StandIn;
+using Valtatia.PCS.Mobile.ViewModels;
+using Valtatia.PCS.Mobile.Views;
+using Xunit;
+
+namespace Valtatia.PCS.Mobile.Tests
+{
+	/// <summary>
+	/// StartFixture's operator, two traceable products PICK1 and PICK2 (PCS and SMS), customer
+	/// ACME, the picking locations and the carton count mode.
+	/// </summary>
+	public class OrderFixture : StartFixture, IAsyncLifetime
+	{
+		public new async Task InitializeAsync()
+		{
+			await base.InitializeAsync();
+			Sql(PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('PICK1', '931234500001', 'Beef rump', 'P1', 1), ('PICK2', '931234500002', 'Lamb leg', 'P2', 1)");
+			Sql(PcsConnection, "INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('PICK1', '1'), ('PICK2', '1')");
+			Sql(PcsConnection, "INSERT INTO [CONFIG] ([fldConfigKey], [fldConfigValue]) VALUES ('CartonCountMode', 'CARTON')");
+			Sql(SmsConnection, "INSERT INTO [ProductLocation] ([ProductLocationDescription], [ProductLocationActive]) VALUES ('ALL', 1)");
+			Sql(SmsConnection, "INSERT INTO [OrdersLocation] ([OrdersLocationDescription], [OrdersLocationActive]) VALUES ('ALL', 1)");
+			Sql(SmsConnection, "INSERT INTO [Company] ([CompanyName], [CompanyCode]) VALUES ('ACME', 'AC')");
+			Sql(SmsConnection, "INSERT INTO [Product] ([ProductPLUCode], [ProductEANBarcode], [ProductDescription], [ProductPrice], [ProductTypeOrder]) VALUES ('PICK1', '931234500001', 'Beef rump', 10, 1), ('PICK2', '931234500002', 'Lamb leg', 12, 1)");
+		}
+
+		/// <summary>A new order of ACME for two cartons of PICK1, checked out today; its ID.</summary>
+		public int NewOrder()
+		{
+			int intOrderID = Convert.ToInt32(Sql(SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate]) VALUES (1, 'SO1', @Today); SELECT SCOPE_IDENTITY();", DateTime.Today));
+			Sql(SmsConnection, "INSERT INTO [OrdersDetails] ([OrderDetailsID], [OrderID], [ProductID], [OrderItemType], [ItemUnitPrice], [ItemQuantity], [OrderItemQuantity], [OrderItemWeight], [ProductPick], [OrderItemWeightBased]) VALUES (@ID, @ID, 1, 'CTN', 10, 2, 0, 0, 0, 0)", intOrderID);
+			return intOrderID;
+		}
+
+		public static object Sql(string strConnection, string strSql, object objValue = null)
+		{
+			using (var scConnection = new System.Data.SqlClient.SqlConnection(strConnection))
+			using (var scCommand = new System.Data.SqlClient.SqlCommand(strSql, scConnection))
+			{
+				scConnection.Open();
+				scCommand.Parameters.AddWithValue(strSql.Contains("@Today") ? "@Today" : "@ID", objValue ?? DBNull.Value);
+				return scCommand.ExecuteScalar();
+			}
+		}
+	}
+
+	[CollectionDefinition("Orders")]
+	public class OrderCollection : ICollectionFixture<OrderFixture>
+	{
+	}
+
+	/// <summary>
+	/// The order jobs as the operator does them: screens pushed from the main container as the menu
+	/// pushes them, cartons scanned with the hardware scanner, the results read back from the SMS and
+	/// PCS databases.
+	/// </summary>
+	[Collection("Orders")]
+	public class OrderJobsTests
+	{
+		readonly OrderFixture m_ofFixture;
+
+		public OrderJobsTests(OrderFixture ofFixture)
+		{
+			m_ofFixture = ofFixture;
+			AppUser.Login(ofFixture);
+		}
+
+		static string Carton(string strGtin, string strSerial) => "01" + strGtin + "3102001500" + "21" + strSerial;
+
+		[Fact(Skip = "a carton scan reads the SQL text FindTransaction, which another part's section of App.xaml holds")]
+		public void PickOrderByCustomer_CountsScannedCartons_RefusesOtherProduct()
+		{
+			int intOrderID = m_ofFixture.NewOrder();
+			PickOrderByCustomerPageModel pcmOrders = AppUser.Open<PickOrderByCustomerPageModel>();
+			AppUser.WaitFor(() => pcmOrders.InitialDone);
+			AppUser.Scan(intOrderID.ToString(), "CODE128");
+			AppUser.WaitFor(() => AppUser.Page is OrderPickingPage);
+			OrderPickingPageModel opmPick = Assert.IsType<OrderPickingPageModel>(AppUser.Page.BindingContext);
+			AppUser.WaitFor(() => opmPick.OrderDetailList?.Count == 1);
+
+			AppUser.Scan(Carton("09312345000017", "5001"));
+			AppUser.WaitFor(() => opmPick.OrderDetailList?.FirstOrDefault()?.OrderItemQuantity == 1);
+			AppUser.Scan(Carton("09312345000017", "5002"));
+			AppUser.WaitFor(() => opmPick.OrderDetailList?.FirstOrDefault()?.OrderItemQuantity == 2);
+			Assert.Equal(2m, opmPick.OrderDetailList[0].OrderItemQuantity);
+
+			AppUser.Scan(Carton("09312345000024", "6001"));
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
+			Assert.Contains(AndroidDevice.AlertsShown, a => a.Contains("PICK2"));
+		}
+	}
+}
