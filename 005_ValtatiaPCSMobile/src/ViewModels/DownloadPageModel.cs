@@ -139,6 +139,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 				Tuple.Create<string, bool, Func<SqlConnection, Task>>("SMS Config", true, c => CopyTable<SMSConfig>(c, SMSConfig.GetSMSConfigTableAsync, dt => { var o = new SMSConfig.Ordinals(dt); return dr => new SMSConfig(dr, o); }, db.DeleteAllSMSConfig, db.InsertSMSConfigs)),
 				Tuple.Create<string, bool, Func<SqlConnection, Task>>("Customers", true, c => CopyTable<Customer>(c, Customer.GetCustomerTableAsync, dt => { var o = new Customer.Ordinals(dt); return dr => new Customer(dr, o); }, db.DeleteAllCustomer, db.InsertCustomers)),
 				Tuple.Create<string, bool, Func<SqlConnection, Task>>("Companies", true, c => CopyTable<Company>(c, Company.GetCompanyTableAsync, dt => { var o = new Company.Ordinals(dt); return dr => new Company(dr, o); }, db.DeleteAllCompanies, db.InsertCompanies)),
+				Tuple.Create<string, bool, Func<SqlConnection, Task>>("Order Templates", false, c => CopyTable<OrderTemplate>(c, OrderTemplate.GetOrderTemplateTableAsync, dt => { var o = new OrderTemplate.Ordinals(dt); return dr => new OrderTemplate(dr, o); }, db.DeleteAllOrderTemplates, db.InsertOrderTemplates)),
 			};
 		}
 

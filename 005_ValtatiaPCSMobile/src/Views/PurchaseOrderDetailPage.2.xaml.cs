@@ -390,7 +390,7 @@ namespace Valtatia.PCS.Mobile.Views
             popupOrderDetails.Content = popupGrid;
 
             rootGrid.Children.Add(popupOrderDetails);
-            rootGrid.Children.Add(new Loading());
+            rootGrid.Children.Add(new Controls.Loading());
             Content = rootGrid;
         }
     }

@@ -12,11 +12,6 @@ namespace Valtatia.PCS.Mobile.Views
 {
     public partial class SupplierBarcodeAssociationPage : BaseScannerPage
     {
-		public SupplierBarcodeAssociationPage()
-		{
-			InitializeComponent();
-		}
-
 		private DataTemplate CreateDeleteBarcodeTemplate()
 		{
 			// The factory runs once per realised row, so each row gets its own grid, gesture

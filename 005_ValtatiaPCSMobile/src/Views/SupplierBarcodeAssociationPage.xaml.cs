@@ -10,11 +10,6 @@ namespace Valtatia.PCS.Mobile.Views
 
     public partial class SupplierBarcodeAssociationPage : BaseScannerPage
     {
-        public SupplierBarcodeAssociationPage() : base()
-        {
-            InitializeComponent();
-        }
-
         /// <summary>
         /// Throws InvalidCastException if BindingContext is not a
         /// SupplierBarcodeAssociationPageModel, and handlers below dereference it when it is null.

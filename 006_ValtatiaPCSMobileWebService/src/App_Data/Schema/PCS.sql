@@ -318,7 +318,7 @@ CREATE TABLE [Order] (
     [SupplierCode] NVARCHAR(MAX) NULL,
     [OrderDate] DATETIME NULL,
     [OrderRequiredDate] DATETIME NULL,
-    [OrderID] INT NOT NULL PRIMARY KEY,
+    [OrderID] UNIQUEIDENTIFIER NOT NULL PRIMARY KEY,
     [OrderTemperature] DECIMAL(18,4) NULL,
     [OrderIsHalal] BIT NULL,
     [OrderInvoiceNumber] NVARCHAR(MAX) NULL,
@@ -351,7 +351,7 @@ CREATE TABLE [Order] (
 );
 
 CREATE TABLE [OrderDetail] (
-    [OrderID] INT NULL,
+    [OrderID] UNIQUEIDENTIFIER NULL,
     [ProductCode] NVARCHAR(MAX) NULL,
     [OrderDetailID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY,
     [OrderDetailsUnitPrice] DECIMAL(18,4) NULL,
@@ -382,9 +382,9 @@ CREATE TABLE [OrderTemplate] (
     [OrderTemplateDisplayOrder] INT NULL,
     [OrderTemplateName] NVARCHAR(MAX) NULL,
     [OrderTemplateUnitPrice] DECIMAL(18,4) NULL,
-    [OrderTemplateEstUnit] NVARCHAR(MAX) NULL,
+    [OrderTemplateEstUnit] DECIMAL(18,4) NULL,
     [OrderTemplateNote] NVARCHAR(MAX) NULL,
-    [OrderTemplateID] INT NULL,
+    [OrderTemplateID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY,
     [OrderTemplateItemType] NVARCHAR(MAX) NULL
 );
 
@@ -698,7 +698,7 @@ CREATE TABLE [ProductType] (
 CREATE TABLE [ReceiveOrder] (
     [ReceiveOrderSerial] NVARCHAR(MAX) NULL,
     [ProductCode] NVARCHAR(MAX) NULL,
-    [OrderID] INT NULL,
+    [OrderID] UNIQUEIDENTIFIER NULL,
     [ReceiveOrderDate] DATETIME NULL,
     [ReceiveOrderQty] DECIMAL(18,4) NULL,
     [ReceiveOrderWeight] DECIMAL(18,4) NULL,
