@@ -318,7 +318,7 @@ CREATE TABLE [Order] (
     [SupplierCode] NVARCHAR(MAX) NULL,
     [OrderDate] DATETIME NULL,
     [OrderRequiredDate] DATETIME NULL,
-    [OrderID] UNIQUEIDENTIFIER NOT NULL PRIMARY KEY,
+    [OrderID] UNIQUEIDENTIFIER NOT NULL DEFAULT NEWID() PRIMARY KEY,
     [OrderTemperature] DECIMAL(18,4) NULL,
     [OrderIsHalal] BIT NULL,
     [OrderInvoiceNumber] NVARCHAR(MAX) NULL,

@@ -1,0 +1,111 @@
+using System;
+using System.Linq;
+using System.Threading.Tasks;
+using Android.StandIn;
+using Syncfusion.SfDataGrid.XForms;
+using Valtatia.PCS.Mobile.Databases.Models;
+using Valtatia.PCS.Mobile.Views.Orders;
+using Xamarin.Forms;
+using Xunit;
+using SqlClient = System.Data.SqlClient;
+
+namespace Valtatia.PCS.Mobile.Tests
+{
+	/// <summary>
+	/// StartFixture's databases with a supplier, its order template, a purchase order with two
+	/// lines and the products they name.
+	/// </summary>
+	public class ReceivingFixture : StartFixture, IAsyncLifetime
+	{
+		public new async Task InitializeAsync()
+		{
+			await base.InitializeAsync();
+			Run("INSERT INTO [Supplier] ([fldSupplierName], [fldSupplierCode], [fldSupplierActive]) VALUES ('Acme Meats', 'ACME', 1)");
+			Run("INSERT INTO [OrderTemplate] ([OrderTemplateID], [OrderTemplateSupplierCode], [OrderTemplateProductCode], [OrderTemplateQtyWgt], [OrderTemplateItemWeightBase], [OrderTemplateDisplayOrder], [OrderTemplateName], [OrderTemplateUnitPrice], [OrderTemplateEstUnit], [OrderTemplateNote], [OrderTemplateItemType]) VALUES (NEWID(), 'ACME', 'BEEF1', 10, 0, 1, 'Weekly', 5.5, 1, '', 'Carton')");
+		}
+
+		public void Run(string strSql)
+		{
+			using (var scConnection = new SqlClient.SqlConnection(PcsConnection))
+			{
+				scConnection.Open();
+				new SqlClient.SqlCommand(strSql, scConnection).ExecuteNonQuery();
+			}
+		}
+
+		public object Scalar(string strSql)
+		{
+			using (var scConnection = new SqlClient.SqlConnection(PcsConnection))
+			{
+				scConnection.Open();
+				return new SqlClient.SqlCommand(strSql, scConnection).ExecuteScalar();
+			}
+		}
+	}
+
+	[CollectionDefinition("Receiving")]
+	public class ReceivingCollection : ICollectionFixture<ReceivingFixture>
+	{
+	}
+
+	/// <summary>The receiving and purchase order jobs, as an operator does them from the main menu.</summary>
+	[Collection("Receiving")]
+	public class ReceivingJobsTests
+	{
+		readonly ReceivingFixture m_rfFixture;
+
+		public ReceivingJobsTests(ReceivingFixture rfFixture)
+		{
+			m_rfFixture = rfFixture;
+			AppUser.Login(rfFixture);
+		}
+
+		/// <summary>The first view of the page on top that is a T and matches.</summary>
+		static T Find<T>(Func<T, bool> fnMatch, Element elParent = null) where T : Element
+		{
+			foreach (Element elChild in ((IElementController)(elParent ?? AppUser.Page)).LogicalChildren)
+			{
+				T tFound = elChild is T tChild && fnMatch(tChild) ? tChild : Find(fnMatch, elChild);
+				if (tFound != null)
+					return tFound;
+			}
+			return null;
+		}
+
+		static void Tap(string strButton)
+		{
+			Button butButton = Find<Button>(b => b.Text == strButton);
+			Assert.NotNull(butButton);
+			AppUser.OnMain(butButton.SendClicked);
+			AndroidDevice.DrainMainThread();
+		}
+
+		[Fact]
+		public void NewPurchaseOrder_FromTemplate_SavedAndUploaded()
+		{
+			AppUser.Open<PendingPurchaseOrderPageModel>();
+			Tap("New");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is NewPurchaseOrderPageModel);
+			var npmOrder = Assert.IsType<NewPurchaseOrderPageModel>(AppUser.Page.BindingContext);
+			Picker pkrSupplier = Find<Picker>(p => p.ItemsSource != null);
+			AppUser.OnMain(() => pkrSupplier.SelectedItem = pkrSupplier.ItemsSource.Cast<Supplier>().Single(s => s.SupplierCode == "ACME"));
+
+			Tap("Recall Template");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is OrderTemplatesPageModel);
+			SfDataGrid sdgTemplates = Find<SfDataGrid>(g => true);
+			AppUser.WaitFor(() => sdgTemplates.ItemsSource is System.Collections.IList lstNames && lstNames.Count > 0);
+			AppUser.OnMain(() => sdgTemplates.SelectedItem = ((System.Collections.IEnumerable)sdgTemplates.ItemsSource).Cast<OrderTemplateName>().Single(t => t.TemplateName == "Weekly"));
+			Tap("Ok");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext == npmOrder && npmOrder.OrderDetails.Count > 0);
+			Assert.Equal("BEEF1", Assert.Single(npmOrder.OrderDetails).ProductCode);
+
+			Tap("Save");
+			AppUser.WaitFor(() => Find<Button>(b => b.Text == "Upload").IsEnabled);
+			Tap("Upload");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is PendingPurchaseOrderPageModel);
+
+			Assert.Equal(1L, Convert.ToInt64(m_rfFixture.Scalar("SELECT COUNT(*) FROM [Order] WHERE [SupplierCode] = 'ACME'")));
+			Assert.Equal(10m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT [OrderDetailsQTY] FROM [OrderDetail] INNER JOIN [Order] ON [Order].[OrderID] = [OrderDetail].[OrderID] WHERE [SupplierCode] = 'ACME' AND [ProductCode] = 'BEEF1'")));
+		}
+	}
+}
