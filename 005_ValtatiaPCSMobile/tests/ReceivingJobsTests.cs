@@ -4,6 +4,8 @@ using System.Threading.Tasks;
 using Android.StandIn;
 using Syncfusion.SfDataGrid.XForms;
 using Valtatia.PCS.Mobile.Databases.Models;
+using Valtatia.PCS.Mobile.Helpers;
+using Valtatia.PCS.Mobile.ViewModels;
 using Valtatia.PCS.Mobile.Views.Orders;
 using Xamarin.Forms;
 using Xunit;
@@ -78,6 +80,43 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.NotNull(butButton);
 			AppUser.OnMain(butButton.SendClicked);
 			AndroidDevice.DrainMainThread();
+		}
+
+		/// <summary>Taps a list's row, as a finger on the row's view.</summary>
+		static void TapRow(Syncfusion.ListView.XForms.SfListView lvList, object objItem)
+		{
+			View vwRow = null;
+			AppUser.WaitFor(() => (vwRow = Find<View>(v => v.BindingContext == objItem && v.GestureRecognizers.OfType<TapGestureRecognizer>().Any(), lvList)) != null);
+			Assert.NotNull(vwRow);
+			AppUser.OnMain(() => vwRow.GestureRecognizers.OfType<TapGestureRecognizer>().First().SendTapped(vwRow));
+			AndroidDevice.DrainMainThread();
+		}
+
+		[Fact]
+		public void UnknownSupplierBarcode_Associated_ThenFound()
+		{
+			AppSettings.Instance.AllowAllUsersToAssociate = true;
+			AppUser.Open<PendingPurchaseOrderPageModel>();
+			Tap("New");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is NewPurchaseOrderPageModel);
+			var npmOrder = Assert.IsType<NewPurchaseOrderPageModel>(AppUser.Page.BindingContext);
+			AndroidDevice.AlertAnswers.Enqueue(true);
+			AppUser.Scan("9312345678907", "EAN13");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is SupplierBarcodeAssociationPageModel);
+
+			SearchBar sbSearch = Find<SearchBar>(s => true);
+			AppUser.OnMain(() => { sbSearch.Text = "Beef"; sbSearch.OnSearchButtonPressed(); });
+			var lvProducts = Find<Syncfusion.ListView.XForms.SfListView>(l => true);
+			AppUser.WaitFor(() => lvProducts.ItemsSource is System.Collections.IList lstProducts && lstProducts.Count > 0);
+			TapRow(lvProducts, ((System.Collections.IList)lvProducts.ItemsSource)[0]);
+			AppUser.WaitFor(() => Find<Modals.Modal>(m => m.PopupShow) != null);
+			Tap("Add");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext == npmOrder);
+
+			AppUser.Scan("9312345678907", "EAN13");
+			AppUser.WaitFor(() => npmOrder.OrderDetails.Count > 0);
+			Assert.Equal("BEEF1", Assert.Single(npmOrder.OrderDetails).ProductCode);
+			Assert.Equal("BEEF1", m_rfFixture.Scalar("SELECT [fldProductCode] FROM [ProductBarcodes] WHERE [fldProductAltSupplier] = 'Acme Meats'"));
 		}
 
 		[Fact]

@@ -57,7 +57,7 @@ namespace Valtatia.PCS.Mobile.Views
                 // half the width.
                 Label productDescriptionLabel = new Label { };
                 productDescriptionLabel.SetBinding(Label.TextProperty, new Binding { Path = "ProductDescription" });
-                productDescriptionLabel.Style = (Style)Resources["LabelBoldStyle"];
+                productDescriptionLabel.Style = (Style)FindStaticResource("LabelBoldStyle");
                 productDescriptionLabel.SetValue(Grid.RowProperty, 1);
                 productDescriptionLabel.SetValue(Grid.ColumnSpanProperty, 2);
                 frame.Children.Add(productDescriptionLabel);
