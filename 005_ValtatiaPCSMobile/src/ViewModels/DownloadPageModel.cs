@@ -142,6 +142,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 				Tuple.Create<string, bool, Func<SqlConnection, Task>>("Stocktake Locations", false, c => CopyTable<StocktakeLocation>(c, DBSQLStocktakeLocation.GetStocktakeLocationTableAsync, dt => dr => new StocktakeLocation { StockTakeLocationID = DBSQLGeneral.GetLong(dr, "fldStockTakeLocationID"), StockTakeLocationDescription = DBSQLGeneral.GetString(dr, "fldStockTakeLocationDescription") }, db.DeleteAllStocktakeLocations, db.InsertStocktakeLocations)),
 				Tuple.Create<string, bool, Func<SqlConnection, Task>>("Product Locations", true, c => CopyTable<ProductLocation>(c, ProductLocation.GetProductLocationTableAsync, dt => { var o = new ProductLocation.Ordinals(dt); return dr => new ProductLocation(dr, o); }, db.DeleteAllProductLocations, db.InsertProductLocations)),
 				Tuple.Create<string, bool, Func<SqlConnection, Task>>("Orders Locations", true, c => CopyTable<OrdersLocation>(c, OrdersLocation.GetOrdersLocationTableAsync, dt => { var o = new OrdersLocation.Ordinals(dt); return dr => new OrdersLocation(dr, o); }, db.DeleteAllOrdersLocations, db.InsertOrdersLocations)),
+				Tuple.Create<string, bool, Func<SqlConnection, Task>>("Order Templates", false, c => CopyTable<OrderTemplate>(c, OrderTemplate.GetOrderTemplateTableAsync, dt => { var o = new OrderTemplate.Ordinals(dt); return dr => new OrderTemplate(dr, o); }, db.DeleteAllOrderTemplates, db.InsertOrderTemplates)),
 			};
 		}
 
