@@ -781,7 +781,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                         for (int i = 0; i < intTotalRecords; i++)
                         {
-                            DBSQLBatchDetails.Insert(scConnection,
+                            await DBSQLBatchDetails.InsertAsync(scConnection, stTransaction,
                                 lstBatchDetails[i].BatchDate, lstBatchDetails[i].KillNumber, lstBatchDetails[i].SizeID, lstBatchDetails[i].BatchWeight,
                                 lstBatchDetails[i].BatchID);
 

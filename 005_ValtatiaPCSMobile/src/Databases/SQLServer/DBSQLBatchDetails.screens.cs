@@ -9,12 +9,12 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
     partial class DBSQLBatchDetails
     {
         /// <summary>
-        /// Insert with no price or fees, status "Processed" (as the other screens insert them).
-        /// Returns the new ID.
+        /// Insert with no price or fees, status "Processed" (as the other screens insert them),
+        /// inside the caller's transaction. Returns the new ID.
         /// </summary>
-        public static long Insert(SqlConnection scConnection, DateTime dtfldBatchDetailsDate, long lngfldKillNumber, long lngfldSizeID, decimal decfldBatchDetailsWeight, long lngfldBatchID)
+        public static System.Threading.Tasks.Task<long> InsertAsync(SqlConnection scConnection, SqlTransaction stTransaction, DateTime dtfldBatchDetailsDate, long lngfldKillNumber, long lngfldSizeID, decimal decfldBatchDetailsWeight, long lngfldBatchID)
         {
-            return Insert(scConnection, dtfldBatchDetailsDate, lngfldKillNumber, lngfldSizeID, decfldBatchDetailsWeight, lngfldBatchID,
+            return InsertAsync(scConnection, stTransaction, dtfldBatchDetailsDate, lngfldKillNumber, lngfldSizeID, decfldBatchDetailsWeight, lngfldBatchID,
                 0, 0, 0, 0, 0, "Processed", 0);
         }
     }

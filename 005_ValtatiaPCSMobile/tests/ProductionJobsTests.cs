@@ -1,0 +1,103 @@
+using System;
+using System.Linq;
+using Android.StandIn;
+using Valtatia.PCS.Mobile.Databases.Models;
+using Valtatia.PCS.Mobile.Databases.SQLServer;
+using Valtatia.PCS.Mobile.ViewModels;
+using Xamarin.Forms;
+using Xunit;
+using WebService = Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
+
+namespace Valtatia.PCS.Mobile.Tests
+{
+	/// <summary>
+	/// The production jobs as an operator does them: from the main container, with batches,
+	/// sizes, products and cartons made in the PCS database, through the pages and the device's
+	/// hardware scanner.
+	/// </summary>
+	[Collection("Start")]
+	public class ProductionJobsTests
+	{
+		readonly StartFixture m_sfFixture;
+
+		public ProductionJobsTests(StartFixture sfFixture)
+		{
+			m_sfFixture = sfFixture;
+		}
+
+		object Scalar(string strSql, params (string, object)[] atParams)
+		{
+			using (var scConnection = new WebService.SqlConnection(m_sfFixture.PcsConnection))
+			{
+				scConnection.Open();
+				using (var scCommand = new WebService.SqlCommand(strSql, scConnection))
+				{
+					foreach (var tParam in atParams)
+						scCommand.Parameters.AddWithValue(tParam.Item1, tParam.Item2);
+					return scCommand.ExecuteScalar();
+				}
+			}
+		}
+
+		/// <summary>A batch of today and a size (once), for the batch screens.</summary>
+		long NewBatch(long lngBatchNo)
+		{
+			Scalar("IF NOT EXISTS (SELECT * FROM [Size] WHERE [fldSizeID] = 1) INSERT INTO [Size] VALUES (1, 'SIDE', 1, 0.5)");
+			return Convert.ToInt64(Scalar("INSERT INTO [Batch] ([fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchActive], [fldBatchCount], [fldBatchWeight]) VALUES (@No, @Date, 'Boning', 1, 0, 0); SELECT SCOPE_IDENTITY();", ("@No", lngBatchNo), ("@Date", DateTime.Today)));
+		}
+
+		static void Click(string strButton)
+		{
+			Button btnButton = AppUser.Page.FindByName<Button>(strButton);
+			AppUser.OnMain(() => btnButton.SendClicked());
+			AndroidDevice.DrainMainThread();
+		}
+
+		[Fact]
+		public void BatchBone_UploadsTwoBonedKills_AsBatchDetails()
+		{
+			long lngBatchID = NewBatch(7101);
+			AppUser.Login(m_sfFixture);
+			BatchBonePageModel bbpBone = AppUser.Open<BatchBonePageModel>();
+			AppUser.WaitFor(() => bbpBone.SelectedSize != null && bbpBone.BatchList?.Any(b => b.BatchID == lngBatchID) == true);
+
+			bbpBone.SelectedBatch = bbpBone.BatchList.First(b => b.BatchID == lngBatchID);
+			Click("btnSelectBatch");
+			foreach (string strKill in new[] { "71011", "71012" })
+			{
+				bbpBone.KillNumber = strKill;
+				bbpBone.Weight = "98.5";
+				Click("btnAdd");
+				AppUser.WaitFor(() => bbpBone.BatchDetailList.Any(r => r.KillNumber.ToString() == strKill));
+			}
+			AndroidDevice.AlertAnswers.Enqueue(true);
+			Click("btnUpload");
+			AppUser.WaitFor(() => bbpBone.ProgressFinished, 20);
+
+			Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [BatchDetails] WHERE [fldBatchID] = @ID AND [fldBatchDetailsWeight] = 98.5", ("@ID", lngBatchID))));
+		}
+
+		[Fact]
+		public void CarcassReceive_TakesTwoGS1CarcassLabels_FromTheHardwareScanner()
+		{
+			long lngBatchID = NewBatch(7201);
+			Scalar("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductActive]) VALUES ('CARC1', '930000000004', 'Pork side', 1)");
+			AppUser.Login(m_sfFixture);
+			Batch bBatch = DBSQLBatch.GetBatchByDate(m_sfFixture.PcsConnection, DateTime.Today).First(b => b.BatchID == lngBatchID);
+			CarcassReceivePageModel crpReceive = AppUser.Open<CarcassReceivePageModel>(bBatch);
+			var ocLoading = crpReceive.BatchDetailList;
+			AppUser.WaitFor(() => crpReceive.BatchDetailList != ocLoading); // scans wait for the page's load
+
+			// (01) the product's GTIN, (11) production date, (3102) 85.40 kg, (21) kill number: bodies 0721 and 0722.
+			string strDate = DateTime.Today.ToString("yyMMdd");
+			foreach (string strKill in new[] { "1072110000", "1072210000" })
+			{
+				AppUser.Scan("0109300000000043" + "11" + strDate + "3102008540" + "21" + strKill);
+				AppUser.WaitFor(() => crpReceive.BatchDetailList.Any(d => d.BodyNo.ToString() == strKill.Substring(1, 4).TrimStart('0')), 20);
+			}
+
+			Assert.Empty(AndroidDevice.AlertsShown);
+			Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [BatchDetails] WHERE [fldBatchID] = @ID", ("@ID", lngBatchID))));
+		}
+	}
+}
