@@ -99,5 +99,18 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Empty(AndroidDevice.AlertsShown);
 			Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [BatchDetails] WHERE [fldBatchID] = @ID", ("@ID", lngBatchID))));
 		}
+
+		[Fact]
+		public void BatchTransfer_ScanOfAnUnknownLabel_SendsTheOperatorToASupervisor()
+		{
+			AppUser.Login(m_sfFixture);
+			AppUser.Open<BatchTransferPageModel>();
+			Assert.NotNull(AppUser.Page.FindByName<Picker>("pkrBatch"));
+
+			AppUser.Scan("0109399999999993" + "3102001000" + "21" + "555");
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
+
+			Assert.StartsWith("Error: The Barcode (0109399999999993", Assert.Single(AndroidDevice.AlertsShown));
+		}
 	}
 }
