@@ -12,6 +12,7 @@ using Valtatia.PCS.Mobile.Databases.Models;
 using static Valtatia.PCS.Mobile.Databases.SQLServer.DBSQLGeneral;
 
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
+using WebService = Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Interfaces;
 
 namespace Valtatia.PCS.Mobile.ViewModels

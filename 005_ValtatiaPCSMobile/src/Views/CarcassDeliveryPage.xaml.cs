@@ -17,6 +17,7 @@ namespace Valtatia.PCS.Mobile.Views
 		public CarcassDeliveryPage()
         {
             InitializeComponent();
+			dgCarcassDeliveryItems.RightSwipeTemplate = CreateDeleteItemTemplate();
         }
 
 		///<summary>ViewModel.</summary>
