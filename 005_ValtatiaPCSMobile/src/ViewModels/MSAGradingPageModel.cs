@@ -1693,7 +1693,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     // The service URI is set before every call, so the client uses the configured
                     // address.
                     PCSWebService.WebServiceUri = AppSettings.Instance.PCSWebServiceOldUrl;
-                    int.TryParse(await PCSWebService.Client.MSAGradingAsync(lngKillNumber), out intGrade);
+                    // An answer that is no number (no grade for the kill) leaves -1: the default grade.
+                    if (!int.TryParse(await PCSWebService.Client.MSAGradingAsync(lngKillNumber), out intGrade))
+                        intGrade = -1;
 
                 }
                 if (intGrade >= 0)

@@ -168,7 +168,7 @@ namespace Valtatia.PCS.Mobile.Views.Carcass
         public override void Init(object initData)
         {
             base.Init(initData);
-            SpeciesList = App.Database.GetSpecies();
+            SpeciesList = DBSQLSpecie.GetSpecies(MyDeclaration.SQLConnectionString);
         }
 
         protected override void ViewIsAppearing(object sender, EventArgs e)
@@ -213,7 +213,7 @@ namespace Valtatia.PCS.Mobile.Views.Carcass
                         else
                             ksKill = DBSQLKillSkinning.Insert(conMSSQL, cBarcodeParser.FullBarcode, cBarcodeParser.ChillerBoxCode, cBarcodeParser.ShooterID, SelectedRunNumber.RunNo, cBarcodeParser.UCID, SelectedSpecies.fldSpecieDescription);
 
-                        if (await DBSQLMobileLabelPrinter.PrintLabel(conMSSQL, ksKill.KillSkinningID, CarcassTagLabel) < 1)
+                        if (await DBSQLMobileLabelPrinter.PrintLabel(conMSSQL, ksKill.KillSkinningID.ToString(), CarcassTagLabel) < 1)
                             throw new Exceptions.AlertException("Label type (" + CarcassTagLabel + ") not found!");
 
                         m_stkScanned.Push(ksKill.KillSkinningID);
