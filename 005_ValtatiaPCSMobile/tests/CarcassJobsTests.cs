@@ -27,11 +27,19 @@ namespace Valtatia.PCS.Mobile.Tests
 		{
 			await base.InitializeAsync();
 			DependencyService.Register<IPCSWebService, Valtatia.PCS.Mobile.Droid.PlatformDependencies.PCSWebService>();
-			Run(PcsConnection, "INSERT INTO [LOT] ([fldLotID], [fldLotNumber], [fldDate], [fldMSABreedPerc]) VALUES (1, 42, '2024-05-01', '50')");
-			Run(PcsConnection, "SET IDENTITY_INSERT [KILL] ON; INSERT INTO [KILL] ([fldKillNumber], [fldKillDate], [fldKillWeight], [fldLotID], [fldBodyNo]) VALUES (1001, GETDATE(), 300, 1, 1), (1002, GETDATE(), 280, 1, 2); SET IDENTITY_INSERT [KILL] OFF;");
-			Run(PcsConnection, "INSERT INTO [SPECIE] ([fldSpecieDescription], [fldSpecieCode], [fldSpecieActive]) VALUES ('BEEF', 1, 1)");
-			Run(PcsConnection, "INSERT INTO [MobileLabelTypes] ([Enabled], [MobileLabelTypeID], [LabelName]) VALUES (1, 7, 'Carcass Tag')");
-			Run(SmsConnection, "INSERT INTO [CUSTOMER] ([fldCustomerID], [fldCustomerName]) VALUES (5, 'Town Butcher')");
+			using (var scConnection = new WebService.SqlConnection(PcsConnection))
+			{
+				scConnection.Open();
+				Run(scConnection, "INSERT INTO [LOT] ([fldLotID], [fldLotNumber], [fldDate], [fldMSABreedPerc]) VALUES (1, 42, '2024-05-01', '50')");
+				Run(scConnection, "SET IDENTITY_INSERT [KILL] ON; INSERT INTO [KILL] ([fldKillNumber], [fldKillDate], [fldKillWeight], [fldLotID], [fldBodyNo]) VALUES (1001, GETDATE(), 300, 1, 1), (1002, GETDATE(), 280, 1, 2); SET IDENTITY_INSERT [KILL] OFF;");
+				Run(scConnection, "INSERT INTO [SPECIE] ([fldSpecieDescription], [fldSpecieCode], [fldSpecieActive]) VALUES ('BEEF', 1, 1)");
+				Run(scConnection, "INSERT INTO [MobileLabelTypes] ([Enabled], [MobileLabelTypeID], [LabelName]) VALUES (1, 7, 'Carcass Tag')");
+			}
+			using (var scConnection = new WebService.SqlConnection(SmsConnection))
+			{
+				scConnection.Open();
+				Run(scConnection, "INSERT INTO [CUSTOMER] ([fldCustomerID], [fldCustomerName]) VALUES (5, 'Town Butcher')");
+			}
 		}
 
 		public static object Scalar(string strConnection, string strSql)
@@ -40,15 +48,6 @@ namespace Valtatia.PCS.Mobile.Tests
 			{
 				scConnection.Open();
 				return new WebService.SqlCommand(strSql, scConnection).ExecuteScalar();
-			}
-		}
-
-		static void Run(string strConnection, string strSql)
-		{
-			using (var scConnection = new WebService.SqlConnection(strConnection))
-			{
-				scConnection.Open();
-				new WebService.SqlCommand(strSql, scConnection).ExecuteNonQuery();
 			}
 		}
 	}

@@ -51,7 +51,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			}
 		}
 
-		static void Run(WebService.SqlConnection scConnection, string strSql, params (string, object)[] atParams)
+		protected static void Run(WebService.SqlConnection scConnection, string strSql, params (string, object)[] atParams)
 		{
 			using (var scCommand = new WebService.SqlCommand(strSql, scConnection))
 			{
