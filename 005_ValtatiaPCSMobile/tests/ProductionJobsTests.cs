@@ -63,6 +63,7 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			bbpBone.SelectedBatch = bbpBone.BatchList.First(b => b.BatchID == lngBatchID);
 			Click("btnSelectBatch");
+			AppUser.WaitFor(() => bbpBone.BatchID == lngBatchID.ToString());
 			foreach (string strKill in new[] { "71011", "71012" })
 			{
 				bbpBone.KillNumber = strKill;
@@ -111,6 +112,17 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
 
 			Assert.StartsWith("Error: The Barcode (0109399999999993", Assert.Single(AndroidDevice.AlertsShown));
+		}
+
+		[Fact]
+		public void RecallSubOp_Opens_AndMakesItsSubOpLog()
+		{
+			AppUser.Login(m_sfFixture);
+			AppUser.Open<RecallSubOpPageModel>();
+			AppUser.WaitFor(() => Convert.ToInt64(Scalar("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'SubOperationDeleted'")) == 1);
+
+			Assert.Empty(AndroidDevice.AlertsShown);
+			Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [SubOperationDeleted]")));
 		}
 	}
 }
