@@ -77,12 +77,15 @@ namespace Valtatia.PCS.Mobile.Tests
 			return appApp;
 		}
 
-		/// <summary>Opens a screen as the main menu does; returns its page model once its page shows.</summary>
+		/// <summary>
+		/// Opens a screen as the main menu does; returns its page model once its page shows and has
+		/// loaded (the scanner is off while a screen loads).
+		/// </summary>
 		public static TPageModel Open<TPageModel>(object objData = null) where TPageModel : FreshBasePageModel
 		{
 			FreshBasePageModel fbpMenu = (FreshBasePageModel)Main.RootPage.BindingContext;
 			OnMain(() => _ = fbpMenu.CoreMethods.PushPageModel<TPageModel>(objData, false, true));
-			WaitFor(() => Page.BindingContext is TPageModel);
+			WaitFor(() => Page.BindingContext is TPageModel && !(Page.BindingContext is BasePageModel bpmLoading && bpmLoading.IsBusy));
 			return Assert.IsType<TPageModel>(Page.BindingContext);
 		}
 
