@@ -9,10 +9,16 @@ namespace Valtatia.PCS.Mobile.Views
 {
     public partial class PalletBuildMenuPage : BasePalletBuildPage
     {
-        public PalletBuildMenuPage()
-        {
-            InitializeComponent();
-        }
+        #region Fields
+
+        private SfPopupLayout popup;
+        private Button butNewPallet;
+        private Label lblSelectedBucketDate;
+        private DatePicker dtpSelectedDate;
+        private SfListView bucketItems;
+        private SfListView skipbinItems;
+
+        #endregion
 
         /// <summary>
         /// Loading is added after the popup so it draws above the page.
@@ -21,7 +27,7 @@ namespace Valtatia.PCS.Mobile.Views
         {
             Resources = new ResourceDictionary();
             Resources.Add("notConvert", new NotConverter());
-            SetBinding(TitleProperty, "TitleLabel");
+            this.SetBinding(TitleProperty, "TitleLabel");
 
             var rootGrid = new Grid();
 
@@ -43,7 +49,7 @@ namespace Valtatia.PCS.Mobile.Views
                     HeaderTextAlignment = TextAlignment.Center,
                     HeaderTextColor = (Color)Application.Current.Resources["NavigationBarTextColor"]
                 },
-                ContentTemplate = new DataTemplate(CreatePopupContent)
+                ContentTemplate = new DataTemplate(LoadPalletPopupTemplate)
             };
             popup.PopupView = popupView;
 
@@ -83,7 +89,7 @@ namespace Valtatia.PCS.Mobile.Views
             // Production preparation
             var prepStack = new StackLayout();
             prepStack.SetBinding(IsVisibleProperty, "IsProductionPrep");
-            prepStack.SetBinding(Layout.PaddingProperty, "MyPadding");
+            prepStack.SetBinding(global::Xamarin.Forms.Layout.PaddingProperty, "MyPadding");
 
             var dateGrid = new Grid { Padding = new Thickness(5, 5, 5, 5) };
             dateGrid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(40) });
@@ -104,23 +110,23 @@ namespace Valtatia.PCS.Mobile.Views
             prepStack.Children.Add(dateGrid);
 
             var bucketGrid = new Grid();
-            bucketGrid.SetBinding(IsVisibleProperty, "BMTContainer");
+            bucketGrid.SetBinding(IsVisibleProperty, "GALNETRAContainer");
             bucketGrid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(300) });
 
             bucketItems = CreateContainerList("SelectedBucket", "BucketList");
-            bucketItems.HeaderTemplate = new DataTemplate(CreateBucketHeader);
-            bucketItems.ItemTemplate = new DataTemplate(CreateBucketItem);
+            bucketItems.HeaderTemplate = BucketHeaderTemplate;
+            bucketItems.ItemTemplate = BucketItemTemplate;
             bucketGrid.Children.Add(bucketItems);
 
             prepStack.Children.Add(bucketGrid);
 
             var skipBinGrid = new Grid();
-            skipBinGrid.SetBinding(IsVisibleProperty, new Binding("BMTContainer", converter: (IValueConverter)Resources["notConvert"]));
+            skipBinGrid.SetBinding(IsVisibleProperty, new Binding("GALNETRAContainer", converter: (IValueConverter)Resources["notConvert"]));
             skipBinGrid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(350) });
 
             skipbinItems = CreateContainerList("SelectedSkipBin", "SkipBinList");
-            skipbinItems.HeaderTemplate = new DataTemplate(CreateSkipBinHeader);
-            skipbinItems.ItemTemplate = new DataTemplate(CreateSkipBinItem);
+            skipbinItems.HeaderTemplate = CreateSkipBinHeaderTemplate();
+            skipbinItems.ItemTemplate = CreateSkipBinItemTemplate();
             skipBinGrid.Children.Add(skipbinItems);
 
             prepStack.Children.Add(skipBinGrid);
@@ -142,7 +148,7 @@ namespace Valtatia.PCS.Mobile.Views
             popup.Content = contentGrid;
 
             rootGrid.Children.Add(popup);
-            rootGrid.Children.Add(new Loading());
+            rootGrid.Children.Add(new Controls.Loading());
 
             Content = rootGrid;
         }
@@ -159,7 +165,7 @@ namespace Valtatia.PCS.Mobile.Views
                 Orientation = StackOrientation.Horizontal
             };
             stack.SetBinding(IsVisibleProperty, "IsPalletBuild");
-            stack.SetBinding(Layout.PaddingProperty, "MyPadding");
+            stack.SetBinding(global::Xamarin.Forms.Layout.PaddingProperty, "MyPadding");
             return stack;
         }
 
@@ -191,25 +197,6 @@ namespace Valtatia.PCS.Mobile.Views
             list.SetBinding(SfListView.SelectedItemProperty, selectedItemPath);
             list.SetBinding(SfListView.ItemsSourceProperty, itemsSourcePath);
             return list;
-        }
-
-        /// <summary>
-        /// Both handlers pass the same viewModel to the next page, so title changes made here stay
-        /// on it after returning.
-        /// </summary>
-        private void ButNewPallet_Clicked(object sender, EventArgs e)
-        {
-            viewModel.TitleLabel = "Production Binning - Build New Pallet";
-            // Reset runs before BuildPalletPage is pushed so a new pallet starts clean; Continue
-            // skips it to keep the existing pallet state.
-            viewModel.Reset();
-            Navigation.PushAsync(new BuildPalletPage(viewModel));
-        }
-
-        private void ButContinuePallet_Clicked(object sender, EventArgs e)
-        {
-            viewModel.TitleLabel = "Production Binning - Continue on existing Pallet";
-            Navigation.PushAsync(new PalletContinuePage(viewModel));
         }
     }
 }

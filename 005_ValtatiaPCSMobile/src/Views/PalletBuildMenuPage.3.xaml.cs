@@ -11,11 +11,6 @@ namespace Valtatia.PCS.Mobile.Views
     [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class PalletBuildMenuPage : BasePalletBuildPage
     {
-        public PalletBuildMenuPage()
-        {
-            InitializeComponent();
-        }
-
         /// <summary>
         /// A key in the page's own resources wins over the application-wide one. With no match in
         /// either, the indexer on Application.Current.Resources throws, and a non-Style value fails
@@ -178,8 +173,8 @@ namespace Valtatia.PCS.Mobile.Views
                 AllowSwiping = false,
                 ItemSize = 60d,
                 AutoFitMode = AutoFitMode.Height,
-                HeaderTemplate = new DataTemplate(LoadPalletListHeaderTemplate),
-                ItemTemplate = new DataTemplate(LoadPalletListItemTemplate)
+                HeaderTemplate = CreatePalletHeaderTemplate(),
+                ItemTemplate = CreatePalletItemTemplate()
             };
             // Both the ItemTapped handler and the ItemsSource binding are attached to the list, so
             // a tapped entry can feed the same selection as a typed ID.

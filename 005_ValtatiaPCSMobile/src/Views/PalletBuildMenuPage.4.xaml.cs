@@ -43,16 +43,5 @@ namespace Valtatia.PCS.Mobile.Views
             Grid.SetColumn(label, column);
             return label;
         }
-
-        /// <summary>
-        /// Page resources win over application resources. If neither holds the key, the application
-        /// indexer throws rather than returning null.
-        /// </summary>
-        private object FindStaticResource(string key)
-        {
-            if (Resources != null && Resources.TryGetValue(key, out var value))
-                return value;
-            return Application.Current.Resources[key];
-        }
     }
 }

@@ -8,14 +8,6 @@ namespace Valtatia.PCS.Mobile.Views
     public partial class PalletBuildMenuPage : BasePalletBuildPage
     {
         /// <summary>
-        /// Xaml -> Logic
-        /// </summary>
-        public PalletBuildMenuPage()
-        {
-            InitView();
-        }
-
-        /// <summary>
         /// Looks in the page's own resources first, then falls back to the application resources,
         /// so a page-level key overrides an app-wide key with the same name. The fallback indexer
         /// throws KeyNotFoundException when the key exists in neither place.

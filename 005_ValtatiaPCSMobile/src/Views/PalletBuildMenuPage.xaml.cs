@@ -85,9 +85,9 @@ namespace Valtatia.PCS.Mobile.Views
             }
         }
 
-        private void Entry_Focused(Entry sender, FocusEventArgs e)
+        private void Entry_Focused(object sender, FocusEventArgs e)
         {
-            this.ViewModel.SelectedEntry = sender;
+            this.ViewModel.SelectedEntry = (Entry)sender;
         }
 
         /// <summary>

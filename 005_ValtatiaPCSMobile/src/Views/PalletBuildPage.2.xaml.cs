@@ -14,21 +14,12 @@ namespace Valtatia.PCS.Mobile.Views
     public partial class PalletBuildPage : BasePalletBuildPage
     {
         /// <summary>
-        /// Layout is built entirely in code; every label, list and button binds by property name to
-        /// the page's view model, so renaming a view-model property silently breaks its binding.
-        /// </summary>
-        public PalletBuildPage()
-        {
-            InitializeComponent();
-        }
-
-        /// <summary>
         /// The popup wraps all page content, and the loading overlay is added after it so it draws
         /// on top.
         /// </summary>
-        private void InitializeComponent()
+        private void InitializeCodeComponent()
         {
-            SetBinding(TitleProperty, "TitleLabel");
+            this.SetBinding(TitleProperty, "TitleLabel");
 
             var popupStyle = new PopupStyle
             {
@@ -239,7 +230,7 @@ namespace Valtatia.PCS.Mobile.Views
 
             var rootGrid = new Grid();
             rootGrid.Children.Add(popup);
-            rootGrid.Children.Add(new Loading());
+            rootGrid.Children.Add(new Controls.Loading());
 
             Content = rootGrid;
         }

@@ -2,6 +2,7 @@ using System;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.ViewModels;
 using Syncfusion.ListView.XForms;
+using Syncfusion.XForms.PopupLayout;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 
@@ -11,7 +12,11 @@ namespace Valtatia.PCS.Mobile.Views
     {
         public PalletBuildPage()
         {
+            // The XAML holds the popup's panels (serial, transactions, non-traceable); the code UI
+            // builds the page around them.
             InitializeComponent();
+            m_vwPopupContent = (View)Content;
+            InitializeCodeComponent();
             AddToolbarItem();
 
             // The title depends only on the customer customization setting; an exact,
@@ -41,6 +46,54 @@ namespace Valtatia.PCS.Mobile.Views
             // Reads BindingContext on every access, so it is null until a page model is bound, and
             // handlers here assume it is already set.
             get { return (PalletBuildPageModel)BindingContext; }
+        }
+
+        #endregion
+
+        #region Fields
+
+        private View m_vwPopupContent;
+        private SfPopupLayout popup;
+        private Label lblPalletLocation;
+        private Label lblPalletNo;
+        private Label lblPalletNote;
+        private Label lblTotalCartons;
+        private Label lblTotalWeight;
+        private SfListView productItems;
+        private DataTemplate RightSwipeTemplate;
+        private Button butComplete;
+        private Button butPrintLabel;
+
+        #endregion
+
+        #region Template loaders
+
+        private class PopupContentTemplateLoader
+        {
+            public PalletBuildPage root;
+
+            public object LoadDataTemplate() => root.m_vwPopupContent;
+        }
+
+        private class ListHeaderTemplateLoader
+        {
+            public PalletBuildPage root;
+
+            public object LoadDataTemplate() => root.CreateHeaderTemplate().CreateContent();
+        }
+
+        private class ListItemTemplateLoader
+        {
+            public PalletBuildPage root;
+
+            public object LoadDataTemplate() => root.LoadPalletItemTemplate();
+        }
+
+        private class RightSwipeTemplateLoader
+        {
+            public PalletBuildPage root;
+
+            public object LoadDataTemplate() => root.CreateDeleteProductTemplate().CreateContent();
         }
 
         #endregion
