@@ -59,5 +59,28 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal("2|25|1|2", m_sfFixture.Run("SELECT CONCAT(CAST([fldPalletQuantity] AS INT), '|', CAST([fldPalletWeight] AS INT), '|', [fldPalletCompleted], '|', [fldPalletLocationID]) FROM [PALLET] WHERE [fldPalletID] = " + lngPallet));
 			Assert.Equal(lngPallet.ToString(), m_sfFixture.Run("SELECT [PrimaryKey] FROM [MobileLabelPrintJobs] WHERE [MobileLabelTypeID] = 4"));
 		}
+
+		[Fact]
+		public void Stocktake_TwoCountedCartons_Uploaded()
+		{
+			m_sfFixture.Carton(6101);
+			m_sfFixture.Carton(6102, 10m);
+			StocktakeMenuPageModel smpMenu = AppUser.Open<StocktakeMenuPageModel>();
+
+			Tap(b => b.Text == "Start Counting");
+			AppUser.OnMain(() => StockJobsTests.Descendants(AppUser.Page).OfType<Picker>().First().SelectedIndex = smpMenu.StocktakeLocations.FindIndex(l => l.StockTakeLocationDescription == "DESPATCH"));
+			Tap(b => b.Command == smpMenu.StartCountingCommand);
+			AppUser.WaitFor(() => AppUser.Page is StocktakePage);
+			var spmCount = (StocktakePageModel)AppUser.Page.BindingContext;
+			AppUser.Scan(StockFixture.Label(6101));
+			AppUser.WaitFor(() => spmCount.LimitStocktakeDetailList?.Count == 1);
+			AppUser.Scan(StockFixture.Label(6102, 10m));
+			StockJobsTests.Shows("10.000");
+			Android.StandIn.AndroidDevice.AlertAnswers.Enqueue(true);
+			AppUser.OnMain(() => ((IMenuItemController)AppUser.Page.ToolbarItems.First(t => t.Text == "Upload")).Activate());
+
+			AppUser.WaitFor(() => Convert.ToInt32(m_sfFixture.Run("SELECT COUNT(*) FROM [STOCKTAKE]")) == 2);
+			Assert.Equal(2, Convert.ToInt32(m_sfFixture.Run("SELECT COUNT(*) FROM [STOCKTAKE] WHERE [fldStockTakeLocationID] = 2 AND [StockTakeScannedCode] IN ('" + StockFixture.Label(6101) + "', '" + StockFixture.Label(6102, 10m) + "')")));
+		}
 	}
 }

@@ -13,6 +13,9 @@ namespace Valtatia.PCS.Mobile.Views
 		/// </summary>
 		public StocktakePageModel ViewModel { get => (StocktakePageModel)BindingContext; }
 
+		/// <summary>The scanned-items list, named lvItems in the code and lvItems2 in the XAML.</summary>
+		private Syncfusion.ListView.XForms.SfListView lvItems => lvItems2;
+
 		public StocktakePage ()
 		{
 			InitializeComponent();
