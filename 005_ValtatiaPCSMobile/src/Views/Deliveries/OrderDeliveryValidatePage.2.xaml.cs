@@ -19,7 +19,7 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
             Grid gContainer = new Grid();
             ScrollView svDetails = new ScrollView();
             Grid gDetails = new Grid();
-            Loading loading = new Loading();
+            Controls.Loading loading = new Controls.Loading();
 
             Resources = new ResourceDictionary();
             Resources.Add("notConvert", new NotConverter());
@@ -38,7 +38,7 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
             psPopup.HeaderTextAlignment = global::Xamarin.Forms.TextAlignment.Center;
             psPopup.HeaderTextColor = (Color)Application.Current.Resources["NavigationBarTextColor"];
             pvPopup.PopupStyle = psPopup;
-            pvPopup.ContentTemplate = new DataTemplate();
+            pvPopup.ContentTemplate = new DataTemplate(new PopupContentTemplate { root = this }.LoadDataTemplate);
 
             spPopup.PopupView = pvPopup;
 
@@ -129,9 +129,9 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
             slvList.SetValue(SfListView.SwipeOffsetProperty, 160.0);
             slvList.SetValue(Grid.RowProperty, 4);
             slvList.SetValue(Grid.ColumnSpanProperty, 4);
-            slvList.HeaderTemplate = new DataTemplate();
-            slvList.ItemTemplate = new DataTemplate();
-            slvList.RightSwipeTemplate = new DataTemplate();
+            slvList.HeaderTemplate = new DataTemplate(CreateDeliveryValidatedHeader);
+            slvList.ItemTemplate = CreateValidatedLineTemplate();
+            slvList.RightSwipeTemplate = CreateSwipeTemplate();
             gDetails.Children.Add(slvList);
 
             svDetails.Content = gDetails;

@@ -4,7 +4,6 @@ using Valtatia.PCS.Mobile.ViewModels;
 using FreshMvvm;
 using Xamarin.Essentials;
 using Xamarin.Forms;
-[assembly: global::Xamarin.Forms.Xaml.XamlCompilation(global::Xamarin.Forms.Xaml.XamlCompilationOptions.Compile)]
 namespace Valtatia.PCS.Mobile.Views.Deliveries
 {
     public partial class OrderDeliveryValidatePage : BaseScannerPage

@@ -1,0 +1,75 @@
+using System;
+using System.Linq;
+using System.Threading.Tasks;
+using Android.StandIn;
+using Valtatia.PCS.Mobile.Helpers;
+using Valtatia.PCS.Mobile.ViewModels;
+using Valtatia.PCS.Mobile.Views.Deliveries;
+using Xamarin.Forms;
+using Xunit;
+
+namespace Valtatia.PCS.Mobile.Tests
+{
+	/// <summary>
+	/// StartFixture's operator, vehicle 1 (TRK1, in PCS and SMS), destination Depot and today's skip
+	/// bin 1; customer ACME's order SO7 for one carton of DLV1, picked and sold as carton 1.
+	/// </summary>
+	public class DeliveryFixture : StartFixture, IAsyncLifetime
+	{
+		public new async Task InitializeAsync()
+		{
+			await base.InitializeAsync();
+			foreach (string strConnection in new[] { PcsConnection, SmsConnection })
+				OrderFixture.Sql(strConnection, "INSERT INTO [Vehicle] ([VehicleID], [CarPlate], [VehicleInactive]) VALUES (1, 'TRK1', 0)");
+			OrderFixture.Sql(PcsConnection, "INSERT INTO [DeliveryDestination] ([DeliveryDestinationID], [DeliveryDestinationName]) VALUES (1, 'Depot')");
+			OrderFixture.Sql(PcsConnection, "INSERT INTO [PALLET] ([fldPalletQuantity], [fldPalletDateTime], [fldPalletNote]) VALUES (0, @Today, 'Skip Bin')", DateTime.Now);
+			OrderFixture.Sql(PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('DLV1', '931234500007', 'Beef brisket', 'D1', 1)");
+			OrderFixture.Sql(PcsConnection, "INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('DLV1', '1')");
+			OrderFixture.Sql(PcsConnection, "INSERT INTO [TRANSACTION] ([fldProductCode], [fldTransactionSold], [fldTransactionOrderID], [fldTransactionPieces]) VALUES ('DLV1', 1, 1, 1)");
+			OrderFixture.Sql(SmsConnection, "INSERT INTO [Company] ([CompanyName], [CompanyCode]) VALUES ('ACME', 'AC')");
+			OrderFixture.Sql(SmsConnection, "INSERT INTO [Product] ([ProductPLUCode], [ProductEANBarcode], [ProductDescription]) VALUES ('DLV1', '931234500007', 'Beef brisket')");
+			OrderFixture.Sql(SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate]) VALUES (1, 'SO7', @Today)", DateTime.Today);
+			OrderFixture.Sql(SmsConnection, "INSERT INTO [OrdersDetails] ([OrderDetailsID], [OrderID], [ProductID], [OrderItemQuantity], [OrderItemNote]) VALUES (1, 1, 1, 1, 'SERIAL NO: 1')");
+		}
+	}
+
+	[CollectionDefinition("Deliveries")]
+	public class DeliveryCollection : ICollectionFixture<DeliveryFixture>
+	{
+	}
+
+	/// <summary>
+	/// The delivery jobs as the operator does them: screens pushed from the main container as the
+	/// menu pushes them, labels scanned with the hardware scanner, the results read back from the
+	/// PCS and SMS databases.
+	/// </summary>
+	[Collection("Deliveries")]
+	public class DeliveryJobsTests
+	{
+		readonly DeliveryFixture m_dfFixture;
+
+		public DeliveryJobsTests(DeliveryFixture dfFixture)
+		{
+			m_dfFixture = dfFixture;
+			AppUser.Login(dfFixture);
+		}
+
+		[Fact]
+		public void Delivery_ScannedSkipBin_GoesOnTheVehiclesDelivery()
+		{
+			DeliveryPageModel dpmDelivery = AppUser.Open<DeliveryPageModel>();
+			AppUser.WaitFor(() => dpmDelivery.VehicleList.Count > 0 && dpmDelivery.DestinationList.Count > 0);
+			AppUser.OnMain(() =>
+			{
+				AppUser.Page.FindByName<Picker>("pkrSelectedVehicle").SelectedIndex = 0;
+				AppUser.Page.FindByName<Picker>("pkrSelectedDestination").SelectedIndex = 0;
+			});
+
+			AppUser.Scan(Converters.TempPalletBarcode("1"), "CODE128");
+			AppUser.WaitFor(() => dpmDelivery.DeliveryPallets.Count == 1);
+
+			Assert.Equal("TRK1", dpmDelivery.DeliveryPallets[0].VehicleName);
+			Assert.Equal(1L, Convert.ToInt64(OrderFixture.Sql(m_dfFixture.PcsConnection, "SELECT [PalletID] FROM [DeliveryPallet] WHERE [VehicleName] = 'TRK1' AND [DeliveryDestinationID] = 1")));
+		}
+	}
+}
