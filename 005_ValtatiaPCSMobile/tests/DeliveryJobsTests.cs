@@ -12,7 +12,8 @@ namespace Valtatia.PCS.Mobile.Tests
 {
 	/// <summary>
 	/// StartFixture's operator, vehicle 1 (TRK1, in PCS and SMS), destination Depot and today's skip
-	/// bin 1; customer ACME's order SO7 for one carton of DLV1, picked and sold as carton 1.
+	/// bin 1; customer ACME's order SO7 for one carton of DLV1, picked and sold as carton 1, on today's
+	/// delivery 1 of TRK1.
 	/// </summary>
 	public class DeliveryFixture : StartFixture, IAsyncLifetime
 	{
@@ -30,6 +31,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			OrderFixture.Sql(SmsConnection, "INSERT INTO [Product] ([ProductPLUCode], [ProductEANBarcode], [ProductDescription]) VALUES ('DLV1', '931234500007', 'Beef brisket')");
 			OrderFixture.Sql(SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate]) VALUES (1, 'SO7', @Today)", DateTime.Today);
 			OrderFixture.Sql(SmsConnection, "INSERT INTO [OrdersDetails] ([OrderDetailsID], [OrderID], [ProductID], [OrderItemQuantity], [OrderItemNote]) VALUES (1, 1, 1, 1, 'SERIAL NO: 1')");
+			OrderFixture.Sql(SmsConnection, "INSERT INTO [Delivery] ([VehicleID], [DeliveryDate], [DeliveryInactive]) VALUES (1, @Today, 0); INSERT INTO [DeliveryDetails] ([DeliveryID], [OrderID]) VALUES (1, 1)", DateTime.Today);
 		}
 	}
 
@@ -70,6 +72,26 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			Assert.Equal("TRK1", dpmDelivery.DeliveryPallets[0].VehicleName);
 			Assert.Equal(1L, Convert.ToInt64(OrderFixture.Sql(m_dfFixture.PcsConnection, "SELECT [PalletID] FROM [DeliveryPallet] WHERE [VehicleName] = 'TRK1' AND [DeliveryDestinationID] = 1")));
+		}
+
+		[Fact]
+		public void OrderDeliveryValidate_ScannedCarton_ValidatesTheOrderOnItsDelivery()
+		{
+			OrderDeliveryValidationPageModel dvpDeliveries = AppUser.Open<OrderDeliveryValidationPageModel>();
+			AppUser.WaitFor(() => dvpDeliveries.SelectedVehicle != null);
+			AppUser.OnMain(() => _ = dvpDeliveries.PopulateDeliveries());
+			AppUser.WaitFor(() => dvpDeliveries.Deliveries.Count == 1);
+			dvpDeliveries.SelectedDelivery = dvpDeliveries.Deliveries[0];
+			AppUser.OnMain(() => AppUser.Page.FindByName<Button>("btnSelect").SendClicked());
+			AppUser.WaitFor(() => AppUser.Page is OrderDeliveryValidatePage && AppUser.Page.BindingContext is OrderDeliveryValidatePageModel ovpLoaded && ovpLoaded.DeliveryValidatedList.Count == 1);
+			OrderDeliveryValidatePageModel ovpValidate = Assert.IsType<OrderDeliveryValidatePageModel>(AppUser.Page.BindingContext);
+			Assert.Equal("SO7", ovpValidate.SelectedOrderSerial.OrderNo);
+
+			AppUser.Scan("0109312345000074" + "3102001500" + "21" + "1");
+			AppUser.WaitFor(() => ovpValidate.SelectedDelivery == null);
+
+			Assert.Contains(AndroidDevice.AlertsShown, a => a.Contains("Delivery (1) has been completed!"));
+			Assert.Equal(1L, Convert.ToInt64(OrderFixture.Sql(m_dfFixture.PcsConnection, "SELECT [fldTransactionDeliveryValidatedDeliveryID] FROM [TRANSACTION] WHERE [fldTransactionID] = 1 AND [fldTransactionDeliveryValidatedOrderID] = 1")));
 		}
 	}
 }

@@ -1449,6 +1449,13 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
                 m_dtTransactions.Columns.Add("fldTransactionDeliveryValidatedOrderID", typeof(int));
                 m_dtTransactions.Columns.Add("fldTransactionDeliveryValidatedDeliveryID", typeof(int));
                 m_dtTransactions.Columns.Add("fldTransactionDeliveryTemp", typeof(decimal));
+
+                // The delivery chosen on the Order Delivery Validation page
+                if (initData is SMSDelivery dInitDelivery)
+                {
+                    SelectedDelivery = dInitDelivery;
+                    await Populate(dInitDelivery.DeliveryID);
+                }
             }
             catch (Exception exException)
             {

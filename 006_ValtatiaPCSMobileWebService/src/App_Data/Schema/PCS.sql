@@ -831,6 +831,7 @@ CREATE TABLE [TRANSACTION] (
     [fldTransactionTareWeight] MONEY NULL,
     [fldTrasnactionMark] BIT NULL,
     [fldTransactionDeliveryValidatedOrderID] INT NULL,
+    [fldTransactionDeliveryTemp] NUMERIC(18,2) NULL,
     [fldTransactionPickedDateTime] DATETIME NULL,
     [fldTransactionPickedDevice] NVARCHAR(MAX) NULL,
     [fldTransactionPickedOperatorCode] INT NULL,
