@@ -1005,7 +1005,7 @@ CREATE TABLE [xScanLog] (
     [ScanLogBarcode] NVARCHAR(MAX) NULL,
     [ScanLogID] UNIQUEIDENTIFIER NULL,
     [ScanLogDispatched] NVARCHAR(MAX) NULL,
-    [ScanLogValidated] DATETIME NULL,
+    [ScanLogValidated] INT NULL,
     [OrderID] INT NULL,
     [ScanLogDate] DATETIME NULL,
     [ScanLogMachine] NVARCHAR(MAX) NULL,
