@@ -3,6 +3,7 @@ using System.Linq;
 using Android.StandIn;
 using Valtatia.PCS.Mobile.Databases.Models;
 using Valtatia.PCS.Mobile.Databases.SQLServer;
+using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.ViewModels;
 using Xamarin.Forms;
 using Xunit;
@@ -104,6 +105,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		[Fact]
 		public void BatchTransfer_ScanOfAnUnknownLabel_SendsTheOperatorToASupervisor()
 		{
+			AppSettings.Instance.AllowAllUsersToAssociate = false; // operator 12 is no master: only this setting lets her associate
 			AppUser.Login(m_sfFixture);
 			AppUser.Open<BatchTransferPageModel>();
 			Assert.NotNull(AppUser.Page.FindByName<Picker>("pkrBatch"));
