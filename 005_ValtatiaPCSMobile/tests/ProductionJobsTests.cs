@@ -116,15 +116,46 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.StartsWith("Error: The Barcode (0109399999999993", Assert.Single(AndroidDevice.AlertsShown));
 		}
 
-		[Fact]
-		public void RecallSubOp_Opens_AndMakesItsSubOpLog()
+		/// <summary>Scans each label and waits until the screen has listed it and is done with it.</summary>
+		static void ScanAll(BasePageModel bpmScreen, System.Collections.ICollection colRows, params string[] astrLabels)
 		{
-			AppUser.Login(m_sfFixture);
-			AppUser.Open<RecallSubOpPageModel>();
-			AppUser.WaitFor(() => Convert.ToInt64(Scalar("SELECT COUNT(*) FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME = 'SubOperationDeleted'")) == 1);
+			foreach (string strLabel in astrLabels)
+			{
+				AppUser.WaitFor(() => !bpmScreen.IsBusy); // the screen's loading takes no scans
+				int intRows = colRows.Count;
+				AppUser.Scan(strLabel);
+				AppUser.WaitFor(() => (colRows.Count > intRows || AndroidDevice.AlertsShown.Count > 0) && !bpmScreen.IsBusy, 20);
+			}
+		}
 
+		[Fact]
+		public void SubOp_TwoCartonsIntoMince_ThenRecalled()
+		{
+			DateTime dtStart = DateTime.Now;
+			MyDeclaration.GetLevelFromSerialNo = true; // as the Settings page sets it: a carton's serial names its row
+			Scalar("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductActive]) VALUES ('TRIM1', '930000000011', 'Beef trim', 1); INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('TRIM1', '1')");
+			Scalar("INSERT INTO [ProductType] ([fldProductTypeID], [fldProductTypeDescription], [fldProductTypeOrder], [fldProductTypeIsSubOp], [fldProductTypeActive]) VALUES (41, 'MINCE', 1, '1', 1)");
+			string[] astrLabels = { "0109300000000118" + "3102001250" + "21" + "8101", "0109300000000118" + "3102001300" + "21" + "8102" };
+			foreach (string strLabel in astrLabels)
+				Scalar("INSERT INTO [TRANSACTION] ([fldProductCode], [fldTransactionNetWeight], [fldTransactionSold], [fldExternalSerial], [fldTransactionExpiryDate], [fldTransactionDateTime], [fldTransactionPieces]) VALUES ('TRIM1', 12.5, 0, @Label, '2030-01-01', GETDATE(), 1)", ("@Label", strLabel));
+			AppUser.Login(m_sfFixture);
+
+			SubOpPageModel spmSubOp = AppUser.Open<SubOpPageModel>();
+			AppUser.WaitFor(() => spmSubOp.ProductTypeList?.Count > 0);
+			Picker pkrType = PageTests.Descendants(AppUser.Page).OfType<Picker>().Distinct().Single();
+			AppUser.OnMain(() => pkrType.SelectedItem = spmSubOp.ProductTypeList.Single(t => t.ProductTypeDescription == "MINCE"));
+			ScanAll(spmSubOp, spmSubOp.SubOperationList, astrLabels);
 			Assert.Empty(AndroidDevice.AlertsShown);
-			Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [SubOperationDeleted]")));
+			Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [SubOperation] WHERE [fldProductTypeID] = 41 AND [fldSubOperationProductCode] = 'TRIM1'")));
+			Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [TRANSACTION] WHERE [fldProductCode] = 'TRIM1' AND [fldTransactionSold] = 1")));
+
+			AppUser.OnMain(() => AppUser.Main.Navigation.PopAsync());
+			RecallSubOpPageModel rpmRecall = AppUser.Open<RecallSubOpPageModel>();
+			ScanAll(rpmRecall, rpmRecall.SubOperationList, astrLabels);
+			Assert.Empty(AndroidDevice.AlertsShown);
+			Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [SubOperation] WHERE [fldSubOperationProductCode] = 'TRIM1'")));
+			Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [SubOperationDeleted] WHERE [fldSubOperationProductCode] = 'TRIM1' AND [fldSubOperationDeletedDate] >= @Start", ("@Start", dtStart))));
+			Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [TRANSACTION] WHERE [fldProductCode] = 'TRIM1' AND [fldTransactionSold] = 1")));
 		}
 	}
 }
