@@ -11,14 +11,8 @@ namespace Valtatia.PCS.Mobile.Views.Production
     /// <summary>
     /// ProductionStockPage is a class that handle the screen of Production Stock which contains the logics and UI.
     /// </summary>
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class ProductionStockPage : BaseScannerPage
     {
-        public ProductionStockPage()
-        {
-            this.InitializeComponent();
-        }
-
         /// <summary>
         /// Creates the header row of the stock list: seven equal columns with bold, vertically centred titles.
         /// </summary>

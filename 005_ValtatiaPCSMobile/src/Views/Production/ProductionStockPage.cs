@@ -7,14 +7,15 @@ namespace Valtatia.PCS.Mobile.Views.Production {
 	public partial class ProductionStockPage : BaseScannerPage {
 		/// <summary>
 		/// Builds the page in code; bindings resolve against the page BindingContext, and loading
-		/// is added last so it overlays the layout.
+		/// is added last so it overlays the layout. Runs after the XAML's InitializeComponent,
+		/// which loads the page's resources (the item template).
 		/// </summary>
-		private void InitializeComponent() {
+		private void InitializeContent() {
 			Style GetStyle(string key) => (Style)Application.Current.Resources[key];
 
 			var rootGrid = new Grid();
 			var layout = new StackLayout();
-			var loading = new Loading();
+			var loading = new Controls.Loading();
 
 			slvListItems = new SfListView();
 			INameScope nameScope = NameScope.GetNameScope(this) ?? new NameScope();

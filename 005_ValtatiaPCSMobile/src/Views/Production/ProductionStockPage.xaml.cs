@@ -10,6 +10,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
         public ProductionStockPage()
         {
             InitializeComponent();
+            InitializeContent();
         }
 
         public ProductionStockPageModel ViewModel

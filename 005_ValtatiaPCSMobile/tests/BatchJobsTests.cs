@@ -1,0 +1,57 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using Android.StandIn;
+using Xamarin.Forms;
+using Syncfusion.ListView.XForms;
+using Valtatia.PCS.Mobile.Views.Production;
+using Xunit;
+
+namespace Valtatia.PCS.Mobile.Tests
+{
+	/// <summary>
+	/// The batch and production stock jobs as an operator does them: from the main container, with
+	/// products, stock and batches made in the PCS (and SMS) database, through the pages.
+	/// </summary>
+	[Collection("Start")]
+	public class BatchJobsTests
+	{
+		readonly StartFixture m_sfFixture;
+
+		public BatchJobsTests(StartFixture sfFixture)
+		{
+			m_sfFixture = sfFixture;
+		}
+
+		static object Sql(string strConnection, string strSql, params (string, object)[] atParams)
+		{
+			using (var scConnection = new System.Data.SqlClient.SqlConnection(strConnection))
+			using (var scCommand = new System.Data.SqlClient.SqlCommand(strSql, scConnection))
+			{
+				scConnection.Open();
+				foreach (var tParam in atParams)
+					scCommand.Parameters.AddWithValue(tParam.Item1, tParam.Item2);
+				return scCommand.ExecuteScalar();
+			}
+		}
+
+		[Fact]
+		public void ProductionStock_ShowsStockOrdersAndWhatToProduce_ByProduct()
+		{
+			Sql(m_sfFixture.PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductDescription], [fldProductActive], [fldProductMaxLevel]) VALUES ('PSTK1', 'Beef mince', 1, 10)");
+			Sql(m_sfFixture.PcsConnection, "INSERT INTO [xStock] ([StockID], [StockDate], [ProductCode], [StockQty], [StockWeight], [StockQtyUsed], [StockWeightUsed]) VALUES (@G1, @D, 'PSTK1', 5, 0, 2, 0), (@G2, @D, 'PSTK1', 4, 0, 0, 0)", ("@G1", Guid.NewGuid()), ("@G2", Guid.NewGuid()), ("@D", DateTime.Today));
+			object objProductID = Sql(m_sfFixture.SmsConnection, "INSERT INTO [Product] ([ProductPLUCode], [ProductDescription]) VALUES ('PSTK1', 'Beef mince'); SELECT SCOPE_IDENTITY();");
+			object objOrderID = Sql(m_sfFixture.SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate]) VALUES (1, 'PS1', @D); SELECT SCOPE_IDENTITY();", ("@D", DateTime.Today));
+			Sql(m_sfFixture.SmsConnection, "INSERT INTO [OrdersDetails] ([OrderDetailsID], [OrderID], [ProductID], [ItemQuantity]) VALUES (@O, @O, @P, 5)", ("@O", objOrderID), ("@P", objProductID));
+			AppUser.Login(m_sfFixture);
+			AppUser.Open<ProductionStockPageModel>();
+
+			SfListView slvList = AppUser.Page.FindByName<SfListView>("slvListItems");
+			ProductionStockPageModel.ProductionListItem pliItem = null;
+			AppUser.WaitFor(() => (pliItem = (slvList.ItemsSource as IEnumerable<ProductionStockPageModel.ProductionListItem>)?.FirstOrDefault(i => i.Code == "PSTK1")) != null);
+
+			Assert.Empty(AndroidDevice.AlertsShown);
+			Assert.Equal((7m, 5m, 10m, 8m), (pliItem.Current, pliItem.OQty, pliItem.Max, pliItem.Balance));
+		}
+	}
+}
