@@ -4,6 +4,7 @@ using System.Linq;
 using Android.StandIn;
 using Xamarin.Forms;
 using Syncfusion.ListView.XForms;
+using Valtatia.PCS.Mobile.ViewModels;
 using Valtatia.PCS.Mobile.Views.Production;
 using Xunit;
 
@@ -52,6 +53,31 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			Assert.Empty(AndroidDevice.AlertsShown);
 			Assert.Equal((7m, 5m, 10m, 8m), (pliItem.Current, pliItem.OQty, pliItem.Max, pliItem.Balance));
+		}
+		[Fact]
+		public void BuildBatch_MakesTheBatch_WithALineForEachOfTwoSizes()
+		{
+			Sql(m_sfFixture.PcsConnection, "INSERT INTO [Size] VALUES (731, 'FORE', 1, 0.5), (732, 'HIND', 1, 0.5)");
+			AppUser.Login(m_sfFixture);
+			BuildBatchPageModel bbpBuild = AppUser.Open<BuildBatchPageModel>();
+			AppUser.WaitFor(() => bbpBuild.SizeList.Count(s => s.SizeID > 730) == 2);
+
+			bbpBuild.BatchNo = "7301";
+			foreach (var tLine in new[] { (731L, "50.5"), (732L, "40") })
+			{
+				bbpBuild.Size = bbpBuild.SizeList.First(s => s.SizeID == tLine.Item1);
+				bbpBuild.Weight = tLine.Item2;
+				Button btnAdd = AppUser.Page.FindByName<Button>("btnAddBatch");
+				AppUser.OnMain(() => btnAdd.SendClicked());
+				AppUser.WaitFor(() => bbpBuild.BatchDetailsList.Any(d => d.SizeID == tLine.Item1));
+			}
+
+			AppUser.OnMain(() => AppUser.Page.FindByName<Syncfusion.XForms.TabView.SfTabView>("sfTabView").SelectedIndex = 1);
+			AndroidDevice.DrainMainThread();
+
+			Assert.Empty(AndroidDevice.AlertsShown);
+			Assert.Equal(2, AppUser.Page.FindByName<SfListView>("lstBatchDetails").ItemsSource.Cast<object>().Count());
+			Assert.Equal(90.5m, Convert.ToDecimal(Sql(m_sfFixture.PcsConnection, "SELECT SUM(d.[fldBatchDetailsWeight]) FROM [BatchDetails] d INNER JOIN [Batch] b ON b.[fldBatchID] = d.[fldBatchID] WHERE b.[fldBatchNo] = 7301")));
 		}
 	}
 }

@@ -9,7 +9,6 @@ using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BuildBatchPage : BaseScannerPage
     {
         /// <summary>
@@ -83,7 +82,7 @@ namespace Valtatia.PCS.Mobile.Views
 
             var lstBatchs = new SfListView();
             ((INameScope)nameScope).RegisterName("lstBatchs", lstBatchs);
-            lstBatchs.SetValue(Layout.PaddingProperty, new Thickness(5, 5, 5, 5));
+            lstBatchs.SetValue(global::Xamarin.Forms.Layout.PaddingProperty, new Thickness(5, 5, 5, 5));
             // With AutoFitMode.Height, rows grow to fit their content, and 60 acts only as the
             // starting estimate for each row.
             lstBatchs.ItemSize = 60d;

@@ -1,7 +1,6 @@
 using Valtatia.Barcoding;
 using Valtatia.PCS.Mobile.Models;
 using Valtatia.PCS.Mobile.ViewModels;
-using Syncfusion.XForms.Picker;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

@@ -7,10 +7,9 @@ using Xamarin.Forms.Xaml;
 
 namespace Valtatia.PCS.Mobile.Views
 {
-    [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class BuildBatchPage : BaseScannerPage
     {
-        private DataTemplate CreateBatchHeaderTemplate()
+        private DataTemplate CreateBatchDetailsHeaderTemplate()
         {
             // The factory runs once for each header instance the list creates, so every header
             // gets its own grid and labels.

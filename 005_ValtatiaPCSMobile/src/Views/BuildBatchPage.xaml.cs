@@ -15,6 +15,8 @@ namespace Valtatia.PCS.Mobile.Views
         public BuildBatchPage()
         {
             InitializeComponent();
+            popup.PopupView.ContentTemplate = new DataTemplate(LoadBatchPopupTemplate);
+            lstBatchDetails.HeaderTemplate = CreateBatchDetailsHeaderTemplate();
 
             lstBatchDetails.SwipeEnded += (s, e) =>
             {
@@ -33,6 +35,13 @@ namespace Valtatia.PCS.Mobile.Views
         #region Properties
 
         public BuildBatchPageModel ViewModel => (BuildBatchPageModel)BindingContext;
+        #endregion
+
+        #region Templates
+        /// <summary>The select popup's batch list: header (.4) and rows (.5).</summary>
+        private object LoadBatchListHeaderTemplate() => CreateBatchHeaderTemplate().CreateContent();
+
+        private object LoadBatchListItemTemplate() => LoadDataTemplate().CreateContent();
         #endregion
 
         #region Event Handlers
@@ -54,7 +63,7 @@ namespace Valtatia.PCS.Mobile.Views
             ViewModel.SetBatchList();
         }
 
-        private void EntryTare_Focused(CustomEntry2 sender, FocusEventArgs e)
+        private void EntryTare_Focused(CustomEntry sender, FocusEventArgs e)
         {
             // The tare entry only opens the tare popup; unfocusing straight after keeps the
             // keyboard from showing and lets a later tap focus it again.
