@@ -74,8 +74,13 @@ namespace Valtatia.PCS.Mobile.Tests
 			return null;
 		}
 
+		/// <summary>
+		/// Taps a button once the screen on top has loaded: while a screen loads (ScreenLoading) its
+		/// scanner is off, so a tap and scan before that would lose the scan.
+		/// </summary>
 		static void Tap(string strButton)
 		{
+			AppUser.WaitFor(() => !(AppUser.Page.BindingContext is BasePageModel bpmTop && bpmTop.IsBusy));
 			Button butButton = Find<Button>(b => b.Text == strButton);
 			Assert.NotNull(butButton);
 			AppUser.OnMain(butButton.SendClicked);
