@@ -12,18 +12,18 @@ namespace Valtatia.PCS.Mobile.Views
         #region ItemTemplate
         private object LoadHeaderTemplate()
         {
-            // LabelBoldStyle and GridHeaderColor must exist in the page resources, or the lookup
-            // throws when the header is built.
-            var noLabel = new Label { Text = "No", Style = (Style)Resources["LabelBoldStyle"], VerticalTextAlignment = TextAlignment.Center };
+            // LabelBoldStyle and GridHeaderColor come from the page's or the application's
+            // resources (FindPageResource), as the popup's other headers take them.
+            var noLabel = new Label { Text = "No", Style = (Style)FindPageResource("LabelBoldStyle"), VerticalTextAlignment = TextAlignment.Center };
             Grid.SetColumn(noLabel, 0);
-            var descLabel = new Label { Text = "Desc", Style = (Style)Resources["LabelBoldStyle"], VerticalTextAlignment = TextAlignment.Center };
+            var descLabel = new Label { Text = "Desc", Style = (Style)FindPageResource("LabelBoldStyle"), VerticalTextAlignment = TextAlignment.Center };
             Grid.SetColumn(descLabel, 1);
 
             // The header sets only column positions and leaves both labels in the grid's single
             // auto-height row.
             return new Grid
             {
-                BackgroundColor = (Color)Resources["GridHeaderColor"],
+                BackgroundColor = (Color)FindPageResource("GridHeaderColor"),
                 Padding = new Thickness(5, 0, 5, 10),
                 RowDefinitions =
                     {
