@@ -22,7 +22,11 @@ namespace Valtatia.PCS.Mobile.Tests
 		public new async Task InitializeAsync()
 		{
 			await base.InitializeAsync();
-			Run("INSERT INTO [Supplier] ([fldSupplierName], [fldSupplierCode], [fldSupplierActive]) VALUES ('Acme Meats', 'ACME', 1)");
+			Run("INSERT INTO [Supplier] ([fldSupplierName], [fldSupplierCode], [fldSupplierActive]) VALUES ('Acme Meats', 'ACME', 1), ('Best Foods', 'BEST', 1)");
+			Run("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('RCV1', '931555000001', 'Beef brisket', 'R1', 1), ('RCV2', '9315550000020', 'Spice pack', 'R2', 1); INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('RCV1', '1'), ('RCV2', '0')");
+			Run("INSERT INTO [TRANSACTIONSTATE] ([fldTransactionStateDescription], [fldTransactionStateActive]) VALUES ('Stock', 1); INSERT INTO [CONFIG] ([fldConfigKey], [fldConfigValue]) VALUES ('ReceiveExpDateOffset', '10')");
+			Run("INSERT INTO [Order] ([OrderID], [SupplierCode], [OrderNumber], [OrderDate], [OrderRequiredDate], [OrderIsCompleted], [OrderIsInactive]) VALUES ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'BEST', 'PO100', GETDATE(), GETDATE(), 0, 0); "
+				+ "INSERT INTO [OrderDetail] ([OrderID], [ProductCode], [OrderDetailsQTY], [OrderDetailsItemType], [OrderDetailsItemWeightBase], [OrderDetailComplete], [OrderDetailDate]) VALUES ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'RCV1', 2, 'Carton', 0, 0, GETDATE()), ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'RCV2', 5, 'Unit', 0, 0, GETDATE())");
 			Run("INSERT INTO [OrderTemplate] ([OrderTemplateID], [OrderTemplateSupplierCode], [OrderTemplateProductCode], [OrderTemplateQtyWgt], [OrderTemplateItemWeightBase], [OrderTemplateDisplayOrder], [OrderTemplateName], [OrderTemplateUnitPrice], [OrderTemplateEstUnit], [OrderTemplateNote], [OrderTemplateItemType]) VALUES (NEWID(), 'ACME', 'BEEF1', 10, 0, 1, 'Weekly', 5.5, 1, '', 'Carton')");
 		}
 
@@ -75,13 +79,24 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		/// <summary>
-		/// Taps a button once the screen on top has loaded: while a screen loads (ScreenLoading) its
+		/// Waits until the screen on top has loaded: while a screen loads (ScreenLoading) its
 		/// scanner is off, so a tap and scan before that would lose the scan.
 		/// </summary>
-		static void Tap(string strButton)
+		static void Loaded()
 		{
 			AppUser.WaitFor(() => !(AppUser.Page.BindingContext is BasePageModel bpmTop && bpmTop.IsBusy));
-			Button butButton = Find<Button>(b => b.Text == strButton);
+		}
+
+		static void Scan(string strBarcode, string strSymbology = "GS1_128")
+		{
+			Loaded();
+			AppUser.Scan(strBarcode, strSymbology);
+		}
+
+		static void Tap(string strButton, Func<Button, bool> fnMatch = null)
+		{
+			Loaded();
+			Button butButton = Find<Button>(b => b.Text == strButton && (fnMatch == null || fnMatch(b)));
 			Assert.NotNull(butButton);
 			AppUser.OnMain(butButton.SendClicked);
 			AndroidDevice.DrainMainThread();
@@ -106,7 +121,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.WaitFor(() => AppUser.Page.BindingContext is NewPurchaseOrderPageModel);
 			var npmOrder = Assert.IsType<NewPurchaseOrderPageModel>(AppUser.Page.BindingContext);
 			AndroidDevice.AlertAnswers.Enqueue(true);
-			AppUser.Scan("9312345678907", "EAN13");
+			Scan("9312345678907", "EAN13");
 			AppUser.WaitFor(() => AppUser.Page.BindingContext is SupplierBarcodeAssociationPageModel);
 
 			SearchBar sbSearch = Find<SearchBar>(s => true);
@@ -118,10 +133,42 @@ namespace Valtatia.PCS.Mobile.Tests
 			Tap("Add");
 			AppUser.WaitFor(() => AppUser.Page.BindingContext == npmOrder);
 
-			AppUser.Scan("9312345678907", "EAN13");
+			Scan("9312345678907", "EAN13");
 			AppUser.WaitFor(() => npmOrder.OrderDetails.Count > 0);
 			Assert.Equal("BEEF1", Assert.Single(npmOrder.OrderDetails).ProductCode);
 			Assert.Equal("BEEF1", m_rfFixture.Scalar("SELECT [fldProductCode] FROM [ProductBarcodes] WHERE [fldProductAltSupplier] = 'Acme Meats'"));
+		}
+
+		[Fact]
+		public void PurchaseOrder_CartonsAndNonTraceableReceived_Completed()
+		{
+			AppUser.Open<ReceivingPageModel>();
+			Scan("PO100", "CODE128");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is PurchaseOrderDetailPageModel pdmOpen && pdmOpen.OrderDetailList?.Count == 2);
+			var pdmOrder = Assert.IsType<PurchaseOrderDetailPageModel>(AppUser.Page.BindingContext);
+			Func<string, decimal> fnReceived = strCode => pdmOrder.OrderDetailList.Single(d => d.ProductCode == strCode).OrderDetailQtyReceived;
+
+			Scan("0109315550000013" + "3102001500" + "217001");
+			AppUser.WaitFor(() => fnReceived("RCV1") == 1);
+			Scan("0109315550000013" + "3102001500" + "217002");
+			AppUser.WaitFor(() => fnReceived("RCV1") == 2);
+			Scan("9315550000020", "EAN13");
+			Entry entQty = null;
+			AppUser.WaitFor(() => (entQty = Find<Entry>(e => e.Placeholder == "Quantity" && ((View)e.Parent).IsVisible)) != null);
+			AppUser.OnMain(() => entQty.Text = "5");
+			Tap("OK", b => b.Command == pdmOrder.NonTraceableCommand);
+			AppUser.WaitFor(() => fnReceived("RCV2") == 5);
+
+			Loaded();
+			AndroidDevice.AlertAnswers.Enqueue(true);
+			AppUser.OnMain(() => ((IMenuItemController)AppUser.Page.ToolbarItems.Single(t => t.Text == "Complete")).Activate());
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is ReceivingPageModel);
+
+			Assert.Equal(3L, Convert.ToInt64(m_rfFixture.Scalar("SELECT COUNT(*) FROM [TRANSACTION] WHERE [fldTransactionSupplier] = 'Best Foods(PO100)'")));
+			Assert.Equal(5m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT [StockQty] FROM [TRANSACTION] WHERE [fldProductCode] = 'RCV2'")));
+			Assert.Equal(2m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT [OrderDetailsQTYReceived] FROM [OrderDetail] WHERE [ProductCode] = 'RCV1'")));
+			Assert.Equal(5m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT [OrderDetailsQTYReceived] FROM [OrderDetail] WHERE [ProductCode] = 'RCV2'")));
+			Assert.True(Convert.ToBoolean(m_rfFixture.Scalar("SELECT [OrderIsCompleted] FROM [Order] WHERE [OrderNumber] = 'PO100'")));
 		}
 
 		[Fact]

@@ -643,8 +643,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         }
 
                         long lngLocationID = GetLocationID(barcode.ProductCategoryDescription, barcode.ProductCode);
-                        barcode.ProductPackage = GetPackage(OrderDetailList[ItemIndex], barcode.ProductPackage);
-                        blnTransactionFresh = GetFresh(OrderDetailList[ItemIndex], blnTransactionFresh);
+                        barcode.ProductPackage = GetPackage(OrderDetailList[index], barcode.ProductPackage);
+                        blnTransactionFresh = GetFresh(OrderDetailList[index], blnTransactionFresh);
 
                         long lngSerialID = NonTraceable.ReceiveTransaction(scConnection, barcode, SelectedPurchaseOrder, lngLocationID,
                             dtExpiryDate, intExpiryOffset, dtProductionDate, barcode.Pieces, blnTransactionFresh, m_lngStateID,
