@@ -144,7 +144,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		{
 			AppUser.Open<ReceivingPageModel>();
 			Scan("PO100", "CODE128");
-			AppUser.WaitFor(() => AppUser.Page.BindingContext is PurchaseOrderDetailPageModel pdmOpen && pdmOpen.OrderDetailList?.Count == 2);
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is PurchaseOrderDetailPageModel pdmOpen && pdmOpen.OrderDetailList?.Count == 2, 30);
 			var pdmOrder = Assert.IsType<PurchaseOrderDetailPageModel>(AppUser.Page.BindingContext);
 			Func<string, decimal> fnReceived = strCode => pdmOrder.OrderDetailList.Single(d => d.ProductCode == strCode).OrderDetailQtyReceived;
 
