@@ -69,26 +69,53 @@ namespace Valtatia.PCS.Mobile.Tests
 
 		static string Carton(string strGtin, string strSerial) => "01" + strGtin + "3102001500" + "21" + strSerial;
 
-		[Fact(Skip = "a carton scan reads the SQL text FindTransaction, which another part's section of App.xaml holds")]
+		[Fact]
 		public void PickOrderByCustomer_CountsScannedCartons_RefusesOtherProduct()
 		{
 			int intOrderID = m_ofFixture.NewOrder();
 			PickOrderByCustomerPageModel pcmOrders = AppUser.Open<PickOrderByCustomerPageModel>();
-			AppUser.WaitFor(() => pcmOrders.InitialDone);
+			AppUser.WaitFor(() => pcmOrders.OrderList?.Count > 0 && !pcmOrders.IsBusy);
 			AppUser.Scan(intOrderID.ToString(), "CODE128");
 			AppUser.WaitFor(() => AppUser.Page is OrderPickingPage);
 			OrderPickingPageModel opmPick = Assert.IsType<OrderPickingPageModel>(AppUser.Page.BindingContext);
-			AppUser.WaitFor(() => opmPick.OrderDetailList?.Count == 1);
-
-			AppUser.Scan(Carton("09312345000017", "5001"));
-			AppUser.WaitFor(() => opmPick.OrderDetailList?.FirstOrDefault()?.OrderItemQuantity == 1);
-			AppUser.Scan(Carton("09312345000017", "5002"));
-			AppUser.WaitFor(() => opmPick.OrderDetailList?.FirstOrDefault()?.OrderItemQuantity == 2);
-			Assert.Equal(2m, opmPick.OrderDetailList[0].OrderItemQuantity);
+			PickCartons(opmPick, intOrderID, "50");
 
 			AppUser.Scan(Carton("09312345000024", "6001"));
 			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
-			Assert.Contains(AndroidDevice.AlertsShown, a => a.Contains("PICK2"));
+			Assert.Contains("Alert: The Product (PICK2) could not be found in the Order!", AndroidDevice.AlertsShown);
+
+			AndroidDevice.AlertAnswers.Enqueue(true);
+			AppUser.OnMain(() => AppUser.Page.ToolbarItems.First(t => t.Text == "Complete").Command.Execute(null));
+			AppUser.WaitFor(() => AppUser.Page is PickOrderByCustomerPage);
+			Assert.Equal(true, OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderInactive] FROM [Orders] WHERE [OrderID] = @ID", intOrderID));
+		}
+
+		[Fact]
+		public void PickOrderByProduct_TappedProductOpensItsOrders()
+		{
+			int intOrderID = m_ofFixture.NewOrder();
+			AppUser.Open<Views.Order_Picking.PickOrderByProductPageModel>();
+			var lvProducts = (Syncfusion.ListView.XForms.SfListView)AppUser.Page.FindByName("lvProducts");
+			AppUser.WaitFor(() => lvProducts.ItemsSource is System.Collections.IList lstProducts && lstProducts.Count > 0);
+			ReceivingJobsTests.TapRow(lvProducts, ((System.Collections.Generic.List<Databases.Models.Product>)lvProducts.ItemsSource).Single(p => p.ProductCode == "PICK1"));
+			AppUser.WaitFor(() => AppUser.Page is OrderPickingPage);
+			PickCartons(Assert.IsType<OrderPickingPageModel>(AppUser.Page.BindingContext), intOrderID, "70");
+		}
+
+		/// <summary>
+		/// Scans two cartons of PICK1 onto the open order: each counts on its line, the picked line
+		/// leaves the list (picked lines hidden) and both cartons are sold on the order.
+		/// </summary>
+		void PickCartons(OrderPickingPageModel opmPick, int intOrderID, string strSerial)
+		{
+			AppUser.WaitFor(() => opmPick.OrderDetailList?.Count == 1);
+			AppUser.Scan(Carton("09312345000017", strSerial + "01"));
+			AppUser.WaitFor(() => opmPick.OrderDetailList?.FirstOrDefault()?.OrderItemQuantity == 1);
+			Assert.Equal(1m, opmPick.OrderDetailList[0].OrderItemQuantity);
+			AppUser.Scan(Carton("09312345000017", strSerial + "02"));
+			AppUser.WaitFor(() => opmPick.OrderDetailList?.Count == 0);
+			Assert.Equal(2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] WHERE [OrderID] = @ID", intOrderID)));
+			Assert.Equal(2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.PcsConnection, "SELECT COUNT(*) FROM [TRANSACTION] WHERE [fldTransactionSold] = 1 AND [fldTransactionCustomer] = 'ACME' AND [fldTransactionOrderID] = @ID", intOrderID)));
 		}
 	}
 }

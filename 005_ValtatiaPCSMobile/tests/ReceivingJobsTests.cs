@@ -83,7 +83,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		/// <summary>Taps a list's row, as a finger on the row's view.</summary>
-		static void TapRow(Syncfusion.ListView.XForms.SfListView lvList, object objItem)
+		internal static void TapRow(Syncfusion.ListView.XForms.SfListView lvList, object objItem)
 		{
 			View vwRow = null;
 			AppUser.WaitFor(() => (vwRow = Find<View>(v => v.BindingContext == objItem && v.GestureRecognizers.OfType<TapGestureRecognizer>().Any(), lvList)) != null);
