@@ -4,6 +4,7 @@ using System.Threading.Tasks;
 using Android.StandIn;
 using Valtatia.PCS.Mobile.ViewModels;
 using Valtatia.PCS.Mobile.Views;
+using Xamarin.Forms;
 using Xunit;
 
 namespace Valtatia.PCS.Mobile.Tests
@@ -100,6 +101,31 @@ namespace Valtatia.PCS.Mobile.Tests
 			ReceivingJobsTests.TapRow(lvProducts, ((System.Collections.Generic.List<Databases.Models.Product>)lvProducts.ItemsSource).Single(p => p.ProductCode == "PICK1"));
 			AppUser.WaitFor(() => AppUser.Page is OrderPickingPage);
 			PickCartons(Assert.IsType<OrderPickingPageModel>(AppUser.Page.BindingContext), intOrderID, "70");
+		}
+
+		[Fact]
+		public void CreateOrder_ForCustomer_TwoScannedLinesSaved()
+		{
+			var cpmCustomers = AppUser.Open<CreateOrderCustomersPageModel>(BasePageModel.CreateOrder.Create);
+			var lvCustomers = (Syncfusion.ListView.XForms.SfListView)AppUser.Page.FindByName("lstCustomers");
+			ReceivingJobsTests.TapRow(lvCustomers, cpmCustomers.CustomerList.Single(c => c.CompanyName == "ACME"));
+			AppUser.OnMain(() => ((DatePicker)AppUser.Page.FindByName("datePickerCheckout")).Date = DateTime.Today.AddDays(3));
+			ReceivingJobsTests.Tap("Ok");
+			AppUser.WaitFor(() => AppUser.Page is CreateOrderPage && !((BasePageModel)AppUser.Page.BindingContext).IsBusy);
+			var copOrder = Assert.IsType<CreateOrderPageModel>(AppUser.Page.BindingContext);
+			AppUser.Scan(Carton("09312345000017", "8001"));
+			AppUser.WaitFor(() => copOrder.OrderDetailList.Count == 1 && !copOrder.IsBusy);
+			AppUser.Scan(Carton("09312345000024", "8002"));
+			AppUser.WaitFor(() => copOrder.OrderDetailList.Count == 2 && !copOrder.IsBusy);
+
+			AndroidDevice.AlertAnswers.Enqueue(true);
+			AndroidDevice.AlertAnswers.Enqueue(false);
+			ReceivingJobsTests.Tap("Save");
+			AppUser.WaitFor(() => AppUser.Page == AppUser.Main.RootPage);
+			// The order saves in the background: ACME's order for that day with both lines.
+			Func<int> fnLines = () => Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT COUNT(*) FROM [OrdersDetails] INNER JOIN [Orders] ON [Orders].[OrderID] = [OrdersDetails].[OrderID] WHERE [CompanyID] = 1 AND [OrderCheckoutDate] >= @Today", DateTime.Today.AddDays(3)));
+			AppUser.WaitFor(() => fnLines() == 2);
+			Assert.Equal(2, fnLines());
 		}
 
 		/// <summary>

@@ -74,7 +74,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			return null;
 		}
 
-		static void Tap(string strButton)
+		internal static void Tap(string strButton)
 		{
 			Button butButton = Find<Button>(b => b.Text == strButton);
 			Assert.NotNull(butButton);

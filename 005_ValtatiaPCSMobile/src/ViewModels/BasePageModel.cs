@@ -1968,7 +1968,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
         public enum CreateOrder
         {
             Pick,
-            Adjust
+            Adjust,
+            Create
         }
         #endregion
 

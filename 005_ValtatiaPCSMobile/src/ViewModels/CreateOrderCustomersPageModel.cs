@@ -284,6 +284,13 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     await scConnectionSMS.OpenAsync();
                     try
                     {
+                        // CreateOrder.Create hands the customer, date and chosen order (-1: a new
+                        // one, inserted when the order page saves) to the order page.
+                        if (m_coReturn == CreateOrder.Create)
+                        {
+                            await CoreMethods.PushPageModel<CreateOrderPageModel>(new Dictionary<string, object> { { "SelectedCustomer", SelectedCustomer }, { "CheckoutDate", CheckoutDate }, { "Order", SelectedOrder ?? new SMSOrder { OrderID = -1 } } }, false, true);
+                            return;
+                        }
 
                         if (SelectedOrder == null)
                         {

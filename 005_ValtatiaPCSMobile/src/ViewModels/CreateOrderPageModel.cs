@@ -1311,7 +1311,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         string AppendNoteByKey (string strKey, string strOrderNote, string strValue)
         {
-            string strResult = strOrderNote;
+            string strResult = strOrderNote ?? "";
             // The insert point is just past the key and the one character after it, so the new
             // value lands after "PALLET NO: " and ahead of any earlier values. Example: "SERIAL
             // NO: 5" with value 7 gives "SERIAL NO: 7, 5". The newest value always comes first.
