@@ -24,7 +24,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			Sql(SmsConnection, "INSERT INTO [ProductLocation] ([ProductLocationDescription], [ProductLocationActive]) VALUES ('ALL', 1)");
 			Sql(SmsConnection, "INSERT INTO [OrdersLocation] ([OrdersLocationDescription], [OrdersLocationActive]) VALUES ('ALL', 1)");
 			Sql(SmsConnection, "INSERT INTO [Company] ([CompanyName], [CompanyCode]) VALUES ('ACME', 'AC')");
-			Sql(SmsConnection, "INSERT INTO [Product] ([ProductPLUCode], [ProductEANBarcode], [ProductDescription], [ProductPrice], [ProductTypeOrder]) VALUES ('PICK1', '931234500001', 'Beef rump', 10, 1), ('PICK2', '931234500002', 'Lamb leg', 12, 1)");
+			Sql(SmsConnection, "INSERT INTO [Product] ([ProductPLUCode], [ProductEANBarcode], [ProductDescription], [ProductPrice], [ProductTypeOrder], [ProductInactive]) VALUES ('PICK1', '931234500001', 'Beef rump', 10, 1, 0), ('PICK2', '931234500002', 'Lamb leg', 12, 1, 0)");
 		}
 
 		/// <summary>A new order of ACME for two cartons of PICK1, checked out today; its ID.</summary>
@@ -94,6 +94,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		[Fact]
 		public void PickOrderByProduct_TappedProductOpensItsOrders()
 		{
+			OrderFixture.Sql(m_ofFixture.SmsConnection, "UPDATE [Orders] SET [OrderInactive] = 1");
 			int intOrderID = m_ofFixture.NewOrder();
 			AppUser.Open<Views.Order_Picking.PickOrderByProductPageModel>();
 			var lvProducts = (Syncfusion.ListView.XForms.SfListView)AppUser.Page.FindByName("lvProducts");
@@ -126,6 +127,23 @@ namespace Valtatia.PCS.Mobile.Tests
 			Func<int> fnLines = () => Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT COUNT(*) FROM [OrdersDetails] INNER JOIN [Orders] ON [Orders].[OrderID] = [OrdersDetails].[OrderID] WHERE [CompanyID] = 1 AND [OrderCheckoutDate] >= @Today", DateTime.Today.AddDays(3)));
 			AppUser.WaitFor(() => fnLines() == 2);
 			Assert.Equal(2, fnLines());
+		}
+
+		[Fact]
+		public void OrderAdjustment_CreditsTwoCartonsOfFulfilledOrder()
+		{
+			int intOrderID = m_ofFixture.NewOrder();
+			OrderFixture.Sql(m_ofFixture.SmsConnection, "UPDATE [OrdersDetails] SET [OrderItemQuantity] = 2, [ProductPick] = 1 WHERE [OrderID] = @ID", intOrderID);
+			AppUser.Open<Views.Order_Picking.FulfilledOrdersPageModel>();
+			AppUser.Scan(intOrderID.ToString(), "CODE128");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is Views.Order_Picking.OrderAdjustmentPageModel oamOpen && oamOpen.OrderDetailList?.Count == 1 && !oamOpen.IsBusy);
+			var oamAdjust = Assert.IsType<Views.Order_Picking.OrderAdjustmentPageModel>(AppUser.Page.BindingContext);
+			AppUser.OnMain(() => PageTests.Descendants(AppUser.Page).OfType<RadioButton>().Single(r => (string)r.Content == "CREDIT").IsChecked = true);
+
+			AndroidDevice.AlertAnswers.Enqueue("2");
+			AppUser.Scan(Carton("09312345000017", "9001"));
+			AppUser.WaitFor(() => oamAdjust.CreditDetailList?.FirstOrDefault()?.OrderItemQuantity == -2);
+			Assert.Equal(-2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] INNER JOIN [Orders] ON [Orders].[OrderID] = [OrdersDetails].[OrderID] WHERE [CreditInvoiceNum] = CAST(@ID AS VARCHAR(20))", intOrderID)));
 		}
 
 		/// <summary>

@@ -463,9 +463,9 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             SelectedCreditDetail.Changed();
             SelectedCreditDetail.SetDescription();
             SelectedCreditDetail.UpdateOrderDetail(scConnectionSMS);
-            // This checks the order line and not the credit line. SelectedOrderDetail can be null
-            // in credit mode.
-            if (SelectedOrderDetail.IsQtyPicked())
+            // This checks the order line and not the credit line; in credit mode no order line
+            // need be selected (its grid is hidden).
+            if (SelectedOrderDetail?.IsQtyPicked() == true)
             {
                 SelectedOrderDetail.ProductPick = true;
                 SelectedOrderDetail.SetPicked(scConnectionSMS);
