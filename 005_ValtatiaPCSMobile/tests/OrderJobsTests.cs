@@ -4,6 +4,7 @@ using System.Threading.Tasks;
 using Android.StandIn;
 using Valtatia.PCS.Mobile.ViewModels;
 using Valtatia.PCS.Mobile.Views;
+using Xamarin.Forms;
 using Xunit;
 
 namespace Valtatia.PCS.Mobile.Tests
@@ -23,7 +24,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			Sql(SmsConnection, "INSERT INTO [ProductLocation] ([ProductLocationDescription], [ProductLocationActive]) VALUES ('ALL', 1)");
 			Sql(SmsConnection, "INSERT INTO [OrdersLocation] ([OrdersLocationDescription], [OrdersLocationActive]) VALUES ('ALL', 1)");
 			Sql(SmsConnection, "INSERT INTO [Company] ([CompanyName], [CompanyCode]) VALUES ('ACME', 'AC')");
-			Sql(SmsConnection, "INSERT INTO [Product] ([ProductPLUCode], [ProductEANBarcode], [ProductDescription], [ProductPrice], [ProductTypeOrder]) VALUES ('PICK1', '931234500001', 'Beef rump', 10, 1), ('PICK2', '931234500002', 'Lamb leg', 12, 1)");
+			Sql(SmsConnection, "INSERT INTO [Product] ([ProductPLUCode], [ProductEANBarcode], [ProductDescription], [ProductPrice], [ProductTypeOrder], [ProductInactive]) VALUES ('PICK1', '931234500001', 'Beef rump', 10, 1, 0), ('PICK2', '931234500002', 'Lamb leg', 12, 1, 0)");
 		}
 
 		/// <summary>A new order of ACME for two cartons of PICK1, checked out today; its ID.</summary>
@@ -69,26 +70,96 @@ namespace Valtatia.PCS.Mobile.Tests
 
 		static string Carton(string strGtin, string strSerial) => "01" + strGtin + "3102001500" + "21" + strSerial;
 
-		[Fact(Skip = "a carton scan reads the SQL text FindTransaction, which another part's section of App.xaml holds")]
+		[Fact]
 		public void PickOrderByCustomer_CountsScannedCartons_RefusesOtherProduct()
 		{
 			int intOrderID = m_ofFixture.NewOrder();
 			PickOrderByCustomerPageModel pcmOrders = AppUser.Open<PickOrderByCustomerPageModel>();
-			AppUser.WaitFor(() => pcmOrders.InitialDone);
+			AppUser.WaitFor(() => pcmOrders.OrderList?.Count > 0 && !pcmOrders.IsBusy);
 			AppUser.Scan(intOrderID.ToString(), "CODE128");
 			AppUser.WaitFor(() => AppUser.Page is OrderPickingPage);
 			OrderPickingPageModel opmPick = Assert.IsType<OrderPickingPageModel>(AppUser.Page.BindingContext);
-			AppUser.WaitFor(() => opmPick.OrderDetailList?.Count == 1);
-
-			AppUser.Scan(Carton("09312345000017", "5001"));
-			AppUser.WaitFor(() => opmPick.OrderDetailList?.FirstOrDefault()?.OrderItemQuantity == 1);
-			AppUser.Scan(Carton("09312345000017", "5002"));
-			AppUser.WaitFor(() => opmPick.OrderDetailList?.FirstOrDefault()?.OrderItemQuantity == 2);
-			Assert.Equal(2m, opmPick.OrderDetailList[0].OrderItemQuantity);
+			PickCartons(opmPick, intOrderID, "50");
 
 			AppUser.Scan(Carton("09312345000024", "6001"));
 			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
-			Assert.Contains(AndroidDevice.AlertsShown, a => a.Contains("PICK2"));
+			Assert.Contains("Alert: The Product (PICK2) could not be found in the Order!", AndroidDevice.AlertsShown);
+
+			AndroidDevice.AlertAnswers.Enqueue(true);
+			AppUser.OnMain(() => AppUser.Page.ToolbarItems.First(t => t.Text == "Complete").Command.Execute(null));
+			AppUser.WaitFor(() => AppUser.Page is PickOrderByCustomerPage);
+			Assert.Equal(true, OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderInactive] FROM [Orders] WHERE [OrderID] = @ID", intOrderID));
+		}
+
+		[Fact]
+		public void PickOrderByProduct_TappedProductOpensItsOrders()
+		{
+			OrderFixture.Sql(m_ofFixture.SmsConnection, "UPDATE [Orders] SET [OrderInactive] = 1");
+			int intOrderID = m_ofFixture.NewOrder();
+			AppUser.Open<Views.Order_Picking.PickOrderByProductPageModel>();
+			var lvProducts = (Syncfusion.ListView.XForms.SfListView)AppUser.Page.FindByName("lvProducts");
+			AppUser.WaitFor(() => lvProducts.ItemsSource is System.Collections.IList lstProducts && lstProducts.Count > 0);
+			ReceivingJobsTests.TapRow(lvProducts, ((System.Collections.Generic.List<Databases.Models.Product>)lvProducts.ItemsSource).Single(p => p.ProductCode == "PICK1"));
+			AppUser.WaitFor(() => AppUser.Page is OrderPickingPage);
+			PickCartons(Assert.IsType<OrderPickingPageModel>(AppUser.Page.BindingContext), intOrderID, "70");
+		}
+
+		[Fact]
+		public void CreateOrder_ForCustomer_TwoScannedLinesSaved()
+		{
+			var cpmCustomers = AppUser.Open<CreateOrderCustomersPageModel>(BasePageModel.CreateOrder.Create);
+			var lvCustomers = (Syncfusion.ListView.XForms.SfListView)AppUser.Page.FindByName("lstCustomers");
+			ReceivingJobsTests.TapRow(lvCustomers, cpmCustomers.CustomerList.Single(c => c.CompanyName == "ACME"));
+			AppUser.OnMain(() => ((DatePicker)AppUser.Page.FindByName("datePickerCheckout")).Date = DateTime.Today.AddDays(3));
+			ReceivingJobsTests.Tap("Ok");
+			AppUser.WaitFor(() => AppUser.Page is CreateOrderPage && !((BasePageModel)AppUser.Page.BindingContext).IsBusy);
+			var copOrder = Assert.IsType<CreateOrderPageModel>(AppUser.Page.BindingContext);
+			AppUser.Scan(Carton("09312345000017", "8001"));
+			AppUser.WaitFor(() => copOrder.OrderDetailList.Count == 1 && !copOrder.IsBusy);
+			AppUser.Scan(Carton("09312345000024", "8002"));
+			AppUser.WaitFor(() => copOrder.OrderDetailList.Count == 2 && !copOrder.IsBusy);
+
+			AndroidDevice.AlertAnswers.Enqueue(true);
+			AndroidDevice.AlertAnswers.Enqueue(false);
+			ReceivingJobsTests.Tap("Save");
+			AppUser.WaitFor(() => AppUser.Page == AppUser.Main.RootPage);
+			// The order saves in the background: ACME's order for that day with both lines.
+			Func<int> fnLines = () => Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT COUNT(*) FROM [OrdersDetails] INNER JOIN [Orders] ON [Orders].[OrderID] = [OrdersDetails].[OrderID] WHERE [CompanyID] = 1 AND [OrderCheckoutDate] >= @Today", DateTime.Today.AddDays(3)));
+			AppUser.WaitFor(() => fnLines() == 2);
+			Assert.Equal(2, fnLines());
+		}
+
+		[Fact]
+		public void OrderAdjustment_CreditsTwoCartonsOfFulfilledOrder()
+		{
+			int intOrderID = m_ofFixture.NewOrder();
+			OrderFixture.Sql(m_ofFixture.SmsConnection, "UPDATE [OrdersDetails] SET [OrderItemQuantity] = 2, [ProductPick] = 1 WHERE [OrderID] = @ID", intOrderID);
+			AppUser.Open<Views.Order_Picking.FulfilledOrdersPageModel>();
+			AppUser.Scan(intOrderID.ToString(), "CODE128");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is Views.Order_Picking.OrderAdjustmentPageModel oamOpen && oamOpen.OrderDetailList?.Count == 1 && !oamOpen.IsBusy);
+			var oamAdjust = Assert.IsType<Views.Order_Picking.OrderAdjustmentPageModel>(AppUser.Page.BindingContext);
+			AppUser.OnMain(() => PageTests.Descendants(AppUser.Page).OfType<RadioButton>().Single(r => (string)r.Content == "CREDIT").IsChecked = true);
+
+			AndroidDevice.AlertAnswers.Enqueue("2");
+			AppUser.Scan(Carton("09312345000017", "9001"));
+			AppUser.WaitFor(() => oamAdjust.CreditDetailList?.FirstOrDefault()?.OrderItemQuantity == -2);
+			Assert.Equal(-2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] INNER JOIN [Orders] ON [Orders].[OrderID] = [OrdersDetails].[OrderID] WHERE [CreditInvoiceNum] = CAST(@ID AS VARCHAR(20))", intOrderID)));
+		}
+
+		/// <summary>
+		/// Scans two cartons of PICK1 onto the open order: each counts on its line, the picked line
+		/// leaves the list (picked lines hidden) and both cartons are sold on the order.
+		/// </summary>
+		void PickCartons(OrderPickingPageModel opmPick, int intOrderID, string strSerial)
+		{
+			AppUser.WaitFor(() => opmPick.OrderDetailList?.Count == 1);
+			AppUser.Scan(Carton("09312345000017", strSerial + "01"));
+			AppUser.WaitFor(() => opmPick.OrderDetailList?.FirstOrDefault()?.OrderItemQuantity == 1);
+			Assert.Equal(1m, opmPick.OrderDetailList[0].OrderItemQuantity);
+			AppUser.Scan(Carton("09312345000017", strSerial + "02"));
+			AppUser.WaitFor(() => opmPick.OrderDetailList?.Count == 0);
+			Assert.Equal(2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] WHERE [OrderID] = @ID", intOrderID)));
+			Assert.Equal(2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.PcsConnection, "SELECT COUNT(*) FROM [TRANSACTION] WHERE [fldTransactionSold] = 1 AND [fldTransactionCustomer] = 'ACME' AND [fldTransactionOrderID] = @ID", intOrderID)));
 		}
 	}
 }
