@@ -79,5 +79,44 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal(2, AppUser.Page.FindByName<SfListView>("lstBatchDetails").ItemsSource.Cast<object>().Count());
 			Assert.Equal(90.5m, Convert.ToDecimal(Sql(m_sfFixture.PcsConnection, "SELECT SUM(d.[fldBatchDetailsWeight]) FROM [BatchDetails] d INNER JOIN [Batch] b ON b.[fldBatchID] = d.[fldBatchID] WHERE b.[fldBatchNo] = 7301")));
 		}
+		[Fact]
+		public void BatchPick_IssuesAStockLotForEachIngredient_ToANewBatch()
+		{
+			Sql(m_sfFixture.PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductDescription], [fldProductActive]) VALUES ('BPK1', 'Flour', 1), ('BPK2', 'Beef', 1)");
+			Sql(m_sfFixture.PcsConnection, "INSERT INTO [BatchProductTemplate] ([fldBatchProductTemplateID], [fldBatchProductTemplateName], [fldBatchProductTemplateActive], [fldBatchProductTemplateProductCode]) VALUES (741, 'Pie mix', 1, 'PIE')");
+			Sql(m_sfFixture.PcsConnection, "INSERT INTO [BatchProductTemplateItems] VALUES (741, 'BPK1', 7411, 1, 0.5, NULL), (741, 'BPK2', 7412, 2, 1, NULL)");
+			Sql(m_sfFixture.PcsConnection, "INSERT INTO [xStock] ([StockID], [StockDate], [StockBatch], [ProductCode], [StockQty], [StockWeight], [StockQtyUsed], [StockWeightUsed]) VALUES (@G1, @D, 'LOT1', 'BPK1', 10, 5, 0, 0), (@G2, @D, 'LOT2', 'BPK2', 10, 10, 0, 0)", ("@G1", Guid.NewGuid()), ("@G2", Guid.NewGuid()), ("@D", DateTime.Today));
+			AppUser.Login(m_sfFixture);
+			BatchPickPageModel bppPick = AppUser.Open<BatchPickPageModel>();
+			AndroidDevice.AlertAnswers.Enqueue("Pie mix");
+			AppUser.OnMain(() => bppPick.SelectProductCommand.Execute(null));
+			AppUser.WaitFor(() => bppPick.Ingredients.Count == 2);
+			AppUser.OnMain(() => AppUser.Page.FindByName<Entry>("eQty").Text = "3");
+
+			foreach (BatchPickPageModel.Ingredient iLine in bppPick.Ingredients)
+			{
+				AppUser.OnMain(() => AppUser.Page.FindByName<SfListView>("lvIngredients").SelectedItem = iLine);
+				AppUser.OnMain(() => AppUser.Page.ToolbarItems.First(t => t.Text == "Lookup").Command.Execute(null));
+				BatchViewAvailableStockPageModel bvsStock = null;
+				AppUser.WaitFor(() => (bvsStock = AppUser.Page.BindingContext as BatchViewAvailableStockPageModel)?.AvailableStock.Count == 1);
+				bvsStock.SelectedStock = bvsStock.AvailableStock[0];
+				AppUser.OnMain(() => bvsStock.SelectCommand.Execute(null));
+				AppUser.WaitFor(() => iLine.IssueStatus == "Picked");
+			}
+			AppUser.OnMain(() => bppPick.SelectBatchCommand.Execute(null));
+			ProductBatchSelectPageModel pbsBatch = null;
+			AppUser.WaitFor(() => (pbsBatch = AppUser.Page.BindingContext as ProductBatchSelectPageModel) != null);
+			pbsBatch.NewBatchNo = "7401";
+			AppUser.OnMain(() => pbsBatch.NewBatchPopupOkCommand.Execute(null));
+			AppUser.WaitFor(() => bppPick.PrintActive);
+			AppUser.OnMain(() => PageTests.Descendants(AppUser.Page).OfType<Button>().First(b => b.Text == "PRINT").SendClicked());
+			AppUser.WaitFor(() => bppPick.PrintBatchActive);
+
+			Assert.DoesNotContain(AndroidDevice.AlertsShown, a => !a.Contains("Select Product"));
+			const string strUsed = "SELECT SUM([StockQtyUsed]), SUM([StockWeightUsed]) FROM [xStock] WHERE [ProductCode] IN ('BPK1', 'BPK2')";
+			Assert.Equal((9m, 7.5m), (Convert.ToDecimal(Sql(m_sfFixture.PcsConnection, strUsed)), Convert.ToDecimal(Sql(m_sfFixture.PcsConnection, strUsed.Replace("SUM([StockQtyUsed]), ", "")))));
+			Assert.Equal(2, Convert.ToInt32(Sql(m_sfFixture.PcsConnection, "SELECT COUNT(*) FROM [xStockTransactions] WHERE [StockTransactionNewBatch] = '7401' AND [BatchProductTemplateID] = 741")));
+			Assert.Equal(1, Convert.ToInt32(Sql(m_sfFixture.PcsConnection, "SELECT COUNT(*) FROM [BatchBuildProducts] bb INNER JOIN [Batch] b ON b.[fldBatchID] = bb.[fldBatchNo] WHERE b.[fldBatchNo] = 7401")));
+		}
 	}
 }

@@ -11,6 +11,9 @@ namespace Valtatia.PCS.Mobile.Views.Production
     {
         private sealed partial class HeaderRowTemplate
         {
+            /// <summary>The scopes searched for resources after the owners given, innermost first.</summary>
+            internal object[] parentValues = new object[0];
+
             internal object LoadDataTemplate()
             {
                 // Seven star columns share the width equally, but only six captions are placed, so

@@ -79,6 +79,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
 		public Command SelectCategoryCommand { get; }
 		public Command DeselectAllCommand { get; }
 		public Command ProductionCommand { get; }
+		public Command PickingCommand { get; }
 		#endregion
 
 		#region Constructor
@@ -109,6 +110,7 @@ namespace Valtatia.PCS.Mobile.Views.Production
 				RaisePropertyChanged(nameof(DeselectAllLabel));
 			});
 			ProductionCommand = new Command(async () => await CoreMethods.PushPageModel<ProductionPageModel>());
+			PickingCommand = new Command(async () => await CoreMethods.PushPageModel<BatchPickPageModel>());
 		}
 
 		public override async void Init(object initData)
