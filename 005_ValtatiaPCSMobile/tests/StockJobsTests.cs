@@ -73,7 +73,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		/// <summary>The texts the page shows (labels, entries, buttons), in layout order.</summary>
-		static List<string> Texts(Element eElement)
+		internal static List<string> Texts(Element eElement)
 		{
 			var lstTexts = new List<string>();
 			AppUser.OnMain(() => Collect(eElement, lstTexts));
@@ -90,7 +90,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			}
 		}
 
-		static IEnumerable<Element> Descendants(Element eElement)
+		internal static IEnumerable<Element> Descendants(Element eElement)
 		{
 			yield return eElement;
 			foreach (Element eChild in ((IElementController)eElement).LogicalChildren.ToList())
@@ -124,7 +124,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		/// <summary>Waits until the page on top shows the text; fails with the alerts the app gave.</summary>
-		static void Shows(string strText)
+		internal static void Shows(string strText)
 		{
 			AppUser.WaitFor(() => Texts(AppUser.Page).Contains(strText));
 			Assert.True(Texts(AppUser.Page).Contains(strText), strText + " not shown; alerts: " + string.Join(" / ", Android.StandIn.AndroidDevice.AlertsShown) + "; texts: " + string.Join(" | ", Texts(AppUser.Page)));

@@ -1,9 +1,7 @@
 using System;
-using System.Text.RegularExpressions;
 using Acr.UserDialogs;
 using Valtatia.PCS.Mobile.Controls;
 using Valtatia.PCS.Mobile.Custom_Classes;
-using Valtatia.PCS.Mobile.Enums;
 using Valtatia.PCS.Mobile.Interfaces;
 using Plugin.SimpleAudioPlayer;
 using Syncfusion.XForms.PopupLayout;
@@ -11,6 +9,7 @@ using Syncfusion.XForms.TextInputLayout;
 using Xamarin.Essentials;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
+using Valtatia.PCS.Mobile.ViewModels;
 
 namespace Valtatia.PCS.Mobile.Views
 {
@@ -76,7 +75,7 @@ namespace Valtatia.PCS.Mobile.Views
                 VerticalOptions = LayoutOptions.FillAndExpand,
                 HorizontalOptions = LayoutOptions.FillAndExpand
             };
-            mainLayout.SetBinding(Layout.PaddingProperty, "MyPadding");
+            mainLayout.SetBinding(global::Xamarin.Forms.Layout.PaddingProperty, "MyPadding");
 
             Label messageLabel = new Label { TextColor = Color.Red };
             messageLabel.SetBinding(Label.TextProperty, "Message");
@@ -280,7 +279,6 @@ namespace Valtatia.PCS.Mobile.Views
             ProductWeightNew.SetBinding(VisualElement.IsEnabledProperty, "EnableManualWgtEntry");
             ProductWeightNew.HorizontalOptions = LayoutOptions.FillAndExpand;
             ProductWeightNew.Keyboard = Keyboard.Numeric;
-            ProductWeightNew.Completed += ProductWeightNew_Completed;
             newLevelGrid.Children.Add(ProductWeightNew, 1, 1);
 
             // Level location
@@ -397,7 +395,7 @@ namespace Valtatia.PCS.Mobile.Views
                 Padding = new Thickness(0)
             };
             rootGrid.Children.Add(popup);
-            rootGrid.Children.Add(new Loading());
+            rootGrid.Children.Add(new Controls.Loading());
 
             Content = rootGrid;
         }
@@ -411,23 +409,20 @@ namespace Valtatia.PCS.Mobile.Views
 
         private void PckLocations_Unfocused(object sender, FocusEventArgs e)
         {
-            // The cast gives null when the binding context is not a ProductLevelCheckViewModel,
-            // and the next call then throws. This handler expects the page to be bound before the
-            // picker can lose focus.
-            ProductLevelCheckViewModel viewModel = this.BindingContext as ProductLevelCheckViewModel;
-            viewModel.PckLocationsUnfocused();
+            ProductLevelPageModel viewModel = this.BindingContext as ProductLevelPageModel;
+            viewModel.ChangeLevelByLocation();
         }
 
         private void pckNonTraceableLocation_Unfocused(object sender, FocusEventArgs e)
         {
-            ProductLevelCheckViewModel viewModel = this.BindingContext as ProductLevelCheckViewModel;
-            viewModel.PckNonTraceableLocationUnfocused();
+            ProductLevelPageModel viewModel = this.BindingContext as ProductLevelPageModel;
+            viewModel.ChangeNewLevelByLocation();
         }
 
         private void pckTraceableLocation_Unfocused(object sender, FocusEventArgs e)
         {
-            ProductLevelCheckViewModel viewModel = this.BindingContext as ProductLevelCheckViewModel;
-            viewModel.PckTraceableLocationUnfocused();
+            ProductLevelPageModel viewModel = this.BindingContext as ProductLevelPageModel;
+            viewModel.ChangeNewLevelByLocation();
         }
 
         private void ProductQty_Completed(object sender, EventArgs e)
@@ -442,36 +437,10 @@ namespace Valtatia.PCS.Mobile.Views
 
         private void ProductQtyNew_Completed(object sender, EventArgs e)
         {
-            if (this.BindingContext is ProductLevelCheckViewModel viewModel)
+            if (this.BindingContext is ProductLevelPageModel viewModel)
             {
-                // Strips characters matching the quantity pattern before the entry is locked, so
-                // the view model only ever holds the cleaned text. Regex.Replace throws if
-                // ProductQtyNew is null.
-                viewModel.ProductQtyNew = Regex.Replace(viewModel.ProductQtyNew, FixedValues.RegexPatternForQty, "");
-
-                if (viewModel.EnableManualQtyEntry)
-                {
-                    // The quantity entry is locked only while manual entry is enabled. Completing
-                    // an already locked field does not trigger the weight-completed command again.
-                    viewModel.EnableAndDisableQtyEntry(enable: false);
-                    // Quantity completion reuses the weight-completed command, so finishing either
-                    // field runs the same follow-up step in the view model.
-                    viewModel.ProductWeightNewCompletedCommand?.Execute(null);
-                }
-            }
-        }
-
-        private void ProductWeightNew_Completed(object sender, EventArgs e)
-        {
-            if (this.BindingContext is ProductLevelCheckViewModel viewModel)
-            {
-                // Cleans the weight text with the decimal-point pattern before locking the entry.
-                // Unlike quantity, this locks and runs the command every time, whatever the
-                // enabled state.
-                viewModel.ProductWeightNew = Regex.Replace(viewModel.ProductWeightNew, FixedValues.RegExpForWithDecimalPoint, "");
-
-                viewModel.EnableAndDisableWgtEntry(enable: false);
-                viewModel.ProductWeightNewCompletedCommand?.Execute(null);
+                // A new quantity recomputes the weight of a fixed-weight product.
+                viewModel.ReCalculateWeight();
             }
         }
 
@@ -489,64 +458,19 @@ namespace Valtatia.PCS.Mobile.Views
             popup.IsOpen = false;
         }
 
-        public override void ScanBarcode(string barcode)
+        private void ButDone_Clicked(object sender, EventArgs e)
         {
-            if (this.BindingContext is ProductLevelCheckViewModel viewModel)
+            popup.IsOpen = false;
+        }
+
+        public void ScanBarcode(string barcode)
+        {
+            if (this.BindingContext is ProductLevelPageModel viewModel)
             {
                 // Putting the scanned code into EnteredProductCode first means the command reads
-                // the same value as a typed entry. The command is passed no parameter, unlike the
-                // Enter-key path, which passes the entry text.
+                // the same value as a typed entry.
                 viewModel.EnteredProductCode = barcode;
-                viewModel.BarcodeEnteredCommand?.Execute(null);
-            }
-        }
-
-        /// <summary>
-        /// Each of these read-only properties returns a fixed fallback when no
-        /// ProductLevelCheckViewModel is bound, so reading them never throws.
-        /// </summary>
-        private EMMode CurrentMode
-        {
-            get
-            {
-                if (this.BindingContext is ProductLevelCheckViewModel viewModel)
-                {
-                    return viewModel.CurrentMode;
-                }
-                else
-                {
-                    return EMMode.R;
-                }
-            }
-        }
-
-        private OrderType CurrentOrderType
-        {
-            get
-            {
-                if (this.BindingContext is ProductLevelCheckViewModel viewModel)
-                {
-                    return viewModel.CurrentOrderType;
-                }
-                else
-                {
-                    return OrderType.Inbound;
-                }
-            }
-        }
-
-        private string StatusText
-        {
-            get
-            {
-                if (this.BindingContext is ProductLevelCheckViewModel viewModel)
-                {
-                    return viewModel.StatusText;
-                }
-                else
-                {
-                    return string.Empty;
-                }
+                viewModel.BarcodeEnteredCommand?.Execute(barcode);
             }
         }
 
@@ -554,7 +478,7 @@ namespace Valtatia.PCS.Mobile.Views
         {
             get
             {
-                if (this.BindingContext is ProductLevelCheckViewModel viewModel)
+                if (this.BindingContext is ProductLevelPageModel viewModel)
                 {
                     return viewModel.ProductTraceable;
                 }
@@ -569,7 +493,7 @@ namespace Valtatia.PCS.Mobile.Views
         {
             get
             {
-                if (this.BindingContext is ProductLevelCheckViewModel viewModel)
+                if (this.BindingContext is ProductLevelPageModel viewModel)
                 {
                     return viewModel.ProductCode;
                 }
@@ -580,42 +504,63 @@ namespace Valtatia.PCS.Mobile.Views
             }
         }
 
-        private SourceType CurrentSource
-        {
-            get
-            {
-                if (this.BindingContext is ProductLevelCheckViewModel viewModel)
-                {
-                    return viewModel.CurrentSource;
-                }
-                else
-                {
-                    return SourceType.Container;
-                }
-            }
-        }
-
-        private string EnteredBarcode
-        {
-            get
-            {
-                if (this.BindingContext is ProductLevelCheckViewModel viewModel)
-                {
-                    return viewModel.EnteredBarcode;
-                }
-                else
-                {
-                    return string.Empty;
-                }
-            }
-        }
-
         private void UpdateProductLevelCheckCommand()
         {
-            ProductLevelCheckViewModel viewModel = this.BindingContext as ProductLevelCheckViewModel;
-            // Like the picker handlers, this relies on the binding context being a
-            // ProductLevelCheckViewModel; any other context makes viewModel null.
+            ProductLevelPageModel viewModel = this.BindingContext as ProductLevelPageModel;
+            // Relies on the binding context being a ProductLevelPageModel.
             viewModel.UpdateLevelCommand?.Execute(null);
+        }
+
+        /// <summary>
+        /// The page model focuses the new-level entries after a scan.
+        /// </summary>
+        protected override void OnBindingContextChanged()
+        {
+            base.OnBindingContextChanged();
+            if (this.BindingContext is ProductLevelPageModel viewModel)
+            {
+                viewModel.NewQtyEntry = ProductQtyNew;
+                viewModel.NewWgtEntry = ProductWeightNew;
+            }
+        }
+
+        /// <summary>
+        /// The popup shows the scanned product's supplier, size, unit and prices.
+        /// </summary>
+        private object LoadPopupContent()
+        {
+            Style labelBoldStyle = (Style)Application.Current.Resources["LabelBoldStyle"];
+            Grid infoGrid = new Grid
+            {
+                Padding = new Thickness(5, 0, 5, 5),
+                ColumnDefinitions =
+                {
+                    new ColumnDefinition { Width = new GridLength(120) },
+                    new ColumnDefinition { Width = GridLength.Star }
+                }
+            };
+            string[,] astrRows = { { "Supplier:", "SupplierName", null }, { "Size:", "ProductSize", null }, { "Unit of Measure:", "UnitOfMeasure", null },
+                { "Cost Ex:", "ProductCost", "${0:F2}" }, { "Price Inc:", "ProductPrice", "${0:F2}" } };
+            for (int intRow = 0; intRow < astrRows.GetLength(0); intRow++)
+            {
+                infoGrid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
+                infoGrid.Children.Add(new Label { Text = astrRows[intRow, 0], Style = labelBoldStyle, HorizontalOptions = LayoutOptions.StartAndExpand }, 0, intRow);
+                Label valueLabel = new Label { HorizontalOptions = LayoutOptions.StartAndExpand };
+                valueLabel.SetBinding(Label.TextProperty, new Binding(astrRows[intRow, 1], stringFormat: astrRows[intRow, 2]));
+                infoGrid.Children.Add(valueLabel, 1, intRow);
+            }
+
+            Button butDone = new Button { Text = "Done" };
+            butDone.Clicked += ButDone_Clicked;
+            Grid buttonGrid = new Grid { Padding = new Thickness(5, 10, 5, 5), RowDefinitions = { new RowDefinition { Height = new GridLength(70) } } };
+            buttonGrid.Children.Add(butDone, 0, 0);
+
+            return new StackLayout
+            {
+                VerticalOptions = LayoutOptions.FillAndExpand,
+                HorizontalOptions = LayoutOptions.FillAndExpand,
+                Children = { infoGrid, buttonGrid }
+            };
         }
 
         #endregion

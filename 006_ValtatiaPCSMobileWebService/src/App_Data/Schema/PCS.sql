@@ -595,7 +595,7 @@ CREATE TABLE [ProductAdditional] (
     [ProductCode] NVARCHAR(100) NULL,
     [ProductDefaultLocationID] INT NULL,
     [ProductIsContainer] NVARCHAR(MAX) NULL,
-    [ProductTraceble] NVARCHAR(MAX) NULL
+    [ProductTraceble] BIT NULL
 );
 
 CREATE TABLE [ProductBarcodes] (

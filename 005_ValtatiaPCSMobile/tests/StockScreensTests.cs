@@ -1,0 +1,70 @@
+using System;
+using System.Linq;
+using Valtatia.PCS.Mobile.Databases.Models;
+using Valtatia.PCS.Mobile.ViewModels;
+using Xamarin.Forms;
+using Xunit;
+
+namespace Valtatia.PCS.Mobile.Tests
+{
+	/// <summary>
+	/// The stock screens built from their code pieces (Product Level, Stock Transfer), as an operator
+	/// uses them: from the main container, with rows made in the SQL Server stand-in, through the
+	/// page and the hardware scanner.
+	/// </summary>
+	[Collection("Stock")]
+	public class StockScreensTests
+	{
+		readonly StockFixture m_sfFixture;
+
+		public StockScreensTests(StockFixture sfFixture)
+		{
+			m_sfFixture = sfFixture;
+			AppUser.Login(sfFixture);
+		}
+
+		static T Find<T>(Func<T, bool> fnWhich) where T : View
+		{
+			T vwFound = null;
+			AppUser.OnMain(() => vwFound = StockJobsTests.Descendants(AppUser.Page).OfType<T>().First(fnWhich));
+			return vwFound;
+		}
+
+		static void Tap(string strButton)
+		{
+			Button btnButton = Find<Button>(b => b.Text == strButton && b.IsVisible);
+			AppUser.OnMain(() => ((IButtonController)btnButton).SendClicked());
+		}
+
+		/// <summary>Picks the location of that name in the picker (as a tap on it does).</summary>
+		static void Pick(Picker pckPicker, string strLocation)
+		{
+			AppUser.OnMain(() =>
+			{
+				pckPicker.SelectedItem = pckPicker.ItemsSource.Cast<PalletLocation>().First(l => l.PalletLocationDescription == strLocation);
+				pckPicker.Unfocus();
+			});
+		}
+
+		[Fact]
+		public void ProductLevel_CartonScannedAtALocation_IsTheLevelThere()
+		{
+			long lngCounted = m_sfFixture.Carton(6001);
+			long lngMissing = m_sfFixture.Carton(6002);
+			m_sfFixture.Run("INSERT INTO [TransactionAdditional] ([fldTransactionID], [fldPalletLocationID]) VALUES (" + lngCounted + ", 2), (" + lngMissing + ", 2)");
+			AppUser.Open<ProductLevelPageModel>();
+
+			AppUser.Scan(StockFixture.Label(6001));
+			StockJobsTests.Shows("Please select a level location or All!");
+			Pick(Find<Picker>(p => p.IsEnabled && ((VisualElement)p.Parent).IsVisible), "CHILLER 2");
+			AppUser.Scan(StockFixture.Label(6001));
+			StockJobsTests.Shows("1");
+			Android.StandIn.AndroidDevice.AlertAnswers.Enqueue(true);
+			Tap("Update Level");
+
+			AppUser.WaitFor(() => Convert.ToBoolean(m_sfFixture.Run("SELECT [fldTransactionSold] FROM [TRANSACTION] WHERE [fldTransactionID] = " + lngMissing)));
+			Assert.True(Convert.ToBoolean(m_sfFixture.Run("SELECT [fldTransactionSold] FROM [TRANSACTION] WHERE [fldTransactionID] = " + lngMissing)));
+			Assert.False(Convert.ToBoolean(m_sfFixture.Run("SELECT [fldTransactionSold] FROM [TRANSACTION] WHERE [fldTransactionID] = " + lngCounted)));
+		}
+	}
+}
