@@ -88,7 +88,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		/// Page models whose page is still out of the build (see the notes: its UI exists only in
 		/// a foreign copy, or its code needs types that exist nowhere).
 		/// </summary>
-		static readonly string[] ms_astrPageOut = { "SupplierBarcodeAssociationPageModel", "PurchaseOrderDetailPageModel", "OrderDeliveryValidatePageModel", "StocktakePageModel", "OrderPickingPageModel", "PalletBuildPageModel", "PalletBuildMenuPageModel", "StockTransferPageModel", "SubOpPageModel" };
+		static readonly string[] ms_astrPageOut = { "SupplierBarcodeAssociationPageModel", "PurchaseOrderDetailPageModel", "OrderDeliveryValidatePageModel", "StocktakePageModel", "OrderPickingPageModel", "PalletBuildPageModel", "PalletBuildMenuPageModel", "SubOpPageModel" };
 
 		readonly PagesFixture m_pfFixture;
 

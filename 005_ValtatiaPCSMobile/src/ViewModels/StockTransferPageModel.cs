@@ -4596,7 +4596,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         IsTransactionAdditional = DBSQLGeneral.TableExists(scConnection, "TransactionAdditional");
                         // Runs the table update script on every page load. IsTransactionAdditional
                         // decides whether the TransactionAdditional writes happen.
-                        DBSQLGeneral.RunSQLResource(scConnection, "UpdateStockTransferTable");
+                        await DBSQLGeneral.RunSQLResource(scConnection, "UpdateStockTransferTable");
                         m_lngSoldStateID = DBSQLTransactionState.GetID(scConnection, "sold");
                     }
                     finally

@@ -13,7 +13,7 @@ namespace Valtatia.PCS.Mobile.Views
         /// Builds the per-entry template for lvStockTransfers: two 80-unit columns, print tile in
         /// column 0 and delete tile in column 1.
         /// </summary>
-        protected override void SetListViewItemTemplate()
+        protected void SetListViewItemTemplate()
         {
             lvStockTransfers.ItemTemplate = new DataTemplate(() =>
             {
