@@ -84,12 +84,6 @@ namespace Valtatia.PCS.Mobile.Tests
 		/// </summary>
 		static readonly string[] ms_astrPageless = { "DeliveryFrieghtPageModel" };
 
-		/// <summary>
-		/// Page models whose page is still out of the build (see the notes: its UI exists only in
-		/// a foreign copy, or its code needs types that exist nowhere).
-		/// </summary>
-		static readonly string[] ms_astrPageOut = { };
-
 		readonly PagesFixture m_pfFixture;
 
 		public PageTests(PagesFixture pfFixture)
@@ -100,7 +94,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		public static IEnumerable<object[]> PageModels()
 		{
 			return typeof(App).Assembly.GetTypes()
-				.Where(t => typeof(FreshBasePageModel).IsAssignableFrom(t) && !t.IsAbstract && t != typeof(BasePageModel) && !ms_astrPageless.Contains(t.Name) && !ms_astrPageOut.Contains(t.Name))
+				.Where(t => typeof(FreshBasePageModel).IsAssignableFrom(t) && !t.IsAbstract && t != typeof(BasePageModel) && !ms_astrPageless.Contains(t.Name))
 				.OrderBy(t => t.FullName)
 				.Select(t => new object[] { t.FullName });
 		}
