@@ -66,5 +66,36 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.True(Convert.ToBoolean(m_sfFixture.Run("SELECT [fldTransactionSold] FROM [TRANSACTION] WHERE [fldTransactionID] = " + lngMissing)));
 			Assert.False(Convert.ToBoolean(m_sfFixture.Run("SELECT [fldTransactionSold] FROM [TRANSACTION] WHERE [fldTransactionID] = " + lngCounted)));
 		}
+
+		/// <summary>
+		/// Dispatch puts the cartons in transit (a location both tables hold, as the list reads the
+		/// stocktake location); receiving them at the chosen destination moves them there.
+		/// </summary>
+		[Fact]
+		public void StockTransfer_TwoCartonsDispatchedAndReceived_AreAtTheChosenLocation()
+		{
+			long lngFirst = m_sfFixture.Carton(6101);
+			long lngSecond = m_sfFixture.Carton(6102);
+			m_sfFixture.Run("INSERT INTO [TransactionAdditional] ([fldTransactionID], [fldPalletLocationID]) VALUES (" + lngFirst + ", 1), (" + lngSecond + ", 1); SET IDENTITY_INSERT [PalletLocation] ON; INSERT INTO [PalletLocation] ([fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationActive]) VALUES (9, 'Transit', 1); SET IDENTITY_INSERT [PalletLocation] OFF; INSERT INTO [StockTakeLocation] VALUES (9, 'TRANSIT')");
+			void ScanBoth(int intLocation)
+			{
+				AppUser.Scan(StockFixture.Label(6101));
+				StockJobsTests.Shows("Cartons: 1   Weight: 12.500");
+				AppUser.Scan(StockFixture.Label(6102));
+				StockJobsTests.Shows("Cartons: 2   Weight: 25.000");
+				Assert.Equal(2L, Convert.ToInt64(m_sfFixture.Run("SELECT COUNT(*) FROM [TransactionAdditional] WHERE [fldPalletLocationID] = " + intLocation + " AND [fldTransactionID] IN (" + lngFirst + ", " + lngSecond + ")")));
+			}
+			StockTransferPageModel stpmTransfer = AppUser.Open<StockTransferPageModel>();
+			ScanBoth(9);
+
+			Tap("Dispatch");
+			StockJobsTests.Shows("Receive");
+			Tap("Location");
+			AppUser.OnMain(() => Find<ListView>(l => true).SelectedItem = stpmTransfer.PalletLocationList.First(l => l.StockTakeLocationDescription == "DESPATCH"));
+			Tap("Select");
+			ScanBoth(2);
+
+			Assert.Equal(2L, Convert.ToInt64(m_sfFixture.Run("SELECT COUNT(*) FROM [StockTransfer] WHERE [StockTransferType] = 'RECEIVED' AND [fldStockTakeLocationID] = 2 AND [fldTransactionID] IN (" + lngFirst + ", " + lngSecond + ")")));
+		}
 	}
 }
