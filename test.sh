@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Builds and tests the whole system: starts the services the tests need on 127.0.0.1
 # (SQL Server stand-in, SMTP server, PostgreSQL for the MoPro ODBC source, Xvfb when no
-# display is set), runs `dotnet test Valtatia.sln`, and stops what it started.
+# display is set), runs `dotnet test Valtatia.sln`, and stops what it started. The projects are built and tested
+# one at a time (-m:1): with the WinForms test hosts started side by side, Mono now and then could not open the display.
 set -euo pipefail
 cd "$(dirname "$0")"
 work=$(mktemp -d)
@@ -39,7 +40,7 @@ fi
 if [ -x stubs/MoPro/start.sh ]; then stubs/MoPro/start.sh; fi
 
 set +e
-dotnet test Valtatia.sln "$@" 2>&1 | tee "$work/test.log"
+dotnet test Valtatia.sln -m:1 "$@" 2>&1 | tee "$work/test.log"
 rc=${PIPESTATUS[0]}
 set -e
 grep -E '^(Passed|Failed)!' "$work/test.log" | sed -E 's/.*Failed: *([0-9]+), Passed: *([0-9]+).*/\1 \2/' |
