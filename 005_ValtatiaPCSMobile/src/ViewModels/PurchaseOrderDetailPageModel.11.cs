@@ -665,7 +665,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                             // This runs after the schema load and before any lookups that use the
                             // stock transfer table.
-                            DBSQLGeneral.RunSQLResource(con, "UpdateStockTransferTable");
+                            await DBSQLGeneral.RunSQLResource(con, "UpdateStockTransferTable");
 
                             // If no "Full" size exists, the size ID keeps its default of 1.
                             PCSSize defaultSize = await App.Database.FindSize("Full");
