@@ -1,8 +1,7 @@
 #!/usr/bin/env bash
 # Builds and tests the whole system: starts the services the tests need on 127.0.0.1
 # (SQL Server stand-in, SMTP server, PostgreSQL for the MoPro ODBC source, Xvfb when no
-# display is set), runs `dotnet test Valtatia.sln`, and stops what it started. The projects are built and tested
-# one at a time (-m:1): with the WinForms test hosts started side by side, Mono now and then could not open the display.
+# display is set), runs `dotnet test Valtatia.sln`, and stops what it started.
 set -euo pipefail
 cd "$(dirname "$0")"
 work=$(mktemp -d)
@@ -17,7 +16,8 @@ export VALTATIA_MOPRO_DSN=${VALTATIA_MOPRO_DSN:-MoPro}
 
 if [ -z "${DISPLAY:-}" ]; then
   if [ -f /tmp/.X99-lock ] && [ "$(cat "/proc/$(tr -d ' ' </tmp/.X99-lock)/comm" 2>/dev/null)" != Xvfb ]; then rm -f /tmp/.X99-lock /tmp/.X11-unix/X99; fi
-  Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 & pids+=($!)
+  # -noreset: a server that resets when its last client leaves drops a client that connects meanwhile
+  Xvfb :99 -noreset -screen 0 1280x1024x24 >/dev/null 2>&1 & pids+=($!)
   for i in $(seq 1 50); do [ -S /tmp/.X11-unix/X99 ] && break; sleep 0.2; done
   export DISPLAY=:99
 fi
@@ -40,7 +40,7 @@ fi
 if [ -x stubs/MoPro/start.sh ]; then stubs/MoPro/start.sh; fi
 
 set +e
-dotnet test Valtatia.sln -m:1 "$@" 2>&1 | tee "$work/test.log"
+dotnet test Valtatia.sln "$@" 2>&1 | tee "$work/test.log"
 rc=${PIPESTATUS[0]}
 set -e
 grep -E '^(Passed|Failed)!' "$work/test.log" | sed -E 's/.*Failed: *([0-9]+), Passed: *([0-9]+).*/\1 \2/' |
