@@ -85,8 +85,18 @@ namespace Valtatia.PCS.Mobile.Tests
 		{
 			FreshBasePageModel fbpMenu = (FreshBasePageModel)Main.RootPage.BindingContext;
 			OnMain(() => _ = fbpMenu.CoreMethods.PushPageModel<TPageModel>(objData, false, true));
-			WaitFor(() => Page.BindingContext is TPageModel && !(Page.BindingContext is BasePageModel bpmLoading && bpmLoading.IsBusy));
+			WaitFor(() => Page.BindingContext is TPageModel);
+			Loaded();
 			return Assert.IsType<TPageModel>(Page.BindingContext);
+		}
+
+		/// <summary>
+		/// Waits until the screen on top has loaded: while a screen loads (ScreenLoading) its scanner
+		/// is off, so a tap or scan before that would be lost.
+		/// </summary>
+		public static void Loaded()
+		{
+			WaitFor(() => !(Page.BindingContext is BasePageModel bpmLoading && bpmLoading.IsBusy));
 		}
 
 		/// <summary>
@@ -96,6 +106,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		public static void Scan(string strBarcode, string strSymbology = "GS1_128")
 		{
 			WaitFor(() => ScannerHardware.OpenReaders > 0);
+			Loaded();
 			Assert.True(ScannerHardware.Feed(strBarcode, strSymbology), "no scanner is open");
 			AndroidDevice.DrainMainThread();
 		}

@@ -24,26 +24,15 @@ namespace Valtatia.PCS.Mobile.Tests
 			m_sfFixture = sfFixture;
 		}
 
-		static object Sql(string strConnection, string strSql, params (string, object)[] atParams)
-		{
-			using (var scConnection = new System.Data.SqlClient.SqlConnection(strConnection))
-			using (var scCommand = new System.Data.SqlClient.SqlCommand(strSql, scConnection))
-			{
-				scConnection.Open();
-				foreach (var tParam in atParams)
-					scCommand.Parameters.AddWithValue(tParam.Item1, tParam.Item2);
-				return scCommand.ExecuteScalar();
-			}
-		}
 
 		[Fact]
 		public void ProductionStock_ShowsStockOrdersAndWhatToProduce_ByProduct()
 		{
-			Sql(m_sfFixture.PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductDescription], [fldProductActive], [fldProductMaxLevel]) VALUES ('PSTK1', 'Beef mince', 1, 10)");
-			Sql(m_sfFixture.PcsConnection, "INSERT INTO [xStock] ([StockID], [StockDate], [ProductCode], [StockQty], [StockWeight], [StockQtyUsed], [StockWeightUsed]) VALUES (@G1, @D, 'PSTK1', 5, 0, 2, 0), (@G2, @D, 'PSTK1', 4, 0, 0, 0)", ("@G1", Guid.NewGuid()), ("@G2", Guid.NewGuid()), ("@D", DateTime.Today));
-			object objProductID = Sql(m_sfFixture.SmsConnection, "INSERT INTO [Product] ([ProductPLUCode], [ProductDescription]) VALUES ('PSTK1', 'Beef mince'); SELECT SCOPE_IDENTITY();");
-			object objOrderID = Sql(m_sfFixture.SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate]) VALUES (1, 'PS1', @D); SELECT SCOPE_IDENTITY();", ("@D", DateTime.Today));
-			Sql(m_sfFixture.SmsConnection, "INSERT INTO [OrdersDetails] ([OrderDetailsID], [OrderID], [ProductID], [ItemQuantity]) VALUES (@O, @O, @P, 5)", ("@O", objOrderID), ("@P", objProductID));
+			DataFixture.Sql(m_sfFixture.PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductDescription], [fldProductActive], [fldProductMaxLevel]) VALUES ('PSTK1', 'Beef mince', 1, 10)");
+			DataFixture.Sql(m_sfFixture.PcsConnection, "INSERT INTO [xStock] ([StockID], [StockDate], [ProductCode], [StockQty], [StockWeight], [StockQtyUsed], [StockWeightUsed]) VALUES (@G1, @D, 'PSTK1', 5, 0, 2, 0), (@G2, @D, 'PSTK1', 4, 0, 0, 0)", ("@G1", Guid.NewGuid()), ("@G2", Guid.NewGuid()), ("@D", DateTime.Today));
+			object objProductID = DataFixture.Sql(m_sfFixture.SmsConnection, "INSERT INTO [Product] ([ProductPLUCode], [ProductDescription]) VALUES ('PSTK1', 'Beef mince'); SELECT SCOPE_IDENTITY();");
+			object objOrderID = DataFixture.Sql(m_sfFixture.SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate]) VALUES (1, 'PS1', @D); SELECT SCOPE_IDENTITY();", ("@D", DateTime.Today));
+			DataFixture.Sql(m_sfFixture.SmsConnection, "INSERT INTO [OrdersDetails] ([OrderDetailsID], [OrderID], [ProductID], [ItemQuantity]) VALUES (@O, @O, @P, 5)", ("@O", objOrderID), ("@P", objProductID));
 			AppUser.Login(m_sfFixture);
 			AppUser.Open<ProductionStockPageModel>();
 
@@ -57,7 +46,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		[Fact]
 		public void BuildBatch_MakesTheBatch_WithALineForEachOfTwoSizes()
 		{
-			Sql(m_sfFixture.PcsConnection, "INSERT INTO [Size] VALUES (731, 'FORE', 1, 0.5), (732, 'HIND', 1, 0.5)");
+			DataFixture.Sql(m_sfFixture.PcsConnection, "INSERT INTO [Size] VALUES (731, 'FORE', 1, 0.5), (732, 'HIND', 1, 0.5)");
 			AppUser.Login(m_sfFixture);
 			BuildBatchPageModel bbpBuild = AppUser.Open<BuildBatchPageModel>();
 			AppUser.WaitFor(() => bbpBuild.SizeList.Count(s => s.SizeID > 730) == 2);
@@ -77,15 +66,15 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			Assert.Empty(AndroidDevice.AlertsShown);
 			Assert.Equal(2, AppUser.Page.FindByName<SfListView>("lstBatchDetails").ItemsSource.Cast<object>().Count());
-			Assert.Equal(90.5m, Convert.ToDecimal(Sql(m_sfFixture.PcsConnection, "SELECT SUM(d.[fldBatchDetailsWeight]) FROM [BatchDetails] d INNER JOIN [Batch] b ON b.[fldBatchID] = d.[fldBatchID] WHERE b.[fldBatchNo] = 7301")));
+			Assert.Equal(90.5m, Convert.ToDecimal(DataFixture.Sql(m_sfFixture.PcsConnection, "SELECT SUM(d.[fldBatchDetailsWeight]) FROM [BatchDetails] d INNER JOIN [Batch] b ON b.[fldBatchID] = d.[fldBatchID] WHERE b.[fldBatchNo] = 7301")));
 		}
 		[Fact]
 		public void BatchPick_IssuesAStockLotForEachIngredient_ToANewBatch()
 		{
-			Sql(m_sfFixture.PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductDescription], [fldProductActive]) VALUES ('BPK1', 'Flour', 1), ('BPK2', 'Beef', 1)");
-			Sql(m_sfFixture.PcsConnection, "INSERT INTO [BatchProductTemplate] ([fldBatchProductTemplateID], [fldBatchProductTemplateName], [fldBatchProductTemplateActive], [fldBatchProductTemplateProductCode]) VALUES (741, 'Pie mix', 1, 'PIE')");
-			Sql(m_sfFixture.PcsConnection, "INSERT INTO [BatchProductTemplateItems] VALUES (741, 'BPK1', 7411, 1, 0.5, NULL), (741, 'BPK2', 7412, 2, 1, NULL)");
-			Sql(m_sfFixture.PcsConnection, "INSERT INTO [xStock] ([StockID], [StockDate], [StockBatch], [ProductCode], [StockQty], [StockWeight], [StockQtyUsed], [StockWeightUsed]) VALUES (@G1, @D, 'LOT1', 'BPK1', 10, 5, 0, 0), (@G2, @D, 'LOT2', 'BPK2', 10, 10, 0, 0)", ("@G1", Guid.NewGuid()), ("@G2", Guid.NewGuid()), ("@D", DateTime.Today));
+			DataFixture.Sql(m_sfFixture.PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductDescription], [fldProductActive]) VALUES ('BPK1', 'Flour', 1), ('BPK2', 'Beef', 1)");
+			DataFixture.Sql(m_sfFixture.PcsConnection, "INSERT INTO [BatchProductTemplate] ([fldBatchProductTemplateID], [fldBatchProductTemplateName], [fldBatchProductTemplateActive], [fldBatchProductTemplateProductCode]) VALUES (741, 'Pie mix', 1, 'PIE')");
+			DataFixture.Sql(m_sfFixture.PcsConnection, "INSERT INTO [BatchProductTemplateItems] VALUES (741, 'BPK1', 7411, 1, 0.5, NULL), (741, 'BPK2', 7412, 2, 1, NULL)");
+			DataFixture.Sql(m_sfFixture.PcsConnection, "INSERT INTO [xStock] ([StockID], [StockDate], [StockBatch], [ProductCode], [StockQty], [StockWeight], [StockQtyUsed], [StockWeightUsed]) VALUES (@G1, @D, 'LOT1', 'BPK1', 10, 5, 0, 0), (@G2, @D, 'LOT2', 'BPK2', 10, 10, 0, 0)", ("@G1", Guid.NewGuid()), ("@G2", Guid.NewGuid()), ("@D", DateTime.Today));
 			AppUser.Login(m_sfFixture);
 			BatchPickPageModel bppPick = AppUser.Open<BatchPickPageModel>();
 			AndroidDevice.AlertAnswers.Enqueue("Pie mix");
@@ -114,9 +103,9 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			Assert.DoesNotContain(AndroidDevice.AlertsShown, a => !a.Contains("Select Product"));
 			const string strUsed = "SELECT SUM([StockQtyUsed]), SUM([StockWeightUsed]) FROM [xStock] WHERE [ProductCode] IN ('BPK1', 'BPK2')";
-			Assert.Equal((9m, 7.5m), (Convert.ToDecimal(Sql(m_sfFixture.PcsConnection, strUsed)), Convert.ToDecimal(Sql(m_sfFixture.PcsConnection, strUsed.Replace("SUM([StockQtyUsed]), ", "")))));
-			Assert.Equal(2, Convert.ToInt32(Sql(m_sfFixture.PcsConnection, "SELECT COUNT(*) FROM [xStockTransactions] WHERE [StockTransactionNewBatch] = '7401' AND [BatchProductTemplateID] = 741")));
-			Assert.Equal(1, Convert.ToInt32(Sql(m_sfFixture.PcsConnection, "SELECT COUNT(*) FROM [BatchBuildProducts] bb INNER JOIN [Batch] b ON b.[fldBatchID] = bb.[fldBatchNo] WHERE b.[fldBatchNo] = 7401")));
+			Assert.Equal((9m, 7.5m), (Convert.ToDecimal(DataFixture.Sql(m_sfFixture.PcsConnection, strUsed)), Convert.ToDecimal(DataFixture.Sql(m_sfFixture.PcsConnection, strUsed.Replace("SUM([StockQtyUsed]), ", "")))));
+			Assert.Equal(2, Convert.ToInt32(DataFixture.Sql(m_sfFixture.PcsConnection, "SELECT COUNT(*) FROM [xStockTransactions] WHERE [StockTransactionNewBatch] = '7401' AND [BatchProductTemplateID] = 741")));
+			Assert.Equal(1, Convert.ToInt32(DataFixture.Sql(m_sfFixture.PcsConnection, "SELECT COUNT(*) FROM [BatchBuildProducts] bb INNER JOIN [Batch] b ON b.[fldBatchID] = bb.[fldBatchNo] WHERE b.[fldBatchNo] = 7401")));
 		}
 	}
 }

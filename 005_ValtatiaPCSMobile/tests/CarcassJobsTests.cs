@@ -42,14 +42,6 @@ namespace Valtatia.PCS.Mobile.Tests
 			}
 		}
 
-		public static object Scalar(string strConnection, string strSql)
-		{
-			using (var scConnection = new WebService.SqlConnection(strConnection))
-			{
-				scConnection.Open();
-				return new WebService.SqlCommand(strSql, scConnection).ExecuteScalar();
-			}
-		}
 	}
 
 	[CollectionDefinition("Carcass")]
@@ -113,8 +105,8 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.WaitFor(() => cdpDelivery.CarcassDeliveryItemList.Count == 2);
 
 			Assert.Equal(new long[] { 1002, 1001 }, cdpDelivery.CarcassDeliveryItemList.Select(d => d.KillNumber));
-			Assert.Equal(580m, Convert.ToDecimal(CarcassFixture.Scalar(m_cfFixture.PcsConnection, "SELECT SUM([fldDeliveryWeight]) FROM [DELIVERYITEMS] WHERE [fldDeliveryID] = " + cdpDelivery.DeliveryID)));
-			Assert.Equal(5L, Convert.ToInt64(CarcassFixture.Scalar(m_cfFixture.PcsConnection, "SELECT [fldCustomerID] FROM [DELIVERY] WHERE [fldDeliveryID] = " + cdpDelivery.DeliveryID)));
+			Assert.Equal(580m, Convert.ToDecimal(CarcassFixture.Sql(m_cfFixture.PcsConnection, "SELECT SUM([fldDeliveryWeight]) FROM [DELIVERYITEMS] WHERE [fldDeliveryID] = " + cdpDelivery.DeliveryID)));
+			Assert.Equal(5L, Convert.ToInt64(CarcassFixture.Sql(m_cfFixture.PcsConnection, "SELECT [fldCustomerID] FROM [DELIVERY] WHERE [fldDeliveryID] = " + cdpDelivery.DeliveryID)));
 		}
 
 		[Fact]
@@ -139,7 +131,7 @@ namespace Valtatia.PCS.Mobile.Tests
 				Assert.Equal("Grade not found, default grade!", mgpGrading.MessageError);
 				Assert.Equal("5", mgpGrading.PBR);
 			}
-			Assert.Equal(2, Convert.ToInt32(CarcassFixture.Scalar(m_cfFixture.PcsConnection, "SELECT COUNT(*) FROM [KILL] WHERE [fldMSAGradeCode] = 4 AND [fldMSAMeatColour] = '1B' AND [fldMSAPHU] = 5.6")));
+			Assert.Equal(2, Convert.ToInt32(CarcassFixture.Sql(m_cfFixture.PcsConnection, "SELECT COUNT(*) FROM [KILL] WHERE [fldMSAGradeCode] = 4 AND [fldMSAMeatColour] = '1B' AND [fldMSAPHU] = 5.6")));
 		}
 
 		[Fact]
@@ -173,8 +165,8 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.WaitFor(() => rctReprint.TotalScanned == "Total Scanned: 1");
 
 			Assert.True(rctReprint.TotalScanned == "Total Scanned: 1", string.Join(" | ", AndroidDevice.AlertsShown.Select(a => a.ToString())));
-			string strID = CarcassFixture.Scalar(m_cfFixture.PcsConnection, "SELECT [KillSkinningID] FROM [KillSkinning] WHERE [KillSkinningRunNo] = '2' AND [KillSkinningSpecie] = 'BEEF' AND [KillSkinningShooterID] = '345' AND [KillSkinningUCID] = '000000001234'").ToString();
-			Assert.Equal(1, Convert.ToInt32(CarcassFixture.Scalar(m_cfFixture.PcsConnection, "SELECT COUNT(*) FROM [MobileLabelPrintJobs] WHERE [MobileLabelTypeID] = 7 AND [PrimaryKey] = '" + strID + "'")));
+			string strID = CarcassFixture.Sql(m_cfFixture.PcsConnection, "SELECT [KillSkinningID] FROM [KillSkinning] WHERE [KillSkinningRunNo] = '2' AND [KillSkinningSpecie] = 'BEEF' AND [KillSkinningShooterID] = '345' AND [KillSkinningUCID] = '000000001234'").ToString();
+			Assert.Equal(1, Convert.ToInt32(CarcassFixture.Sql(m_cfFixture.PcsConnection, "SELECT COUNT(*) FROM [MobileLabelPrintJobs] WHERE [MobileLabelTypeID] = 7 AND [PrimaryKey] = '" + strID + "'")));
 		}
 	}
 }

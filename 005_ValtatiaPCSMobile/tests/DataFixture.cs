@@ -41,6 +41,19 @@ namespace Valtatia.PCS.Mobile.Tests
 			await base.InitializeAsync();
 		}
 
+		/// <summary>Runs a statement on one of the databases; returns the first value it selects.</summary>
+		public static object Sql(string strConnection, string strSql, params (string, object)[] atParams)
+		{
+			using (var scConnection = new System.Data.SqlClient.SqlConnection(strConnection))
+			using (var scCommand = new System.Data.SqlClient.SqlCommand(strSql, scConnection))
+			{
+				scConnection.Open();
+				foreach (var tParam in atParams)
+					scCommand.Parameters.AddWithValue(tParam.Item1, tParam.Item2);
+				return scCommand.ExecuteScalar();
+			}
+		}
+
 		/// <summary>
 		/// Runs a schema script statement by statement (split at ";" ending a line), dropping each
 		/// table first.

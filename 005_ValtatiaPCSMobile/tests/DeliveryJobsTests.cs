@@ -23,15 +23,15 @@ namespace Valtatia.PCS.Mobile.Tests
 			foreach (string strConnection in new[] { PcsConnection, SmsConnection })
 				OrderFixture.Sql(strConnection, "INSERT INTO [Vehicle] ([VehicleID], [CarPlate], [VehicleInactive]) VALUES (1, 'TRK1', 0)");
 			OrderFixture.Sql(PcsConnection, "INSERT INTO [DeliveryDestination] ([DeliveryDestinationID], [DeliveryDestinationName]) VALUES (1, 'Depot')");
-			OrderFixture.Sql(PcsConnection, "INSERT INTO [PALLET] ([fldPalletQuantity], [fldPalletDateTime], [fldPalletNote]) VALUES (0, @Today, 'Skip Bin')", DateTime.Now);
+			OrderFixture.Sql(PcsConnection, "INSERT INTO [PALLET] ([fldPalletQuantity], [fldPalletDateTime], [fldPalletNote]) VALUES (0, @Today, 'Skip Bin')", ("@Today", DateTime.Now));
 			OrderFixture.Sql(PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('DLV1', '931234500007', 'Beef brisket', 'D1', 1)");
 			OrderFixture.Sql(PcsConnection, "INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('DLV1', '1')");
 			OrderFixture.Sql(PcsConnection, "INSERT INTO [TRANSACTION] ([fldProductCode], [fldTransactionSold], [fldTransactionOrderID], [fldTransactionPieces]) VALUES ('DLV1', 1, 1, 1)");
 			OrderFixture.Sql(SmsConnection, "INSERT INTO [Company] ([CompanyName], [CompanyCode]) VALUES ('ACME', 'AC')");
 			OrderFixture.Sql(SmsConnection, "INSERT INTO [Product] ([ProductPLUCode], [ProductEANBarcode], [ProductDescription]) VALUES ('DLV1', '931234500007', 'Beef brisket')");
-			OrderFixture.Sql(SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate]) VALUES (1, 'SO7', @Today)", DateTime.Today);
+			OrderFixture.Sql(SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate]) VALUES (1, 'SO7', @Today)", ("@Today", DateTime.Today));
 			OrderFixture.Sql(SmsConnection, "INSERT INTO [OrdersDetails] ([OrderDetailsID], [OrderID], [ProductID], [OrderItemQuantity], [OrderItemNote]) VALUES (1, 1, 1, 1, 'SERIAL NO: 1')");
-			OrderFixture.Sql(SmsConnection, "INSERT INTO [Delivery] ([VehicleID], [DeliveryDate], [DeliveryInactive]) VALUES (1, @Today, 0); INSERT INTO [DeliveryDetails] ([DeliveryID], [OrderID]) VALUES (1, 1)", DateTime.Today);
+			OrderFixture.Sql(SmsConnection, "INSERT INTO [Delivery] ([VehicleID], [DeliveryDate], [DeliveryInactive]) VALUES (1, @Today, 0); INSERT INTO [DeliveryDetails] ([DeliveryID], [OrderID]) VALUES (1, 1)", ("@Today", DateTime.Today));
 		}
 	}
 

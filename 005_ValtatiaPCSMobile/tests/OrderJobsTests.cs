@@ -30,21 +30,11 @@ namespace Valtatia.PCS.Mobile.Tests
 		/// <summary>A new order of ACME for two cartons of PICK1, checked out today; its ID.</summary>
 		public int NewOrder()
 		{
-			int intOrderID = Convert.ToInt32(Sql(SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate]) VALUES (1, 'SO1', @Today); SELECT SCOPE_IDENTITY();", DateTime.Today));
-			Sql(SmsConnection, "INSERT INTO [OrdersDetails] ([OrderDetailsID], [OrderID], [ProductID], [OrderItemType], [ItemUnitPrice], [ItemQuantity], [OrderItemQuantity], [OrderItemWeight], [ProductPick], [OrderItemWeightBased]) VALUES (@ID, @ID, 1, 'CTN', 10, 2, 0, 0, 0, 0)", intOrderID);
+			int intOrderID = Convert.ToInt32(Sql(SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate]) VALUES (1, 'SO1', @Today); SELECT SCOPE_IDENTITY();", ("@Today", DateTime.Today)));
+			Sql(SmsConnection, "INSERT INTO [OrdersDetails] ([OrderDetailsID], [OrderID], [ProductID], [OrderItemType], [ItemUnitPrice], [ItemQuantity], [OrderItemQuantity], [OrderItemWeight], [ProductPick], [OrderItemWeightBased]) VALUES (@ID, @ID, 1, 'CTN', 10, 2, 0, 0, 0, 0)", ("@ID", intOrderID));
 			return intOrderID;
 		}
 
-		public static object Sql(string strConnection, string strSql, object objValue = null)
-		{
-			using (var scConnection = new System.Data.SqlClient.SqlConnection(strConnection))
-			using (var scCommand = new System.Data.SqlClient.SqlCommand(strSql, scConnection))
-			{
-				scConnection.Open();
-				scCommand.Parameters.AddWithValue(strSql.Contains("@Today") ? "@Today" : "@ID", objValue ?? DBNull.Value);
-				return scCommand.ExecuteScalar();
-			}
-		}
 	}
 
 	[CollectionDefinition("Orders")]
@@ -88,7 +78,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			AndroidDevice.AlertAnswers.Enqueue(true);
 			AppUser.OnMain(() => AppUser.Page.ToolbarItems.First(t => t.Text == "Complete").Command.Execute(null));
 			AppUser.WaitFor(() => AppUser.Page is PickOrderByCustomerPage);
-			Assert.Equal(true, OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderInactive] FROM [Orders] WHERE [OrderID] = @ID", intOrderID));
+			Assert.Equal(true, OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderInactive] FROM [Orders] WHERE [OrderID] = @ID", ("@ID", intOrderID)));
 		}
 
 		[Fact]
@@ -124,7 +114,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			ReceivingJobsTests.Tap("Save");
 			AppUser.WaitFor(() => AppUser.Page == AppUser.Main.RootPage);
 			// The order saves in the background: ACME's order for that day with both lines.
-			Func<int> fnLines = () => Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT COUNT(*) FROM [OrdersDetails] INNER JOIN [Orders] ON [Orders].[OrderID] = [OrdersDetails].[OrderID] WHERE [CompanyID] = 1 AND [OrderCheckoutDate] >= @Today", DateTime.Today.AddDays(3)));
+			Func<int> fnLines = () => Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT COUNT(*) FROM [OrdersDetails] INNER JOIN [Orders] ON [Orders].[OrderID] = [OrdersDetails].[OrderID] WHERE [CompanyID] = 1 AND [OrderCheckoutDate] >= @Today", ("@Today", DateTime.Today.AddDays(3))));
 			AppUser.WaitFor(() => fnLines() == 2);
 			Assert.Equal(2, fnLines());
 		}
@@ -133,7 +123,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		public void OrderAdjustment_CreditsTwoCartonsOfFulfilledOrder()
 		{
 			int intOrderID = m_ofFixture.NewOrder();
-			OrderFixture.Sql(m_ofFixture.SmsConnection, "UPDATE [OrdersDetails] SET [OrderItemQuantity] = 2, [ProductPick] = 1 WHERE [OrderID] = @ID", intOrderID);
+			OrderFixture.Sql(m_ofFixture.SmsConnection, "UPDATE [OrdersDetails] SET [OrderItemQuantity] = 2, [ProductPick] = 1 WHERE [OrderID] = @ID", ("@ID", intOrderID));
 			AppUser.Open<Views.Order_Picking.FulfilledOrdersPageModel>();
 			AppUser.Scan(intOrderID.ToString(), "CODE128");
 			AppUser.WaitFor(() => AppUser.Page.BindingContext is Views.Order_Picking.OrderAdjustmentPageModel oamOpen && oamOpen.OrderDetailList?.Count == 1 && !oamOpen.IsBusy);
@@ -143,7 +133,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			AndroidDevice.AlertAnswers.Enqueue("2");
 			AppUser.Scan(Carton("09312345000017", "9001"));
 			AppUser.WaitFor(() => oamAdjust.CreditDetailList?.FirstOrDefault()?.OrderItemQuantity == -2);
-			Assert.Equal(-2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] INNER JOIN [Orders] ON [Orders].[OrderID] = [OrdersDetails].[OrderID] WHERE [CreditInvoiceNum] = CAST(@ID AS VARCHAR(20))", intOrderID)));
+			Assert.Equal(-2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] INNER JOIN [Orders] ON [Orders].[OrderID] = [OrdersDetails].[OrderID] WHERE [CreditInvoiceNum] = CAST(@ID AS VARCHAR(20))", ("@ID", intOrderID))));
 		}
 
 		/// <summary>
@@ -158,8 +148,8 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal(1m, opmPick.OrderDetailList[0].OrderItemQuantity);
 			AppUser.Scan(Carton("09312345000017", strSerial + "02"));
 			AppUser.WaitFor(() => opmPick.OrderDetailList?.Count == 0);
-			Assert.Equal(2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] WHERE [OrderID] = @ID", intOrderID)));
-			Assert.Equal(2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.PcsConnection, "SELECT COUNT(*) FROM [TRANSACTION] WHERE [fldTransactionSold] = 1 AND [fldTransactionCustomer] = 'ACME' AND [fldTransactionOrderID] = @ID", intOrderID)));
+			Assert.Equal(2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] WHERE [OrderID] = @ID", ("@ID", intOrderID))));
+			Assert.Equal(2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.PcsConnection, "SELECT COUNT(*) FROM [TRANSACTION] WHERE [fldTransactionSold] = 1 AND [fldTransactionCustomer] = 'ACME' AND [fldTransactionOrderID] = @ID", ("@ID", intOrderID))));
 		}
 	}
 }

@@ -26,19 +26,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			m_sfFixture = sfFixture;
 		}
 
-		object Scalar(string strSql, params (string, object)[] atParams)
-		{
-			using (var scConnection = new WebService.SqlConnection(m_sfFixture.PcsConnection))
-			{
-				scConnection.Open();
-				using (var scCommand = new WebService.SqlCommand(strSql, scConnection))
-				{
-					foreach (var tParam in atParams)
-						scCommand.Parameters.AddWithValue(tParam.Item1, tParam.Item2);
-					return scCommand.ExecuteScalar();
-				}
-			}
-		}
+		object Scalar(string strSql, params (string, object)[] atParams) => DataFixture.Sql(m_sfFixture.PcsConnection, strSql, atParams);
 
 		/// <summary>A batch of today and a size (once), for the batch screens.</summary>
 		long NewBatch(long lngBatchNo)

@@ -22,31 +22,15 @@ namespace Valtatia.PCS.Mobile.Tests
 		public new async Task InitializeAsync()
 		{
 			await base.InitializeAsync();
-			Run("INSERT INTO [Supplier] ([fldSupplierName], [fldSupplierCode], [fldSupplierActive]) VALUES ('Acme Meats', 'ACME', 1), ('Best Foods', 'BEST', 1)");
-			Run("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('RCV1', '931555000001', 'Beef brisket', 'R1', 1), ('RCV2', '9315550000020', 'Spice pack', 'R2', 1); INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('RCV1', '1'), ('RCV2', '0')");
-			Run("INSERT INTO [TRANSACTIONSTATE] ([fldTransactionStateDescription], [fldTransactionStateActive]) VALUES ('Stock', 1); INSERT INTO [CONFIG] ([fldConfigKey], [fldConfigValue]) VALUES ('ReceiveExpDateOffset', '10')");
-			Run("INSERT INTO [Order] ([OrderID], [SupplierCode], [OrderNumber], [OrderDate], [OrderRequiredDate], [OrderIsCompleted], [OrderIsInactive]) VALUES ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'BEST', 'PO100', GETDATE(), GETDATE(), 0, 0); "
+			Scalar("INSERT INTO [Supplier] ([fldSupplierName], [fldSupplierCode], [fldSupplierActive]) VALUES ('Acme Meats', 'ACME', 1), ('Best Foods', 'BEST', 1)");
+			Scalar("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('RCV1', '931555000001', 'Beef brisket', 'R1', 1), ('RCV2', '9315550000020', 'Spice pack', 'R2', 1); INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('RCV1', '1'), ('RCV2', '0')");
+			Scalar("INSERT INTO [TRANSACTIONSTATE] ([fldTransactionStateDescription], [fldTransactionStateActive]) VALUES ('Stock', 1); INSERT INTO [CONFIG] ([fldConfigKey], [fldConfigValue]) VALUES ('ReceiveExpDateOffset', '10')");
+			Scalar("INSERT INTO [Order] ([OrderID], [SupplierCode], [OrderNumber], [OrderDate], [OrderRequiredDate], [OrderIsCompleted], [OrderIsInactive]) VALUES ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'BEST', 'PO100', GETDATE(), GETDATE(), 0, 0); "
 				+ "INSERT INTO [OrderDetail] ([OrderID], [ProductCode], [OrderDetailsQTY], [OrderDetailsItemType], [OrderDetailsItemWeightBase], [OrderDetailComplete], [OrderDetailDate]) VALUES ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'RCV1', 2, 'Carton', 0, 0, GETDATE()), ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'RCV2', 5, 'Unit', 0, 0, GETDATE())");
-			Run("INSERT INTO [OrderTemplate] ([OrderTemplateID], [OrderTemplateSupplierCode], [OrderTemplateProductCode], [OrderTemplateQtyWgt], [OrderTemplateItemWeightBase], [OrderTemplateDisplayOrder], [OrderTemplateName], [OrderTemplateUnitPrice], [OrderTemplateEstUnit], [OrderTemplateNote], [OrderTemplateItemType]) VALUES (NEWID(), 'ACME', 'BEEF1', 10, 0, 1, 'Weekly', 5.5, 1, '', 'Carton')");
+			Scalar("INSERT INTO [OrderTemplate] ([OrderTemplateID], [OrderTemplateSupplierCode], [OrderTemplateProductCode], [OrderTemplateQtyWgt], [OrderTemplateItemWeightBase], [OrderTemplateDisplayOrder], [OrderTemplateName], [OrderTemplateUnitPrice], [OrderTemplateEstUnit], [OrderTemplateNote], [OrderTemplateItemType]) VALUES (NEWID(), 'ACME', 'BEEF1', 10, 0, 1, 'Weekly', 5.5, 1, '', 'Carton')");
 		}
 
-		public void Run(string strSql)
-		{
-			using (var scConnection = new SqlClient.SqlConnection(PcsConnection))
-			{
-				scConnection.Open();
-				new SqlClient.SqlCommand(strSql, scConnection).ExecuteNonQuery();
-			}
-		}
-
-		public object Scalar(string strSql)
-		{
-			using (var scConnection = new SqlClient.SqlConnection(PcsConnection))
-			{
-				scConnection.Open();
-				return new SqlClient.SqlCommand(strSql, scConnection).ExecuteScalar();
-			}
-		}
+		public object Scalar(string strSql) => Sql(PcsConnection, strSql);
 	}
 
 	[CollectionDefinition("Receiving")]
@@ -78,24 +62,9 @@ namespace Valtatia.PCS.Mobile.Tests
 			return null;
 		}
 
-		/// <summary>
-		/// Waits until the screen on top has loaded: while a screen loads (ScreenLoading) its
-		/// scanner is off, so a tap and scan before that would lose the scan.
-		/// </summary>
-		static void Loaded()
-		{
-			AppUser.WaitFor(() => !(AppUser.Page.BindingContext is BasePageModel bpmTop && bpmTop.IsBusy));
-		}
-
-		static void Scan(string strBarcode, string strSymbology = "GS1_128")
-		{
-			Loaded();
-			AppUser.Scan(strBarcode, strSymbology);
-		}
-
 		internal static void Tap(string strButton, Func<Button, bool> fnMatch = null)
 		{
-			Loaded();
+			AppUser.Loaded();
 			Button butButton = Find<Button>(b => b.Text == strButton && (fnMatch == null || fnMatch(b)));
 			Assert.NotNull(butButton);
 			AppUser.OnMain(butButton.SendClicked);
@@ -121,7 +90,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.WaitFor(() => AppUser.Page.BindingContext is NewPurchaseOrderPageModel);
 			var npmOrder = Assert.IsType<NewPurchaseOrderPageModel>(AppUser.Page.BindingContext);
 			AndroidDevice.AlertAnswers.Enqueue(true);
-			Scan("9312345678907", "EAN13");
+			AppUser.Scan("9312345678907", "EAN13");
 			AppUser.WaitFor(() => AppUser.Page.BindingContext is SupplierBarcodeAssociationPageModel);
 
 			SearchBar sbSearch = Find<SearchBar>(s => true);
@@ -133,7 +102,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			Tap("Add");
 			AppUser.WaitFor(() => AppUser.Page.BindingContext == npmOrder);
 
-			Scan("9312345678907", "EAN13");
+			AppUser.Scan("9312345678907", "EAN13");
 			AppUser.WaitFor(() => npmOrder.OrderDetails.Count > 0);
 			Assert.Equal("BEEF1", Assert.Single(npmOrder.OrderDetails).ProductCode);
 			Assert.Equal("BEEF1", m_rfFixture.Scalar("SELECT [fldProductCode] FROM [ProductBarcodes] WHERE [fldProductAltSupplier] = 'Acme Meats'"));
@@ -143,23 +112,23 @@ namespace Valtatia.PCS.Mobile.Tests
 		public void PurchaseOrder_CartonsAndNonTraceableReceived_Completed()
 		{
 			AppUser.Open<ReceivingPageModel>();
-			Scan("PO100", "CODE128");
+			AppUser.Scan("PO100", "CODE128");
 			AppUser.WaitFor(() => AppUser.Page.BindingContext is PurchaseOrderDetailPageModel pdmOpen && pdmOpen.OrderDetailList?.Count == 2, 30);
 			var pdmOrder = Assert.IsType<PurchaseOrderDetailPageModel>(AppUser.Page.BindingContext);
 			Func<string, decimal> fnReceived = strCode => pdmOrder.OrderDetailList.Single(d => d.ProductCode == strCode).OrderDetailQtyReceived;
 
-			Scan("0109315550000013" + "3102001500" + "217001");
+			AppUser.Scan("0109315550000013" + "3102001500" + "217001");
 			AppUser.WaitFor(() => fnReceived("RCV1") == 1);
-			Scan("0109315550000013" + "3102001500" + "217002");
+			AppUser.Scan("0109315550000013" + "3102001500" + "217002");
 			AppUser.WaitFor(() => fnReceived("RCV1") == 2);
-			Scan("9315550000020", "EAN13");
+			AppUser.Scan("9315550000020", "EAN13");
 			Entry entQty = null;
 			AppUser.WaitFor(() => (entQty = Find<Entry>(e => e.Placeholder == "Quantity" && ((View)e.Parent).IsVisible)) != null);
 			AppUser.OnMain(() => entQty.Text = "5");
 			Tap("OK", b => b.Command == pdmOrder.NonTraceableCommand);
 			AppUser.WaitFor(() => fnReceived("RCV2") == 5);
 
-			Loaded();
+			AppUser.Loaded();
 			AndroidDevice.AlertAnswers.Enqueue(true);
 			AppUser.OnMain(() => ((IMenuItemController)AppUser.Page.ToolbarItems.Single(t => t.Text == "Complete")).Activate());
 			AppUser.WaitFor(() => AppUser.Page.BindingContext is ReceivingPageModel);

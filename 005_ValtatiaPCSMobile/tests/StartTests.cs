@@ -86,41 +86,20 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		#region Helpers
-		static void WaitFor(Func<bool> fnCondition, int intSeconds = 10)
-		{
-			DateTime dtEnd = DateTime.UtcNow.AddSeconds(intSeconds);
-			do
-			{
-				AndroidDevice.DrainMainThread();
-				if (fnCondition())
-					return;
-				System.Threading.Thread.Sleep(20);
-			}
-			while (DateTime.UtcNow < dtEnd);
-		}
-
 		/// <summary>
 		/// Starts the app as MainActivity does and waits for the loading page to hand over.
 		/// </summary>
 		App StartApp(string strExtra = null, string strSettings = null)
 		{
 			App appApp = null;
-			OnMain(() =>
+			AppUser.OnMain(() =>
 			{
 				appApp = new App(strExtra, strSettings);
 				global::Xamarin.Forms.Platform.Android.Platform.Attach(appApp);
 				appApp.SendStart();
 			});
-			WaitFor(() => appApp.MainPage is FreshNavigationContainer);
+			AppUser.WaitFor(() => appApp.MainPage is FreshNavigationContainer);
 			return appApp;
-		}
-
-		/// <summary>
-		/// What the operator does happens on the main thread, as on a device.
-		/// </summary>
-		static void OnMain(Action actWork)
-		{
-			AndroidDevice.InvokeOnMainThread(actWork);
 		}
 
 		static FreshNavigationContainer Container(string strName)
@@ -188,9 +167,9 @@ namespace Valtatia.PCS.Mobile.Tests
 			StartApp();
 
 			FreshNavigationContainer fncLogin = Container(MyNavigationContainerNames.LoginContainer);
-			WaitFor(() => fncLogin.CurrentPage is DownloadPage);
+			AppUser.WaitFor(() => fncLogin.CurrentPage is DownloadPage);
 			DownloadPageModel dpmDownload = Assert.IsType<DownloadPageModel>(fncLogin.CurrentPage.BindingContext);
-			WaitFor(() => dpmDownload.SyncFinished, 30);
+			AppUser.WaitFor(() => dpmDownload.SyncFinished, 30);
 			Assert.True(dpmDownload.SyncFinished);
 			Assert.IsType<LogonPage>(fncLogin.RootPage);
 		}
@@ -205,8 +184,8 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			lpmLogon.OperatorCode = "12";
 			lpmLogon.OperatorPassword = "pw12";
-			OnMain(() => lpmLogon.LoginCommand.Execute(null));
-			WaitFor(() => appApp.MainPage == Container(MyNavigationContainerNames.MainContainer));
+			AppUser.OnMain(() => lpmLogon.LoginCommand.Execute(null));
+			AppUser.WaitFor(() => appApp.MainPage == Container(MyNavigationContainerNames.MainContainer));
 
 			Assert.Same(Container(MyNavigationContainerNames.MainContainer), appApp.MainPage);
 			Assert.Equal("ANNA", AppSettings.Instance.Operator.OperatorName);
@@ -223,12 +202,12 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			lpmLogon.OperatorCode = "12";
 			lpmLogon.OperatorPassword = "PW12";
-			OnMain(() => lpmLogon.LoginCommand.Execute(null));
-			WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
+			AppUser.OnMain(() => lpmLogon.LoginCommand.Execute(null));
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
 			lpmLogon.OperatorCode = "99";
 			lpmLogon.OperatorPassword = "pw12";
-			OnMain(() => lpmLogon.LoginCommand.Execute(null));
-			WaitFor(() => AndroidDevice.AlertsShown.Count > 1);
+			AppUser.OnMain(() => lpmLogon.LoginCommand.Execute(null));
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 1);
 
 			Assert.Equal(new[] { "Alert: Invalid operator code or password!", "Alert: Invalid operator code or password!" }, AndroidDevice.AlertsShown);
 			Assert.Same(Container(MyNavigationContainerNames.LoginContainer), appApp.MainPage);
@@ -251,8 +230,8 @@ namespace Valtatia.PCS.Mobile.Tests
 			});
 			FreshNavigationContainer fncMain = Container(MyNavigationContainerNames.MainContainer);
 
-			OnMain(() => appApp.MainPage = fncMain);
-			WaitFor(() => ((MainPageModel)fncMain.RootPage.BindingContext).TabView?.Items.Count > 0);
+			AppUser.OnMain(() => appApp.MainPage = fncMain);
+			AppUser.WaitFor(() => ((MainPageModel)fncMain.RootPage.BindingContext).TabView?.Items.Count > 0);
 
 			SfTabView stvTabs = ((MainPageModel)fncMain.RootPage.BindingContext).TabView;
 			SfTabItem stiTab = Assert.Single(stvTabs.Items);
@@ -260,12 +239,12 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal(new[] { "Ping Tester", "Old Screen" }, Buttons(stiTab).Select(b => b.Text));
 			Assert.All(Buttons(stiTab), b => Assert.False(b.IsEnabled));
 
-			OnMain(() => Buttons(stiTab).First().Command.Execute(null));
-			WaitFor(() => fncMain.CurrentPage is Views.System.PingTestingPage);
+			AppUser.OnMain(() => Buttons(stiTab).First().Command.Execute(null));
+			AppUser.WaitFor(() => fncMain.CurrentPage is Views.System.PingTestingPage);
 			Assert.IsType<Views.System.PingTestingPage>(fncMain.CurrentPage);
 
-			OnMain(() => Buttons(stiTab).Last().Command.Execute(null));
-			WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
+			AppUser.OnMain(() => Buttons(stiTab).Last().Command.Execute(null));
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
 			Assert.Equal("Alert: 'Old Screen' (NoSuchScreen) has no screen in this version!", Assert.Single(AndroidDevice.AlertsShown));
 		}
 
@@ -279,8 +258,8 @@ namespace Valtatia.PCS.Mobile.Tests
 			await App.Database.DeleteAllMobileMenuTabs();
 
 			DownloadPageModel dpmDownload = null;
-			OnMain(() => dpmDownload = (DownloadPageModel)FreshPageModelResolver.ResolvePageModel<DownloadPageModel>().BindingContext);
-			WaitFor(() => dpmDownload.SyncFinished, 30);
+			AppUser.OnMain(() => dpmDownload = (DownloadPageModel)FreshPageModelResolver.ResolvePageModel<DownloadPageModel>().BindingContext);
+			AppUser.WaitFor(() => dpmDownload.SyncFinished, 30);
 
 			Assert.True(dpmDownload.SyncFinished);
 			Assert.Equal(1.0, dpmDownload.SyncProcess);
@@ -303,11 +282,11 @@ namespace Valtatia.PCS.Mobile.Tests
 			dspSettings.DBConnectionTimeout = "5";
 			dspSettings.EncryptSQLConnection = false;
 
-			OnMain(() => dspSettings.TestSaveCommand.Execute(null));
-			WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
+			AppUser.OnMain(() => dspSettings.TestSaveCommand.Execute(null));
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
 			dspSettings.DBServerName = "127.0.0.1,1";
-			OnMain(() => dspSettings.TestSaveCommand.Execute(null));
-			WaitFor(() => AndroidDevice.AlertsShown.Count > 1);
+			AppUser.OnMain(() => dspSettings.TestSaveCommand.Execute(null));
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 1);
 
 			Assert.Equal("Information: Tested Successfully!", AndroidDevice.AlertsShown[0]);
 			Assert.StartsWith("Error: Test Failed!", AndroidDevice.AlertsShown[1]);
@@ -344,8 +323,8 @@ namespace Valtatia.PCS.Mobile.Tests
 				spmSettings.WebServiceUrl = "http://127.0.0.1:" + intPort + "/";
 				spmSettings.WebServiceApiKey = "KEY-1";
 
-				OnMain(() => spmSettings.SaveCommand.Execute(null));
-				WaitFor(() => AppSettings.Instance.PCSWebServiceApiKey == "KEY-1");
+				AppUser.OnMain(() => spmSettings.SaveCommand.Execute(null));
+				AppUser.WaitFor(() => AppSettings.Instance.PCSWebServiceApiKey == "KEY-1");
 				await new BasePageModel().PrintInvoice(41);
 				await Task.WhenAny(tService, Task.Delay(10000));
 			}
@@ -365,15 +344,15 @@ namespace Valtatia.PCS.Mobile.Tests
 			LogonPageModel lpmLogon = Logon();
 			lpmLogon.OperatorCode = "12";
 			lpmLogon.OperatorPassword = "pw12";
-			OnMain(() => lpmLogon.LoginCommand.Execute(null));
-			WaitFor(() => appApp.MainPage == Container(MyNavigationContainerNames.MainContainer));
+			AppUser.OnMain(() => lpmLogon.LoginCommand.Execute(null));
+			AppUser.WaitFor(() => appApp.MainPage == Container(MyNavigationContainerNames.MainContainer));
 			Assert.Same(Container(MyNavigationContainerNames.MainContainer), appApp.MainPage);
 			try
 			{
 				SessionManager.Instance.SessionDuration = TimeSpan.FromMilliseconds(300);
 				SessionManager.Instance.StartBackgroundTimer();
 
-				WaitFor(() => appApp.MainPage == Container(MyNavigationContainerNames.LoginContainer), 5);
+				AppUser.WaitFor(() => appApp.MainPage == Container(MyNavigationContainerNames.LoginContainer), 5);
 
 				Assert.Same(Container(MyNavigationContainerNames.LoginContainer), appApp.MainPage);
 			}

@@ -31,15 +31,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		/// <summary>Runs a statement on the PCS (or SMS) database; returns the first value it selects.</summary>
-		public object Run(string strSql, bool blnSms = false)
-		{
-			using (var scConnection = new WebService.SqlConnection(blnSms ? SmsConnection : PcsConnection))
-			{
-				scConnection.Open();
-				using (var scCommand = new WebService.SqlCommand(strSql, scConnection))
-					return scCommand.ExecuteScalar();
-			}
-		}
+		public object Run(string strSql, bool blnSms = false) => Sql(blnSms ? SmsConnection : PcsConnection, strSql);
 
 		/// <summary>A carton of LAMB1 in stock (its label's barcode as external serial); returns its ID.</summary>
 		public long Carton(int intSerial, decimal decKg = 12.5m, bool blnSold = false)
