@@ -71,11 +71,11 @@ namespace Valtatia.PCS.Mobile.Tests
 			AndroidDevice.DrainMainThread();
 		}
 
-		/// <summary>Taps a list's row, as a finger on the row's view.</summary>
-		internal static void TapRow(Syncfusion.ListView.XForms.SfListView lvList, object objItem)
+		/// <summary>Taps a list's or grid's row, as a finger on the row's view.</summary>
+		internal static void TapRow(View vwList, object objItem)
 		{
 			View vwRow = null;
-			AppUser.WaitFor(() => (vwRow = Find<View>(v => v.BindingContext == objItem && v.GestureRecognizers.OfType<TapGestureRecognizer>().Any(), lvList)) != null);
+			AppUser.WaitFor(() => (vwRow = Find<View>(v => v.BindingContext == objItem && v.GestureRecognizers.OfType<TapGestureRecognizer>().Any(), vwList)) != null);
 			Assert.NotNull(vwRow);
 			AppUser.OnMain(() => vwRow.GestureRecognizers.OfType<TapGestureRecognizer>().First().SendTapped(vwRow));
 			AndroidDevice.DrainMainThread();
