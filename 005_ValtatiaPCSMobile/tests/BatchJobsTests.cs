@@ -84,11 +84,11 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			foreach (BatchPickPageModel.Ingredient iLine in bppPick.Ingredients)
 			{
-				AppUser.OnMain(() => AppUser.Page.FindByName<SfListView>("lvIngredients").SelectedItem = iLine);
+				ReceivingJobsTests.TapRow(AppUser.Page.FindByName<SfListView>("lvIngredients"), iLine);
 				AppUser.OnMain(() => AppUser.Page.ToolbarItems.First(t => t.Text == "Lookup").Command.Execute(null));
 				BatchViewAvailableStockPageModel bvsStock = null;
 				AppUser.WaitFor(() => (bvsStock = AppUser.Page.BindingContext as BatchViewAvailableStockPageModel)?.AvailableStock.Count == 1);
-				bvsStock.SelectedStock = bvsStock.AvailableStock[0];
+				ReceivingJobsTests.TapRow(PageTests.Descendants(AppUser.Page).OfType<Syncfusion.SfDataGrid.XForms.SfDataGrid>().First(), bvsStock.AvailableStock[0]);
 				AppUser.OnMain(() => bvsStock.SelectCommand.Execute(null));
 				AppUser.WaitFor(() => iLine.IssueStatus == "Picked");
 			}

@@ -50,7 +50,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			BatchBonePageModel bbpBone = AppUser.Open<BatchBonePageModel>();
 			AppUser.WaitFor(() => bbpBone.SelectedSize != null && bbpBone.BatchList?.Any(b => b.BatchID == lngBatchID) == true);
 
-			bbpBone.SelectedBatch = bbpBone.BatchList.First(b => b.BatchID == lngBatchID);
+			ReceivingJobsTests.TapRow(AppUser.Page.FindByName<View>("dgBatchBone"), bbpBone.BatchList.First(b => b.BatchID == lngBatchID));
 			Click("btnSelectBatch");
 			AppUser.WaitFor(() => bbpBone.BatchID == lngBatchID.ToString());
 			foreach (string strKill in new[] { "71011", "71012" })
@@ -91,17 +91,27 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		[Fact]
-		public void BatchTransfer_ScanOfAnUnknownLabel_SendsTheOperatorToASupervisor()
+		public void BatchTransfer_TwoCartonsOntoTheChosenBatch_NotWithoutABatch()
 		{
-			AppSettings.Instance.AllowAllUsersToAssociate = false; // operator 12 is no master: only this setting lets her associate
+			long lngBatchID = NewBatch(7501);
+			Scalar("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductActive]) VALUES ('BTR1', '930000000028', 'Beef chuck', 1); INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('BTR1', '1')");
+			string[] astrLabels = new[] { 0, 1 }.Select(i => "0109300000000286" + "3102001250" + "21" + Scalar("INSERT INTO [TRANSACTION] ([fldProductCode], [fldTransactionNetWeight], [fldTransactionSold], [fldTransactionDateTime], [fldTransactionPieces]) VALUES ('BTR1', 12.5, 0, GETDATE(), 1); SELECT SCOPE_IDENTITY();")).ToArray();
 			AppUser.Login(m_sfFixture);
-			AppUser.Open<BatchTransferPageModel>();
-			Assert.NotNull(AppUser.Page.FindByName<Picker>("pkrBatch"));
-
-			AppUser.Scan("0109399999999993" + "3102001000" + "21" + "555");
+			BatchTransferPageModel btpTransfer = AppUser.Open<BatchTransferPageModel>();
+			AppUser.Scan(astrLabels[0]);
 			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
+			Assert.Equal("Error: Please select a batch!", Assert.Single(AndroidDevice.AlertsShown));
 
-			Assert.StartsWith("Error: The Barcode (0109399999999993", Assert.Single(AndroidDevice.AlertsShown));
+			Picker pkrBatch = AppUser.Page.FindByName<Picker>("pkrBatch");
+			AppUser.OnMain(() => pkrBatch.SelectedItem = btpTransfer.BatchList.Single(b => b.BatchID == lngBatchID));
+			foreach (string strLabel in astrLabels)
+			{
+				AppUser.Scan(strLabel);
+				AppUser.Loaded();
+			}
+
+			Assert.Single(AndroidDevice.AlertsShown);
+			Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [TRANSACTION] WHERE [fldProductCode] = 'BTR1' AND [fldBatchID] = @ID", ("@ID", lngBatchID))));
 		}
 
 		/// <summary>Scans each label and waits until the screen has listed it and is done with it.</summary>

@@ -27,7 +27,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			Scalar("INSERT INTO [TRANSACTIONSTATE] ([fldTransactionStateDescription], [fldTransactionStateActive]) VALUES ('Stock', 1); INSERT INTO [CONFIG] ([fldConfigKey], [fldConfigValue]) VALUES ('ReceiveExpDateOffset', '10')");
 			Scalar("INSERT INTO [Order] ([OrderID], [SupplierCode], [OrderNumber], [OrderDate], [OrderRequiredDate], [OrderIsCompleted], [OrderIsInactive]) VALUES ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'BEST', 'PO100', GETDATE(), GETDATE(), 0, 0); "
 				+ "INSERT INTO [OrderDetail] ([OrderID], [ProductCode], [OrderDetailsQTY], [OrderDetailsItemType], [OrderDetailsItemWeightBase], [OrderDetailComplete], [OrderDetailDate]) VALUES ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'RCV1', 2, 'Carton', 0, 0, GETDATE()), ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'RCV2', 5, 'Unit', 0, 0, GETDATE())");
-			Scalar("INSERT INTO [OrderTemplate] ([OrderTemplateID], [OrderTemplateSupplierCode], [OrderTemplateProductCode], [OrderTemplateQtyWgt], [OrderTemplateItemWeightBase], [OrderTemplateDisplayOrder], [OrderTemplateName], [OrderTemplateUnitPrice], [OrderTemplateEstUnit], [OrderTemplateNote], [OrderTemplateItemType]) VALUES (NEWID(), 'ACME', 'BEEF1', 10, 0, 1, 'Weekly', 5.5, 1, '', 'Carton')");
+			Scalar("INSERT INTO [OrderTemplate] ([OrderTemplateID], [OrderTemplateSupplierCode], [OrderTemplateProductCode], [OrderTemplateQtyWgt], [OrderTemplateItemWeightBase], [OrderTemplateDisplayOrder], [OrderTemplateName], [OrderTemplateUnitPrice], [OrderTemplateEstUnit], [OrderTemplateNote], [OrderTemplateItemType]) VALUES (NEWID(), 'ACME', 'BEEF1', 10, 0, 1, 'Weekly', 5.5, 1, '', 'Carton'), (NEWID(), 'ACME', 'TPL2', 4, 0, 2, 'Weekly', 7, 1, '', 'Carton'); INSERT INTO [PRODUCT] ([fldProductCode], [fldProductDescription], [fldProductActive]) VALUES ('TPL2', 'Lamb leg', 1)");
 		}
 
 		public object Scalar(string strSql) => Sql(PcsConnection, strSql);
@@ -124,6 +124,11 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.Scan("9315550000020", "EAN13");
 			Entry entQty = null;
 			AppUser.WaitFor(() => (entQty = Find<Entry>(e => e.Placeholder == "Quantity" && ((View)e.Parent).IsVisible)) != null);
+			AppUser.OnMain(() => entQty.Text = "0");
+			Tap("OK", b => b.Command == pdmOrder.NonTraceableCommand);
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Any(a => a.EndsWith("Quantity is invalid!")));
+			AppUser.Scan("9315550000020", "EAN13");
+			AppUser.WaitFor(() => (entQty = Find<Entry>(e => e.Placeholder == "Quantity" && ((View)e.Parent).IsVisible)) != null);
 			AppUser.OnMain(() => entQty.Text = "5");
 			Tap("OK", b => b.Command == pdmOrder.NonTraceableCommand);
 			AppUser.WaitFor(() => fnReceived("RCV2") == 5);
@@ -135,6 +140,7 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			Assert.Equal(3L, Convert.ToInt64(m_rfFixture.Scalar("SELECT COUNT(*) FROM [TRANSACTION] WHERE [fldTransactionSupplier] = 'Best Foods(PO100)'")));
 			Assert.Equal(5m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT [StockQty] FROM [TRANSACTION] WHERE [fldProductCode] = 'RCV2'")));
+			Assert.Equal(DateTime.Today.AddDays(10), Convert.ToDateTime(m_rfFixture.Scalar("SELECT [fldTransactionExpiryDate] FROM [TRANSACTION] WHERE [fldProductCode] = 'RCV2'")));
 			Assert.Equal(2m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT [OrderDetailsQTYReceived] FROM [OrderDetail] WHERE [ProductCode] = 'RCV1'")));
 			Assert.Equal(5m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT [OrderDetailsQTYReceived] FROM [OrderDetail] WHERE [ProductCode] = 'RCV2'")));
 			Assert.True(Convert.ToBoolean(m_rfFixture.Scalar("SELECT [OrderIsCompleted] FROM [Order] WHERE [OrderNumber] = 'PO100'")));
@@ -154,10 +160,10 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.WaitFor(() => AppUser.Page.BindingContext is OrderTemplatesPageModel);
 			SfDataGrid sdgTemplates = Find<SfDataGrid>(g => true);
 			AppUser.WaitFor(() => sdgTemplates.ItemsSource is System.Collections.IList lstNames && lstNames.Count > 0);
-			AppUser.OnMain(() => sdgTemplates.SelectedItem = ((System.Collections.IEnumerable)sdgTemplates.ItemsSource).Cast<OrderTemplateName>().Single(t => t.TemplateName == "Weekly"));
+			TapRow(sdgTemplates, ((System.Collections.IEnumerable)sdgTemplates.ItemsSource).Cast<OrderTemplateName>().Single(t => t.TemplateName == "Weekly"));
 			Tap("Ok");
-			AppUser.WaitFor(() => AppUser.Page.BindingContext == npmOrder && npmOrder.OrderDetails.Count > 0);
-			Assert.Equal("BEEF1", Assert.Single(npmOrder.OrderDetails).ProductCode);
+			AppUser.WaitFor(() => AppUser.Page.BindingContext == npmOrder && npmOrder.OrderDetails.Count > 1);
+			Assert.Equal(new[] { "BEEF1", "TPL2" }, npmOrder.OrderDetails.Select(d => d.ProductCode).OrderBy(c => c));
 
 			Tap("Save");
 			AppUser.WaitFor(() => Find<Button>(b => b.Text == "Upload").IsEnabled);
@@ -165,7 +171,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.WaitFor(() => AppUser.Page.BindingContext is PendingPurchaseOrderPageModel);
 
 			Assert.Equal(1L, Convert.ToInt64(m_rfFixture.Scalar("SELECT COUNT(*) FROM [Order] WHERE [SupplierCode] = 'ACME'")));
-			Assert.Equal(10m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT [OrderDetailsQTY] FROM [OrderDetail] INNER JOIN [Order] ON [Order].[OrderID] = [OrderDetail].[OrderID] WHERE [SupplierCode] = 'ACME' AND [ProductCode] = 'BEEF1'")));
+			Assert.Equal(14m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT SUM([OrderDetailsQTY]) FROM [OrderDetail] INNER JOIN [Order] ON [Order].[OrderID] = [OrderDetail].[OrderID] WHERE [SupplierCode] = 'ACME' AND [ProductCode] IN ('BEEF1', 'TPL2')")));
 		}
 	}
 }

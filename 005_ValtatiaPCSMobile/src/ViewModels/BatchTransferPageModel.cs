@@ -1,5 +1,7 @@
 using Valtatia.PCS.Mobile.Databases;
 using Valtatia.PCS.Mobile.Databases.Models;
+using Valtatia.PCS.Mobile.Databases.SQLServer;
+using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Helpers;
 using Valtatia.PCS.Mobile.Helpers.Barcode;
 using Valtatia.PCS.Mobile.Exceptions;
@@ -81,6 +83,20 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         await Error("Error", "Invalid Code or Product Not Found. Please download data if needed.", "OK");
                         return;
                     }
+                    if (SelectedBatch == null)
+                    {
+                        await Error("Error", "Please select a batch!", "OK");
+                        return;
+                    }
+                    using (SqlConnection scConnection = new SqlConnection(AppSettings.Instance.SQLConnectionString))
+                    {
+                        await scConnection.OpenAsync();
+                        using (SqlTransaction stTransaction = scConnection.BeginTransaction("BatchTransfer"))
+                        {
+                            await DBSQLTransaction.AddCartonToBatchAsync(scConnection, stTransaction, objPCSBarcode.ProductSerialNo, SelectedBatch.BatchID);
+                            stTransaction.Commit();
+                        }
+                    }
                 }
                 catch (ProductNotFoundException exUnkWncode)
                 {
@@ -143,6 +159,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
             try
             {
+                BatchList = DBSQLBatch.GetBatchByDate(MyDeclaration.SQLConnectionString, DateTime.Today);
             }
             finally
             {

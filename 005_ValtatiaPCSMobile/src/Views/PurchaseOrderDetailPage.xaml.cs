@@ -102,8 +102,16 @@ namespace Valtatia.PCS.Mobile.Views
             ViewModel.AddReceivedWeight = e.NewTextValue;
         }
 
+        /// <summary>
+        /// The popup's body is built anew each time it opens; a view of a body built before loses
+        /// the page model and falls back to its default (today, no text), which no user entered.
+        /// </summary>
+        private bool IsShown(object sender) => ((BindableObject)sender).BindingContext == ViewModel;
+
         private void TxtBatchNumber_TextChanged(Entry sender, TextChangedEventArgs e)
         {
+            if (!IsShown(sender))
+                return;
             // SelectedEntry is recorded before BatchNo so the page model can tell which entry the
             // new value came from.
             ViewModel.SelectedEntry = sender;
@@ -145,12 +153,14 @@ namespace Valtatia.PCS.Mobile.Views
 
         private void DatePickerProdDate_DateSelected(object sender, DateChangedEventArgs e)
         {
-            ViewModel.ProdDate = e.NewDate;
+            if (IsShown(sender))
+                ViewModel.ProdDate = e.NewDate;
         }
 
         private void DatePickerExpiryDate_DateSelected(object sender, DateChangedEventArgs e)
         {
-            ViewModel.ExpDate = e.NewDate;
+            if (IsShown(sender))
+                ViewModel.ExpDate = e.NewDate;
         }
 
         private async void DatePickerBatchDate_DateSelected(object sender, DateChangedEventArgs e)
