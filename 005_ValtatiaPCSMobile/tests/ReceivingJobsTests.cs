@@ -27,6 +27,8 @@ namespace Valtatia.PCS.Mobile.Tests
 			Scalar("INSERT INTO [TRANSACTIONSTATE] ([fldTransactionStateDescription], [fldTransactionStateActive]) VALUES ('Stock', 1); INSERT INTO [CONFIG] ([fldConfigKey], [fldConfigValue]) VALUES ('ReceiveExpDateOffset', '10')");
 			Scalar("INSERT INTO [Order] ([OrderID], [SupplierCode], [OrderNumber], [OrderDate], [OrderRequiredDate], [OrderIsCompleted], [OrderIsInactive]) VALUES ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'BEST', 'PO100', GETDATE(), GETDATE(), 0, 0); "
 				+ "INSERT INTO [OrderDetail] ([OrderID], [ProductCode], [OrderDetailsQTY], [OrderDetailsItemType], [OrderDetailsItemWeightBase], [OrderDetailComplete], [OrderDetailDate]) VALUES ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'RCV1', 2, 'Carton', 0, 0, GETDATE()), ('6F9619FF-8B86-D011-B42D-00C04FC964FF', 'RCV2', 5, 'Unit', 0, 0, GETDATE())");
+			Scalar("INSERT INTO [Order] ([OrderID], [SupplierCode], [OrderNumber], [OrderDate], [OrderRequiredDate], [OrderIsCompleted], [OrderIsInactive]) VALUES ('7F9619FF-8B86-D011-B42D-00C04FC964FF', 'BEST', 'PO101', GETDATE(), GETDATE(), 0, 0); "
+				+ "INSERT INTO [OrderDetail] ([OrderID], [ProductCode], [OrderDetailsQTY], [OrderDetailsItemType], [OrderDetailsItemWeightBase], [OrderDetailComplete], [OrderDetailDate]) VALUES ('7F9619FF-8B86-D011-B42D-00C04FC964FF', 'RCV2', 5, 'Unit', 0, 0, GETDATE())");
 			Scalar("INSERT INTO [OrderTemplate] ([OrderTemplateID], [OrderTemplateSupplierCode], [OrderTemplateProductCode], [OrderTemplateQtyWgt], [OrderTemplateItemWeightBase], [OrderTemplateDisplayOrder], [OrderTemplateName], [OrderTemplateUnitPrice], [OrderTemplateEstUnit], [OrderTemplateNote], [OrderTemplateItemType]) VALUES (NEWID(), 'ACME', 'BEEF1', 10, 0, 1, 'Weekly', 5.5, 1, '', 'Carton'), (NEWID(), 'ACME', 'TPL2', 4, 0, 2, 'Weekly', 7, 1, '', 'Carton'); INSERT INTO [PRODUCT] ([fldProductCode], [fldProductDescription], [fldProductActive]) VALUES ('TPL2', 'Lamb leg', 1)");
 		}
 
@@ -144,6 +146,32 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal(2m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT [OrderDetailsQTYReceived] FROM [OrderDetail] WHERE [ProductCode] = 'RCV1'")));
 			Assert.Equal(5m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT [OrderDetailsQTYReceived] FROM [OrderDetail] WHERE [ProductCode] = 'RCV2'")));
 			Assert.True(Convert.ToBoolean(m_rfFixture.Scalar("SELECT [OrderIsCompleted] FROM [Order] WHERE [OrderNumber] = 'PO100'")));
+		}
+
+		[Fact]
+		public void NonTraceable_ExpiryBeforeProduction_YesKeepsTheDatesOpen()
+		{
+			AppUser.Open<ReceivingPageModel>();
+			AppUser.Scan("PO101", "CODE128");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is PurchaseOrderDetailPageModel pdmOpen && pdmOpen.OrderDetailList?.Count == 1, 30);
+			var pdmOrder = Assert.IsType<PurchaseOrderDetailPageModel>(AppUser.Page.BindingContext);
+			Func<Element, bool> fnShown = null;
+			fnShown = elView => elView == null || (!(elView is VisualElement veView) || veView.IsVisible) && fnShown(elView.Parent);
+			Tap("Additional Info", fnShown);
+			DatePicker dpExpiry = null;
+			AppUser.WaitFor(() => (dpExpiry = Find<DatePicker>(d => d.Date == pdmOrder.ExpDate && d.Date != pdmOrder.ProdDate && fnShown(d))) != null);
+			AppUser.OnMain(() => dpExpiry.Date = pdmOrder.ProdDate.AddDays(-1));
+			Tap("Save", fnShown);
+
+			AppUser.Scan("9315550000020", "EAN13");
+			Entry entQty = null;
+			AppUser.WaitFor(() => (entQty = Find<Entry>(e => e.Placeholder == "Quantity" && ((View)e.Parent).IsVisible)) != null);
+			AppUser.OnMain(() => entQty.Text = "5");
+			AndroidDevice.AlertAnswers.Enqueue(true);
+			Tap("OK", b => b.Command == pdmOrder.NonTraceableCommand);
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Any(a => a.Contains("Please Select an Expiry Date!")));
+			AppUser.WaitFor(() => false, 1);
+			Assert.True(pdmOrder.IsPopup && pdmOrder.IsPopupBatch);
 		}
 
 		[Fact]

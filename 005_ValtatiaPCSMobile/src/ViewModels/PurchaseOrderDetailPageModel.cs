@@ -1033,7 +1033,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
         public Command NonTraceableCommand { get; }
         /// <summary>
         /// Turns off the command's CanExecute while it runs so the button cannot start a second
-        /// run, and closes the popup when done. It is async void, so errors must be handled here.
+        /// run, and closes the popup first, so a popup the processing opens (batch, weight) stays
+        /// open. It is async void, so errors must be handled here.
         /// </summary>
         private async void NonTraceableQty()
         {
@@ -1041,6 +1042,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             {
                 m_blnNonTraceableCommandCanExecute = false;
                 NonTraceableCommand.ChangeCanExecute();
+                IsPopup = false;
 
                 if (AppSettings.Instance.NonTraceablePerTransaction)
                 {
@@ -1059,7 +1061,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             {
                 m_blnNonTraceableCommandCanExecute = true;
                 NonTraceableCommand.ChangeCanExecute();
-                IsPopup = false;
             }
         }
 
