@@ -13,10 +13,13 @@ namespace Valtatia.PCS.Mobile.Tests
 	/// <summary>
 	/// StartFixture's operator, vehicle 1 (TRK1, in PCS and SMS), destination Depot and today's skip
 	/// bin 1; customer ACME's order SO7 for one carton of DLV1, picked and sold as carton 1, on today's
-	/// delivery 1 of TRK1.
+	/// delivery 1 of TRK1. Tomorrow ACME's order SO8 ships with Fast Freight (two carton labels) and
+	/// SO9 with Slow Freight.
 	/// </summary>
 	public class DeliveryFixture : StartFixture, IAsyncLifetime
 	{
+		public static readonly Guid[] Labels = { Guid.NewGuid(), Guid.NewGuid() };
+
 		public new async Task InitializeAsync()
 		{
 			await base.InitializeAsync();
@@ -32,6 +35,10 @@ namespace Valtatia.PCS.Mobile.Tests
 			OrderFixture.Sql(SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate]) VALUES (1, 'SO7', @Today)", ("@Today", DateTime.Today));
 			OrderFixture.Sql(SmsConnection, "INSERT INTO [OrdersDetails] ([OrderDetailsID], [OrderID], [ProductID], [OrderItemQuantity], [OrderItemNote]) VALUES (1, 1, 1, 1, 'SERIAL NO: 1')");
 			OrderFixture.Sql(SmsConnection, "INSERT INTO [Delivery] ([VehicleID], [DeliveryDate], [DeliveryInactive]) VALUES (1, @Today, 0); INSERT INTO [DeliveryDetails] ([DeliveryID], [OrderID]) VALUES (1, 1)", ("@Today", DateTime.Today));
+			OrderFixture.Sql(SmsConnection, "INSERT INTO [FreightCompany] ([FreightCompanyDescription], [FreightCompanyActive]) VALUES ('Fast Freight', 1), ('Slow Freight', 1)");
+			OrderFixture.Sql(SmsConnection, "INSERT INTO [Orders] ([CompanyID], [OrderNo], [OrderCheckoutDate], [FreightCompanyID]) VALUES (1, 'SO8', @Tomorrow, 1), (1, 'SO9', @Tomorrow, 2)", ("@Tomorrow", DateTime.Today.AddDays(1)));
+			foreach (Guid gLabel in Labels)
+				OrderFixture.Sql(PcsConnection, "INSERT INTO [xScanLog] ([ScanLogID], [ScanLogDate], [ProductCode], [ProductQty], [ProductWgt], [ScanLogMachine], [OrderID], [fldTransactionID]) VALUES (@Label, @Now, 'DLV1', 1, 1.5, 'M1', 2, -99)", ("@Label", gLabel), ("@Now", DateTime.Now));
 		}
 	}
 
@@ -92,6 +99,42 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			Assert.Contains(AndroidDevice.AlertsShown, a => a.Contains("Delivery (1) has been completed!"));
 			Assert.Equal(1L, Convert.ToInt64(OrderFixture.Sql(m_dfFixture.PcsConnection, "SELECT [fldTransactionDeliveryValidatedDeliveryID] FROM [TRANSACTION] WHERE [fldTransactionID] = 1 AND [fldTransactionDeliveryValidatedOrderID] = 1")));
+		}
+
+		[Fact]
+		public void DeliveryValidation_FreightCompanyPicked_TwoCartonsValidated()
+		{
+			DeliveryValidationPageModel dvpValidate = AppUser.Open<DeliveryValidationPageModel>();
+			Picker pkrShipVia = (Picker)PageTests.Descendants(AppUser.Page).OfType<Syncfusion.XForms.ComboBox.SfComboBox>().First().Content;
+			AppUser.WaitFor(() => pkrShipVia.ItemsSource?.Count == 2);
+			AppUser.OnMain(() => pkrShipVia.SelectedIndex = pkrShipVia.ItemsSource.IndexOf("Fast Freight"));
+
+			AppUser.Scan(DeliveryFixture.Labels[0].ToString(), "CODE128");
+			AppUser.WaitFor(() => dvpValidate.Scans.Count == 1 && !dvpValidate.IsBusy);
+			AppUser.Scan(DeliveryFixture.Labels[1].ToString(), "CODE128");
+			AppUser.WaitFor(() => dvpValidate.Scans.FirstOrDefault()?.Scanned == 2 && !dvpValidate.IsBusy);
+
+			Assert.Empty(AndroidDevice.AlertsShown);
+			Assert.Equal(2, dvpValidate.Scans[0].Cartons);
+			Assert.Equal(2, Convert.ToInt32(OrderFixture.Sql(m_dfFixture.PcsConnection, "SELECT SUM([ScanLogValidated]) FROM [xScanLog] WHERE [OrderID] = 2")));
+		}
+
+		[Fact]
+		public void DeliveryFreight_DatePickedFilteredAndTapped_OpensDeliveryValidation()
+		{
+			DeliveryFrieghtPageModel dfpFreight = AppUser.Open<DeliveryFrieghtPageModel>();
+			AppUser.OnMain(() => AppUser.Page.FindByName<DatePicker>("dpDeliveryDate").Date = DateTime.Today.AddDays(1));
+			AppUser.WaitFor(() => dfpFreight.FrieghtOrders.Count == 2);
+			AppUser.OnMain(() => AppUser.Page.FindByName<SearchBar>("sbFrieght").Text = "slow");
+			AppUser.WaitFor(() => dfpFreight.FrieghtOrders.Count == 1);
+
+			ReceivingJobsTests.TapRow(PageTests.Descendants(AppUser.Page).OfType<Syncfusion.ListView.XForms.SfListView>().First(), dfpFreight.FrieghtOrders[0]);
+			ReceivingJobsTests.Tap("Select");
+			AppUser.WaitFor(() => AppUser.Page is DeliveryValidationPage);
+
+			Assert.IsType<DeliveryValidationPage>(AppUser.Page);
+			Assert.Equal("Slow Freight", dfpFreight.SelectedFrieght.FreightCompanyDescription);
+			Assert.Equal(new[] { 3L }, dfpFreight.SelectedFrieght.Orders);
 		}
 	}
 }

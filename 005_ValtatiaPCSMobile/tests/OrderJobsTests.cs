@@ -10,15 +10,15 @@ using Xunit;
 namespace Valtatia.PCS.Mobile.Tests
 {
 	/// <summary>
-	/// StartFixture's operator, two traceable products PICK1 and PICK2 (PCS and SMS), customer
-	/// ACME, the picking locations and the carton count mode.
+	/// StartFixture's operator, two traceable products PICK1 and PICK2 (PCS and SMS), PICK3 (PCS
+	/// only), customer ACME, the picking locations and the carton count mode.
 	/// </summary>
 	public class OrderFixture : StartFixture, IAsyncLifetime
 	{
 		public new async Task InitializeAsync()
 		{
 			await base.InitializeAsync();
-			Sql(PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('PICK1', '931234500001', 'Beef rump', 'P1', 1), ('PICK2', '931234500002', 'Lamb leg', 'P2', 1)");
+			Sql(PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('PICK1', '931234500001', 'Beef rump', 'P1', 1), ('PICK2', '931234500002', 'Lamb leg', 'P2', 1), ('PICK3', '931234500003', 'Veal shank', 'P3', 1)");
 			Sql(PcsConnection, "INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('PICK1', '1'), ('PICK2', '1')");
 			Sql(PcsConnection, "INSERT INTO [CONFIG] ([fldConfigKey], [fldConfigValue]) VALUES ('CartonCountMode', 'CARTON')");
 			Sql(SmsConnection, "INSERT INTO [ProductLocation] ([ProductLocationDescription], [ProductLocationActive]) VALUES ('ALL', 1)");
@@ -58,7 +58,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.Login(ofFixture);
 		}
 
-		static string Carton(string strGtin, string strSerial) => "01" + strGtin + "3102001500" + "21" + strSerial;
+		static string Carton(string strGtin, string strSerial, string strWeight = "3102001500") => "01" + strGtin + strWeight + "21" + strSerial;
 
 		[Fact]
 		public void PickOrderByCustomer_CountsScannedCartons_RefusesOtherProduct()
@@ -120,7 +120,25 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		[Fact]
-		public void OrderAdjustment_CreditsTwoCartonsOfFulfilledOrder()
+		public void PickWithoutOrder_TwoCartons_LineWeighsWhatTheCartonsWeigh()
+		{
+			var cpmCustomers = AppUser.Open<CreateOrderCustomersPageModel>();
+			ReceivingJobsTests.TapRow((Syncfusion.ListView.XForms.SfListView)AppUser.Page.FindByName("lstCustomers"), cpmCustomers.CustomerList.Single(c => c.CompanyName == "ACME"));
+			ReceivingJobsTests.Tap("Ok");
+			AppUser.WaitFor(() => AppUser.Page is OrderPickingPage);
+			var opmPick = Assert.IsType<OrderPickingPageModel>(AppUser.Page.BindingContext);
+			Func<string, decimal> fnLine = strColumn => Convert.ToDecimal(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT ISNULL(SUM([" + strColumn + "]), 0) FROM [OrdersDetails] WHERE [OrderID] = @ID", ("@ID", opmPick.SelectedOrder.OrderID)));
+
+			AppUser.Scan(Carton("09312345000017", "7001", "3103001234"));
+			AppUser.WaitFor(() => fnLine("OrderItemQuantity") == 1 && !opmPick.IsBusy);
+			AppUser.Scan(Carton("09312345000017", "7002", "3103003100"));
+			AppUser.WaitFor(() => fnLine("OrderItemQuantity") == 2 && !opmPick.IsBusy);
+
+			Assert.Equal(4.334m, fnLine("OrderItemWeight"));
+		}
+
+		[Fact]
+		public void OrderAdjustment_CreditsTwoProducts_AlertsOnProductSmsLacks()
 		{
 			int intOrderID = m_ofFixture.NewOrder();
 			OrderFixture.Sql(m_ofFixture.SmsConnection, "UPDATE [OrdersDetails] SET [OrderItemQuantity] = 2, [ProductPick] = 1 WHERE [OrderID] = @ID", ("@ID", intOrderID));
@@ -132,8 +150,31 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			AndroidDevice.AlertAnswers.Enqueue("2");
 			AppUser.Scan(Carton("09312345000017", "9001"));
-			AppUser.WaitFor(() => oamAdjust.CreditDetailList?.FirstOrDefault()?.OrderItemQuantity == -2);
-			Assert.Equal(-2, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] INNER JOIN [Orders] ON [Orders].[OrderID] = [OrdersDetails].[OrderID] WHERE [CreditInvoiceNum] = CAST(@ID AS VARCHAR(20))", ("@ID", intOrderID))));
+			AppUser.WaitFor(() => oamAdjust.CreditDetailList?.Count == 1 && !oamAdjust.IsBusy);
+			AndroidDevice.AlertAnswers.Enqueue("1");
+			AppUser.Scan(Carton("09312345000036", "9003"));
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0 && !oamAdjust.IsBusy);
+			Assert.Contains("Alert: Product (PICK3) does not exist in SMS, Please check data!", AndroidDevice.AlertsShown);
+			AndroidDevice.AlertAnswers.Enqueue("1");
+			AppUser.Scan(Carton("09312345000024", "9002"));
+			AppUser.WaitFor(() => oamAdjust.CreditDetailList?.Count == 2 && oamAdjust.CreditDetailList[0].OrderItemQuantity == -1);
+
+			Assert.Equal(new[] { -2, -1 }, oamAdjust.CreditDetailList.Reverse().Select(d => Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] WHERE [OrderID] = @ID AND [ProductID] = @Product", ("@ID", d.OrderID), ("@Product", d.ProductID)))));
+		}
+
+		[Fact]
+		public void CustomerLabelQuery_OneLabelOfThreeScanned()
+		{
+			int intOrderID = m_ofFixture.NewOrder();
+			Guid[] agLabels = { Guid.NewGuid(), Guid.NewGuid(), Guid.NewGuid() };
+			foreach (Guid gLabel in agLabels)
+				OrderFixture.Sql(m_ofFixture.PcsConnection, "INSERT INTO [xScanLog] ([ScanLogID], [ScanLogDate], [ProductCode], [ProductQty], [ProductWgt], [ScanLogMachine], [OrderID], [fldTransactionID]) VALUES (@Label, @Now, 'PICK1', 1, 1.5, 'M1', @ID, -99)", ("@Label", gLabel), ("@Now", DateTime.Now), ("@ID", intOrderID));
+			var clqQuery = AppUser.Open<Views.Data_View.CustomerLabelQueryPageModel>();
+
+			AppUser.Scan(agLabels[1].ToString(), "CODE128");
+			AppUser.WaitFor(() => clqQuery.OrderID == intOrderID.ToString() && !clqQuery.IsBusy);
+
+			Assert.Equal("1 of 3", clqQuery.CartonsOutOf);
 		}
 
 		/// <summary>

@@ -1,10 +1,11 @@
 // Stand-in for Syncfusion's SfComboBox (Syncfusion is not served here), written from the app's XAML: a
 // plain Xamarin.Forms Picker of the DataSource items (DisplayMemberPath, else ToString) whose pick is
-// SelectedItem, bound both ways. The app binds SelectedItem to one item, so one item is picked whatever
-// MultiSelectMode says.
+// SelectedItem, bound both ways. In a multi-select mode (Token, Delimiter) SelectedItem is, as the control
+// documents, a collection (ObservableCollection<object>) of the items picked so far: each pick adds one.
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Collections.ObjectModel;
 using System.Linq;
 using Xamarin.Forms;
 
@@ -22,7 +23,7 @@ namespace Syncfusion.XForms.ComboBox
 		#region Bindable properties
 		public static readonly BindableProperty DataSourceProperty = BindableProperty.Create(nameof(DataSource), typeof(IEnumerable), typeof(SfComboBox), null, propertyChanged: OnDataSourceChanged);
 		public static readonly BindableProperty DisplayMemberPathProperty = BindableProperty.Create(nameof(DisplayMemberPath), typeof(string), typeof(SfComboBox), null, propertyChanged: OnDataSourceChanged);
-		public static readonly BindableProperty SelectedItemProperty = BindableProperty.Create(nameof(SelectedItem), typeof(object), typeof(SfComboBox), null, BindingMode.TwoWay, propertyChanged: (b, o, n) => ((SfComboBox)b).m_pkrPicker.SelectedItem = n);
+		public static readonly BindableProperty SelectedItemProperty = BindableProperty.Create(nameof(SelectedItem), typeof(object), typeof(SfComboBox), null, BindingMode.TwoWay, propertyChanged: (b, o, n) => ((SfComboBox)b).ShowSelectedItem());
 		public static readonly BindableProperty MultiSelectModeProperty = BindableProperty.Create(nameof(MultiSelectMode), typeof(MultiSelectMode), typeof(SfComboBox), MultiSelectMode.None);
 		#endregion
 
@@ -32,7 +33,7 @@ namespace Syncfusion.XForms.ComboBox
 
 		public SfComboBox()
 		{
-			m_pkrPicker.SelectedIndexChanged += (sender, e) => SelectedItem = m_pkrPicker.SelectedItem;
+			m_pkrPicker.SelectedIndexChanged += (sender, e) => Pick();
 			Content = m_pkrPicker;
 		}
 
@@ -67,7 +68,23 @@ namespace Syncfusion.XForms.ComboBox
 			SfComboBox scbBox = (SfComboBox)bindable;
 			scbBox.m_pkrPicker.ItemDisplayBinding = string.IsNullOrEmpty(scbBox.DisplayMemberPath) ? null : new Binding(scbBox.DisplayMemberPath);
 			scbBox.m_pkrPicker.ItemsSource = scbBox.DataSource?.Cast<object>().ToList();
-			scbBox.m_pkrPicker.SelectedItem = scbBox.SelectedItem;
+			scbBox.ShowSelectedItem();
+		}
+
+		/// <summary>The picker shows the one selected item; in a multi-select mode it shows the last pick.</summary>
+		private void ShowSelectedItem()
+		{
+			if (MultiSelectMode == MultiSelectMode.None)
+				m_pkrPicker.SelectedItem = SelectedItem;
+		}
+
+		/// <summary>A pick selects the item, or in a multi-select mode adds it to the picks.</summary>
+		private void Pick()
+		{
+			if (MultiSelectMode == MultiSelectMode.None)
+				SelectedItem = m_pkrPicker.SelectedItem;
+			else if (m_pkrPicker.SelectedItem != null)
+				SelectedItem = new ObservableCollection<object>((SelectedItem as IEnumerable)?.Cast<object>().Append(m_pkrPicker.SelectedItem).Distinct() ?? new[] { m_pkrPicker.SelectedItem });
 		}
 	}
 }

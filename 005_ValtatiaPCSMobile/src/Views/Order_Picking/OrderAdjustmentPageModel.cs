@@ -139,7 +139,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
                 }
                 else
                 {
-                    ScanBarcode(objBarcode);
+                    await ScanBarcode(objBarcode);
                 }
             }
             catch (Exception eExcpetion)
@@ -152,11 +152,10 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             }
         }
         /// <summary>
-        /// async void: the quantity prompt and the database work run after ProcessBarcode has
-        /// already returned, so ProcessBarcode's try/catch and loading indicator do not cover
-        /// exceptions raised here. A quantity of 0 or less does nothing.
+        /// Awaited by ProcessBarcode, whose try/catch shows what fails here (a product SMS lacks)
+        /// as an alert. A quantity of 0 or less does nothing.
         /// </summary>
-        private async void ScanBarcode(ProductBarcodeEntity pbeBarcode)
+        private async Task ScanBarcode(ProductBarcodeEntity pbeBarcode)
         {
             string strProductCode = pbeBarcode.ProductCode;
             bool blnWeightBased = false;
@@ -165,13 +164,13 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             if (pbeBarcode.ProductFixedWeight.HasValue) decWeight = pbeBarcode.ProductFixedWeight.Value;
             int intPieces = pbeBarcode.Pieces;
             int intQty = await InputNumber(pbeBarcode.ProductCode, "Enter qty...", strOk: "Ok", strCancel: "Cancel");
-            if (intQty > 0) ScanQty(strProductCode, blnWeightBased, intQty, decWeight, intPieces);
+            if (intQty > 0) await ScanQty(strProductCode, blnWeightBased, intQty, decWeight, intPieces);
         }
         /// <summary>
         /// Used for each product family child that has a positive quantity. The child's own
         /// quantity is used, and the operator is not prompted.
         /// </summary>
-        private void ScanChild(ProductFamily.ProductChild child)
+        private async Task ScanChild(ProductFamily.ProductChild child)
         {
             Product product = App.Database.GetProduct(child.ProductCode);
             string strProductCode = product.ProductCode;
@@ -181,30 +180,29 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             decimal decWeight = 0;
             if (product.ProductFixWeight.HasValue) decWeight = product.ProductFixWeight.Value;
             int intPieces = product.ProductPieces;
-            ScanQty(strProductCode, blnWeightBased, intQty, decWeight, intPieces);
+            await ScanQty(strProductCode, blnWeightBased, intQty, decWeight, intPieces);
         }
         /// <summary>
         /// First finds or creates the line for the product on the credit or on the order, which
         /// also selects it, and then books the quantity against that selected line.
         /// </summary>
-        private void ScanQty(string strProductCode, bool blnWeightBased, int intQty, decimal decWeight, int intPieces)
+        private async Task ScanQty(string strProductCode, bool blnWeightBased, int intQty, decimal decWeight, int intPieces)
         {
             if (IsCredit)
             {
                 NewCredit(strProductCode, blnWeightBased, intQty, decWeight, intPieces);
-                ScanCredit(intQty);
+                await ScanCredit(intQty);
             }
             else
             {
                 NewOrder(strProductCode, blnWeightBased, intQty, decWeight, intPieces);
-                Scan(intQty);
+                await Scan(intQty);
             }
         }
         /// <summary>
-        /// async void: exceptions from opening the connection or from ManualPick are not caught by
-        /// any caller shown here.
+        /// Exceptions from opening the connection or from ManualPick reach the caller's try/catch.
         /// </summary>
-        private async void Scan(int intQty = 1)
+        private async Task Scan(int intQty = 1)
         {
             if (SelectedOrderDetail != null)
             {
@@ -223,7 +221,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
                 }
             }
         }
-        private async void ScanCredit(int intQty = 1)
+        private async Task ScanCredit(int intQty = 1)
         {
             if (SelectedCreditDetail != null)
             {
@@ -757,11 +755,11 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             await CoreMethods.PushPageModel<ProductPageModel>(true);
         }
         private bool m_blnScannerBusy = false;
-        public void ProcessMultiple(ProductFamily pfFamily)
+        public async Task ProcessMultiple(ProductFamily pfFamily)
         {
             foreach (ProductFamily.ProductChild child in pfFamily.Children.Where(c => c.Qty > 0).ToList())
             {
-                ScanChild(child);
+                await ScanChild(child);
             }
         }
         /// <summary>
@@ -836,7 +834,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
                     var pfChildFamily = returnedData as ProductFamily;
                     if (pfChildFamily != null)
                     {
-                        ProcessMultiple(pfChildFamily);
+                        await ProcessMultiple(pfChildFamily);
                     }
                 }
             }

@@ -1001,7 +1001,7 @@ CREATE TABLE [DeliveryPallet] (
 );
 
 CREATE TABLE [xScanLog] (
-    [ScanLogReceived] BIT NULL,
+    [ScanLogReceived] INT NULL,
     [ScanLogBarcode] NVARCHAR(MAX) NULL,
     [ScanLogID] UNIQUEIDENTIFIER NULL,
     [ScanLogDispatched] NVARCHAR(MAX) NULL,

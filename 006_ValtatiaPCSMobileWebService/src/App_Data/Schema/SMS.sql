@@ -648,7 +648,7 @@ CREATE TABLE [xDeliveryDays] (
 );
 
 CREATE TABLE [xScanLog] (
-    [ScanLogReceived] BIT NULL,
+    [ScanLogReceived] INT NULL,
     [ScanLogBarcode] NVARCHAR(MAX) NULL,
     [ScanLogID] UNIQUEIDENTIFIER NULL,
     [ScanLogDispatched] NVARCHAR(MAX) NULL,
