@@ -131,10 +131,12 @@ namespace Valtatia.PCS.Mobile.Tests
 			ReceivingJobsTests.TapRow(PageTests.Descendants(AppUser.Page).OfType<Syncfusion.ListView.XForms.SfListView>().First(), dfpFreight.FrieghtOrders[0]);
 			ReceivingJobsTests.Tap("Select");
 			AppUser.WaitFor(() => AppUser.Page is DeliveryValidationPage);
+			AppUser.Loaded();
 
 			Assert.IsType<DeliveryValidationPage>(AppUser.Page);
 			Assert.Equal("Slow Freight", dfpFreight.SelectedFrieght.FreightCompanyDescription);
 			Assert.Equal(new[] { 3L }, dfpFreight.SelectedFrieght.Orders);
+			Assert.Equal(new object[] { "Slow Freight" }, ((DeliveryValidationPageModel)AppUser.Page.BindingContext).SelectedFreightCompany);
 		}
 	}
 }

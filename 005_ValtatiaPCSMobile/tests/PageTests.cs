@@ -82,7 +82,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		/// <summary>
 		/// Page models with no page of their own in the source (nothing pushes them as a screen).
 		/// </summary>
-		static readonly string[] ms_astrPageless = { "DeliveryFrieghtPageModel" };
+		static readonly string[] ms_astrPageless = { };
 
 		readonly PagesFixture m_pfFixture;
 

@@ -35,6 +35,9 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
                 // The loading screen is always dismissed in finally, even when the carrier list
                 // cannot be loaded.
                 FreightCompanies = DBSQLFreightCompany.GetFreightCompanies(AppSettings.Instance.SQLSMSConnectionString, true);
+                // The freight screen hands on the company chosen there.
+                if (initData is FrieghtOrders foFrieght)
+                    SelectedFreightCompany.Add(foFrieght.FreightCompanyDescription);
             }
             catch (Exception ex)
             {
