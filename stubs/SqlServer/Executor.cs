@@ -578,7 +578,8 @@ namespace Valtatia.Stubs.SqlServer
 			var done = new HashSet<long>();
 			Atomic(() =>
 			{
-				foreach (var r in rs.Rows)
+				// A row of the FROM whose target is missing (outer join) updates nothing, as in SQL Server.
+				foreach (var r in rs.Rows.Where(r => r[0] != null))
 				{
 					long rid = (long)r[0];
 					var before = output.Wanted ? RowById(table, rid) : null;
