@@ -136,8 +136,8 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 			"scan <barcode> [sym]   pull the scanner trigger over a barcode (sym e.g. EAN13, CODE128, GS1_128, QRCODE)\n" +
 			"answer <yes|no|text>   answer the next dialog (queue answers before the action that asks)\n" +
 			"set <n> <text>         type text into field n (entry, editor), choose an item (picker), on/off (switch)\n" +
-			"enter <n>              press Enter in field n\n" +
-			"tap <n|text>           tap field n (a list or grid row: selects it as the list does), or the button / menu item with that text\n" +
+			"enter <n>              press Enter in field n (in a search box: its search key)\n" +
+			"tap <n|text>           tap field n (a list or grid row: selects it as the list does), or the button / menu item / list row with that text\n" +
 			"swipe <n> [left|right] swipe the row of field n (default left: e.g. Pending Purchase Orders selects the row so)\n" +
 			"sign                   draw a stroke on the page's signature pad\n" +
 			"pick <file>            the next file picker answers with this file\n" +
@@ -202,8 +202,11 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 				case "enter":
 					return OnMain(() =>
 					{
-						if (Field(strRest) is Entry eEntry)
+						object objField = Field(strRest);
+						if (objField is Entry eEntry)
 							eEntry.SendCompleted();
+						else if (objField is SearchBar sbSearch)
+							((ISearchBarController)sbSearch).OnSearchButtonPressed();
 						else
 							return "not an entry";
 						return "";
@@ -316,6 +319,10 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 					return "";
 				case Entry eEntry:
 					eEntry.Focus();
+					return "";
+				case Cell cRow when cRow.Parent is ListView lvList:
+					// A row of a plain list: selects it as the list's SelectionMode allows and raises ItemTapped.
+					lvList.NotifyRowTapped(lvList.TemplatedItems.IndexOf(cRow), cRow);
 					return "";
 			}
 			if (objField is View vView)
@@ -456,6 +463,13 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 					continue;
 				lstElements.Add(elChild);
 				Collect(elChild, lstElements);
+				// A plain list's rows (its cells, as the platform realizes them).
+				if (elChild is ListView lvList && !lvList.IsGroupingEnabled)
+					foreach (Cell cRow in lvList.TemplatedItems)
+					{
+						lstElements.Add(cRow);
+						Collect(cRow, lstElements);
+					}
 			}
 		}
 
@@ -473,6 +487,11 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 					return "Entry" + Named(eEntry.Placeholder) + ": \"" + (eEntry.IsPassword && !string.IsNullOrEmpty(eEntry.Text) ? "****" : eEntry.Text) + "\"" + strState;
 				case Editor edEditor:
 					return "Editor" + Named(edEditor.Placeholder) + ": \"" + edEditor.Text + "\"" + strState;
+				case SearchBar sbSearch:
+					return "SearchBar" + Named(sbSearch.Placeholder) + ": \"" + sbSearch.Text + "\"" + strState;
+				case Cell cRow:
+					string strSelected = cRow.Parent is ListView lvList && lvList.SelectedItem != null && lvList.SelectedItem.Equals(cRow.BindingContext) ? " [selected]" : "";
+					return "Row" + (TextOf(cRow) != null ? " \"" + TextOf(cRow) + "\"" : "") + strSelected + (cRow.IsEnabled ? "" : " [disabled]");
 				case Button bButton:
 					return "Button \"" + bButton.Text + "\"" + strState;
 				case Picker pPicker:

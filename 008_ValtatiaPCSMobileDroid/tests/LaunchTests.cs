@@ -20,15 +20,37 @@ namespace Valtatia.PCS.Mobile.Droid.Tests
 		private static readonly string ms_strConnection;
 		private static readonly DroidHost ms_dhHost = new DroidHost();
 
+		/// <summary>The one app of the process (JobTests log in on it and out again).</summary>
+		internal static DroidHost Host => ms_dhHost;
+
 		static LaunchTests()
 		{
 			string strServer = Environment.GetEnvironmentVariable("VALTATIA_SQL_SERVER") ?? "127.0.0.1,14330";
 			ms_strConnection = "Data Source=" + strServer + ";Initial Catalog=PCSDroid_Test;User ID=sa;Password=Valtatia1;Connect Timeout=5;";
+			// The databases from 006's schema scripts, with the rows the start's download brings to the cache.
+			Process.Start("bash", new[] { Path.Combine(AppContext.BaseDirectory, "Schema", "create-databases.sh"), strServer, "PCSDroid_Test", "SMSDroid_Test" }).WaitForExit();
+			Sql("INSERT INTO [OPERATOR] ([fldOperatorCode], [fldOperatorName], [fldOperatorPassword], [fldOperatorMaster], [fldOperatorActive]) VALUES (12, 'ANNA', 'pw12', '0', 1); "
+				+ "INSERT INTO [TRANSACTIONSTATE] ([fldTransactionStateDescription], [fldTransactionStateActive]) VALUES ('Stock', 1), ('Sold', 1); "
+				+ "SET IDENTITY_INSERT [PalletLocation] ON; INSERT INTO [PalletLocation] ([fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationLabel], [fldPalletLocationActive]) VALUES (1, 'STOCK', 'STK', 1), (2, 'CHILLER 2', 'CH2', 1), (9, 'Transit', 'TR', 1); SET IDENTITY_INSERT [PalletLocation] OFF; "
+				+ "INSERT INTO [StockTakeLocation] VALUES (1, 'FREEZER'), (2, 'DESPATCH'), (9, 'TRANSIT'); "
+				+ "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('LAMB1', '931000000001', 'Lamb leg', 'L1', 1), ('LAMB2', '931000000002', 'Lamb rack', 'L2', 1), ('BEEF1', '930000000002', 'Beef rump', 'B1', 1); "
+				+ "INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('LAMB1', '1')");
 			AndroidDevice.Root = Path.Combine(ms_strFolder, "device");
 			ms_dhHost.Start(null, "{\"SQLConnectionString\":\"" + ms_strConnection + "\",\"SQLSMSConnectionString\":\"" + ms_strConnection.Replace("PCSDroid_Test", "SMSDroid_Test") + "\"}");
 		}
 
-		private static Page CurrentPage()
+		/// <summary>Runs a statement on the PCS database; returns the first value it selects.</summary>
+		internal static object Sql(string strSql)
+		{
+			using (var scConnection = new System.Data.SqlClient.SqlConnection(ms_strConnection))
+			using (var scCommand = new System.Data.SqlClient.SqlCommand(strSql, scConnection))
+			{
+				scConnection.Open();
+				return scCommand.ExecuteScalar();
+			}
+		}
+
+		internal static Page CurrentPage()
 		{
 			Page pPage = null;
 			AndroidDevice.InvokeOnMainThread(() => pPage = DroidHost.CurrentPage);
@@ -42,10 +64,9 @@ namespace Valtatia.PCS.Mobile.Droid.Tests
 			Assert.Equal(ms_strConnection, MyDeclaration.SQLConnectionString);
 		}
 
-		[Fact]
-		public void Start_ReachesTheLogonPage_WithLoginClosedByTheRefusedLicence()
+		/// <summary>Waits for the logon page; with an empty cache the download page comes first and is closed once it has finished.</summary>
+		internal static void WaitForLogon()
 		{
-			// With an empty cache the download page comes first; it is closed once it has finished.
 			Stopwatch swWait = Stopwatch.StartNew();
 			while (swWait.Elapsed < TimeSpan.FromSeconds(90) && CurrentPage()?.GetType().Name != "LogonPage")
 			{
@@ -53,6 +74,12 @@ namespace Valtatia.PCS.Mobile.Droid.Tests
 					ms_dhHost.Execute("tap Close");
 				Thread.Sleep(500);
 			}
+		}
+
+		[Fact]
+		public void Start_ReachesTheLogonPage_WithLoginClosedByTheRefusedLicence()
+		{
+			WaitForLogon();
 
 			Page pPage = CurrentPage();
 			Assert.Equal("LogonPage", pPage?.GetType().Name);
