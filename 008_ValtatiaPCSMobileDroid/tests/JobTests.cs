@@ -1,5 +1,4 @@
 using System;
-using System.Linq;
 using System.Text.RegularExpressions;
 using System.Threading;
 using Android.StandIn;
@@ -108,7 +107,7 @@ namespace Valtatia.PCS.Mobile.Droid.Tests
 		}
 
 		[Fact]
-		public void PalletLocationQuery_ClearBayWithAPalletWithCartonsAndOneWithout_BothToTheStockLocation()
+		public void PalletLocationQuery_ClearBothPalletsOfABay_OneWithoutLocatedCartons_BothToTheStockLocation()
 		{
 			long lngID = Carton(7201, 2);
 			long lngLost = Carton(7202, 2);

@@ -19,10 +19,9 @@ namespace Valtatia.PCS.Mobile.Droid.Tests
 
 		static PlatformServicesTests()
 		{
-			AndroidDevice.Root = Path.Combine(ms_strFolder, "device");
-			// As on the device: the app's assembly is loaded before Forms first looks for services.
-			System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(typeof(Resource).TypeHandle);
-			global::Xamarin.Forms.Forms.Init(new Android.App.Activity(), null);
+			// As on the device: Forms first looks for services once the app's assemblies are loaded, here in
+			// the process's one app (a Forms.Init before it left the scanner proxy of 014 unregistered).
+			_ = LaunchTests.Host;
 		}
 
 		private static string Download(string strName)
