@@ -86,6 +86,7 @@ namespace Valtatia.PCS.Mobile.Droid.Tests
 
 			string strPage = Do("set " + strSearch + " lamb", "enter " + strSearch);
 			Assert.Equal(2, Regex.Matches(strPage, "Label \"Lamb ").Count);
+			Assert.Contains("Label \"Total: 2\"", strPage);
 			Do("tap " + Field("Lamb rack"));
 			Do("set " + Field("Entry") + " 9310000000057", "tap Save");
 

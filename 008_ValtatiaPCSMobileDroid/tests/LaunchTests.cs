@@ -36,6 +36,8 @@ namespace Valtatia.PCS.Mobile.Droid.Tests
 				+ "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('LAMB1', '931000000001', 'Lamb leg', 'L1', 1), ('LAMB2', '931000000002', 'Lamb rack', 'L2', 1), ('BEEF1', '930000000002', 'Beef rump', 'B1', 1); "
 				+ "INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('LAMB1', '1')");
 			AndroidDevice.Root = Path.Combine(ms_strFolder, "device");
+			// The test device: a Zebra with its scanner library (EMDK), so the app opens its hardware scanner.
+			File.WriteAllText(Path.Combine(AndroidDevice.Root, "AndroidDevice.settings"), "SharedLibraries=com.symbol.emdk\n");
 			ms_dhHost.Start(null, "{\"SQLConnectionString\":\"" + ms_strConnection + "\",\"SQLSMSConnectionString\":\"" + ms_strConnection.Replace("PCSDroid_Test", "SMSDroid_Test") + "\"}");
 		}
 

@@ -57,8 +57,14 @@ namespace Valtatia.PCS.Mobile.Views.System
             {
                 m_lstProductList = value;
                 RaisePropertyChanged();
+                RaisePropertyChanged(nameof(TotalProducts));
             }
         }
+
+        /// <summary>
+        /// The number of products the search found (the page shows it as the total).
+        /// </summary>
+        public int TotalProducts => ProductList?.Count ?? 0;
 
         public Product SelectedProduct
         {
