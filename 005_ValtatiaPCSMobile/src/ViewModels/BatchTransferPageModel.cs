@@ -88,7 +88,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         await Error("Error", "Please select a batch!", "OK");
                         return;
                     }
-                    using (SqlConnection scConnection = new SqlConnection(AppSettings.Instance.SQLConnectionString))
+                    using (SqlConnection scConnection = new SqlConnection(MyDeclaration.SQLConnectionString))
                     {
                         await scConnection.OpenAsync();
                         using (SqlTransaction stTransaction = scConnection.BeginTransaction("BatchTransfer"))
