@@ -137,6 +137,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal("Slow Freight", dfpFreight.SelectedFrieght.FreightCompanyDescription);
 			Assert.Equal(new[] { 3L }, dfpFreight.SelectedFrieght.Orders);
 			Assert.Equal(new object[] { "Slow Freight" }, ((DeliveryValidationPageModel)AppUser.Page.BindingContext).SelectedFreightCompany);
+			Assert.Equal("Slow Freight", ((Picker)PageTests.Descendants(AppUser.Page).OfType<Syncfusion.XForms.ComboBox.SfComboBox>().First().Content).SelectedItem);
 		}
 	}
 }

@@ -1,11 +1,13 @@
 // Stand-in for Syncfusion's SfComboBox (Syncfusion is not served here), written from the app's XAML: a
 // plain Xamarin.Forms Picker of the DataSource items (DisplayMemberPath, else ToString) whose pick is
 // SelectedItem, bound both ways. In a multi-select mode (Token, Delimiter) SelectedItem is, as the control
-// documents, a collection (ObservableCollection<object>) of the items picked so far: each pick adds one.
+// documents, a collection (ObservableCollection<object>) of the items picked so far: each pick adds one, and
+// the picks the page model adds to it are shown as they change.
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.Collections.Specialized;
 using System.Linq;
 using Xamarin.Forms;
 
@@ -23,7 +25,7 @@ namespace Syncfusion.XForms.ComboBox
 		#region Bindable properties
 		public static readonly BindableProperty DataSourceProperty = BindableProperty.Create(nameof(DataSource), typeof(IEnumerable), typeof(SfComboBox), null, propertyChanged: OnDataSourceChanged);
 		public static readonly BindableProperty DisplayMemberPathProperty = BindableProperty.Create(nameof(DisplayMemberPath), typeof(string), typeof(SfComboBox), null, propertyChanged: OnDataSourceChanged);
-		public static readonly BindableProperty SelectedItemProperty = BindableProperty.Create(nameof(SelectedItem), typeof(object), typeof(SfComboBox), null, BindingMode.TwoWay, propertyChanged: (b, o, n) => ((SfComboBox)b).ShowSelectedItem());
+		public static readonly BindableProperty SelectedItemProperty = BindableProperty.Create(nameof(SelectedItem), typeof(object), typeof(SfComboBox), null, BindingMode.TwoWay, propertyChanged: (b, o, n) => ((SfComboBox)b).OnSelectedItemChanged(o, n));
 		public static readonly BindableProperty MultiSelectModeProperty = BindableProperty.Create(nameof(MultiSelectMode), typeof(MultiSelectMode), typeof(SfComboBox), MultiSelectMode.None);
 		#endregion
 
@@ -71,11 +73,25 @@ namespace Syncfusion.XForms.ComboBox
 			scbBox.ShowSelectedItem();
 		}
 
+		/// <summary>In a multi-select mode the picks' collection is followed as it changes.</summary>
+		private void OnSelectedItemChanged(object objOld, object objNew)
+		{
+			if (objOld is INotifyCollectionChanged nccOld)
+				nccOld.CollectionChanged -= OnPicksChanged;
+			if (objNew is INotifyCollectionChanged nccNew)
+				nccNew.CollectionChanged += OnPicksChanged;
+			ShowSelectedItem();
+		}
+
+		private void OnPicksChanged(object sender, NotifyCollectionChangedEventArgs e)
+		{
+			ShowSelectedItem();
+		}
+
 		/// <summary>The picker shows the one selected item; in a multi-select mode it shows the last pick.</summary>
 		private void ShowSelectedItem()
 		{
-			if (MultiSelectMode == MultiSelectMode.None)
-				m_pkrPicker.SelectedItem = SelectedItem;
+			m_pkrPicker.SelectedItem = MultiSelectMode == MultiSelectMode.None ? SelectedItem : (SelectedItem as IEnumerable)?.Cast<object>().LastOrDefault();
 		}
 
 		/// <summary>A pick selects the item, or in a multi-select mode adds it to the picks.</summary>
