@@ -135,7 +135,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			Scalar("INSERT INTO [ProductType] ([fldProductTypeID], [fldProductTypeDescription], [fldProductTypeOrder], [fldProductTypeIsSubOp], [fldProductTypeActive]) VALUES (41, 'MINCE', 1, '1', 1)");
 			string[] astrLabels = { "0109300000000118" + "3102001250" + "21" + "8101", "0109300000000118" + "3102001300" + "21" + "8102" };
 			foreach (string strLabel in astrLabels)
-				Scalar("INSERT INTO [TRANSACTION] ([fldProductCode], [fldTransactionNetWeight], [fldTransactionSold], [fldExternalSerial], [fldTransactionExpiryDate], [fldTransactionDateTime], [fldTransactionPieces]) VALUES ('TRIM1', 12.5, 0, @Label, '2030-01-01', GETDATE(), 1)", ("@Label", strLabel));
+				Scalar("INSERT INTO [TRANSACTION] ([fldProductCode], [fldProductEAN], [fldTransactionNetWeight], [fldTransactionSold], [fldExternalSerial], [fldTransactionExpiryDate], [fldTransactionDateTime], [fldTransactionPieces]) VALUES ('TRIM1', 930000000011, 12.5, 0, @Label, '2030-01-01', GETDATE(), 1)", ("@Label", strLabel));
 			AppUser.Login(m_sfFixture);
 
 			SubOpPageModel spmSubOp = AppUser.Open<SubOpPageModel>();
@@ -149,7 +149,12 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			AppUser.OnMain(() => AppUser.Main.Navigation.PopAsync());
 			RecallSubOpPageModel rpmRecall = AppUser.Open<RecallSubOpPageModel>();
-			ScanAll(rpmRecall, rpmRecall.SubOperationList, astrLabels);
+			ScanAll(rpmRecall, rpmRecall.SubOperationList, astrLabels[0]);
+			ReceivingJobsTests.Tap("Serial"); // the second carton by its serial, typed in the Serial popup
+			Entry entSerial = PageTests.Descendants(AppUser.Page).OfType<Entry>().First(e => e.Placeholder == null);
+			AppUser.OnMain(() => entSerial.Text = Scalar("SELECT [fldTransactionID] FROM [TRANSACTION] WHERE [fldExternalSerial] = @Label", ("@Label", astrLabels[1])).ToString());
+			ReceivingJobsTests.Tap("Ok", b => b.Command == null);
+			AppUser.WaitFor(() => (rpmRecall.SubOperationList.Count == 2 || AndroidDevice.AlertsShown.Count > 0) && !rpmRecall.IsBusy, 20);
 			Assert.Empty(AndroidDevice.AlertsShown);
 			Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [SubOperation] WHERE [fldSubOperationProductCode] = 'TRIM1'")));
 			Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [SubOperationDeleted] WHERE [fldSubOperationProductCode] = 'TRIM1' AND [fldSubOperationDeletedDate] >= @Start", ("@Start", dtStart))));

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Threading.Tasks;
+using Valtatia.Barcoding.Parsing;
 using Valtatia.PCS.Mobile.Databases.SQLServer.WebService;
 using Valtatia.PCS.Mobile.Helpers;
 
@@ -100,7 +101,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 					{
 						if (!await sdrReader.ReadAsync())
 							return string.Empty;
-						string strGTIN = GetString(sdrReader, 0).PadLeft(14, '0');
+						string strGTIN = new EAN128 { GTIN = "0" + GetString(sdrReader, 0).PadRight(13, '0') }.Compile().Substring(2);
 						int intWeight = (int)(GetDecimal(sdrReader, 1) * 100);
 						DateTime dtDate = GetDateTime(sdrReader, 2);
 						return $"01{strGTIN}3102{intWeight.ToString().PadLeft(6, '0')}13{dtDate:yyMMdd}21{lngNumber}";
