@@ -137,7 +137,7 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 			"answer <yes|no|text>   answer the next dialog (queue answers before the action that asks)\n" +
 			"set <n> <text>         type text into field n (entry, editor), choose an item (picker), on/off (switch)\n" +
 			"enter <n>              press Enter in field n (in a search box: its search key)\n" +
-			"tap <n|text>           tap field n (a list or grid row: selects it as the list does), or the button / menu item / list row with that text\n" +
+			"tap <n|text>           tap field n (a list or grid row: selects it as the list does; a radio button: checks it), or the button / menu item / list row / radio button with that text\n" +
 			"swipe <n> [left|right] swipe the row of field n (default left: e.g. Pending Purchase Orders selects the row so)\n" +
 			"sign                   draw a stroke on the page's signature pad\n" +
 			"pick <file>            the next file picker answers with this file\n" +
@@ -319,6 +319,9 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 					return "";
 				case Entry eEntry:
 					eEntry.Focus();
+					return "";
+				case RadioButton rbRadio:
+					rbRadio.IsChecked = true;
 					return "";
 				case Cell cRow when cRow.Parent is ListView lvList:
 					// A row of a plain list: selects it as the list's SelectionMode allows and raises ItemTapped.
@@ -503,6 +506,8 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 					return "Switch: " + (swSwitch.IsToggled ? "on" : "off") + strState;
 				case CheckBox cbBox:
 					return "CheckBox: " + (cbBox.IsChecked ? "on" : "off") + strState;
+				case RadioButton rbRadio:
+					return "RadioButton \"" + rbRadio.ContentAsString() + "\": " + (rbRadio.IsChecked ? "on" : "off") + strState;
 				case ToolbarItem tiItem:
 					return (tiItem.Order == ToolbarItemOrder.Secondary ? "Menu \"" : "Toolbar \"") + tiItem.Text + "\"" + (tiItem.IsEnabled ? "" : " [disabled]");
 				case ProgressBar pbBar:
@@ -541,6 +546,8 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 
 		private static string TextOf(object objElement)
 		{
+			if (objElement is RadioButton rbRadio)
+				return rbRadio.ContentAsString();
 			PropertyInfo piText = objElement.GetType().GetProperty("Text");
 			return piText != null && piText.PropertyType == typeof(string) ? (string)piText.GetValue(objElement) : null;
 		}

@@ -127,5 +127,26 @@ namespace Valtatia.PCS.Mobile.Droid.Tests
 			Assert.Equal(1L, Convert.ToInt64(LaunchTests.Sql("SELECT [fldPalletLocationID] FROM [TransactionAdditional] WHERE [fldTransactionID] = " + lngID)));
 			Assert.DoesNotContain("Object reference", string.Join(" / ", AndroidDevice.AlertsShown));
 		}
+
+		[Fact]
+		public void OrderAdjustment_CreditTapped_TwoProductsCredited()
+		{
+			LaunchTests.Sql("UPDATE [PRODUCT] SET [fldProductFrozen] = 0, [fldProductValue] = 12 WHERE [fldProductCode] IN ('LAMB1', 'BEEF1')");
+			int intOrderID = Convert.ToInt32(LaunchTests.Sql("INSERT INTO [Orders] ([CompanyID], [OrderNo]) VALUES (1, 'SO7'); SELECT SCOPE_IDENTITY();", "SMSDroid_Test"));
+			Open<Views.Order_Picking.FulfilledOrdersPageModel>();
+			Do("scan " + intOrderID + " CODE128");
+			WaitFor(() => LaunchTests.CurrentPage().BindingContext is Views.Order_Picking.OrderAdjustmentPageModel);
+			var oamAdjust = (Views.Order_Picking.OrderAdjustmentPageModel)LaunchTests.CurrentPage().BindingContext;
+
+			Assert.Contains("RadioButton \"CREDIT\": on", Do("tap CREDIT"));
+			Do("answer 2", "scan " + Label(7301) + " GS1_128");
+			WaitFor(() => oamAdjust.CreditDetailList.Count == 1 && !oamAdjust.IsBusy);
+			Do("answer 1", "scan 01093000000000263103012500217302 GS1_128");
+			WaitFor(() => oamAdjust.CreditDetailList.Count == 2 && !oamAdjust.IsBusy);
+
+			string strCredit = "FROM [OrdersDetails] WHERE [OrderID] IN (SELECT [OrderID] FROM [Orders] WHERE [CreditInvoiceNum] = '" + intOrderID + "')";
+			Assert.Equal(2L, Convert.ToInt64(LaunchTests.Sql("SELECT COUNT(*) " + strCredit, "SMSDroid_Test")));
+			Assert.Equal(-3m, Convert.ToDecimal(LaunchTests.Sql("SELECT SUM([OrderItemQuantity]) " + strCredit, "SMSDroid_Test")));
+		}
 	}
 }

@@ -35,16 +35,17 @@ namespace Valtatia.PCS.Mobile.Droid.Tests
 				+ "INSERT INTO [StockTakeLocation] VALUES (1, 'FREEZER'), (2, 'DESPATCH'), (9, 'TRANSIT'); "
 				+ "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('LAMB1', '931000000001', 'Lamb leg', 'L1', 1), ('LAMB2', '931000000002', 'Lamb rack', 'L2', 1), ('BEEF1', '930000000002', 'Beef rump', 'B1', 1); "
 				+ "INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('LAMB1', '1')");
+			Sql("INSERT INTO [Product] ([ProductPLUCode], [ProductEANBarcode], [ProductDescription], [ProductPrice], [ProductTypeOrder], [ProductInactive]) VALUES ('LAMB1', '931000000001', 'Lamb leg', 12, 1, 0), ('BEEF1', '930000000002', 'Beef rump', 14, 1, 0)", "SMSDroid_Test");
 			AndroidDevice.Root = Path.Combine(ms_strFolder, "device");
 			// The test device: a Zebra with its scanner library (EMDK), so the app opens its hardware scanner.
 			File.WriteAllText(Path.Combine(AndroidDevice.Root, "AndroidDevice.settings"), "SharedLibraries=com.symbol.emdk\n");
 			ms_dhHost.Start(null, "{\"SQLConnectionString\":\"" + ms_strConnection + "\",\"SQLSMSConnectionString\":\"" + ms_strConnection.Replace("PCSDroid_Test", "SMSDroid_Test") + "\"}");
 		}
 
-		/// <summary>Runs a statement on the PCS database; returns the first value it selects.</summary>
-		internal static object Sql(string strSql)
+		/// <summary>Runs a statement on the PCS database (or the one named); returns the first value it selects.</summary>
+		internal static object Sql(string strSql, string strDatabase = "PCSDroid_Test")
 		{
-			using (var scConnection = new System.Data.SqlClient.SqlConnection(ms_strConnection))
+			using (var scConnection = new System.Data.SqlClient.SqlConnection(ms_strConnection.Replace("PCSDroid_Test", strDatabase)))
 			using (var scCommand = new System.Data.SqlClient.SqlCommand(strSql, scConnection))
 			{
 				scConnection.Open();
