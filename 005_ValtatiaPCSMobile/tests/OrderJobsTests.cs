@@ -158,6 +158,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			AndroidDevice.AlertAnswers.Enqueue("1");
 			AppUser.Scan(Carton("09312345000024", "9002"));
 			AppUser.WaitFor(() => oamAdjust.CreditDetailList?.Count == 2 && oamAdjust.CreditDetailList[0].OrderItemQuantity == -1);
+			Assert.Contains("Total Qty:-3", StockJobsTests.Texts(AppUser.Page.FindByName<View>("dgCredits")));
 
 			Assert.Equal(new[] { -2, -1 }, oamAdjust.CreditDetailList.Reverse().Select(d => Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] WHERE [OrderID] = @ID AND [ProductID] = @Product", ("@ID", d.OrderID), ("@Product", d.ProductID)))));
 		}

@@ -26,7 +26,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			Run("SET IDENTITY_INSERT [PalletLocation] ON; INSERT INTO [PalletLocation] ([fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationLabel], [fldPalletLocationActive]) VALUES (1, 'STOCK', 'STK', 1), (2, 'CHILLER 2', 'CH2', 1); SET IDENTITY_INSERT [PalletLocation] OFF");
 			Run("INSERT INTO [StockTakeLocation] VALUES (1, 'FREEZER'), (2, 'DESPATCH')");
 			// The labels' GTIN 09310000000018 names the product by its EAN without check digit.
-			Run("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('LAMB1', '931000000001', 'Lamb leg', 'L1', 1); INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('LAMB1', '1')");
+			Run("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('LAMB1', '931000000001', 'Lamb leg', 'L1', 1), ('GOAT1', '931000000002', 'Goat dice', 'G1', 1); INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('LAMB1', '1')");
 			Run("INSERT INTO [Supplier] ([fldSupplierName], [fldSupplierCode], [fldSupplierActive]) VALUES ('Smith Farms', 'SMI', 1)");
 		}
 
@@ -187,6 +187,30 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.WaitFor(() => Android.StandIn.AndroidDevice.AlertsShown.Count > 0);
 			Assert.Equal("Alert: Barcode has been added successfully!", Android.StandIn.AndroidDevice.AlertsShown.Last());
 			Assert.Equal("LAMB1", m_sfFixture.Run("SELECT [fldProductCode] FROM [ProductBarcodes] WHERE [fldProductAltBarcodes] = '5000000000012'"));
+		}
+
+		[Fact]
+		public void ProductConversion_TwoCartonsIntoTheSearchedProduct_ListedInItsGrid()
+		{
+			long[] alngIDs = { m_sfFixture.Carton(5401), m_sfFixture.Carton(5402) };
+			ProductConversionPageModel pcmConvert = AppUser.Open<ProductConversionPageModel>();
+			ReceivingJobsTests.Tap("Search");
+			AppUser.WaitFor(() => AppUser.Page.BindingContext is ProductPageModel);
+			var ppmProducts = (ProductPageModel)AppUser.Page.BindingContext;
+			AppUser.OnMain(() => { Entry entSearch = AppUser.Page.FindByName<Entry>("txtSearch"); entSearch.Text = "GOAT1"; entSearch.SendCompleted(); });
+			AppUser.WaitFor(() => ppmProducts.ProductList?.Count > 0 && !ppmProducts.IsBusy);
+			ReceivingJobsTests.TapRow(AppUser.Page.FindByName<View>("lvItems"), ppmProducts.ProductList[0]);
+			AppUser.WaitFor(() => pcmConvert.SelectedProductTo != null && !pcmConvert.IsBusy);
+
+			View vwGrid = AppUser.Page.FindByName<View>("dgProducts");
+			foreach (long lngID in alngIDs)
+			{
+				AppUser.OnMain(() => Descendants(AppUser.Page).OfType<Entry>().Single(e => Grid.GetRow(e) == 3).Text = lngID.ToString());
+				ReceivingJobsTests.Tap("Commit");
+				AppUser.WaitFor(() => Texts(vwGrid).Contains(lngID.ToString()) && !pcmConvert.IsBusy);
+			}
+
+			Assert.Equal(2, Texts(vwGrid).Count(t => t == "Goat dice"));
 		}
 
 		[Fact]

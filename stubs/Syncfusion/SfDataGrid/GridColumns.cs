@@ -1,7 +1,7 @@
 // Stand-in for Syncfusion's SfDataGrid columns, summary rows, grid style and event args (Syncfusion is
-// not served here), written from the app's XAML and code: each column names the item property it
-// shows (MappingName), its header and format; a column is a BindableObject so its properties can be
-// bound in XAML.
+// not served here), written from the app's XAML and code: each column names the item property (or the
+// DataRow's column) it shows (MappingName), its header and format; a column is a BindableObject so its
+// properties can be bound in XAML.
 using System;
 using System.Collections;
 using System.Collections.ObjectModel;
@@ -188,6 +188,19 @@ namespace Syncfusion.SfDataGrid.XForms
 		}
 
 		/// <summary>
+		/// The rows are a DataTable's: the cells bind the row's column named MappingName.
+		/// </summary>
+		internal bool BindsDataRow { get; set; }
+
+		/// <summary>
+		/// The path of the cell's binding.
+		/// </summary>
+		internal string CellPath
+		{
+			get { return BindsDataRow ? "[" + MappingName + "]" : MappingName; }
+		}
+
+		/// <summary>
 		/// The string format of the cell's binding.
 		/// </summary>
 		internal virtual string CellStringFormat
@@ -204,13 +217,13 @@ namespace Syncfusion.SfDataGrid.XForms
 			if (blnEditable && !string.IsNullOrEmpty(MappingName))
 			{
 				Entry entCell = new Entry { HorizontalTextAlignment = TextAlignment };
-				entCell.SetBinding(Entry.TextProperty, new Binding(MappingName, BindingMode.TwoWay));
+				entCell.SetBinding(Entry.TextProperty, new Binding(CellPath, BindingMode.TwoWay));
 				return entCell;
 			}
 			Label lblCell = new Label { HorizontalTextAlignment = TextAlignment, VerticalTextAlignment = TextAlignment.Center };
 			if (!string.IsNullOrEmpty(MappingName))
 			{
-				lblCell.SetBinding(Label.TextProperty, new Binding(MappingName, BindingMode.OneWay, stringFormat: CellStringFormat));
+				lblCell.SetBinding(Label.TextProperty, new Binding(CellPath, BindingMode.OneWay, stringFormat: CellStringFormat));
 			}
 			return lblCell;
 		}
@@ -281,7 +294,7 @@ namespace Syncfusion.SfDataGrid.XForms
 					pkrCell.ItemsSource.Add(objItem);
 				}
 			}
-			pkrCell.SetBinding(Picker.SelectedItemProperty, new Binding(MappingName, BindingMode.TwoWay));
+			pkrCell.SetBinding(Picker.SelectedItemProperty, new Binding(CellPath, BindingMode.TwoWay));
 			return pkrCell;
 		}
 	}

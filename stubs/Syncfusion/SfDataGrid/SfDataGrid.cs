@@ -1,15 +1,17 @@
 // Stand-in for Syncfusion's SfDataGrid (Syncfusion is not served here), written from the app's XAML and
 // code: a plain Xamarin.Forms grid (a ScrollView over a StackLayout of row Grids) with a header row and
-// one row per item of ItemsSource (after View.Filter), each cell bound to its column's MappingName
-// (an Entry bound both ways where editing is allowed). A tap on a cell selects the row as SelectionMode
-// says and raises GridTapped (two taps: GridDoubleTapped); a swipe shows RightSwipeTemplate beside the
-// row and raises SwipeStarted / SwipeEnded. RowIndex counts the header row as 0. Summary rows show
-// their aggregates below (or above) the rows. The grid follows the collection's changes.
+// one row per item of ItemsSource (a DataTable's DataRows; after View.Filter), each cell bound to its
+// column's MappingName (an Entry bound both ways where editing is allowed). A tap on a cell selects the
+// row as SelectionMode says and raises GridTapped (two taps: GridDoubleTapped); a swipe shows
+// RightSwipeTemplate beside the row and raises SwipeStarted / SwipeEnded. RowIndex counts the header row
+// as 0. Summary rows show their aggregates below (or above) the rows; with a LiveDataUpdateMode other
+// than Default they follow the items' property changes too. The grid follows the collection's changes.
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Collections.Specialized;
+using System.ComponentModel;
 using System.Globalization;
 using System.Linq;
 using System.Reflection;
@@ -104,6 +106,7 @@ namespace Syncfusion.SfDataGrid.XForms
 		private CollectionView m_cvView;
 		private readonly List<Grid> m_lstRowGrids = new List<Grid>();
 		private Grid m_grdSwipedRow;
+		private readonly Dictionary<Label, GridTableSummaryRow> m_dicSummaryLabels = new Dictionary<Label, GridTableSummaryRow>();
 		#endregion
 
 		#region Events
@@ -362,7 +365,7 @@ namespace Syncfusion.SfDataGrid.XForms
 				sdgGrid.m_cvView = new CollectionView();
 				sdgGrid.m_cvView.m_dsSource.DisplayItemsChanged += (sender, e) => sdgGrid.Rebuild();
 			}
-			sdgGrid.m_cvView.m_dsSource.Source = newValue as IEnumerable;
+			sdgGrid.m_cvView.m_dsSource.Source = newValue as IEnumerable ?? (newValue as System.Data.DataTable)?.Rows;
 		}
 
 		private static void OnLayoutChanged(BindableObject bindable, object oldValue, object newValue)
@@ -444,8 +447,16 @@ namespace Syncfusion.SfDataGrid.XForms
 		/// </summary>
 		private void Rebuild()
 		{
+			foreach (Grid grdOld in m_lstRowGrids)
+			{
+				if (grdOld.BindingContext is INotifyPropertyChanged npcOld)
+				{
+					npcOld.PropertyChanged -= Item_PropertyChanged;
+				}
+			}
 			m_stlRows.Children.Clear();
 			m_lstRowGrids.Clear();
+			m_dicSummaryLabels.Clear();
 			m_grdSwipedRow = null;
 			List<GridColumn> lstColumns = ShownColumns();
 			IList<object> lstItems = m_cvView != null ? m_cvView.Records : new List<object>();
@@ -482,6 +493,10 @@ namespace Syncfusion.SfDataGrid.XForms
 			{
 				Grid grdRow = CreateRow(lstColumns, lstItems[intItem], intItem + 1);
 				m_lstRowGrids.Add(grdRow);
+				if (LiveDataUpdateMode != LiveDataUpdateMode.Default && lstItems[intItem] is INotifyPropertyChanged npcItem)
+				{
+					npcItem.PropertyChanged += Item_PropertyChanged;
+				}
 				m_stlRows.Children.Add(grdRow);
 			}
 
@@ -505,6 +520,7 @@ namespace Syncfusion.SfDataGrid.XForms
 			for (int intColumn = 0; intColumn < lstColumns.Count; intColumn++)
 			{
 				GridColumn gcColumn = lstColumns[intColumn];
+				gcColumn.BindsDataRow = objItem is System.Data.DataRow;
 				View vwCell = gcColumn.CreateCell(AllowEditing && gcColumn.AllowEditing);
 				if (vwCell == null)
 				{
@@ -558,7 +574,20 @@ namespace Syncfusion.SfDataGrid.XForms
 		{
 			foreach (GridTableSummaryRow gtsRow in m_ocoSummaryRows.Where(r => r.Position == posPosition))
 			{
-				m_stlRows.Children.Add(new Label { Text = SummaryText(gtsRow, lstItems), FontAttributes = FontAttributes.Bold, Padding = new Thickness(5) });
+				Label lblSummary = new Label { Text = SummaryText(gtsRow, lstItems), FontAttributes = FontAttributes.Bold, Padding = new Thickness(5) };
+				m_dicSummaryLabels.Add(lblSummary, gtsRow);
+				m_stlRows.Children.Add(lblSummary);
+			}
+		}
+
+		/// <summary>
+		/// An item's property changed (LiveDataUpdateMode other than Default): the summary rows are summed again.
+		/// </summary>
+		private void Item_PropertyChanged(object sender, PropertyChangedEventArgs e)
+		{
+			foreach (KeyValuePair<Label, GridTableSummaryRow> kvpSummary in m_dicSummaryLabels)
+			{
+				kvpSummary.Key.Text = SummaryText(kvpSummary.Value, m_cvView.Records);
 			}
 		}
 
