@@ -107,6 +107,9 @@ namespace Valtatia.PCS.Mobile.Tests
 		{
 			WaitFor(() => ScannerHardware.OpenReaders > 0);
 			Loaded();
+			// as the host settles: a screen drops a scan until its handler of the last one has returned,
+			// a moment after its loading ended
+			System.Threading.Thread.Sleep(100);
 			Assert.True(ScannerHardware.Feed(strBarcode, strSymbology), "no scanner is open");
 			AndroidDevice.DrainMainThread();
 		}

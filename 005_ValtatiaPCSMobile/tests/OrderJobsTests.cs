@@ -18,7 +18,7 @@ namespace Valtatia.PCS.Mobile.Tests
 		public new async Task InitializeAsync()
 		{
 			await base.InitializeAsync();
-			Sql(PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive]) VALUES ('PICK1', '931234500001', 'Beef rump', 'P1', 1), ('PICK2', '931234500002', 'Lamb leg', 'P2', 1), ('PICK3', '931234500003', 'Veal shank', 'P3', 1)");
+			Sql(PcsConnection, "INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive], [fldProductFrozen], [fldProductValue]) VALUES ('PICK1', '931234500001', 'Beef rump', 'P1', 1, 0, 10), ('PICK2', '931234500002', 'Lamb leg', 'P2', 1, 0, 12), ('PICK3', '931234500003', 'Veal shank', 'P3', 1, 0, 9)");
 			Sql(PcsConnection, "INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('PICK1', '1'), ('PICK2', '1')");
 			Sql(PcsConnection, "INSERT INTO [CONFIG] ([fldConfigKey], [fldConfigValue]) VALUES ('CartonCountMode', 'CARTON')");
 			Sql(SmsConnection, "INSERT INTO [ProductLocation] ([ProductLocationDescription], [ProductLocationActive]) VALUES ('ALL', 1)");
@@ -153,8 +153,9 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.WaitFor(() => oamAdjust.CreditDetailList?.Count == 1 && !oamAdjust.IsBusy);
 			AndroidDevice.AlertAnswers.Enqueue("1");
 			AppUser.Scan(Carton("09312345000036", "9003"));
-			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0 && !oamAdjust.IsBusy);
-			Assert.Contains("Alert: Product (PICK3) does not exist in SMS, Please check data!", AndroidDevice.AlertsShown);
+			const string strAlert = "Alert: Product (PICK3) does not exist in SMS, Please check data!";
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Contains(strAlert) && !oamAdjust.IsBusy);
+			Assert.Contains(strAlert, AndroidDevice.AlertsShown);
 			AndroidDevice.AlertAnswers.Enqueue("1");
 			AppUser.Scan(Carton("09312345000024", "9002"));
 			AppUser.WaitFor(() => oamAdjust.CreditDetailList?.Count == 2 && oamAdjust.CreditDetailList[0].OrderItemQuantity == -1);
