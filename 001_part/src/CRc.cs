@@ -101,7 +101,7 @@ public class CRC {
                 break;
             case CRCalgorithm.CRC16_reversed:	      /* "CRC-16 Reversed" "CRC-16 IBM Reversed"*/
                 cm_width = 16; // [bit]
-                cm_poly = 0x4005;
+                cm_poly = 0x4003;
                 cm_init = 0x0000;
                 cm_refin = true;
                 cm_refout = true;
