@@ -624,10 +624,11 @@ namespace Valtatia.Barcoding.Parsing
                 throw new Exception("Decimal value too high.");
             }
 
+            decValue = Math.Round(decValue, 2, MidpointRounding.AwayFromZero);
             string strInt = Math.Floor(decValue).ToString();
-            // Formatting with "0.00" rounds the fraction to cents and always yields "0.dd" or
-            // "1.00"; Substring(2) then keeps the two digits. A value like 3.999 yields "00" here
-            // while the integer part stays 3, so it is written as 3.00.
+            // The value is first rounded to cents, so formatting the fraction with "0.00" always
+            // yields "0.dd"; Substring(2) then keeps the two digits. A value like 3.999 is
+            // written as 4.00.
             string strFrac = (decValue - Math.Floor(decValue)).ToString("0.00");
             if (strFrac.Length > 1)
             {
