@@ -1,4 +1,5 @@
 using System;
+using System.Threading;
 using System.Threading.Tasks;
 using Xamarin.Essentials;
 using Xamarin.Forms;
@@ -27,6 +28,8 @@ namespace Valtatia.PCS.Mobile.Custom_Classes
         private string m_strSuccessfulResult = string.Empty;
         private string m_strFailedResult = string.Empty;
         private bool m_blnIsScroll = true;
+        private int m_intRunId;
+        private readonly SemaphoreSlim m_ssRunLock = new SemaphoreSlim(1, 1);
 		#endregion
 
         #region Delay Property
@@ -231,8 +234,8 @@ namespace Valtatia.PCS.Mobile.Custom_Classes
 
 		#region Events
         /// <summary>
-        /// Every click calls Test again, so pressing Test twice runs two loops that share the same
-        /// counters and logs.
+        /// Every click calls Test again. A later click makes the running loop end after its current
+        /// attempt, and the new loop starts once it has ended.
         /// </summary>
         private async void M_btnTest_ClickedAsync(object sender, EventArgs e)
         {
@@ -305,15 +308,20 @@ namespace Valtatia.PCS.Mobile.Custom_Classes
 
         private async void TestSQLConnection()
 		{
+            m_blnIsPing = true;
+            int intRunId = Interlocked.Increment(ref m_intRunId);
+            await m_ssRunLock.WaitAsync();
             // Counters are reset here and not in Test, so each press of Test starts counting from
             // zero. The success and failure logs are not cleared and keep growing across runs.
-            m_blnIsPing = true;
             m_intPingTimes = 0;
             m_strPingAmount = "Tests: " + m_intPingTimes.ToString();
 
-            // The loop runs until Stop clears m_blnIsPing. The flag is checked only between
-            // attempts, so an attempt already in progress still finishes and is logged.
-            while (m_blnIsPing)
+            // The loop runs until Stop clears m_blnIsPing or a later press of Test takes over. The
+            // flag is checked only between attempts, so an attempt already in progress still
+            // finishes and is logged.
+            try
+            {
+            while (m_blnIsPing && intRunId == Volatile.Read(ref m_intRunId))
 			{
                 
                 #region Delay
@@ -429,6 +437,11 @@ namespace Valtatia.PCS.Mobile.Custom_Classes
                 });
 
 			}
+            }
+            finally
+            {
+                m_ssRunLock.Release();
+            }
 		}
 
         public async Task Test()
