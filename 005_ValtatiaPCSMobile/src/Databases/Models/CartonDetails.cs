@@ -251,7 +251,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
         public static bool IsCarton(SqlConnection scConnection, long lngCartonID)
         {
             // If no transaction row matches, the ID counts as a carton, because the default is
-            // true. A DBNull value is turned into false by Convert.ToBoolean.
+            // true. A DBNull value is treated as false.
             bool blnIsCarton = true;
 
             using (SqlCommand scCommand = new SqlCommand("SELECT fldTransactionCarton FROM [TRANSACTION] WHERE [fldTransactionID] = @CartonID", scConnection))
@@ -260,7 +260,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
                 object objResult = scCommand.ExecuteScalar();
                 if (objResult != null)
                 {
-                    blnIsCarton = Convert.ToBoolean(objResult);
+                    blnIsCarton = objResult != DBNull.Value && Convert.ToBoolean(objResult);
                 }
             }
 
@@ -279,7 +279,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
                 object objResult = await scCommand.ExecuteScalarAsync();
                 if (objResult != null)
                 {
-                    blnIsCarton = Convert.ToBoolean(objResult);
+                    blnIsCarton = objResult != DBNull.Value && Convert.ToBoolean(objResult);
                 }
             }
 
@@ -298,7 +298,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
                 object objResult = await scCommand.ExecuteScalarAsync();
                 if (objResult != null)
                 {
-                    blnIsCarton = Convert.ToBoolean(objResult);
+                    blnIsCarton = objResult != DBNull.Value && Convert.ToBoolean(objResult);
                 }
             }
 
