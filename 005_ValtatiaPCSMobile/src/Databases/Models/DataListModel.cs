@@ -33,7 +33,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
             foreach (PropertyInfo prop in Props)
             {
                 grdHeader.ColumnDefinitions.Add(new ColumnDefinition() { Width = GridLength.Star });
-                grdHeader.Children.Add(new Label() { Text = prop.Name, FontAttributes = HeaderFontAttribute });
+                grdHeader.Children.Add(new Label() { Text = prop.Name, FontAttributes = HeaderFontAttribute }, grdHeader.ColumnDefinitions.Count - 1, 0);
 
                 grdItem.ColumnDefinitions.Add(new ColumnDefinition() { Width = GridLength.Star });
                 Label lblItem;
@@ -44,12 +44,12 @@ namespace Valtatia.PCS.Mobile.Databases.Models
                     case "System.String":
                         lblItem = new Label() { FontAttributes = ItemFontAttribute };
                         lblItem.SetBinding(Label.TextProperty, prop.Name);
-                        grdItem.Children.Add(lblItem);
+                        grdItem.Children.Add(lblItem, grdItem.ColumnDefinitions.Count - 1, 0);
                         break;
                     case "System.Decimal":
                         lblItem = new Label() { FontAttributes = ItemFontAttribute };
                         lblItem.SetBinding(Label.TextProperty, prop.Name);
-                        grdItem.Children.Add(lblItem);
+                        grdItem.Children.Add(lblItem, grdItem.ColumnDefinitions.Count - 1, 0);
                         break;
                 }
             }
