@@ -307,7 +307,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
                 + "ELSE "
                 + "BEGIN "
                 + "INSERT INTO [Batch] ([fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchComment], [fldBatchService], [fldSpecieCode], [fldBatchCount], [fldBatchWeight], [fldBatchProcessed], [fldBatchFreight], [fldBatchLocationID], [fldBatchColour], [fldBatchActive], [fldBatchOperator]) "
-                + "VALUES(@BatchNo, CURRENT_TIMESTAMP, @BatchDescription, '', 0, 0, 0, 0.00, 0, 0.0000, 0, 0, 1, 1); SELECT SCOPE_IDENTITY(); END";
+                + "VALUES(@BatchNo, CURRENT_TIMESTAMP, @BatchDescription, '', 0, 0, 0, 0.00, 0, 0.0000, 0, 0, 1, @OperatorCode); SELECT SCOPE_IDENTITY(); END";
 
             using (SqlCommand scCommand = new SqlCommand(strSql, scConnection))
             {

@@ -950,7 +950,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             long lngBatchID = -1;
             // When several batches share the number, SELECT returns them all and ExecuteScalar
             // takes only the first row.
-            string strSQL = "IF EXISTS (SELECT * FROM [Batch] WHERE [fldBatchNo] = @BatchNo) BEGIN SELECT [fldBatchID] FROM [Batch] WHERE [fldBatchNo] = @BatchNo END ELSE BEGIN INSERT INTO [Batch] ([fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchComment], [fldBatchService], [fldSpecieCode], [fldBatchCount], [fldBatchWeight], [fldBatchProcessed], [fldBatchFreight], [fldBatchLocationID], [fldBatchColour], [fldBatchActive], [fldBatchOperator]) VALUES(@BatchNo, CURRENT_TIMESTAMP, @BatchDescription, '', 0, 0, 0, 0.00, 0, 0.0000, 0, 0, 1, 1); SELECT SCOPE_IDENTITY(); END";
+            string strSQL = "IF EXISTS (SELECT * FROM [Batch] WHERE [fldBatchNo] = @BatchNo) BEGIN SELECT [fldBatchID] FROM [Batch] WHERE [fldBatchNo] = @BatchNo END ELSE BEGIN INSERT INTO [Batch] ([fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchComment], [fldBatchService], [fldSpecieCode], [fldBatchCount], [fldBatchWeight], [fldBatchProcessed], [fldBatchFreight], [fldBatchLocationID], [fldBatchColour], [fldBatchActive], [fldBatchOperator]) VALUES(@BatchNo, CURRENT_TIMESTAMP, @BatchDescription, '', 0, 0, 0, 0.00, 0, 0.0000, 0, 0, 1, @OperatorCode); SELECT SCOPE_IDENTITY(); END";
             using (SqlCommand scCommand = new SqlCommand(strSQL, scConnection))
             {
                 scCommand.Parameters.Add("@OperatorCode", System.Data.SqlDbType.BigInt).Value = AppSettings.Instance.Operator.OperatorCode;
@@ -969,7 +969,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         public static async Task<long> CheckForBatchNoAsync(SqlConnection scConnection, long lngCheckBatchNo, string strDesc, short shtSpecie, int intQty, decimal decWgt)
         {
             long lngBatchID = -1;
-            string strSQL = "IF EXISTS (SELECT * FROM [Batch] WHERE [fldBatchNo] = @BatchNo) BEGIN SELECT [fldBatchID] FROM [Batch] WHERE [fldBatchNo] = @BatchNo END ELSE BEGIN INSERT INTO [Batch] ([fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchComment], [fldBatchService], [fldSpecieCode], [fldBatchCount], [fldBatchWeight], [fldBatchProcessed], [fldBatchFreight], [fldBatchLocationID], [fldBatchColour], [fldBatchActive], [fldBatchOperator]) VALUES(@BatchNo, CURRENT_TIMESTAMP, @BatchDescription, '', 0, @fldSpecieCode, @fldBatchCount, @fldBatchWeight, 0, 0.0000, 0, 0, 1, 1); SELECT SCOPE_IDENTITY(); END";
+            string strSQL = "IF EXISTS (SELECT * FROM [Batch] WHERE [fldBatchNo] = @BatchNo) BEGIN SELECT [fldBatchID] FROM [Batch] WHERE [fldBatchNo] = @BatchNo END ELSE BEGIN INSERT INTO [Batch] ([fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchComment], [fldBatchService], [fldSpecieCode], [fldBatchCount], [fldBatchWeight], [fldBatchProcessed], [fldBatchFreight], [fldBatchLocationID], [fldBatchColour], [fldBatchActive], [fldBatchOperator]) VALUES(@BatchNo, CURRENT_TIMESTAMP, @BatchDescription, '', 0, @fldSpecieCode, @fldBatchCount, @fldBatchWeight, 0, 0.0000, 0, 0, 1, @OperatorCode); SELECT SCOPE_IDENTITY(); END";
             using (SqlCommand scCommand = new SqlCommand(strSQL, scConnection))
             {
                 scCommand.Parameters.Add("@OperatorCode", System.Data.SqlDbType.BigInt).Value = AppSettings.Instance.Operator.OperatorCode;
