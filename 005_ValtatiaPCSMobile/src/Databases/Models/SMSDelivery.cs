@@ -50,7 +50,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
         public string Vehicle { get; set; } //Car Plate of Vehicle
 
         /// <summary>
-        /// Only these six columns are copied. All other properties keep whatever they held before
+        /// Only these seven columns are copied. All other properties keep whatever they held before
         /// the load.
         /// </summary>
         private void FromReader(SqlDataReader dr)
@@ -61,6 +61,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
             DeliveryDate = GetDateTime(dr, "DeliveryDate");
             DeliveryInactive = GetBoolean(dr, "DeliveryInactive");
             DeliveryNote = GetString(dr, "DeliveryNote");
+            Vehicle = GetString(dr, "CarPlate");
         }
 
         public void Load(SqlConnection scConnection, bool blnInsert = false)
