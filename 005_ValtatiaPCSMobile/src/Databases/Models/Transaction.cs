@@ -348,7 +348,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
             // itself is not changed.
             return await DBSQLGeneral.RunSQL(scConnection, strSQL,
                 new SqlParameter("@Note",
-                    TransactionNote.Replace("[PRODUCT CHECK]", "").Trim()),
+                    (TransactionNote ?? "").Replace("[PRODUCT CHECK]", "").Trim()),
                 new SqlParameter("@Sold", TransactionSold),
                 new SqlParameter("@StateID", lngStateID),
                 new SqlParameter("@SerialNo", TransactionID));
