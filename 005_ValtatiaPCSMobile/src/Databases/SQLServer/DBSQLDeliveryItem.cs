@@ -208,7 +208,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         }
 
         /// <summary>
-        /// Inserts one item and returns the value of SELECT SCOPE_IDENTITY() from the same batch.
+        /// Inserts one item and returns the ID value written to the new row (OUTPUT INSERTED.[ID]).
         /// result keeps -1 only if no exception is raised before it is set.
         /// </summary>
         public static long InsertDeliveryItem(string strConnection, DeliveryItems objDeliveryItem)
@@ -221,8 +221,8 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                 // ID is computed in the statement as the highest ID in the whole table plus one,
                 // not per delivery, and is 1 on an empty table. Example: with a current maximum of
                 // 41, the new row gets 42.
-                SQL = "INSERT INTO [DELIVERYITEMS]([fldDeliveryID],[ID],[fldKillNumber],[fldTransactionID],[fldProductDeliveryQty],[fldDeliveryWeight],[fldSide],[fldDeliveryPrice])" +
-                    " VALUES(@fldDeliveryID, (SELECT ISNULL(MAX(ID), 0) + 1 FROM DeliveryItems), @fldKillNumber, @fldTransactionID, @fldProductDeliveryQty, @fldDeliveryWeight, @fldSide, @fldDeliveryPrice); SELECT SCOPE_IDENTITY();";
+                SQL = "INSERT INTO [DELIVERYITEMS]([fldDeliveryID],[ID],[fldKillNumber],[fldTransactionID],[fldProductDeliveryQty],[fldDeliveryWeight],[fldSide],[fldDeliveryPrice]) OUTPUT INSERTED.[ID]" +
+                    " VALUES(@fldDeliveryID, (SELECT ISNULL(MAX(ID), 0) + 1 FROM DeliveryItems WITH (UPDLOCK, HOLDLOCK)), @fldKillNumber, @fldTransactionID, @fldProductDeliveryQty, @fldDeliveryWeight, @fldSide, @fldDeliveryPrice);";
 
                 using (SqlConnection _con = new SqlConnection(strConnection))
                 {
@@ -247,8 +247,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                         _Command.Parameters.Add("@fldDeliveryPrice", System.Data.SqlDbType.Money).Value = objDeliveryItem.DeliveryPrice;
 
                         // ExecuteScalar returns the first column of the first result row, here the
-                        // SCOPE_IDENTITY value from the second statement. The INSERT itself
-                        // returns no row set.
+                        // ID value returned by the OUTPUT clause of the INSERT.
                         result = Converters.ConvertToLong(_Command.ExecuteScalar().ToString());
                     }
 
@@ -273,8 +272,8 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 
             try
             {
-                using (SqlCommand _Command = new SqlCommand("INSERT INTO [DELIVERYITEMS]([fldDeliveryID],[ID],[fldKillNumber],[fldTransactionID],[fldProductDeliveryQty],[fldDeliveryWeight],[fldSide],[fldDeliveryPrice])" +
-                    " VALUES(@fldDeliveryID, (SELECT ISNULL(MAX(ID), 0) + 1 FROM DeliveryItems), @fldKillNumber, @fldTransactionID, @fldProductDeliveryQty, @fldDeliveryWeight, @fldSide, @fldDeliveryPrice); SELECT SCOPE_IDENTITY();", scConnection))
+                using (SqlCommand _Command = new SqlCommand("INSERT INTO [DELIVERYITEMS]([fldDeliveryID],[ID],[fldKillNumber],[fldTransactionID],[fldProductDeliveryQty],[fldDeliveryWeight],[fldSide],[fldDeliveryPrice]) OUTPUT INSERTED.[ID]" +
+                    " VALUES(@fldDeliveryID, (SELECT ISNULL(MAX(ID), 0) + 1 FROM DeliveryItems WITH (UPDLOCK, HOLDLOCK)), @fldKillNumber, @fldTransactionID, @fldProductDeliveryQty, @fldDeliveryWeight, @fldSide, @fldDeliveryPrice);", scConnection))
                 {
                     _Command.CommandTimeout = 30;
 

@@ -124,7 +124,7 @@ CREATE TABLE [DELIVERYITEMS] (
     [fldProductDeliveryQty] SMALLMONEY NULL,
     [fldDeliveryWeight] MONEY NULL,
     [fldDeliveryID] BIGINT NULL,
-    [ID] NVARCHAR(MAX) NULL,
+    [ID] INT NULL,
     [fldTransactionID] BIGINT NULL,
     [fldSide] NVARCHAR(MAX) NULL,
     [fldDeliveryPrice] MONEY NULL
