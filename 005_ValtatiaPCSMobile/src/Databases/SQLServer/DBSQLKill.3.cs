@@ -345,10 +345,10 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                             scCommand.Parameters.Add("@KillRFIDLeft", SqlDbType.NVarChar).Value = strKillRFIDLeft;
 
                         // The scalar result of the batch, which is the SCOPE_IDENTITY() value, is
-                        // cast to string and passed to Converters.ConvertToLong. If the INSERT
+                        // converted to string and passed to Converters.ConvertToLong. If the INSERT
                         // fails, an exception is raised before this assignment, and the -1 default
                         // is never returned from here.
-                        lngReturnValue = Converters.ConvertToLong((string)await scCommand.ExecuteScalarAsync());
+                        lngReturnValue = Converters.ConvertToLong(Convert.ToString(await scCommand.ExecuteScalarAsync()));
                     }
 
                     // Closes the connection before the using block disposes it. The connection is
