@@ -56,11 +56,12 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             string spSql;
             List<string> parts = new List<string>();
+            List<SqlParameter> lstParams = new List<SqlParameter>();
 
             try
             {
-                // Each caller parameter becomes one SET clause, so the caller controls which
-                // columns change and no column is touched unless passed.
+                // Each caller parameter other than @fldKillNumber becomes one SET clause, so the
+                // caller controls which columns change and no column is touched unless passed.
                 foreach (SqlParameter sp in aspParams)
                 {
                     // Add parameter name trim '@' from the beginning of the parameter name
@@ -69,13 +70,19 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                         throw new AlertException("Parameter name missing leading '@'. Parameter: " + sp.ParameterName);
                     }
 
+                    if (string.Equals(sp.ParameterName, "@fldKillNumber", StringComparison.OrdinalIgnoreCase))
+                    {
+                        continue;
+                    }
+                    lstParams.Add(sp);
+
                     // For example "@fldKillWeight" yields "[fldKillWeight] = @fldKillWeight".
                     parts.Add("[" + sp.ParameterName.TrimStart(new char[] { '@' }) + "] = " + sp.ParameterName);
                 }
 
                 // The WHERE clause needs @fldKillNumber, which is added below from
                 // lngfldKillNumber; the doc comment asks callers to include it in aspParams as
-                // well, which would place it in the SET list and the collection twice.
+                // well, so that copy is left out of the SET list and the collection.
                 spSql = "UPDATE [KILL] SET " + String.Join(", ", parts.ToArray()) + " WHERE [fldKillNumber] = @fldKillNumber";
 
                 using (SqlConnection scConnection = new SqlConnection(strConnection))
@@ -83,10 +90,10 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     scConnection.Open();
                     using (SqlCommand scCommand = new SqlCommand(spSql, scConnection))
                     {
-                        // This parameter is added before the caller's, so one with the same name
-                        // in aspParams makes a duplicate parameter on the command.
+                        // This parameter is added before the caller's; any one with the same name
+                        // in aspParams was left out above.
                         scCommand.Parameters.Add("@fldKillNumber", SqlDbType.BigInt).Value = lngfldKillNumber;
-                        scCommand.Parameters.AddRange(aspParams);
+                        scCommand.Parameters.AddRange(lstParams.ToArray());
 
                         scCommand.ExecuteNonQuery();
                     }
