@@ -130,9 +130,8 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             using (SqlConnection scConnection = new SqlConnection(AppSettings.Instance.SQLConnectionString))
             {
-                // OpenAsync is not awaited, so the insert below can run before the connection has
-                // finished opening.
-                scConnection.OpenAsync();
+                // The connection is fully open before the insert below runs.
+                scConnection.Open();
 
                 InsertPCSLog(scConnection, strType, strDescription);
 
