@@ -258,6 +258,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             }
             catch (Exception ex)
             {
+                intResult = 0;
                 if (blnThrowEx)
                 {
                     throw ex;
@@ -303,6 +304,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             }
             catch (Exception ex)
             {
+                intResult = 0;
                 if (blnThrowEx)
                 {
                     throw ex;
