@@ -34,10 +34,9 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                 {
                     conn.Open();
                     // Lists open orders (not inactive, not completed) whose required date falls in
-                    // the range, newest required date first. OperatorCode has no ISNULL here,
-                    // unlike the other lookups, so every listed row must hold an operator code for
-                    // it to convert.
-                    using (SqlCommand comm = new SqlCommand("SELECT [OrderID], [OrderDate], [OrderRequiredDate], [OrderReceivedDate], [OrderNumber], ISNULL([OrderTemperature], 0) AS OrderTemperature, [OperatorCode], [OrderIsCompleted], [SupplierCode], [Supplier].fldSupplierName as [SupplierName], [OrderIsLocked], [OrderLockDatetime], ISNULL([OrderIsHalal], 0) AS OrderIsHalal, [OrderInvoiceNumber], [OrderInternalNote] FROM [Order] INNER JOIN [Supplier] ON [Supplier].fldSupplierCode = [Order].SupplierCode WHERE [OrderIsInactive] = 0 AND [OrderIsCompleted] = 0 AND [Order].OrderRequiredDate >= @StartDate AND [Order].OrderRequiredDate < @EndDate ORDER BY [Order].OrderRequiredDate DESC", conn))
+                    // the range, newest required date first. OperatorCode falls back to -1 when
+                    // null, as in the other lookups.
+                    using (SqlCommand comm = new SqlCommand("SELECT [OrderID], [OrderDate], [OrderRequiredDate], [OrderReceivedDate], [OrderNumber], ISNULL([OrderTemperature], 0) AS OrderTemperature, ISNULL([OperatorCode], -1) AS OperatorCode, [OrderIsCompleted], [SupplierCode], [Supplier].fldSupplierName as [SupplierName], [OrderIsLocked], [OrderLockDatetime], ISNULL([OrderIsHalal], 0) AS OrderIsHalal, [OrderInvoiceNumber], [OrderInternalNote] FROM [Order] INNER JOIN [Supplier] ON [Supplier].fldSupplierCode = [Order].SupplierCode WHERE [OrderIsInactive] = 0 AND [OrderIsCompleted] = 0 AND [Order].OrderRequiredDate >= @StartDate AND [Order].OrderRequiredDate < @EndDate ORDER BY [Order].OrderRequiredDate DESC", conn))
                     {
                         comm.Parameters.Add("@StartDate", System.Data.SqlDbType.DateTime).Value = startDate.Date;
                         // The end bound is exclusive midnight after the end day, and both time
@@ -1212,7 +1211,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             {
                 // No inactive or completed filter, so closed orders are returned too. The supplier
                 // join means an order whose supplier code has no Supplier row comes back null.
-                using (SqlCommand comm = new SqlCommand("SELECT [OrderID], [OrderDate], [OrderRequiredDate], [OrderReceivedDate], [OrderNumber], ISNULL([OrderTemperature], 0) AS OrderTemperature, [OperatorCode], [OrderIsCompleted], [SupplierCode], [Supplier].fldSupplierName as [SupplierName], [OrderIsLocked], [OrderLockDatetime], ISNULL([OrderIsHalal], 0) AS OrderIsHalal, [OrderInvoiceNumber], [OrderCondition] FROM [Order] INNER JOIN [Supplier] ON [Supplier].fldSupplierCode = [Order].SupplierCode WHERE [OrderID] = @OrderID;", scConnection))
+                using (SqlCommand comm = new SqlCommand("SELECT [OrderID], [OrderDate], [OrderRequiredDate], [OrderReceivedDate], [OrderNumber], ISNULL([OrderTemperature], 0) AS OrderTemperature, ISNULL([OperatorCode], -1) AS OperatorCode, [OrderIsCompleted], [SupplierCode], [Supplier].fldSupplierName as [SupplierName], [OrderIsLocked], [OrderLockDatetime], ISNULL([OrderIsHalal], 0) AS OrderIsHalal, [OrderInvoiceNumber], [OrderCondition] FROM [Order] INNER JOIN [Supplier] ON [Supplier].fldSupplierCode = [Order].SupplierCode WHERE [OrderID] = @OrderID;", scConnection))
                 {
                     comm.Parameters.Add("@OrderID", System.Data.SqlDbType.UniqueIdentifier).Value = gOrderID;
 
@@ -1251,7 +1250,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             System.Collections.Generic.List<Order> colOrder = new System.Collections.Generic.List<Order>();
             // Matches this supplier's active orders whose number starts with the prefix, including
             // completed ones. For example, "(NP)" becomes the pattern "(NP)%".
-            using (SqlCommand scCommand = new SqlCommand("SELECT [OrderID], [OrderDate], [OrderRequiredDate], [OrderReceivedDate], [OrderNumber], ISNULL([OrderTemperature], 0) AS OrderTemperature, [OperatorCode], [OrderIsCompleted], [SupplierCode], [Supplier].fldSupplierName as [SupplierName], [OrderIsLocked], [OrderLockDatetime], ISNULL([OrderIsHalal], 0) AS OrderIsHalal, [OrderInvoiceNumber] FROM [Order] INNER JOIN [Supplier] ON [Supplier].fldSupplierCode = [Order].SupplierCode WHERE [Order].SupplierCode = @SupplierCode AND [OrderNumber] LIKE @NoPOPrefix AND [OrderIsInactive] = 0;", scConnection))
+            using (SqlCommand scCommand = new SqlCommand("SELECT [OrderID], [OrderDate], [OrderRequiredDate], [OrderReceivedDate], [OrderNumber], ISNULL([OrderTemperature], 0) AS OrderTemperature, ISNULL([OperatorCode], -1) AS OperatorCode, [OrderIsCompleted], [SupplierCode], [Supplier].fldSupplierName as [SupplierName], [OrderIsLocked], [OrderLockDatetime], ISNULL([OrderIsHalal], 0) AS OrderIsHalal, [OrderInvoiceNumber] FROM [Order] INNER JOIN [Supplier] ON [Supplier].fldSupplierCode = [Order].SupplierCode WHERE [Order].SupplierCode = @SupplierCode AND [OrderNumber] LIKE @NoPOPrefix AND [OrderIsInactive] = 0;", scConnection))
             {
                 scCommand.Parameters.Add("@SupplierCode", SqlDbType.NVarChar).Value = strSupplierCode;
                 scCommand.Parameters.Add("@NoPOPrefix", SqlDbType.NVarChar).Value = strNoPOPrefix + "%";
