@@ -925,16 +925,17 @@ GROUP BY p.[fldProductPiecesDependent];";
         /// </summary>
         public static async Task UpdateProductLevelByCode(SqlConnection scConnection, string strProductCode)
         {
-            // When the product has no unsold transactions, the CTE is empty, the inner join
-            // updates nothing, and the old stored levels stay as they were.
+            // When the product has no unsold transactions, the CTE is empty and both stored
+            // levels are set to zero.
             string strInsert = @"WITH cteLevel AS
 ( SELECT p.[fldProductCode] AS [Code], COUNT(t.[fldTransactionID]) AS [Count], SUM(t.[fldTransactionNetWeight]) AS [Weight] FROM [TRANSACTION] t
 INNER JOIN [Product] p ON p.[fldProductCode] = t.[fldProductCode]
 WHERE p.[fldProductCode] = @fldProductCode AND t.[fldTransactionSold] = 0
 GROUP BY p.[fldProductCode])
-UPDATE p SET p.[fldProductLevel] = cl.[Count], p.[fldProductLevelWeight] = cl.[Weight]
+UPDATE p SET p.[fldProductLevel] = ISNULL(cl.[Count], 0), p.[fldProductLevelWeight] = ISNULL(cl.[Weight], 0)
 FROM [Product] p
-INNER JOIN [cteLevel] cl ON cl.[Code] = p.[fldProductCode];";
+LEFT JOIN [cteLevel] cl ON cl.[Code] = p.[fldProductCode]
+WHERE p.[fldProductCode] = @fldProductCode;";
 
             using (SqlCommand cmdInsert = new SqlCommand(strInsert, scConnection))
             {
