@@ -25,7 +25,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                 {
                     cnn.Open();
 
-                    string strQry = @"INSERT INTO [ReceiveOrder] ([OrderID], [ReceiveOrderDate], [ProductCode], [ReceiveOrderQty], [ReceiveOrderWeight], [ReceiveOrderBatchNumber], [ReceiveOrderUsedBy], [ReceiveOrderType], [ReceiveOrderNote]) VALUES(@OrderID, @ReceiveOrderDate, @ProductCode, @ReceiveOrderQty, @ReceiveOrderWeight, @ReceiveOrderBatchNumber, @ReceiveOrderUsedBy, @ReceiveOrderType, @ReceiveOrderNote)";
+                    string strQry = @"INSERT INTO [ReceiveOrder] ([OrderID], [ReceiveOrderDate], [ProductCode], [ReceiveOrderQty], [ReceiveOrderWeight], [ReceiveOrderBatchNumber], [ReceiveOrderUsedBy], [ReceiveOrderType], [ReceiveOrderNote], [ReceiveOrderSerial]) VALUES(@OrderID, @ReceiveOrderDate, @ProductCode, @ReceiveOrderQty, @ReceiveOrderWeight, @ReceiveOrderBatchNumber, @ReceiveOrderUsedBy, @ReceiveOrderType, @ReceiveOrderNote, @ReceiveOrderSerial)";
 
                     using (SqlCommand cmd = new SqlCommand(strQry, cnn))
                     {
@@ -40,6 +40,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                         // The note stores the serial with a fixed suffix, e.g. serial "A12" gives
                         // "A12:Saved". A null serial concatenates as empty, giving ":Saved".
                         cmd.Parameters.Add("@ReceiveOrderNote", System.Data.SqlDbType.NVarChar).Value = strSerial + ":" + "Saved";
+                        cmd.Parameters.Add("@ReceiveOrderSerial", System.Data.SqlDbType.NVarChar).Value = (object)strSerial ?? DBNull.Value;
 
                         iReturn = cmd.ExecuteNonQuery();
                     }
