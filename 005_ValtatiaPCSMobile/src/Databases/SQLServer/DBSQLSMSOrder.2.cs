@@ -312,11 +312,11 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                 {
                     scConnection.Open();
 
-                    // When a line already exists, the quantity is added to OrderItemQuantity. A
-                    // newly copied line instead gets the quantity in ItemQuantity and 0 in
+                    // When a line already exists, the quantity is added to its ItemQuantity. A
+                    // newly copied line gets the quantity in ItemQuantity and 0 in
                     // OrderItemQuantity. Both branches append the item note with a leading space.
                     var strQuery = "IF EXISTS (SELECT * FROM [OrdersDetails] WHERE [OrderID] = @BackOrderID AND [ProductID] = @ProductID) "
-                        + "UPDATE [OrdersDetails] SET [OrderItemQuantity] = ([OrderItemQuantity] + @QuantityDifference), [OrderItemNote] = CONCAT([OrderItemNote],@OrderItemNote) WHERE [OrderID] = @BackOrderID AND [ProductID] = @ProductID; "
+                        + "UPDATE [OrdersDetails] SET [ItemQuantity] = ([ItemQuantity] + @QuantityDifference), [OrderItemNote] = CONCAT([OrderItemNote],@OrderItemNote) WHERE [OrderID] = @BackOrderID AND [ProductID] = @ProductID; "
                         + "ELSE INSERT INTO [OrdersDetails] ([OrderID],[ProductID],[OrderItemType],[ItemUnitPrice],[ItemQuantity],[OrderItemWeight],[ProductPick],[PriceChangeReason],[OrderItemWeightBased],[InPickingList],[OrderItemNote],[OrderItemQuantity],[OrderDetailsID],[OrderItemPickInfo],[OrderItemStatusCode],[OrderItemReady],[OrderItemCost],[OrderItemIsProduced],[OrdersDetailMinBBD],[OrdersDetailMaxBBD],[OrdersDetailBatchNo],[OrdersDetailLock],[OrdersDetailLockDate],[OrdersDetailLockMachine],[OrdersDetailLevelUpdated],[OrdersDetailCartonCount],[OrdersDetailCartonPicked]) "
                         + "SELECT @BackOrderID,[ProductID],[OrderItemType],[ItemUnitPrice],@QuantityDifference,0.0000,[ProductPick],[PriceChangeReason],[OrderItemWeightBased],[InPickingList],CONCAT([OrderItemNote],@OrderItemNote),0.0000,[OrderDetailsID],[OrderItemPickInfo],[OrderItemStatusCode],[OrderItemReady],[OrderItemCost],[OrderItemIsProduced],[OrdersDetailMinBBD],[OrdersDetailMaxBBD],[OrdersDetailBatchNo],[OrdersDetailLock],[OrdersDetailLockDate],[OrdersDetailLockMachine],[OrdersDetailLevelUpdated],[OrdersDetailCartonCount],[OrdersDetailCartonPicked]"
                         + "FROM [OrdersDetails] WHERE [OrderID] = @OrderID AND [ProductID] = @ProductID;";
