@@ -22,9 +22,11 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                 // (3,7,9)". An empty list gives "IN ()", which SQL Server rejects, so callers must
                 // pass at least one ID.
                 string strCommand =
-                    "SELECT SUM(od.[OrdersDetailCartonCount]), SUM(od.[OrderItemWeight]), SUM(o.[OrderCartonCount]) " +
-                    "FROM [Orders] o INNER JOIN [OrdersDetails] od ON od.[OrderID] = o.[OrderID] INNER JOIN [Product] p ON p.[ProductID] = od.[ProductID] " +
-                    "WHERE p.[ProductPLUCode] = @ProductCode AND o.[OrderID] IN (" + string.Join(",", lstOrderIDs) + ");";
+                    "SELECT SUM(d.[DetailCartonCount]), SUM(d.[DetailItemWeight]), SUM(o.[OrderCartonCount]) " +
+                    "FROM [Orders] o INNER JOIN (SELECT od.[OrderID], SUM(od.[OrdersDetailCartonCount]) AS [DetailCartonCount], SUM(od.[OrderItemWeight]) AS [DetailItemWeight] " +
+                    "FROM [OrdersDetails] od INNER JOIN [Product] p ON p.[ProductID] = od.[ProductID] " +
+                    "WHERE p.[ProductPLUCode] = @ProductCode GROUP BY od.[OrderID]) d ON d.[OrderID] = o.[OrderID] " +
+                    "WHERE o.[OrderID] IN (" + string.Join(",", lstOrderIDs) + ");";
 
                 using (SqlCommand scCommand = new SqlCommand(strCommand, scConnection)) {
                     scCommand.Parameters.Add("@ProductCode", SqlDbType.NVarChar).Value = strProductCode;
