@@ -211,8 +211,8 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                         // All of these parameters are added whether or not the query text refers
                         // to them. SQL Server accepts parameters that a query does not use, so the
                         // text and the parameters do not need to be kept in step.
-                        cmd.Parameters.Add("@LocationID", SqlDbType.Int).Value = objLocation.ProductLocationID;
-                        cmd.Parameters.Add("@OrderLocationID", SqlDbType.Int).Value = olLocation.OrdersLocationID;
+                        cmd.Parameters.Add("@LocationID", SqlDbType.Int).Value = objLocation?.ProductLocationID ?? 0;
+                        cmd.Parameters.Add("@OrderLocationID", SqlDbType.Int).Value = olLocation?.OrdersLocationID ?? 0;
                         cmd.Parameters.Add("@TruckNo", SqlDbType.Int).Value = intRunNo;
                         cmd.Parameters.Add("@VehicleID", SqlDbType.Int).Value = vVehicle.VehicleID;
                         
@@ -468,8 +468,8 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                         // The % wildcards make this a contains match rather than an exact code
                         // match.
                         cmd.Parameters.Add("@ProductCode", SqlDbType.NVarChar).Value = "%" + strProductCode + "%";
-                        cmd.Parameters.Add("@LocationID", SqlDbType.Int).Value = objLocation.ProductLocationID;
-                        cmd.Parameters.Add("@OrderLocationID", SqlDbType.Int).Value = olLocation.OrdersLocationID;
+                        cmd.Parameters.Add("@LocationID", SqlDbType.Int).Value = objLocation?.ProductLocationID ?? 0;
+                        cmd.Parameters.Add("@OrderLocationID", SqlDbType.Int).Value = olLocation?.OrdersLocationID ?? 0;
                         cmd.Parameters.Add("@TruckNo", SqlDbType.Int).Value = intRunNo;
                         cmd.Parameters.Add("@VehicleID", SqlDbType.Int).Value = vVehicle.VehicleID;
 
@@ -692,8 +692,8 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                         // No date parameters are added, because this query text has no date
                         // placeholders.
                         cmd.Parameters.Add("@ProductCode", SqlDbType.NVarChar).Value = "%" + strProductCode + "%";
-                        cmd.Parameters.Add("@LocationID", SqlDbType.Int).Value = objLocation.ProductLocationID;
-                        cmd.Parameters.Add("@OrderLocationID", SqlDbType.Int).Value = olLocation.OrdersLocationID;
+                        cmd.Parameters.Add("@LocationID", SqlDbType.Int).Value = objLocation?.ProductLocationID ?? 0;
+                        cmd.Parameters.Add("@OrderLocationID", SqlDbType.Int).Value = olLocation?.OrdersLocationID ?? 0;
                         cmd.Parameters.Add("@TruckNo", SqlDbType.Int).Value = intRunNo;
 
                         if (blnBoningRoomUseSubGroup)
