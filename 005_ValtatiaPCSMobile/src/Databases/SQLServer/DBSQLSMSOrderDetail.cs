@@ -1221,7 +1221,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                 {
                     cn.Open();
 
-                    using (SqlCommand cm = new SqlCommand("SELECT OrderID FROM OrdersDetails WHERE (OrderID = @OrderID) AND (OrderItemQuantity >= ItemQuantity)", cn))
+                    using (SqlCommand cm = new SqlCommand("SELECT OrderID FROM OrdersDetails WHERE (OrderID = @OrderID) AND (OrderItemQuantity < ItemQuantity)", cn))
                     {
                         cm.Parameters.Add("@OrderID", SqlDbType.Int).Value = intOrderID;
 
