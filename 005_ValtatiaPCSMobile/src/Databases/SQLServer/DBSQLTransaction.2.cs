@@ -58,8 +58,8 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 
         /// <summary>
         /// Marks up to intLimit stock rows of one product at a single location as sold and returns
-        /// how many changed. Unlike the list overload, this one neither filters out rows that are
-        /// already sold nor changes the note. Because UPDATE TOP has no ORDER BY, which rows are
+        /// how many changed. Like the list overload, it skips rows that are already sold, but it
+        /// does not change the note. Because UPDATE TOP has no ORDER BY, which rows are
         /// chosen is not defined.
         /// </summary>
         public static int SetAllAsSold(SqlConnection scConnection, SqlTransaction stTransaction, string strProductCode, long lngLocationID, int intLimit)
@@ -76,7 +76,8 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                 t.[fldTransactionSold] = 1
                 FROM [Transaction] t
                 INNER JOIN [TransactionAdditional] ta ON ta.[fldTransactionID] = t.[fldTransactionID]
-                WHERE t.[fldProductCode] = @fldProductCode AND ta.[fldPalletLocationID] = @LocationID;", scConnection, stTransaction))
+                WHERE t.[fldProductCode] = @fldProductCode AND ta.[fldPalletLocationID] = @LocationID 
+                    AND t.[fldTransactionSold] = 0;", scConnection, stTransaction))
             {
                 scCommand.Parameters.Add("@fldProductCode", SqlDbType.NVarChar).Value = strProductCode;
                 scCommand.Parameters.Add("@LocationID", SqlDbType.BigInt).Value = lngLocationID;
