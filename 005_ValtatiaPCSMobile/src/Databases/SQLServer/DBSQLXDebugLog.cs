@@ -32,6 +32,12 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             }
             catch (Exception ex)
             {
+                // An exception that was never thrown has no frame for the local log to read, so
+                // only the failure it caused is logged then.
+                if (exException.StackTrace != null)
+                {
+                    await App.Database.AddLog(exException);
+                }
                 await App.Database.AddLog(ex);
             }
         }
