@@ -369,7 +369,8 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			List<string> lstFields = new List<string>();
 			foreach (string strField in astrFields)
 			{
-				lstFields.Add(GetFieldCreateFromDataColumn(dtTable.Columns[strField]));
+				DataColumn dcCol = dtTable.Columns[strField];
+				lstFields.Add($"[{dcCol.ColumnName}] {SqlWebServiceDataConversion.GetSqlTypeString(dcCol.DataType)}" + (dcCol.AllowDBNull ? string.Empty : " NOT NULL"));
 			}
 			string strTableVar = $"DECLARE {strVariableName} TABLE({string.Join(", ", lstFields)}); ";
 			return strTableVar;
