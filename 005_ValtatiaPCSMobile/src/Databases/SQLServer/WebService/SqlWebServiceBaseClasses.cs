@@ -100,25 +100,25 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			dtTable.Rows.Clear();
 			foreach (DataColumn dcTemp in dtTable.Columns)
 			{
-				// Names are used as given, without lower-casing.
-				dicColumns[dcTemp.ColumnName] = dcTemp.Ordinal;
+				// Keys are lower-cased so result columns match table columns regardless of case.
+				dicColumns[dcTemp.ColumnName.ToLower()] = dcTemp.Ordinal;
 			}
 
 			using (SqlDataReader sdrReader = await m_scCommand.ExecuteReaderAsync())
 			{
 				for (int intColumn = 0; intColumn < sdrReader.FieldCount; intColumn++)
 				{
-					if (!dicColumns.ContainsKey(sdrReader.GetName(intColumn)))
+					if (!dicColumns.ContainsKey(sdrReader.GetName(intColumn).ToLower()))
 					{
-						dicColumns[sdrReader.GetName(intColumn)] = dtTable.Columns.Add(sdrReader.GetName(intColumn), sdrReader.GetFieldType(intColumn)).Ordinal;
+						dicColumns[sdrReader.GetName(intColumn).ToLower()] = dtTable.Columns.Add(sdrReader.GetName(intColumn), sdrReader.GetFieldType(intColumn)).Ordinal;
 					}
 				}
 
 				int intRows = 0;
 				while (sdrReader.Read())
 				{
-					// Values are placed by reader ordinal, so the row is built from reader order
-					// rather than through dicColumns.
+					// Values are read in reader order and placed into the row through dicColumns
+					// by column name.
 					object[] aobjValues = new object[sdrReader.FieldCount];
 
 					sdrReader.GetValues(aobjValues);
@@ -129,7 +129,12 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 							aobjValues[intIndex] = DBNull.Value;
 						}
 					}
-					dtTable.Rows.Add(aobjValues);
+					DataRow drRow = dtTable.NewRow();
+					for (int intIndex = 0; intIndex < aobjValues.Length; intIndex++)
+					{
+						drRow[dicColumns[sdrReader.GetName(intIndex).ToLower()]] = aobjValues[intIndex];
+					}
+					dtTable.Rows.Add(drRow);
 					intRows++;
 				}
 
@@ -711,7 +716,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			}
 			else if (objValue is double)
 			{
-				return SqlDbType.Real;
+				return SqlDbType.Float;
 			}
 			else if (objValue is float)
 			{
@@ -759,7 +764,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			}
 			else if (tType == typeof(char))
 			{
-				return "NCHAR(MAX)";
+				return "NCHAR(1)";
 			}
 			else if (tType == typeof(DateTime))
 			{
@@ -773,7 +778,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			}
 			else if (tType == typeof(double))
 			{
-				return "REAL";
+				return "FLOAT";
 			}
 			else if (tType == typeof(float))
 			{
