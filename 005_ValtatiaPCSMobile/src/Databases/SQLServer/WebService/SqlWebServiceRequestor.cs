@@ -133,12 +133,19 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
                 json_response = sr.ReadToEnd();
             }
 
-            // An error body is read as the service's JSON exception shape, and only its
-            // ExceptionMessage is passed on, so callers see the server's text rather than the HTTP
-            // status.
-            WebServiceException wsEx = JsonConvert.DeserializeObject<WebServiceException>(json_response);
+            // An error body is read as the service's JSON exception shape, and its
+            // ExceptionMessage is passed on when present, so callers see the server's text rather
+            // than the HTTP status; otherwise the transport message is used.
+            WebServiceException wsEx = null;
+            try
+            {
+                wsEx = JsonConvert.DeserializeObject<WebServiceException>(json_response);
+            }
+            catch (JsonException)
+            {
+            }
 
-            return wsEx.ExceptionMessage;
+            return wsEx?.ExceptionMessage ?? ex.Message;
         }
 
         internal class SqlWebServiceRequest
