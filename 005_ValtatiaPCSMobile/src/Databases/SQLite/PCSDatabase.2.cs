@@ -601,7 +601,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
         {
             // Clears the table in the database, then rebuilds the cache so lookups stop returning
             // the deleted rows.
-            await m_dbSQLite.ExecuteAsync("DELETE FROM Transaction");
+            await m_dbSQLite.ExecuteAsync("DELETE FROM \"Transaction\"");
             await RefreshTransactionLookups();
         }
 
