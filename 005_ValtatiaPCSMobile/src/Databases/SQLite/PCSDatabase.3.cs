@@ -327,10 +327,10 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
 
         public async Task InsertProductExpiry(ProductExpiry pProductExpiry)
         {
-            // Unlike the other single inserts, this does not refresh the expiry lookups, so
-            // GetProductExpiry and ProductExpiryExist keep returning the old data until another
-            // call refreshes them.
+            // Like the other single inserts, this refreshes the expiry lookups, so
+            // GetProductExpiry and ProductExpiryExist see the new row.
             await m_dbSQLite.InsertOrReplaceAsync(pProductExpiry);
+            await RefreshProductExpiryLookups();
         }
         public async Task InsertProductExpirys(List<ProductExpiry> lstProductExpirys)
         {
