@@ -54,7 +54,7 @@ namespace Valtatia.PCS.Mobile.Databases
 
         private static void BulkCopy(SqlConnection scConnection, string strDestTable, DataTable dtInsert)
         {
-            using (SqlBulkCopy scbc = new SqlBulkCopy(scConnection))
+            using (SqlBulkCopy scbc = new SqlBulkCopy(scConnection, SqlBulkCopyOptions.KeepIdentity, null))
             {
                 // Rows are sent to the server in batches of 1000.
                 scbc.BatchSize = 1000;
@@ -149,7 +149,7 @@ namespace Valtatia.PCS.Mobile.Databases
             }
             else if (tType == typeof(char))
             {
-                return "NCHAR(MAX)";
+                return "NCHAR(1)";
             }
             else if (tType == typeof(System.DateTime))
             {
@@ -163,7 +163,7 @@ namespace Valtatia.PCS.Mobile.Databases
             }
             else if (tType == typeof(double))
             {
-                return "REAL";
+                return "FLOAT";
             }
             else if (tType == typeof(float))
             {

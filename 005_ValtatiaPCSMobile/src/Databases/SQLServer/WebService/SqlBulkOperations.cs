@@ -481,17 +481,13 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			}
 		}
 		/// <summary>
-		/// Produces one column definition. For example, an Int32 AutoIncrement column "Id" with
-		/// seed 1 and step 1 that disallows nulls gives "[Id] &lt;int type&gt; IDENTITY(1,1) NOT
-		/// NULL", with the type text taken from GetSqlTypeString.
+		/// Produces one column definition. For example, an Int32 column "Id" that disallows nulls
+		/// gives "[Id] &lt;int type&gt; NOT NULL", with the type text taken from GetSqlTypeString.
+		/// An AutoIncrement column gets no IDENTITY, so the bulk copy keeps the rows' own IDs.
 		/// </summary>
 		private static string GetFieldCreateFromDataColumn(DataColumn dcColumn)
 		{
 			string strField = $"[{dcColumn.ColumnName}] {SqlWebServiceDataConversion.GetSqlTypeString(dcColumn.DataType)}";
-			if (dcColumn.AutoIncrement)
-			{
-				strField += string.Format(" IDENTITY({0},{1})", dcColumn.AutoIncrementSeed, dcColumn.AutoIncrementStep);
-			}
 			if (!dcColumn.AllowDBNull)
 			{
 				strField += " NOT NULL";
