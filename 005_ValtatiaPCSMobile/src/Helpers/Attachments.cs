@@ -198,9 +198,9 @@ namespace Valtatia.PCS.Mobile.Helpers
             Uri uri = new Uri(new Uri(strBaseUri), strUri);
             HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create(uri);
 
-            string strData = JsonConvert.SerializeObject(oObject);
-            // ASCII encoding turns any non-ASCII character in the JSON into '?'; base64 byte data
-            // is not affected.
+            string strData = JsonConvert.SerializeObject(oObject, new JsonSerializerSettings { StringEscapeHandling = StringEscapeHandling.EscapeNonAscii });
+            // Non-ASCII characters are written as \u escapes, so ASCII encoding keeps the JSON intact;
+            // base64 byte data is not affected.
             byte[] data = Encoding.ASCII.GetBytes(strData);
 
             httpWebRequest.AutomaticDecompression = DecompressionMethods.Deflate | DecompressionMethods.GZip;
