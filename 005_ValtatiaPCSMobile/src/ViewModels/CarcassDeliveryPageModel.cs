@@ -632,7 +632,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     else
                     {
                         var ean = BarcodeHelper.GetEAN128(strData);
-                        if (ean.HasSerialNo)
+                        if (ean != null && ean.HasSerialNo)
                             strTemp = ean.SerialNo;
                     }
                 }
@@ -772,7 +772,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             var ean = BarcodeHelper.GetEAN128(strData);
                             // If there is no serial number, strTemp stays "", and only a
                             // ConvertToLong result above -1 lets the kill be looked up.
-                            if (ean.HasSerialNo)
+                            if (ean != null && ean.HasSerialNo)
                                 strTemp = ean.SerialNo;
                         }
                     }

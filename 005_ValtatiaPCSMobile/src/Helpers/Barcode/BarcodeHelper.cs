@@ -132,9 +132,8 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
 				{
 					oModel = new ProductBarcodeEntity();
 					oModel.FullBarcode = strBarcode;
-					// Reading Value throws when the product has no price; the catch then logs it
-					// and returns null.
-					decimal ProductPrice = objProduct.ProductPrice.Value;
+					// A product with no price is read as 0, so no weight is derived from it.
+					decimal ProductPrice = objProduct.ProductPrice ?? 0M;
 					decimal decCalculatedWeight;
 					decCalculatedWeight = 0M;
 					// Weight is only derived when both prices are positive, which keeps a zero
@@ -726,7 +725,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
 			else if (strBarcode.StartsWith("01"))
 			{
 				EAN128 oModelParser = GetEAN128(strBarcode);
-				if (oModelParser.HasSerialNo)
+				if (oModelParser != null && oModelParser.HasSerialNo)
 					strSerialNo = oModelParser.SerialNo;
 			}
 			else strSerialNo = strBarcode;

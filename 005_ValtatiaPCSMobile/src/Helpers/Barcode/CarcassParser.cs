@@ -53,7 +53,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
 				else
 				{
 					EAN128 objParser = BarcodeHelper.GetEAN128(strBarcode);
-					if (objParser.HasSerialNo)			
+					if (objParser != null && objParser.HasSerialNo)			
 						strKillNumber = objParser.SerialNo;					
 				}
 			}
