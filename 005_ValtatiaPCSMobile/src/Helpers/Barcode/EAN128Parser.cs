@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using Valtatia.PCS.Mobile.Databases;
 
 namespace Valtatia.PCS.Mobile.Helpers.Barcode
@@ -215,7 +216,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
 
             iDecimalPlaces = Convert.ToInt32(strData.Substring(0, 1));
 
-            return decimal.Parse(strData.Substring(1, strData.Length - iDecimalPlaces - 1) + "." + strData.Substring(strData.Length - iDecimalPlaces, iDecimalPlaces));
+            return decimal.Parse(strData.Substring(1, strData.Length - iDecimalPlaces - 1) + "." + strData.Substring(strData.Length - iDecimalPlaces, iDecimalPlaces), CultureInfo.InvariantCulture);
         }
 
         /// <summary>
@@ -280,8 +281,10 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
 
                 case "37":
                     // An FNC1 within the first 10 characters marks the 37 count as variable
-                    // length. Without one it is taken as 6 characters: "37" plus four digits.
-                    if (strData.Substring(intIndex, Math.Min(strData.Length - intIndex, 10)).IndexOf((char)(0x1d)) > 0)
+                    // length. Without one it is taken as 6 characters: "37" plus four digits,
+                    // unless it is the last field, which then runs to the end of the data.
+                    if (strData.Substring(intIndex, Math.Min(strData.Length - intIndex, 10)).IndexOf((char)(0x1d)) > 0
+                        || strData.Length - intIndex <= 10)
                     // Variable Length Indicator
                     {
                         return -1;
@@ -296,10 +299,10 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                     return -1;
 
                 case "40":
-                    return 19;
+                    return strData.Substring(intIndex, 3) == "402" ? 20 : -1;
 
                 case "41":
-                    return 15;
+                    return 16;
 
                 case "42":
                     if (strData.Length - intIndex > 3)
@@ -308,7 +311,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                         // And this is why everybody should use Australian Bar Codes
                         if (strFull == "422" | strFull == "423" | strFull == "425" | strFull == "426")
                         {
-                            return 5;
+                            return 6;
                         }
                         else
                         {
@@ -327,10 +330,10 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                         switch (strFull)
                         {
                             case "7001":
-                                return 15;
+                                return 17;
 
                             case "7003":
-                                return 12;
+                                return 14;
 
                             default:
                                 return -1;
@@ -348,13 +351,13 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                         switch (strFull)
                         {
                             case "8001":
-                                return 16;
+                                return 18;
                             case "8005":
-                                return 8;
+                                return 10;
                             case "8006":
-                                return 20;
+                                return 22;
                             case "8018":
-                                return 20;
+                                return 22;
                             default:
                                 return -1;
                         }
@@ -372,13 +375,13 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                         switch (strFull)
                         {
                             case "8100":
-                                return 8;
+                                return 10;
 
                             case "8101":
-                                return 12;
+                                return 14;
 
                             case "8102":
-                                return 4;
+                                return 6;
 
                             default:
                                 return -1;
