@@ -30,10 +30,10 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
         private void ParseBarcode(string strBarcode)
         {
 
-            // The length is taken before trimming, so surrounding spaces count toward the format
-            // check.
-            int intLength = strBarcode.Length;
+            // The length is taken after trimming, so surrounding spaces do not count toward the
+            // format check.
             FullBarcode = strBarcode.Trim();
+            int intLength = FullBarcode.Length;
 
             if (intLength == 23)
             {
