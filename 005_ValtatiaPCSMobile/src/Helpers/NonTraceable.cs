@@ -724,7 +724,7 @@ namespace Valtatia.PCS.Mobile.Helpers
 
                 foreach (var oCarton in lstCartonsToUpdate)
                 {
-                    oCarton.UpdateCarton(scConnection);
+                    oCarton.UpdateCarton(scConnection, stTransaction);
                 }
                 // InsertTransaction writes no TransactionAdditional row. The location queries in
                 // this class inner-join that table, so the new row appears in them only after a
@@ -1449,8 +1449,12 @@ namespace Valtatia.PCS.Mobile.Helpers
                     }
                     oCarton.StockQty += intStockNeedToUpdate;
                     oCarton.StockConsumed -= intStockNeedToUpdate;
-                    // The sold flag is cleared only once StockConsumed reaches 0; a partial return
-                    // leaves fldTransactionSold as it was.
+                    // The sold flag is cleared once stock is back in StockQty or StockConsumed
+                    // reaches 0.
+                    if (oCarton.StockQty > 0)
+                    {
+                        oCarton.TransactionSold = false;
+                    }
                     if(oCarton.StockConsumed <= 0)
                     {
                         oCarton.TransactionSold = false;
@@ -1560,7 +1564,7 @@ namespace Valtatia.PCS.Mobile.Helpers
                 // Over mode pushes intStockRemaining back into the last listed carton, clamping
                 // StockConsumed at 0, and lowers that carton's newest sub-op entry by the same
                 // amount. DecreaseSubOp drops that entry once it reaches 0 or less.
-                if (blnOverSubOp && intStockRemaining > 0)
+                if (blnOverSubOp && intStockLeft > 0)
                 {
                     var oCarton = lstCartons.LastOrDefault();
                     if (oCarton != null)
