@@ -76,14 +76,14 @@ namespace Valtatia.PCS.Mobile.Helpers
                 List<SqlParameter> lstParams = new List<SqlParameter> { new SqlParameter("@PalletID", lngPalletID) };
                 List<string> lstCodeParams = new List<string>();
 
-                foreach (string strCode in ocOrderDetails.Cast<SMSOrderDetail>().Select(soOrderDetail => soOrderDetail.ProductCode))
+                foreach (string strCode in ocOrderDetails.Cast<SMSOrderDetail>().SelectMany(soOrderDetail => new[] { soOrderDetail.ProductCode }.Concat(soOrderDetail.ProductReplacementCodes)))
                 {
                     string strParamName = "@ProductCode" + lstCodeParams.Count;
                     lstCodeParams.Add(strParamName);
                     lstParams.Add(new SqlParameter(strParamName, strCode ?? string.Empty));
                 }
 
-                // Each ordered product code becomes its own parameter (@ProductCode0,
+                // Each ordered product code and replacement code becomes its own parameter (@ProductCode0,
                 // @ProductCode1, ...), so scanned codes never enter the SQL text. With no order
                 // lines the IN list falls back to '' so the statement stays valid and should
                 // return no rows. Only cartons on this pallet not yet marked sold are returned.
