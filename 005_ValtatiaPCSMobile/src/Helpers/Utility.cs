@@ -147,9 +147,9 @@ namespace Valtatia.PCS.Mobile.Helpers
 
 					var serialsNew = string.Join(",", SerialsArr).Trim();
 
-					// The replacement is plain text over the whole note, so every occurrence of
-					// the old list text changes, not only the one in this section.
-					strNote = strNote.Replace(toRemoveSerialsWithCommas, serialsNew);
+					// The replacement is made only at this section's position in the note.
+					var sectionPOS = strNote.IndexOf(toRemoveSerialsWithCommas, POSangovayjann);
+					strNote = strNote.Remove(sectionPOS, toRemoveSerialsWithCommas.Length).Insert(sectionPOS, serialsNew);
 					if (serialsNew.Trim() == "" || serialsNew.Trim() == string.Empty)
 					{
 						strNote = strNote.Replace(strKey + "S: ", "").Trim();
@@ -180,7 +180,7 @@ namespace Valtatia.PCS.Mobile.Helpers
 						toRemoveSerialsWithCommas = strNote.Substring(POSangovayjann, serialPOS - POSangovayjann);
 					}
 
-					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + "S ", "").Trim();
+					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + "S:", "").Trim();
 					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + ":", "").Trim();
 					var SerialsArr = toRemoveSerialsWithCommas.Split(',').ToList();
 
@@ -193,7 +193,8 @@ namespace Valtatia.PCS.Mobile.Helpers
 
 					var serialsNew = string.Join(",", SerialsArr).Trim();
 
-					strNote = strNote.Replace(toRemoveSerialsWithCommas, string.Join(",", SerialsArr).Trim());
+					var sectionPOS = strNote.IndexOf(toRemoveSerialsWithCommas, POSangovayjann);
+					strNote = strNote.Remove(sectionPOS, toRemoveSerialsWithCommas.Length).Insert(sectionPOS, serialsNew);
 				}
 
 			}
@@ -335,9 +336,10 @@ namespace Valtatia.PCS.Mobile.Helpers
 
 				if (toIsertNow.Equals(strOldValue))
 				{
-					// After an insert, the loop goes on over the lengthened text, so a later
-					// matching run can be prefixed as well.
+					// Only the first matching run is prefixed, so a later list of the note (such as
+					// PALLET NO) keeps its numbers.
 					sbNote.Insert(i - (toIsertNow.Length - 1), strNewValue);
+					break;
 				}
 
 				if (Char.IsWhiteSpace(sbNote[i]))
@@ -371,14 +373,14 @@ namespace Valtatia.PCS.Mobile.Helpers
 				strList.Add($"SQL: {scComm.SQL}");
 				foreach (Databases.SQLServer.WebService.SqlParameter sqlParam in scComm.Parameters)
 				{
-					strList.Add($"{sqlParam.ParameterName} = {sqlParam.Value.ToString()}");
+					strList.Add($"{sqlParam.ParameterName} = {sqlParam.Value?.ToString()}");
 				}
 			}
 			else
 			{
 				foreach (System.Reflection.PropertyInfo piProp in oObject.GetType().GetProperties())
 				{
-					strList.Add($"{piProp.Name} = {piProp.GetValue(oObject).ToString()}");
+					strList.Add($"{piProp.Name} = {piProp.GetValue(oObject)?.ToString()}");
 				}
 			}
 

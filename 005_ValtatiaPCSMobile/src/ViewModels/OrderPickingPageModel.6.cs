@@ -178,9 +178,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     }
                     string strNewLine = string.Join(",", lst).Trim();
 
-                    // The whole original section text is swapped for the rebuilt list. If the same
-                    // text also appears elsewhere in the note, it is replaced there too.
-                    strNote = strNote.Replace(line, strNewLine);
+                    // The section text is swapped for the rebuilt list at this section's position
+                    // only, so the same text elsewhere in the note stays.
+                    int intLinePos = strNote.IndexOf(line, intIndex);
+                    strNote = strNote.Remove(intLinePos, line.Length).Insert(intLinePos, strNewLine);
                     // When no serials remain, the now-empty "SERIAL NO:" label is removed as well,
                     // so no bare key is left behind.
                     if (string.IsNullOrWhiteSpace(strNewLine))
@@ -226,7 +227,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     }
                     string strNewLine = string.Join(",", lst).Trim();
 
-                    strNote = strNote.Replace(line, strNewLine);
+                    int intLinePos = strNote.IndexOf(line, intIndex);
+                    strNote = strNote.Remove(intLinePos, line.Length).Insert(intLinePos, strNewLine);
                 }
             }
 
