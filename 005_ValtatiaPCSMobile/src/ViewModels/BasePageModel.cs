@@ -166,6 +166,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
 
             }
+            catch (Exception ex)
+            {
+                await ManageExceptions(ex);
+            }
             finally
             {
                 AppSettings.Instance.HasPromptedForUpdate = false;
