@@ -290,11 +290,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             try
             {
-                // ProcessBarcodeRead is async void and is not awaited, so ScreenFinished can run
-                // before it completes. It catches and reports its own errors.
+                // ProcessBarcodeRead is awaited, so ScreenFinished runs after it completes. It
+                // catches and reports its own errors.
                 await ScreenLoading("Please wait");
 
-                ProcessBarcodeRead(strBarcode);
+                await ProcessBarcodeRead(strBarcode);
             }
             catch (Exception ex)
             {
@@ -306,7 +306,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private async void ProcessBarcodeRead(string strData)
+        private async Task ProcessBarcodeRead(string strData)
         {
             try
             {
@@ -386,9 +386,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                     await Error("Data Entry Error", "Kill No Does Not Exists, Please Make Sure Kill Lot File Imported Prior To Scanning To Batch.", "OK");
                                 }
                             }
-                            // Add() shows its own validation and duplicate prompts. EmitSuccess
-                            // runs whatever those prompts decide, because Add is not awaited.
-                            Add();
+                            // Add() shows its own validation and duplicate prompts. It is
+                            // awaited, so the scanner stays busy until they are answered.
+                            // EmitSuccess runs whatever those prompts decide.
+                            await Add();
                             EmitSuccess();
                         }
                     }
@@ -628,7 +629,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             IsPopup = true;
         }
 
-        public async void Add()
+        public async Task Add()
         {
             try
             {
