@@ -18,6 +18,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
     public class BatchTransferPageModel : BasePageModel, IBarcodeListener
     {
         private bool m_blnScannerBusy = false;
+        private bool m_blnPageHidden = false;
 
         #region Bindable Properties
 
@@ -57,7 +58,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 finally
                 {
-                    m_blnScannerBusy = false;
+                    m_blnScannerBusy = m_blnPageHidden;
                 }
             }
         }
@@ -171,6 +172,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             // Scanning is re-enabled whenever the page is shown again. This also clears any busy
             // state left from before.
+            m_blnPageHidden = false;
             m_blnScannerBusy = false;
         }
 
@@ -178,6 +180,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             // Setting the busy flag while the page is hidden makes BarcodeScanned ignore every
             // scan.
+            m_blnPageHidden = true;
             m_blnScannerBusy = true;  // so don't scan and process if page is not assigned or false scan will result
         }
     }
