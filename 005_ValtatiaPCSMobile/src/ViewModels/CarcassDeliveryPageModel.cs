@@ -1417,8 +1417,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
         }
         /// <summary>
         /// Saves a manual or scale item: the gross Weight less the tare becomes the net Weight. For
-        /// example, a 265.4 gross with a 15.4 tare gives 250.0. Nothing checks the net value, so a
-        /// tare above the gross gives a negative weight.
+        /// example, a 265.4 gross with a 15.4 tare gives 250.0. A tare at or above the gross is
+        /// refused as an invalid weight.
         /// </summary>
         public async void InsertKill(decimal decTare)
         {
@@ -1437,7 +1437,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         {
                             decimal decWeight = Converters.ConvertToDecimal(Weight);
 
-                            if (decWeight > 0)
+                            if (decWeight > 0 && decWeight > decTare)
                             {
                                 decWeight = decWeight - decTare;
                                 // Written back because AddDeliveryItem reads the net weight from
