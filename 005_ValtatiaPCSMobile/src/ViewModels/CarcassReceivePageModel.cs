@@ -20,6 +20,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
     {
         #region Private Variables
         private bool m_blnScannerBusy = false;
+        private bool m_blnViewHidden = false;
         private List<PCSSize> m_lstSizeList = new List<PCSSize>();
         private string m_strBatchNo = "";
         private ObservableRangeCollection<BatchDetails> m_lstBatchDetailList = new ObservableRangeCollection<BatchDetails>();
@@ -75,7 +76,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 finally
                 {
-                    m_blnScannerBusy = false;
+                    m_blnScannerBusy = m_blnViewHidden;
                 }
             }
         }
@@ -1369,12 +1370,14 @@ namespace Valtatia.PCS.Mobile.ViewModels
             await InitialLoad();
             // Scans are allowed again only after the load finishes, so scans during loading are
             // ignored.
+            m_blnViewHidden = false;
             m_blnScannerBusy = false;
         }
 
         protected override void ViewIsDisappearing(object sender, EventArgs e)
         {
             // Blocks scans while the page is not shown; ViewIsAppearing lifts this again.
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
 
