@@ -275,6 +275,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         public async void SelectCustomerAsync()
         {
+            await SelectCustomerTaskAsync();
+        }
+
+        private async Task SelectCustomerTaskAsync()
+        {
             #region "Decarations"
             await ScreenLoading("Loading...");
             try
@@ -411,7 +416,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     // Choosing an existing order means SelectCustomerAsync skips the insert and
                     // opens this order directly.
                     m_intOrderID = SelectedOrder.OrderID;
-                    SelectCustomerAsync();
+                    await SelectCustomerTaskAsync();
                 }
             }
             catch (Exception ex)
@@ -450,7 +455,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             {
                 if (await CheckForOrders())
                 {
-                    SelectCustomerAsync();
+                    await SelectCustomerTaskAsync();
                 }
             }
             catch (Exception ex)
