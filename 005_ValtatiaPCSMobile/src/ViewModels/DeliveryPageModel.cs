@@ -31,6 +31,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         private ObservableRangeCollection<DeliveryPallet> m_lstDeliveryPallets = new ObservableRangeCollection<DeliveryPallet>();
 
         private bool m_blnScannerBusy;
+        private bool m_blnPageHidden;
         private int m_intItemIndex;
 
         private Picker m_pckSelectedPicker;
@@ -51,12 +52,14 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             // Scans are accepted only while the page is visible. ViewIsDisappearing sets this flag
             // to true so that scans arriving off-screen are ignored.
+            m_blnPageHidden = false;
             m_blnScannerBusy = false;
             await Initial();
         }
 
         protected override void ViewIsDisappearing(object sender, EventArgs e)
         {
+            m_blnPageHidden = true;
             m_blnScannerBusy = true;
         }
 
@@ -76,7 +79,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 finally
                 {
-                    m_blnScannerBusy = false;
+                    m_blnScannerBusy = m_blnPageHidden;
                 }
             }
         }
