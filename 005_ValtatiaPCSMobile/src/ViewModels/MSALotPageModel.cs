@@ -182,12 +182,16 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 if (MainGrid == null)
                     throw new AlertException("Main Form is null!");
 
+                int intPrevIndex = TabIndex;
                 IncrementIndex();
-                CurrentControl = MainGrid.Children.FirstOrDefault(t => t.TabIndex == TabIndex);
-                // This runs even when CurrentControl is null. SetCurrentControl then skips
-                // restoring and selecting, and only refreshes the description for the new
-                // TabIndex.
-                SetCurrentControl(CurrentControl);
+                var objNext = MainGrid.Children.FirstOrDefault(t => t.TabIndex == TabIndex);
+                int intNextIndex = TabIndex;
+                // The previous field is recoloured using its own TabIndex, then the next field
+                // (which may be null) becomes current at the new TabIndex.
+                TabIndex = intPrevIndex;
+                SetCurrentControl(objNext);
+                CurrentControl = objNext;
+                TabIndex = intNextIndex;
 
                 if (CurrentControl != null)
                 {
