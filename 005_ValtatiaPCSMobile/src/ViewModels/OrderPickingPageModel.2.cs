@@ -164,6 +164,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
             await ScreenLoading();
             (obj as SfListView).ResetSwipe(false);
 
+            try
+            {
             using (SqlConnection scConnection = new SqlConnection(MyDeclaration.SQLConnectionString))
             {
                 await scConnection.OpenAsync();
@@ -274,6 +276,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         scConnectionSMS.Close();
                     }
                 }
+            }
+            }
+            catch (Exception ex)
+            {
+                await ManageExceptions(ex, "An error has occured!");
+                ScreenFinished();
             }
         }
 
