@@ -107,8 +107,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 SMSOrder soOrder = SelectedOrder.Clone();
                 string strProductCode = soOrderDetail.ProductCode;
                 int intQty = Converters.ConvertToInteger(ManualQty);
-                // A negative quantity falls back to a single unit.
-                if (intQty < 0)
+                // A zero or negative quantity falls back to a single unit.
+                if (intQty <= 0)
                 {
                     intQty = 1;
                 }
@@ -696,9 +696,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 string strFullBarcode = barcodeEntity.FullBarcode;
                 long lngSerialNo = Converters.ConvertToLong(barcodeEntity.ProductSerialNo);
                 decimal decProductWeight = barcodeEntity.ProductWeight;
-                // .Value throws when the barcode carries no use-by date. ManageExceptions reports
-                // it like any other error.
-                DateTime datUseBy = barcodeEntity.UseBy.Value;
+                // The use-by date is read only when warning days apply. ManageExceptions reports
+                // a missing date then like any other error.
+                DateTime? datUseBy = barcodeEntity.UseBy;
                 int intProductQuantity = 1;
                 int intWarningDays = objProduct.ProductWarningDays;
                 if (SelectedOrder == null)
@@ -730,7 +730,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     // The warning compares the barcode's own use-by date, not a date derived from
                     // an offset as the manual pick does.
-                    if ((datUseBy - DateTime.Now).TotalDays < intWarningDays)
+                    if ((datUseBy.Value - DateTime.Now).TotalDays < intWarningDays)
                     {
                         if (!await YesNoError("WARNING : Carton Expiry Date",
                             "Carton expiry date is less than permitted. Do you want to proceed?",

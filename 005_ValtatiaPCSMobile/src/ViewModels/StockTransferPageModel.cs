@@ -2595,9 +2595,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         long lngSerialNo = Converters.ConvertToLong(barcodeEntity.ProductSerialNo);
                         decimal decProductWeight = barcodeEntity.ProductWeight;
                         decimal decProductQty = barcodeEntity.Pieces;
-                        // UseBy must be set. If it is null, .Value throws, and the error is
-                        // reported by the catch.
-                        DateTime dteUsebyDate = barcodeEntity.UseBy.Value;
+                        // The use-by date is read only when warning days apply. A missing date is
+                        // then reported by the catch.
+                        DateTime? dteUsebyDate = barcodeEntity.UseBy;
                         int intDefaultPickQty = 1;
                         Product prodProductInfo = App.Database.GetProduct(barcodeEntity.ProductCode);
 
@@ -2629,7 +2629,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         // is prompted. Declining stops the pick.
                         if (intExpiryOffset > 0)
                         {
-                            System.TimeSpan ts = dteUsebyDate - DateTime.Now;
+                            System.TimeSpan ts = dteUsebyDate.Value - DateTime.Now;
                             if (ts.TotalDays < intExpiryOffset)
                             {
                                 bool blnPickOrderAnyway = await YesNoError("WARNING : Carton Expiry Date", "Carton expiry date is less than permitted. Do you want to proceed?", "Yes", "No");
