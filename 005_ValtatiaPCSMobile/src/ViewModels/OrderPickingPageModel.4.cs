@@ -236,8 +236,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         // Product data is loaded only when a line may be created or grown from the
                         // pallet.
                         lclProduct = App.Database.GetProduct(strProductCode, true);
-                        if (lclProduct.ProductWeightBase != null)
-                            blnWeightBased = (bool)lclProduct.ProductWeightBase;
+                        blnWeightBased = lclProduct.ProductWeightBase != null && (bool)lclProduct.ProductWeightBase;
 
                         lclSMSProduct = App.Database.GetSMSProduct(strProductCode, true);
                         if (intIndex < 0)
