@@ -213,9 +213,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         line = strNote.Substring(intIndex, blnIndex - intIndex - 1);
                     }
 
-                    // Unlike the serial branch, the pallet prefixes are matched as "PALLET NOS "
-                    // and "PALLET NO:". A list written as "PALLET NOS:" keeps its "S" before
-                    // splitting, but numeric parsing of the items still applies.
+                    // Unlike the serial branch, the pallet prefixes are matched as "PALLET NOS:",
+                    // "PALLET NOS " and "PALLET NO:" before splitting.
+                    line = line.Replace(strKey + "S:", "").Trim();
                     line = line.Replace(strKey + "S ", "").Trim();
                     line = line.Replace(strKey + ":", "").Trim();
 
@@ -567,7 +567,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             od = OrderDetailList.FirstOrDefault(i => (i.ProductCode.Equals(psSub.ProductCode, StringComparison.OrdinalIgnoreCase)) && i.OrderID == SelectedOrder.OrderID);
                             if (od != null)
                             {
-                                intIndex = OrderDetailList.IndexOf(od);
+                                return OrderDetailList.IndexOf(od);
                             }
                         }
 
@@ -598,7 +598,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             od = OrderDetailList.FirstOrDefault(i => i.ProductCode.Equals(psSub.ProductCode, StringComparison.OrdinalIgnoreCase));
                             if (od != null)
                             {
-                                intIndex = OrderDetailList.IndexOf(od);
+                                return OrderDetailList.IndexOf(od);
                             }
                         }
 
