@@ -635,7 +635,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         {
                             barcode.ProductionDate = dteProductionDate;
                         }
-                        if (dteProductionDate != null && dteUseBy == null)
+                        else if (dteProductionDate != null && dteUseBy == null)
                         {
                             barcode.ProductionDate = dteProductionDate;
                             barcode.UseBy = dteProductionDate.Value.AddDays(objTransaction.TransactionExpiryOffset);
@@ -857,32 +857,46 @@ namespace Valtatia.PCS.Mobile.ViewModels
         }
         public async void PrintCustomer(int intPrinterID, string strLabel)
         {
-            var intPrintCount = Converters.ConvertToInteger(PrintQty);
-            if (intPrintCount < 0)
+            try
             {
-                intPrintCount = 1;
-            }
+                var intPrintCount = Converters.ConvertToInteger(PrintQty);
+                if (intPrintCount < 0)
+                {
+                    intPrintCount = 1;
+                }
 
-            if (DBSQLMobileLabelPrinter.PrintLabel(MyDeclaration.SQLConnectionString,
-                    intPrinterID, SelectedOrder.OrderID, strLabel,
-                    intPrintCount) < 0)
+                if (DBSQLMobileLabelPrinter.PrintLabel(MyDeclaration.SQLConnectionString,
+                        intPrinterID, SelectedOrder.OrderID, strLabel,
+                        intPrintCount) < 0)
+                {
+                    throw new AlertException("SQL Error: Unable to insert mobile printer job for customer label!");
+                }
+
+                await Alert("Alert", "Customer label sent to the Printer!", "Ok");
+            }
+            catch (Exception exc)
             {
-                throw new AlertException("SQL Error: Unable to insert mobile printer job for customer label!");
+                await ManageExceptions(exc, "Failed to print! Please try again.");
             }
-
-            await Alert("Alert", "Customer label sent to the Printer!", "Ok");
 
         }
         public async void PrintCustomerScanLogGroup(int intPrinterID, Guid gScanLogGroup)
         {
-            // The scan log group is sent as its string form to identify the job, with one copy.
-            if (DBSQLMobileLabelPrinter.PrintLabel(MyDeclaration.SQLConnectionString,
-                    intPrinterID, gScanLogGroup.ToString(), m_strPickingOrderCustomerLabel2PrintLabel, 1) < 0)
+            try
             {
-                throw new AlertException("SQL Error: Unable to insert mobile printer job for customer label!");
-            }
+                // The scan log group is sent as its string form to identify the job, with one copy.
+                if (DBSQLMobileLabelPrinter.PrintLabel(MyDeclaration.SQLConnectionString,
+                        intPrinterID, gScanLogGroup.ToString(), m_strPickingOrderCustomerLabel2PrintLabel, 1) < 0)
+                {
+                    throw new AlertException("SQL Error: Unable to insert mobile printer job for customer label!");
+                }
 
-            await Alert("Alert", "Customer label sent to the Printer!", "Ok");
+                await Alert("Alert", "Customer label sent to the Printer!", "Ok");
+            }
+            catch (Exception exc)
+            {
+                await ManageExceptions(exc, "Failed to print! Please try again.");
+            }
         }
         public async void PrintCustomerLabel()
         {
