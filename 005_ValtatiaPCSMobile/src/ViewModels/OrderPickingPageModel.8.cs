@@ -42,11 +42,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
 				// from an earlier or failed print never reach this bulk insert.
 				m_dtScanLogs.Clear();
 
-				// This check runs outside the try, so its exception is not handled by
-				// ManageExceptions.
+				// This check runs outside the try, so an alert is shown instead of raising from
+				// this async void method.
 				if (SelectedTransactionPC == null)
 				{
-					throw new AlertException("PC not selected!");
+					await Alert("Alert", "PC not selected!", "Ok");
+					return;
 				}
 				// The device's configured printer is the default; a printer whose note matches the
 				// selected PC's name overrides it.
@@ -157,9 +158,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
 				}
 				return;
 			}
-			// Reached only when mobile printing or the printer is unavailable; the exception
-			// leaves this async void method and is not handled by ManageExceptions.
-			throw new AlertException("Printing unavailable!");
+			// Reached only when mobile printing or the printer is unavailable; an alert is shown
+			// instead of raising from this async void method.
+			await Alert("Alert", "Printing unavailable!", "Ok");
 		}
 
 		public async void PrintProductionRequestLabel()
@@ -476,12 +477,15 @@ namespace Valtatia.PCS.Mobile.ViewModels
 						}
 						else
 						{
-							objOrderDetailTemp = OrderDetailList[intOrder].Clone();
+							// Read back rather than cloned from the list, so a further row of the same
+							// line starts from the reduction already saved.
+							objOrderDetailTemp = DBSQLSMSOrderDetail.GetPickOrderDetailByID(
+								MyDeclaration.SQLSMSConnectionString, objPOTemp.OrderID, OrderDetailList[intOrder].ProductCode);
 
 							PromptLocked(intOrder);
 						}
 
-						// Rows whose product has no order line, or whose transaction is not in the
+						// Rows whose product has no order line, or whose pallet is not in the
 						// line's note, are skipped rather than failing the whole pallet.
 						if (objOrderDetailTemp != null)
 						{
@@ -489,7 +493,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 							decimal decWeight = Converters.ConvertToDecimal(drSoldPallet["ProductWeight"].ToString());
 							decimal decPcs = Converters.ConvertToDecimal(drSoldPallet["TransactionPieces"].ToString());
 							long lngTransactionID = Converters.ConvertToLong(drSoldPallet["TransactionID"].ToString());
-							if (CheckExistsInNote("PALLET NO", objOrderDetailTemp.OrderItemNote, drSoldPallet["TransactionID"].ToString()))
+							if (CheckExistsInNote("PALLET NO", objOrderDetailTemp.OrderItemNote, strPalletNo))
 							{
 								string strItem = ReturnItemType(objOrderDetailTemp);
 
@@ -586,7 +590,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
 						}
 						else
 						{
-							objOrderDetailTemp = OrderDetailList[intOrder].Clone();
+							objOrderDetailTemp = DBSQLSMSOrderDetail.GetPickOrderDetailByID(
+								MyDeclaration.SQLSMSConnectionString, objPOTemp.OrderID, str);
 						}
 
 						string strTemp = strPalletNo;
