@@ -509,15 +509,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     }
 
                     await Container.CommitAsync(scConnection, stTransaction, OrderContainers, SelectedOrder.OrderID);
+                    stTransaction.Commit();
                 }
                 catch (Exception ex)
                 {
                     await ManageExceptions(ex, "", true);
                     stTransaction.Rollback();
-                }
-                finally
-                {
-                    stTransaction.Commit();
                 }
                 scConnection.Close();
                 PopupClose();
@@ -622,20 +619,27 @@ namespace Valtatia.PCS.Mobile.ViewModels
             // count.
             Tuple<int, decimal, int> tResult = new Tuple<int, decimal, int>(0, 0, 0);
 
-            if (IsMultipleOrders)
+            try
             {
-                tResult = await DBSQLSMSOrder.GetTotalCartonCountWgt(MyDeclaration.SQLSMSConnectionString,
-                    ProductOrder.Orders.Select(o => o.OrderID).ToList(), ProductOrder.ProductCode);
-            }
-            else
-            {
-                tResult = await DBSQLSMSOrder.GetTotalCartonCountWgt(MyDeclaration.SQLSMSConnectionString, SelectedOrder.OrderID);
-            }
+                if (IsMultipleOrders)
+                {
+                    tResult = await DBSQLSMSOrder.GetTotalCartonCountWgt(MyDeclaration.SQLSMSConnectionString,
+                        ProductOrder.Orders.Select(o => o.OrderID).ToList(), ProductOrder.ProductCode);
+                }
+                else
+                {
+                    tResult = await DBSQLSMSOrder.GetTotalCartonCountWgt(MyDeclaration.SQLSMSConnectionString, SelectedOrder.OrderID);
+                }
 
-            ListOfItems = tResult.Item1.ToString();
-            // Three decimals are shown, so 12.5 displays as "12.500".
-            TotalWeight = tResult.Item2.ToString("F3");
-            TotalOrderCartonCount = tResult.Item3.ToString();
+                ListOfItems = tResult.Item1.ToString();
+                // Three decimals are shown, so 12.5 displays as "12.500".
+                TotalWeight = tResult.Item2.ToString("F3");
+                TotalOrderCartonCount = tResult.Item3.ToString();
+            }
+            catch (Exception ex)
+            {
+                await ManageExceptions(ex, "", true);
+            }
         }
 
         public async void SetCartonCounts(Entry eEntry)
