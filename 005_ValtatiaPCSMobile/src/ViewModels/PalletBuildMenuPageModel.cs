@@ -20,6 +20,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
     {
         #region Properties 
         private bool m_blnScannerBusy = false;
+        private bool m_blnPageHidden = false;
         private long m_lngPalletLocationID = 0;
         private bool m_blnIsFullScreen;
         public bool IsFullScreen
@@ -467,6 +468,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             // Locations and pallets are reloaded every time the page appears, so pallets created
             // or changed on the build page are shown on return.
+            m_blnPageHidden = false;
             PalletLocations = App.Database.GetPalletLocations("Sold");
             PalletBuilds = await App.Database.GetPalletsOrderByDescending();
             PalletList = new ObservableRangeCollection<Pallet>(PalletBuilds);
@@ -478,6 +480,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             // Blocks scans while another page is on top, so a scan here cannot push a second
             // pallet page.
+            m_blnPageHidden = true;
             m_blnScannerBusy = true;
         }
 
@@ -496,8 +499,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 finally
                 {
                     // The flag is cleared even if processing throws, so one failed scan does not
-                    // block later scans.
-                    m_blnScannerBusy = false;
+                    // block later scans; it stays set while the page is hidden.
+                    m_blnScannerBusy = m_blnPageHidden;
                 }
             }
         }
