@@ -2024,9 +2024,13 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         {
                             if (await Alert("Alert", $"Are you sure you want to complete this {m_strPalletWord}?", "Yes", "No"))
                             {
-                                // The upload result is not checked here. The pallet is marked
-                                // complete even when some barcodes failed to upload.
-                                await UploadScans();
+                                // Marking complete happens only when every cached scan uploaded.
+                                // With nothing cached (already uploaded, for example by Print)
+                                // the pallet is still completed.
+                                if ((await App.Database.GetCachePalletDetailsByPalletID(SelectedPallet.PalletID)).Count > 0 && !await UploadScans())
+                                {
+                                    return;
+                                }
 
                                 if (await DBSQLPallet.MarkPalletAsCompleteAsync(scConnection, SelectedPallet, PalletUseByCartonExp) > 0)
                                 {
@@ -2507,10 +2511,15 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                 }
                             }
 
-                            // Cartons without a transaction are written too, under their cached
-                            // serial. They are reported afterwards.
+                            // Cartons without a transaction are not written. They are reported
+                            // afterwards.
                             foreach (ProductSerial carton in lstUploads)
                             {
+                                if (lstBarcodeError.Contains(carton.FullBarcode))
+                                {
+                                    continue;
+                                }
+
                                 await AddCache(scConnection, carton);
                             }
 
