@@ -14,6 +14,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
     public class PickOrderByCustomerPageModel : BasePageModel, IBarcodeListener
     {
         private bool m_blnScannerBusy;
+        private bool m_blnPageHidden;
         private bool m_blnShowAllPickingOrders;
         private bool m_blnFilterOrderByVehicle;
         private string[] m_arrLocations;
@@ -62,9 +63,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 finally
                 {
-                    // The flag is cleared in finally so that a failed lookup does not leave the
-                    // scanner ignoring every later scan.
-                    m_blnScannerBusy = false;
+                    // The flag is cleared in finally, unless this page is hidden, so that a failed
+                    // lookup does not leave the scanner ignoring every later scan.
+                    m_blnScannerBusy = m_blnPageHidden;
                 }
             }
         }
@@ -576,9 +577,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                 OrderList = new ObservableRangeCollection<SMSOrder>(lstOrders);
                 // The search list is reset to the full list. Any search text that is still entered
-                // is applied again by the SortOrders call that follows in ViewIsAppearing.
+                // is applied again by the SortOrders call below.
                 OrderSearchList = OrderList;
                 OrderNumber = OrderSearchList.Count.ToString();
+                SortOrders();
             }
             catch (Exception ex)
             {
@@ -830,6 +832,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 // The flag is cleared here because ViewIsDisappearing sets it when another page is
                 // pushed on top. Without this, scans would stay blocked after returning to this
                 // page.
+                m_blnPageHidden = false;
                 m_blnScannerBusy = false;
 
                 // InitialLoad must finish before GetOrders, because the filters and dates it sets
@@ -838,7 +841,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     await InitialLoad();
 
                 // GetOrders is async void and is not awaited. SortOrders may therefore run against
-                // the previous list before the new orders arrive.
+                // the previous list first; GetOrders applies the search again once the new orders
+                // arrive.
                 GetOrders();
                 SortOrders();
             }
@@ -852,6 +856,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             // Scans are blocked while another page is in front, so they do not act on this hidden
             // list.
+            m_blnPageHidden = true;
             m_blnScannerBusy = true;
         }
 
