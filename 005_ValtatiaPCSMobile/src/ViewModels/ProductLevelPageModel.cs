@@ -1042,8 +1042,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         /// <summary>
         /// Resolves a scanned or typed code to a product and adds it to the local count. Traceable
-        /// products store one local check per scanned barcode. Non-traceable products accumulate
-        /// into one check per product and location.
+        /// products store one local check per scanned carton, each carton of a pallet its own.
+        /// Non-traceable products accumulate into one check per product and location.
         /// </summary>
         private async Task ProcessBarcode(string strBarcode, string strSymbolName)
         {
@@ -1100,10 +1100,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                                     foreach (Transaction tTransaction in trList)
                                     {
-                                        // SerialNo is changed before InsertRecord, but the lookup
-                                        // key is ScannedBarcode. Every pallet line therefore finds
-                                        // the same check, and each pass overwrites its quantity
-                                        // and weight.
+                                        // SerialNo is changed before InsertRecord, so each pallet
+                                        // line gets its own check under the same scanned barcode.
                                         this.SerialNo = tTransaction.TransactionID.ToString();
                                         ProductLevelCheck plcProdLevelCheck = await this.InsertRecord();
 
@@ -1349,9 +1347,13 @@ namespace Valtatia.PCS.Mobile.ViewModels
             ProductLevelCheck plcProductLevelCheck;
             if (this.ProductTraceable == true)
             {
-                // Traceable checks are looked up by the scanned barcode. Non-traceable checks are
-                // looked up by product and location.
+                // Traceable checks are looked up by the scanned barcode and serial no. Non-traceable
+                // checks are looked up by product and location.
                 plcProductLevelCheck = await App.Database.GetProductLevelCheckByScannedBarcode(this.ScannedBarcode);
+                if (plcProductLevelCheck != null && plcProductLevelCheck.SerialNo != this.SerialNo)
+                {
+                    plcProductLevelCheck = null;
+                }
             }
             else
             {
