@@ -51,6 +51,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     await ProcessBarcode(strBarcode, strSymbologyName);
                 }
+                catch (Exception exc)
+                {
+                    await ManageExceptions(exc, "An error has occured processing barcode!");
+                }
                 finally
                 {
                     // Cleared in finally so a failed scan does not leave the scanner ignored for
