@@ -112,7 +112,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     ProductBarcodeEntity objProductBarcodeEntity = BarcodeHelper.ParseBarcode(strBarcode, strSymbolName);
                     if (objProductBarcodeEntity != null)
                     {
-                        ProcessBarcodeAsync(objProductBarcodeEntity);
+                        await ProcessBarcodeAsync(objProductBarcodeEntity);
                     }
                     else
                     {
@@ -157,7 +157,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-        private async void ProcessBarcodeAsync(ProductBarcodeEntity objProductBarcodeEntity)
+        private async Task ProcessBarcodeAsync(ProductBarcodeEntity objProductBarcodeEntity)
         {
             try
             {
@@ -331,8 +331,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     throw new AlertException("Tare Weight not selected!");
                 }
-                // This check runs on the entered weight before the tare is subtracted.
-                if (decCleanWeight < 0)
+                // This check runs on the entered weight less the selected tare.
+                if (decCleanWeight - SelectedTareWeight.Weight < 0)
                 {
                     throw new AlertException("Weight is Invalid!");
                 }
