@@ -16,6 +16,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
 {
     public partial class PurchaseOrderDetailPageModel : BasePageModel, IBarcodeListener
     {
+        // Set when the caller has already updated the no-PO order line for the carton being added.
+        private bool m_blnOrderDetailNoPOChecked = false;
+
         #region Commands
         public async void ProcessNonTraceableNoSerial()
         {
@@ -64,6 +67,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             if (this.ItemIndex < 0 || this.ItemIndex >= this.OrderDetailList.Count)
                                 throw new AlertException("The Product (" + this.CurrentBarcode.ProductCode + ") could not be found in the Purchase Order!");
 
+                            m_blnOrderDetailNoPOChecked = true;
                             this.AddCarton();
                         }
                         finally
@@ -227,6 +231,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         private async void AddCarton()
         {
+            bool blnOrderDetailChecked = m_blnOrderDetailNoPOChecked;
+            m_blnOrderDetailNoPOChecked = false;
             // AddCarton opens its own connection, so it does not rely on the caller's connection
             // still being open.
             using (SqlConnection scConnection = new SqlConnection(MyDeclaration.SQLConnectionString))
@@ -304,7 +310,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     if (intPieces < 1)
                         intPieces = selectedProduct.ProductPieces;
 
-                    CheckOrderDetailNoPO(scConnection, this.OrderDetailList[ItemIndex].ProductCode
+                    if (!blnOrderDetailChecked)
+                        CheckOrderDetailNoPO(scConnection, this.OrderDetailList[ItemIndex].ProductCode
                                                 , this.OrderDetailList[this.ItemIndex].OrderDetailWeightBase, decProductQty, productWeight);
 
                     intTransactionExpiryOffset = await this.GetOffset(OrderDetailList[ItemIndex], this.IsFrozen, scConnection, null);
@@ -340,8 +347,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             {
                                 // Non-traceable, pieces-dependent products are split into one row
                                 // per piece. For example, 3 cartons of 6 pieces gives 18 rows of 1
-                                // piece each. The per-row weight is not recalculated here.
+                                // piece each. With divide-on-manual, the per-row weight is
+                                // shared out across the pieces.
                                 intTransactionCount *= intPieces;
+                                if (this.m_blnIsDivideWeightOnManual && intPieces > 0)
+                                    decDividedWeight /= intPieces;
                                 intPieces = 1;
                             }
                         }
