@@ -29,13 +29,13 @@ namespace Valtatia.PCS.Mobile.ViewModels
             await ScreenLoading("Please wait");
             using (var scConnection = new SqlConnection(AppSettings.Instance.SQLConnectionString))
             {
-                await scConnection.OpenAsync();
                 try
                 {
                     object objError = null;
                     int intError = 0;
                     try
                     {
+                        await scConnection.OpenAsync();
                         ProductBarcodeEntity barcode = BarcodeHelper.ParseBarcode(strProductCode, "", true);
                         if (barcode == null)
                         {
@@ -511,6 +511,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 finally
                 {
                     scConnection.Close();
+                    ScreenFinished();
                 }
             }
         }
