@@ -368,6 +368,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
 						if(intPiecesDependant == 1)
 						{
 							intTransactionCount = intTransactionCount * intPieces;
+							if (m_blnIsDivideWeightOnManual && intPieces > 0)
+								decDividedWeight = decDividedWeight / intPieces;
 							intPieces = 1;
 						}
 					}

@@ -31,10 +31,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
             using (var scConnection = new SqlConnection(Helpers.AppSettings.Instance.SQLConnectionString))
             {
-                await scConnection.OpenAsync();
-
                 try
                 {
+                    await scConnection.OpenAsync();
+
                     // The quantity passed in replaces whatever the barcode carried, so every later
                     // check and write uses decQty.
                     barcode.ProductQty = decQty;
@@ -163,8 +163,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                     long lngLocationID = this.GetLocationID(barcode.ProductCategoryDescription, barcode.ProductCode);
 
-                    barcode.ProductPackage = this.GetPackage(this.OrderDetailList[ItemIndex], barcode.ProductPackage);
-                    blnTransactionFresh = this.GetFresh(this.OrderDetailList[ItemIndex], blnTransactionFresh);
+                    barcode.ProductPackage = this.GetPackage(this.OrderDetailList[index], barcode.ProductPackage);
+                    blnTransactionFresh = this.GetFresh(this.OrderDetailList[index], blnTransactionFresh);
 
                     // One call records the whole item, carrying the state, kill start, size and
                     // batch in/out IDs held by the page.
@@ -347,6 +347,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     if (AppSettings.Instance.NonTraceableCartonToPieces && !barcode.ProductTraceble && barcode.PiecesDependant)
                     {
                         intTransactionCount = intTransactionCount * intPieces;
+                        if (m_blnIsDivideWeightOnManual) { decDividedWeight = decDividedWeight / intPieces; }
                         intPieces = 1;
                     }
 
