@@ -1204,10 +1204,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         }
 
                         //Change Received Location
-                        if (IsCyreBex)
+                        if (IsCyreBex && SelectedPalletLocation != null)
                         {
-                            // This reads SelectedPalletLocation without a null check when
-                            // IsCyreBex is set.
+                            // The received location is only changed when a pallet location has
+                            // been selected.
                             DBSQLOrder.UpdateReceivedLocation(scConnection, SelectedPurchaseOrder.OrderID, SelectedPalletLocation.PalletLocationDescription);
                         }
                     }
