@@ -19,6 +19,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
     public class RecallSubOpPageModel : BasePageModel, IBarcodeListener
     {
         private bool m_blnScannerBusy;
+        private bool m_blnViewHidden = false;
         private bool m_blnRecallSubOpCheckPallet;
         private bool m_blnProductTraceable = false;
         private bool m_blnNonTraceableCommandCanExecute = true;
@@ -112,7 +113,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 finally
                 {
-                    m_blnScannerBusy = false;
+                    m_blnScannerBusy = m_blnViewHidden;
                 }
             }
         }
@@ -490,11 +491,13 @@ namespace Valtatia.PCS.Mobile.ViewModels
         protected override void ViewIsAppearing(object sender, EventArgs e)
         {
             // The scanner is accepted only while this page is visible.
+            m_blnViewHidden = false;
             m_blnScannerBusy = false;
         }
 
         protected override void ViewIsDisappearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
 
@@ -678,6 +681,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
             try
             {
                 await ScreenLoading("Please wait");
+                if (!m_blnNonTraceableCommandCanExecute)
+                {
+                    throw new AlertException("A recall is still in progress, please wait and scan again.");
+                }
                 ProductBarcodeEntity objProductBarcodeEntity = BarcodeHelper.ParseBarcode(strBarcode, strSymbolName);
                 if (objProductBarcodeEntity != null)
                 {
@@ -801,6 +808,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             foreach (DataRow drRow in dtPalletDetail.Rows)
                             {
                                 long lngSubOpID = -1;
+                                ProductQty = 1;
                                 ProductDesc = drRow["fldProductDescription"].ToString();
                                 ProductCode = drRow["fldProductCode"].ToString();
                                 ProductBarcode = drRow["fldProductEAN"].ToString();
@@ -903,6 +911,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             foreach (DataRow drRow in dtPalletDetails.Rows)
                             {
                                 lngSubOpID = Converters.ConvertToLong(drRow["fldSubOperationID"].ToString());
+                                ProductQty = 1;
                                 ProductDesc = drRow["fldProductDescription"].ToString();
                                 ProductCode = drRow["fldProductCode"].ToString();
                                 ProductBarcode = drRow["fldProductEAN"].ToString();
@@ -1164,8 +1173,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// <summary>
         /// Recalls one sub-op row on the caller's connection and transaction, removes any kill and
         /// batch records linked to the serial, adds the carton back to product stock, and records
-        /// the entry for display. Errors are caught and reported here, not rethrown, so the
-        /// caller's transaction still commits after a failure.
+        /// the entry for display. Errors are reported here and rethrown, so the caller's
+        /// transaction is rolled back after a failure.
         /// </summary>
         async private Task RemoveRecordAsync(string strData, SqlConnection scConnection, SqlTransaction stTransaction, bool blnIsPallet, long lngSubOpID)
         {
@@ -1229,6 +1238,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             catch (Exception ex)
             {
                 await ManageExceptions(ex, "An error has occured removing sub op records!");
+                throw;
             }
         }
 
@@ -1305,6 +1315,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             catch (Exception ex)
             {
                 await ManageExceptions(ex, "An error has occured sub op records!");
+                throw;
             }
         }
 
