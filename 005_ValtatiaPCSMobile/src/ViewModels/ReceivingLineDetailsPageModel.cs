@@ -288,9 +288,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
             try
             {
-                // Only an OrderDetail is accepted. The line is then read through the
+                // Only an OrderLineDetails is accepted. The line is then read through the
                 // OrderLineDetails type.
-                if (initData is OrderDetail)
+                if (initData is OrderLineDetails)
                 {
                     SelectedOrderLineDetail = initData as OrderLineDetails;
                     // From here down, each field is read from the line's selected batch or from
