@@ -1095,10 +1095,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
             m_blnScannerBusy = true;
 
             // A site change is acted on when leaving the page rather than at save time. The user
-            // is sent to the download page every time the page disappears while the flag is set,
-            // because nothing here clears it.
+            // is sent to the download page once, and the flag is cleared before the prompt.
             if (m_blnPalletLocationRequired)
             {
+                m_blnPalletLocationRequired = false;
                 await Alert("Download Data is required!");
                 await CoreMethods.PushPageModel<DownloadPageModel>();
             }
