@@ -975,11 +975,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 // before it looks up the picked serial.
                 m_pSelectedProduct = App.Database.GetProduct(CurrentBarcode.ProductCode);
 
-                if (CurrentBarcode.ProductTraceble == true)
+                // A pallet carries no product code, so it goes to the transfer as a serial does.
+                if (CurrentBarcode.ProductTraceble == true || CurrentBarcode.IsPallet == true)
                 {
                     if (CurrentBarcode.HasSerialNo == true)
                     {
-                        if (IsCyreBex == true)
+                        if (IsCyreBex == true && CurrentBarcode.IsPallet == false)
                         {
                             await CheckForCustomerOrderTransfer(CurrentBarcode);
                         }
@@ -1519,7 +1520,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                 // The list and totals are refreshed once after each item, whether it was a pallet
                 // or a carton.
-                if (m_blnIsReloadScreen == true)
+                if (m_blnIsReloadScreen == true || objProductBarcodeEntity.IsPallet == true)
                 {
                     LoadStockTransferList(scConnection);
                 }
@@ -3288,7 +3289,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                 throw new ProductNotFoundException("Product (" + barcode.FullBarcode + ") could not be found on your system, would you like to associate the barcode to a product?");
                             }
 
-                            if (App.Database.GetProduct(barcode.ProductEANBarcode) == null)
+                            if (App.Database.GetProduct(barcode.ProductCode) == null)
                             {
                                 throw new AlertException("The Product could not be found, Please download data if needed.");
                             }
@@ -3503,9 +3504,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             };
                         }
 
-                        // IsCyreBex goes through the order transfer match and leaves the popup
-                        // open on success.
-                        if (IsCyreBex == true)
+                        // In IsCyreBex mode a serial goes through the order transfer match and
+                        // leaves the popup open on success.
+                        if (IsCyreBex == true && objProductBarcodeEntity.IsPallet == false)
                         {
                             await CheckForCustomerOrderTransfer(objProductBarcodeEntity);
                         }
