@@ -134,7 +134,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// </summary>
         public async void BarcodeScanned(string strBarcode, string strSymbologyName)
         {
-            if (!m_blnScannerBusy)
+            if (!m_blnScannerBusy && m_blnNonTraceableCommandCanExecute)
             {
                 m_blnScannerBusy = true;
                 try
@@ -2669,7 +2669,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 await SetConfigs();
                 LoadProductTypes();
 
-                m_lstPalletLocations = App.Database.GetPalletLocations();
+                PalletLocations = App.Database.GetPalletLocations();
                 if(AppSettings.Instance.SubOpNonTraceableOnlyQty)
                 {
                     ShowLocation = false;
