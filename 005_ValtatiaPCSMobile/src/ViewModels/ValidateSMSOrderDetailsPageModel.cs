@@ -35,6 +35,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         private ProductBarcodeEntity m_objCurrentBarode;
         private decimal m_decPickWeightTolerance;
         private bool m_blnScannerBusy;
+        private readonly HashSet<long> m_lstAppliedPallets = new HashSet<long>();
         #endregion
 
         #region Properties
@@ -304,6 +305,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 long palletID = barcodeEntity.PalletNo;
                 palletID.ToString();
 
+                if (m_lstAppliedPallets.Contains(palletID))
+                {
+                    throw new AlertException("The Pallet (" + palletID.ToString() + ") has already been applied to the order!");
+                }
+
                 List<Dictionary<string, object>> listPalletSummary = DBSQLSMSOrder.GetPalletSummary(MyDeclaration.SQLConnectionString, palletID);
                 ValidateSMSOrders tempOrderDetail = null;
 
@@ -319,7 +325,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         if (ItemIndex != -1)
                         {
                             tempOrderDetail = AllValidatedOrders[ItemIndex].Clone();
-                            if (tempOrderDetail != null)
+                            if (tempOrderDetail != null && !tempOrderDetail.Validated)
                             {
                                 decimal decQuantity = Converters.ConvertToDecimal(dict["ProductQuantity"].ToString());
                                 decimal decWeight = Converters.ConvertToDecimal(dict["ProductWeight"].ToString());
@@ -340,6 +346,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                     throw new AlertException("Unable to update validated order item!");
                                 }
 
+                                m_lstAppliedPallets.Add(palletID);
                                 AllValidatedOrders[ItemIndex] = tempOrderDetail;
                                 SortOrders(m_blnIsShowAll);
                                 EmitSuccess();
