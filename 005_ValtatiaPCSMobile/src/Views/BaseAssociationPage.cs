@@ -56,8 +56,8 @@ namespace Valtatia.PCS.Mobile.Views
                 {
                     m_fabScan = new FloatingActionButton { Text = "Scan" };
                     m_fabScan.SetBinding(Syncfusion.XForms.Buttons.SfButton.CommandProperty, "CameraScannerCommand");
-                    // A new button is added on every appearance. Clearing the field on
-                    // disappearing does not take it out of the grid.
+                    // A new button is added on every appearance. Disappearing takes it out of
+                    // the grid again.
                     g.Children.Add(m_fabScan);
                 }
                 else
@@ -71,7 +71,9 @@ namespace Valtatia.PCS.Mobile.Views
         protected override void OnDisappearing()
         {
             base.OnDisappearing();
-            // This only drops the reference; the button stays a child of the grid.
+            // The button is taken out of the grid and the reference dropped.
+            if (m_fabScan != null && Content is Grid g)
+                g.Children.Remove(m_fabScan);
             if (AppSettings.Instance.ShowCameraScanner)
                 m_fabScan = null;
         }

@@ -52,7 +52,7 @@ namespace Valtatia.PCS.Mobile.Views
             base.OnAppearing();
 
             // As in the other base pages, a new scan button is added on each appearance when the
-            // content is a Grid.
+            // content is a Grid, and taken out again on disappearing.
             if (Content is Grid g)
             {
                 if (AppSettings.Instance.ShowCameraScanner)
@@ -72,6 +72,8 @@ namespace Valtatia.PCS.Mobile.Views
         protected override void OnDisappearing()
         {
             base.OnDisappearing();
+            if (m_fabScan != null && Content is Grid g)
+                g.Children.Remove(m_fabScan);
             if (AppSettings.Instance.ShowCameraScanner)
                 m_fabScan = null;
         }

@@ -127,8 +127,8 @@ namespace Valtatia.PCS.Mobile.Views
             {
                 if (Helpers.AppSettings.Instance.ShowCameraScanner)
                 {
-                    // A new button is created and added on every appearance; clearing the field
-                    // later does not remove it from the grid.
+                    // A new button is created and added on every appearance; OnDisappearing takes
+                    // it out of the grid again.
                     m_fabScan = new Controls.FloatingActionButton { Text = "Scan" };
                     m_fabScan.SetBinding(Syncfusion.XForms.Buttons.SfButton.CommandProperty, "CameraScannerCommand");
                     content.Children.Add(m_fabScan);
@@ -147,9 +147,13 @@ namespace Valtatia.PCS.Mobile.Views
             base.OnDisappearing();
 
             // The setting is read again here, so toggling it while the page is visible changes
-            // whether the field is cleared.
+            // whether the button is removed.
             if (Helpers.AppSettings.Instance.ShowCameraScanner)
             {
+                if (m_fabScan != null && Content is Grid content)
+                {
+                    content.Children.Remove(m_fabScan);
+                }
                 m_fabScan = default;
             }
         }

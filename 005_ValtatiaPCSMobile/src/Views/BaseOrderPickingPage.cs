@@ -113,8 +113,8 @@ namespace Valtatia.PCS.Mobile.Views
             {
                 if (Helpers.AppSettings.Instance.ShowCameraScanner)
                 {
-                    // Created afresh on each appearance and added to the grid, so repeated visits
-                    // add another button.
+                    // Created afresh on each appearance and added to the grid; OnDisappearing
+                    // takes it out again.
                     m_fabScan = new Controls.FloatingActionButton { Text = "Scan" };
                     m_fabScan.SetBinding(Syncfusion.XForms.Buttons.SfButton.CommandProperty, "CameraScannerCommand");
                     content.Children.Add(m_fabScan);
@@ -132,9 +132,13 @@ namespace Valtatia.PCS.Mobile.Views
         {
             base.OnDisappearing();
 
-            // Only the field reference is dropped; the button stays among the grid's children.
+            // The button is taken out of the grid's children and the field reference dropped.
             if (Helpers.AppSettings.Instance.ShowCameraScanner)
             {
+                if (m_fabScan != null && Content is Grid content)
+                {
+                    content.Children.Remove(m_fabScan);
+                }
                 m_fabScan = default;
             }
         }

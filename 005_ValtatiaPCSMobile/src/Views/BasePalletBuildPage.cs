@@ -94,8 +94,7 @@ namespace Valtatia.PCS.Mobile.Views
             {
                 if (Helpers.AppSettings.Instance.ShowCameraScanner)
                 {
-                    // A new button is added each time the page appears; nothing here removes the
-                    // previous one.
+                    // A new button is added each time the page appears; OnDisappearing removes it.
                     m_fabScan = new Controls.FloatingActionButton { Text = "Scan" };
                     m_fabScan.SetBinding(Syncfusion.XForms.Buttons.SfButton.CommandProperty, "CameraScannerCommand");
                     content.Children.Add(m_fabScan);
@@ -113,9 +112,13 @@ namespace Valtatia.PCS.Mobile.Views
         {
             base.OnDisappearing();
 
-            // Clearing the field does not detach the button from the grid.
+            // The button is detached from the grid and the field cleared.
             if (Helpers.AppSettings.Instance.ShowCameraScanner)
             {
+                if (m_fabScan != null && Content is Grid content)
+                {
+                    content.Children.Remove(m_fabScan);
+                }
                 m_fabScan = default;
             }
         }

@@ -94,8 +94,7 @@ namespace Valtatia.PCS.Mobile.Views
             {
                 if (Helpers.AppSettings.Instance.ShowCameraScanner)
                 {
-                    // Created and added on every appearance, so returning to the page adds another
-                    // button.
+                    // Created and added on every appearance; OnDisappearing takes it out again.
                     m_fabScan = new Controls.FloatingActionButton { Text = "Scan" };
                     m_fabScan.SetBinding(Syncfusion.XForms.Buttons.SfButton.CommandProperty, "CameraScannerCommand");
                     content.Children.Add(m_fabScan);
@@ -112,9 +111,13 @@ namespace Valtatia.PCS.Mobile.Views
         {
             base.OnDisappearing();
 
-            // Only the reference is cleared; the button remains in the grid.
+            // The button is taken out of the grid and the reference cleared.
             if (Helpers.AppSettings.Instance.ShowCameraScanner)
             {
+                if (m_fabScan != null && Content is Grid content)
+                {
+                    content.Children.Remove(m_fabScan);
+                }
                 m_fabScan = default;
             }
         }

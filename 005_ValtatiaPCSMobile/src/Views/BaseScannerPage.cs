@@ -85,9 +85,13 @@ namespace Valtatia.PCS.Mobile.Views
         {
             base.OnDisappearing();
 
-            // This only drops the field reference. The button stays in the grid's children.
+            // The button is taken out of the grid's children and the field reference dropped.
             if (AppSettings.Instance.ShowCameraScanner)
             {
+                if (m_fabScan != null && Content is Grid grid)
+                {
+                    grid.Children.Remove(m_fabScan);
+                }
                 m_fabScan = null;
             }
         }
