@@ -78,9 +78,13 @@ namespace Valtatia.PCS.Mobile.Views
         {
             base.OnDisappearing();
 
-            // Only the field is cleared. The grid still holds the button.
+            // The button is taken out of the grid and the field is cleared.
             if (AppSettings.Instance.ShowCameraScanner)
             {
+                if (m_fabScan != null && Content is Grid grid)
+                {
+                    grid.Children.Remove(m_fabScan);
+                }
                 m_fabScan = null;
             }
         }
