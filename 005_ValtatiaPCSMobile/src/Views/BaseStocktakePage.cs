@@ -78,7 +78,12 @@ namespace Valtatia.PCS.Mobile.Views
         {
             base.OnDisappearing();
 
-            // This clears the reference only. It does not remove the button from the grid.
+            if (m_fabScan != null && Content is Grid grid)
+            {
+                grid.Children.Remove(m_fabScan);
+            }
+
+            // This clears the reference. The button has already been removed from the grid above.
             if (AppSettings.Instance.ShowCameraScanner)
             {
                 m_fabScan = null;
