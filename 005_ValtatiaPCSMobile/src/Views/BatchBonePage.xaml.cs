@@ -33,13 +33,13 @@ namespace Valtatia.PCS.Mobile.Views
 
         private void RightImageDeleteItem_BindingContextChanged(object sender, EventArgs e)
         {
-            // The right swipe template is shared by every row, so the tap gesture is attached only
-            // once, on the first binding; later rows reuse that one command, which acts on
-            // SelectedBatchDetail.
-            if (rightDeleteImage == null)
+            // Each swipe view the template makes gets the tap gesture once; a view that already
+            // has one is skipped. The command acts on SelectedBatchDetail.
+            rightDeleteImage = sender as Image;
+            var vwRow = rightDeleteImage.Parent.Parent as global::Xamarin.Forms.View;
+            if (!vwRow.GestureRecognizers.OfType<TapGestureRecognizer>().Any())
             {
-                rightDeleteImage = sender as Image;
-                (rightDeleteImage.Parent.Parent as global::Xamarin.Forms.View).GestureRecognizers.Add(new TapGestureRecognizer()
+                vwRow.GestureRecognizers.Add(new TapGestureRecognizer()
                 {
                     Command = ViewModel.DeleteItemCommand
                 });

@@ -31,14 +31,14 @@ namespace Valtatia.PCS.Mobile.Views
 		/// </summary>
 		void RightImageDeleteItem_BindingContextChanged(object sender, EventArgs e)
 		{
-			// Only the first image that raises BindingContextChanged gets wired, so later
-			// rebinding or recycling never adds a second tap gesture.
-			if (rightDeliveryItemImage == null)
+			// Each image is wired once; a row that already has a tap gesture is skipped, so
+			// later rebinding or recycling never adds a second tap gesture.
+			rightDeliveryItemImage = sender as Image;
+			var rowView = ((rightDeliveryItemImage.Parent).Parent) as View;
+			if (!rowView.GestureRecognizers.OfType<TapGestureRecognizer>().Any())
 			{
-				rightDeliveryItemImage = sender as Image;
-
 				//add a Tap gesture (command) in the image item
-				((((rightDeliveryItemImage.Parent).Parent) as View).GestureRecognizers).Add(new TapGestureRecognizer
+				(rowView.GestureRecognizers).Add(new TapGestureRecognizer
 				{
 					//when the command is called
 					Command = ViewModel.DeleteDeliveryItemCommand

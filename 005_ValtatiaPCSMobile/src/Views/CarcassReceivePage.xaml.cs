@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using Valtatia.Common;
 using Syncfusion.SfDataGrid.XForms;
 using Xamarin.Forms;
@@ -35,13 +36,14 @@ namespace Valtatia.PCS.Mobile.Views
         {
             try
             {
-                // The swipe template is reused across rows, so the tap recognizer is attached only
-                // once; without this guard every rebinding would add another recognizer and fire
-                // DeleteCommand repeatedly.
-                if (rightImage == null)
+                // Each swipe view gets the tap recognizer once; a view that already has one is
+                // skipped, so a rebinding does not add another recognizer and fire DeleteCommand
+                // repeatedly.
+                this.rightImage = sender as Image;
+                View vwRight = (this.rightImage.Parent.Parent) as View;
+                if (!vwRight.GestureRecognizers.OfType<TapGestureRecognizer>().Any())
                 {
-                    this.rightImage = sender as Image;
-                    ((this.rightImage.Parent.Parent) as View).GestureRecognizers.Add(new TapGestureRecognizer { Command = ViewModel.DeleteCommand });
+                    vwRight.GestureRecognizers.Add(new TapGestureRecognizer { Command = ViewModel.DeleteCommand });
                 }
             }
             catch (Exception ex)
@@ -100,11 +102,12 @@ namespace Valtatia.PCS.Mobile.Views
         {
             try
             {
-                // Same once-only rule as the delete image, here wiring EditCommand.
-                if (leftImage == null)
+                // Same once-per-view rule as the delete image, here wiring EditCommand.
+                this.leftImage = sender as Image;
+                View vwLeft = (this.leftImage.Parent.Parent) as View;
+                if (!vwLeft.GestureRecognizers.OfType<TapGestureRecognizer>().Any())
                 {
-                    this.leftImage = sender as Image;
-                    ((this.leftImage.Parent.Parent) as View).GestureRecognizers.Add(new TapGestureRecognizer { Command = ViewModel.EditCommand });
+                    vwLeft.GestureRecognizers.Add(new TapGestureRecognizer { Command = ViewModel.EditCommand });
                 }
             }
             catch (Exception ex)
