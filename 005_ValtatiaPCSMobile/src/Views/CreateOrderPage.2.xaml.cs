@@ -66,13 +66,13 @@ namespace Valtatia.PCS.Mobile.Views
 
         public override void CreateCustomResult(string result)
         {
-            var page = (CreateOrderPage)BindingContext;
+            var page = this;
             page.AddProductViaBarcode(result, "");
         }
 
         private void BtnDelete_Tapped(object sender, EventArgs e)
         {
-            var page = (CreateOrderPage)BindingContext;
+            var page = this;
             string deleteId = null;
             // This is an exact type match, so a subclass of OrderModel or a null context deletes
             // nothing.
