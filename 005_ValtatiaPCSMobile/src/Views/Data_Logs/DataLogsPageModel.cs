@@ -178,8 +178,8 @@ namespace Valtatia.PCS.Mobile.Views.Data_Logs
         public Command ExportCommand { get; }
 
         /// <summary>
-        /// The file name uses Table even when DataList came from the event log, and a null Table
-        /// throws here and is routed to ManageExceptions.
+        /// The file name uses Table even when DataList came from the event log, and falls back to
+        /// "EventLog" when no table is selected.
         /// </summary>
         private async void Export()
         {
@@ -189,7 +189,7 @@ namespace Valtatia.PCS.Mobile.Views.Data_Logs
             {
                 // The "hh" format is the 12-hour clock without AM/PM, so exports twelve hours
                 // apart in one day can get the same name, e.g. 1 AM and 1 PM both give "010000".
-                string strFileName = string.Format("{0} - {1:yyyyMMddhhmmss}.csv", Table.TableName, DateTime.Now);
+                string strFileName = string.Format("{0} - {1:yyyyMMddhhmmss}.csv", Table?.TableName ?? "EventLog", DateTime.Now);
                 string strCSV = Converters.ToCSVString(DataList);
                 // Writing goes through the platform service resolved from DependencyService; the
                 // alert shows the path it returns.
