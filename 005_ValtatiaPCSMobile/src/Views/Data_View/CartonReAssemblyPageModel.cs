@@ -179,10 +179,10 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
                     string strResult = await CoreMethods.DisplayActionSheet("Duplicate Serial No's Found!", "Cancel", null, lstSeriels.ToArray());
                     if(strResult != "Cancel")
                     {
-                        string[] arrResults = strResult.Split('|');
-                        if (arrResults.Length == 0)
+                        int intIndex = lstSeriels.IndexOf(strResult);
+                        if (intIndex < 0)
                             return;
-                        Barcode = lstBarcodes.FirstOrDefault(b => b.ProductSerialNo == arrResults[0].Trim());
+                        Barcode = lstBarcodes[intIndex];
                     }
                 }
                 else if (lstBarcodes.Count == 1)
