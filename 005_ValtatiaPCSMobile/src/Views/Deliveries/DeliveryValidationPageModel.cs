@@ -181,11 +181,10 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
             {
                 using (SqlConnection scConnection = new SqlConnection(MyDeclaration.SQLConnectionString))
                 {
-                    scConnection.Open();
-
                     try
                     {
                         await ScreenLoading("Loading...");
+                        scConnection.Open();
 
                         // Guards against no selection (-1) and against an index left over from a
                         // list that has since changed.
@@ -311,28 +310,29 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
         
         public async Task GetLineItem(SqlConnection scConnection, long lngOrderID)
         {
-            // ItemIndex becomes -1 when the order is not in the list yet, because IndexOf of a
+            // intIndex becomes -1 when the order is not in the list yet, because IndexOf of a
             // null result finds nothing.
-            ItemIndex = Scans.IndexOf(Scans.FirstOrDefault(s => s.OrderID == lngOrderID));
+            int intIndex = Scans.IndexOf(Scans.FirstOrDefault(s => s.OrderID == lngOrderID));
 
             // A new order is loaded and added only if it has data, so unknown order numbers never
             // add an empty row.
-            if (ItemIndex < 0)
+            if (intIndex < 0)
             {
                 Scans sScans = new Scans();
 
                 await sScans.Get(scConnection, lngOrderID);
 
                 if (!sScans.HasData) throw new AlertException($"Order ID ({lngOrderID}) not found in records!");
-                // New orders go to the top of the list and ItemIndex keeps -1, so Clear will
+                // New orders go to the top of the list and ItemIndex is set to -1, so Clear will
                 // refuse to act until an existing order is selected.
                 Scans.Insert(0, sScans);
+                ItemIndex = -1;
             }
             else
             {
                 // An order already in the list is reloaded in place rather than added twice,
                 // keeping one row per order ID.
-                await Scans[ItemIndex].Get(scConnection, lngOrderID);
+                await Scans[intIndex].Get(scConnection, lngOrderID);
             }
         }
 
