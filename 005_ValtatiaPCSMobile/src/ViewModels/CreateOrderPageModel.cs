@@ -23,6 +23,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         #region Members
 
         bool m_blnScannerBusy = false;
+        bool m_blnViewHidden = false;
         int m_intCartonCount = 0;
         int m_intFreshCarton = 0;
         int m_intFrozenCarton = 0;
@@ -82,9 +83,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 finally
                 {
-                    // The flag is released in finally so that a failed scan does not leave the
-                    // scanner ignored for the rest of the session.
-                    m_blnScannerBusy = false;
+                    // The flag is released in finally, unless the page was hidden meanwhile, so that
+                    // a failed scan does not leave the scanner ignored for the rest of the session.
+                    m_blnScannerBusy = m_blnViewHidden;
                 }
             }
         }
@@ -1966,6 +1967,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             base.ViewIsAppearing(sender, e);
             // This clears the busy flag set when the page was hidden, so scanning resumes after
             // returning from another page.
+            m_blnViewHidden = false;
             m_blnScannerBusy = false;
 
             if (this.m_objSelectedProduct != null)
@@ -1983,6 +1985,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             // Scans are ignored while another page is in front, so they do not change this order
             // in the background.
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
         #endregion

@@ -29,6 +29,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// scans while it is true, so only one barcode is processed at a time.
         /// </summary>
         private Boolean m_blnScannerBusy;
+        private Boolean m_blnViewHidden;
         /// <summary>
         /// Set by the edit menu. True ("Edit") clears the pallet's production before cartons are
         /// added. False ("Add") adds to what is already there.
@@ -986,6 +987,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// </summary>
         protected override void ViewIsAppearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = false;
             m_blnScannerBusy = false;
 
             if (AppSettings.Instance.DefaultCustomerCustomization.Equals("GALNETRA"))
@@ -1000,6 +1002,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         protected override void ViewIsDisappearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
 
@@ -1019,7 +1022,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 finally
                 {
-                    m_blnScannerBusy = false;
+                    m_blnScannerBusy = m_blnViewHidden;
                 }
             }
         }

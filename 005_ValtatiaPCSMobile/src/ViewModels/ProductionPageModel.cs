@@ -20,6 +20,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
     public class ProductionPageModel : BasePageModel, IBarcodeListener
     {
         private bool m_blnScannerBusy;
+        private bool m_blnViewHidden;
         private string m_strPopupTitle = "";
         private bool m_blnIsPopup;
         private DateTime m_dtSelectedDate = DateTime.Now;
@@ -53,8 +54,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 finally
                 {
-                    // No more barcodes to process
-                    m_blnScannerBusy = false;
+                    // No more barcodes to process, unless the page was hidden meanwhile
+                    m_blnScannerBusy = m_blnViewHidden;
                 }
             }
         }
@@ -409,6 +410,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         protected override async void ViewIsAppearing(object sender, System.EventArgs e)
         {
             // Scanning is re-enabled whenever the screen comes back into view.
+            m_blnViewHidden = false;
             m_blnScannerBusy = false;
             await GetProcessingState();
             await CreateNewBatch();
@@ -420,6 +422,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             // The busy flag is set while the screen is hidden, so scans that arrive then are
             // ignored.
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
 

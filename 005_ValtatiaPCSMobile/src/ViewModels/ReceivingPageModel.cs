@@ -40,7 +40,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 finally
                 {
-                    m_blnScannerBusy = false;
+                    m_blnScannerBusy = m_blnViewHidden;
                 }
             }
         }
@@ -181,6 +181,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// page is visible and idle.
         /// </summary>
         private bool m_blnScannerBusy;
+        private bool m_blnViewHidden;
 
         /// <summary>
         /// Declarations
@@ -818,6 +819,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             try
             {
                 //Protect against breakpoint
+                this.m_blnViewHidden = false;
                 this.m_blnScannerBusy = false;
 
                 // When the page reappears, orders are reloaded and the popup filter re-applied.
@@ -840,6 +842,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             // Scans are blocked while another page is on top. The flag is cleared again when this
             // page reappears.
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
     }

@@ -43,9 +43,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 finally
                 {
-                    // The flag is cleared in finally so that an exception thrown by ProcessBarcode
-                    // cannot leave the scanner locked for good.
-                    m_blnScannerBusy = false;
+                    // The flag is cleared in finally, unless the page was hidden meanwhile, so that
+                    // an exception thrown by ProcessBarcode cannot leave the scanner locked for good.
+                    m_blnScannerBusy = m_blnViewHidden;
                 }
             }
         }
@@ -96,6 +96,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// </summary>
         private bool m_blnIsStockStransfer = true;
         private bool m_blnScannerBusy;
+        private bool m_blnViewHidden;
         /// <summary>
         /// Mirrors the PCSMobileStockTransferReloadScreen config, which defaults to TRUE. When
         /// true, every scan reloads the whole list from the database. When false, the new row is
@@ -4666,6 +4667,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// </summary>
         protected override async void ViewIsAppearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = false;
             m_blnScannerBusy = false;
             m_blnIsItemLookup = false;
 
@@ -4684,6 +4686,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// </summary>
         protected override async void ViewIsDisappearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
 
             if (m_blnIsItemLookup == false)

@@ -27,6 +27,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         #region Private Properties
         private bool m_blnScannerBusy;
+        private bool m_blnViewHidden;
         private bool m_blnUploadStocktakeCommandCanExecute = true;
         private bool m_blnReUploadCommandCanExecute = true;
         private bool m_blnReUploadNoClearCommandCanExecute = true;
@@ -751,9 +752,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 finally
                 {
-                    // The flag is cleared in finally, so a failed scan does not block the scanner
-                    // for good.
-                    m_blnScannerBusy = false;
+                    // The flag is cleared in finally, unless the page was hidden meanwhile, so a
+                    // failed scan does not block the scanner for good.
+                    m_blnScannerBusy = m_blnViewHidden;
                 }
             }//if (!m_blnScannerBusy)
         }
@@ -1279,6 +1280,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             base.ViewIsAppearing(sender, e);
             // The busy flag is cleared on every appearance to undo the block that
             // ViewIsDisappearing set.
+            m_blnViewHidden = false;
             m_blnScannerBusy = false;
             // This runs only after ReverseInit has received a product from the lookup page. The
             // popup is then shown here instead of in ReverseInit, once this page is visible again.
@@ -1328,6 +1330,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             // Setting the flag while the page is hidden stops scans from reaching this screen when
             // another page is on top. ViewIsAppearing clears it again.
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
 

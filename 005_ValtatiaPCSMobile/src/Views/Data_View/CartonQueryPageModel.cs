@@ -22,6 +22,7 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
         #region Attributes
 
         private bool m_blnScannerBusy;
+        private bool m_blnViewHidden;
         private Transaction m_tCarton;
 
         #endregion
@@ -50,9 +51,9 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
             }
             finally
             {
-                // This is released in finally so that a failed lookup does not leave the scanner
-                // blocked for the rest of the page's life.
-                m_blnScannerBusy = false;
+                // This is released in finally, unless the page was hidden meanwhile, so that a
+                // failed lookup does not leave the scanner blocked for the rest of the page's life.
+                m_blnScannerBusy = m_blnViewHidden;
             }
         }
 
@@ -193,11 +194,13 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
         /// </summary>
         protected override void ViewIsAppearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = false;
             m_blnScannerBusy = false;
         }
 
         protected override void ViewIsDisappearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
 

@@ -22,6 +22,7 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
     public class CartonReAssemblyPageModel : BasePageModel, IBarcodeListener
     {
         bool m_blnScannerBusy;
+        bool m_blnViewHidden;
         bool m_blnScanInnerBags;
         ProductBarcodeEntity m_pbeBarcode;
         bool m_blnCanReAssemble;
@@ -39,7 +40,7 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
                 }
                 finally
                 {
-                    m_blnScannerBusy = false;
+                    m_blnScannerBusy = m_blnViewHidden;
                 }
             }
         }
@@ -560,10 +561,12 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
 
         protected override void ViewIsAppearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = false;
             m_blnScannerBusy = false;
         }
         protected override void ViewIsDisappearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
     }

@@ -19,6 +19,7 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
         #region Attributes
 
         private bool m_blnScannerBusy;
+        private bool m_blnViewHidden;
         private string m_strProductCode;
         private string m_strProductDescription;
         private decimal m_decTotalQty;
@@ -79,17 +80,19 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
             }
             finally
             {
-                m_blnScannerBusy = false;
+                m_blnScannerBusy = m_blnViewHidden;
             }
         }
 
         protected override void ViewIsAppearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = false;
             m_blnScannerBusy = false;
         }
 
         protected override void ViewIsDisappearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
 

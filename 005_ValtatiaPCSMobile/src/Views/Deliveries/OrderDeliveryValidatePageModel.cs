@@ -25,6 +25,9 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
         /// <summary>The scanner busy.</summary>
         private bool m_blnScannerBusy;
 
+        /// <summary>The view hidden.</summary>
+        private bool m_blnViewHidden;
+
         /// <summary>The re processing.</summary>
         private bool m_blnReProcessing;
 
@@ -1327,6 +1330,7 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
         {
             // The scanner is enabled and disabled together with page visibility.
             // ViewIsDisappearing sets the busy flag, and that flag blocks BarcodeScanned.
+            m_blnViewHidden = false;
             m_blnScannerBusy = false;
         }
 
@@ -1335,6 +1339,7 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
         /// <param name="e">The <see cref="EventArgs" /> instance containing the event data.</param>
         protected override void ViewIsDisappearing(object sender, EventArgs e)
         {
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
 
@@ -1488,9 +1493,9 @@ namespace Valtatia.PCS.Mobile.Views.Deliveries
                 }
                 finally
                 {
-                    // The flag is reset even if processing throws. Without this, the scanner would
-                    // stay locked for the life of the page.
-                    m_blnScannerBusy = false;
+                    // The flag is reset even if processing throws, unless the page was hidden
+                    // meanwhile. Without this, the scanner would stay locked for the life of the page.
+                    m_blnScannerBusy = m_blnViewHidden;
                 }
             }
         }
