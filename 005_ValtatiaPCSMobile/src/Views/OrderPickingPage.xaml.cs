@@ -188,8 +188,16 @@ namespace Valtatia.PCS.Mobile.Views
 
         async void ButProductBackOrderSelectDate_Clicked(object sender, EventArgs e)
         {
-            // An exception thrown here is not caught, and this is an async void handler.
-            ViewModel.PromptLocked(ViewModel.ItemIndex);
+            // An exception thrown here is shown as an alert, and the handler stops.
+            try
+            {
+                ViewModel.PromptLocked(ViewModel.ItemIndex);
+            }
+            catch (Exception ex)
+            {
+                await DisplayAlert("Alert", ex.Message, "Ok");
+                return;
+            }
 
             if (await DisplayAlert("Alert", "Are you sure you wish to delay this product (" + ViewModel.OrderDetailList[ViewModel.ItemIndex].ProductCode + ")?", "Yes", "No"))
             {
