@@ -22,6 +22,8 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking {
 
         private bool m_blnScannerBusy = false;
 
+        private bool m_blnViewHidden = false;
+
         /// <summary>
         /// Both bounds are taken when the page model is constructed, so by default the range is the
         /// last seven days up to that moment, including the time of day.
@@ -96,9 +98,11 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking {
                 await ProcessBarcode(strBarcode, strSymbologyName);
             }
             finally {
-                // Cleared even when processing fails, so a bad barcode never leaves the scanner
-                // ignored for the rest of the page's life.
-                m_blnScannerBusy = false;
+                // Cleared even when processing fails, unless another page now covers this one, so a
+                // bad barcode never leaves the scanner ignored for the rest of the page's life.
+                if (!m_blnViewHidden) {
+                    m_blnScannerBusy = false;
+                }
             }
         }
 
@@ -237,6 +241,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking {
         /// </summary>
         protected async override void ViewIsAppearing(object sender, EventArgs e) {
             try {
+                m_blnViewHidden = false;
                 m_blnScannerBusy = false;
 
                 GetOrders();
@@ -249,6 +254,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking {
         protected override void ViewIsDisappearing(object sender, EventArgs e) {
             // Blocks scans that arrive while the adjustment page or another page is shown, so they
             // are not handled by this hidden page.
+            m_blnViewHidden = true;
             m_blnScannerBusy = true;
         }
 
