@@ -266,6 +266,7 @@ namespace Valtatia.PCS.Mobile.Views.Orders
 
         public Command UploadCommand { get; }
         bool m_blnUploadCommandCanExecute = true;
+        Guid m_guidUploadedOrderID = Guid.Empty;
 
         /// <summary>
         /// Validates the order, saves it locally, uploads it, and then removes the local copy. The
@@ -486,8 +487,8 @@ namespace Valtatia.PCS.Mobile.Views.Orders
 
                 DataRow drOrder = dtOrders.NewRow();
                 // A new server ID is generated for every upload; it is unrelated to the local
-                // SavedOrderID.
-                drOrder["OrderID"] = Guid.NewGuid();
+                // SavedOrderID. A retry keeps the ID of the header an earlier attempt committed.
+                drOrder["OrderID"] = m_guidUploadedOrderID == Guid.Empty ? Guid.NewGuid() : m_guidUploadedOrderID;
                 drOrder["OrderDate"] = CurrentOrder.OrderDate;
                 drOrder["OrderRequiredDate"] = CurrentOrder.OrderRequiredDate;
                 drOrder["OrderReceivedDate"] = CurrentOrder.OrderReceivedDate;
@@ -527,11 +528,19 @@ namespace Valtatia.PCS.Mobile.Views.Orders
 
                 // The returned table holds the OrderID values of the inserted rows. Its first row
                 // supplies the foreign key for every detail row.
-                DataTable dtInsertedOrders = SqlBulkOperations.BulkInsert(scConnection, "Order", new[] { "OrderID" }, new[] { "OrderID" }, dtOrders, false);
+                DataTable dtInsertedOrders = m_guidUploadedOrderID == Guid.Empty ? SqlBulkOperations.BulkInsert(scConnection, "Order", new[] { "OrderID" }, new[] { "OrderID" }, dtOrders, false) : null;
 
-                if (dtInsertedOrders.Rows.Count > 0)
+                if (m_guidUploadedOrderID != Guid.Empty)
+                {
+                    // A header committed by an earlier attempt whose details did not go through is
+                    // updated and reused, so the order is not inserted twice.
+                    SqlBulkOperations.BulkUpdate(scConnection, "Order", new[] { "OrderID" }, dtOrders);
+                    guidOrderID = m_guidUploadedOrderID;
+                }
+                else if (dtInsertedOrders.Rows.Count > 0)
                 {
                     guidOrderID = dtInsertedOrders.Rows[0].GetGuid("OrderID");
+                    m_guidUploadedOrderID = guidOrderID;
                 }
                 else
                 {
