@@ -349,11 +349,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     {
                         if (await YesNoMessage("Alert", "Are you sure you wish to delete?", "Yes", "No"))
                         {
+                            Attachments objAttachment = SelectedAttachment;
                             bool blnSuccess = await Attachments.DeleteAttachedImageAsync(AppSettings.Instance.PCSWebServiceUrl,
-                                AppSettings.Instance.PCSWebServiceApiKey, SelectedAttachment.AttachmentID);
+                                AppSettings.Instance.PCSWebServiceApiKey, objAttachment.AttachmentID);
                             if (blnSuccess)
                             {
-                                AttachmentList.Remove(SelectedAttachment);
+                                AttachmentList.Remove(objAttachment);
                                 SelectedAttachment = null;
                             }
                             else

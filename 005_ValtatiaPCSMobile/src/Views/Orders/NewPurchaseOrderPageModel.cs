@@ -380,9 +380,10 @@ namespace Valtatia.PCS.Mobile.Views.Orders
                     throw new AlertException("Item not selected!");
                 }
 
-                await App.Database.DeleteSavedOrderDetail(SelectedOrderDetail);
+                SavedOrderDetail soOrderDetail = SelectedOrderDetail;
+                await App.Database.DeleteSavedOrderDetail(soOrderDetail);
 
-                OrderDetails.Remove(SelectedOrderDetail);
+                OrderDetails.Remove(soOrderDetail);
             }
             catch (Exception e)
             {

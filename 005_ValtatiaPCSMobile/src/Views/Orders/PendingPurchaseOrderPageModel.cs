@@ -71,12 +71,13 @@ namespace Valtatia.PCS.Mobile.Views.Orders {
 
                 // Line items are deleted before their order, so a failure between the two calls
                 // leaves the order row still listed rather than orphaned details.
-                await App.Database.DeleteSavedOrderDetails(SelectedOrder.SavedOrderID);
-                await App.Database.DeleteSavedOrders(SelectedOrder.SavedOrderID);
+                SavedOrder soOrder = SelectedOrder;
+                await App.Database.DeleteSavedOrderDetails(soOrder.SavedOrderID);
+                await App.Database.DeleteSavedOrders(soOrder.SavedOrderID);
 
                 // The row leaves the list only after both deletes succeed; on an exception it
                 // stays visible.
-                SavedOrders.Remove(SelectedOrder);
+                SavedOrders.Remove(soOrder);
             } catch (Exception ex) { await ManageExceptions(ex, "", true); } finally {
                 m_blnDeleteCommandCanExecute = true;
                 DeleteCommand.ChangeCanExecute();
