@@ -404,7 +404,7 @@ namespace Valtatia.PCS.Mobile.Views
 
         private void ProductInfoTap_Tapped(object sender, EventArgs e)
         {
-            popup.IsOpen = false;
+            popup.IsOpen = true;
         }
 
         private void PckLocations_Unfocused(object sender, FocusEventArgs e)
