@@ -699,7 +699,7 @@ namespace Valtatia.PCS.Mobile.Views.Products
                 // update from transaction
                 await DBSQLTransaction.UpdateAsync(scConnection, lngFromTransactionID,
                                                            new SqlParameter("@fldTransactionStateID", m_lngSoldStateID),
-                                                           new SqlParameter("@fldTransactionSold", false),
+                                                           new SqlParameter("@fldTransactionSold", true),
                                                            new SqlParameter("@fldTransactionCustomer", "N/A"),
                                                            new SqlParameter("@fldTrasnactionNote", $"{DateTime.Now:dd/MM/yyyy HH:mm:ss} - marked sold from product conversion"),
                                                            new SqlParameter("@fldBatchID", lngDefaultBatchID),
