@@ -278,6 +278,11 @@ namespace Valtatia.PCS.Mobile.Views.Products
                         throw new AlertException("Serial No (" + SerialNo + ") not in location (" + SelectedLocation.PalletLocationDescription + ")!");
                     }
 
+                    if (!SelectedProduct.ProductCode.Equals(tTransaction.ProductCode))
+                    {
+                        throw new AlertException("Serial No (" + SerialNo + ") is not product (" + SelectedProduct.ProductCode + ")!");
+                    }
+
                     //Process transaction                    
                     await ProcessTransaction(tTransaction.TransactionID, tTransaction.ProductCode, tTransaction.TransactionDateTime, tTransaction.TransactionNetWeight, SelectedLocation.PalletLocationID);
 
@@ -462,8 +467,15 @@ namespace Valtatia.PCS.Mobile.Views.Products
                 {
                     if (await Alert("Alert", "Are you sure you wish to clear all?", "Yes", "No"))
                     {
-                        // Clears only this product and location in the local db; SoldIDs is left
-                        // as is.
+                        // Clears only this product and location in the local db; the cleared
+                        // cartons are added to SoldIDs.
+                        foreach (Carton carton in Cartons)
+                        {
+                            if (!m_lstSoldIDs.Contains(carton.TransactionID))
+                            {
+                                m_lstSoldIDs.Add(carton.TransactionID);
+                            }
+                        }
                         await App.Database.DeleteAllCartons(SelectedProduct.ProductCode, SelectedLocation.PalletLocationID);
                         Cartons.Clear();
                         // After clearing, NewLevel becomes 0 while CurrentLevel keeps the backend
@@ -515,8 +527,14 @@ namespace Valtatia.PCS.Mobile.Views.Products
                 //Check started
                 if (!m_blnStarted)
                 {
-                    //Start
-                    StartCommand.Execute(null);
+                    //Start, awaited so the carton list and SoldIDs are built before this scan
+                    if (SelectedLocation != null)
+                    {
+                        List<Carton> lstLocalCartons = await App.Database.GetCartons(SelectedProduct.ProductCode, SelectedLocation.PalletLocationID);
+                        Cartons = new ObservableRangeCollection<Carton>(lstLocalCartons);
+                        await GetCurrentCartons();
+                        SetLevel();
+                    }
                 }
 
                 using (SqlConnection scConnection = new SqlConnection(AppSettings.Instance.SQLConnectionString))
