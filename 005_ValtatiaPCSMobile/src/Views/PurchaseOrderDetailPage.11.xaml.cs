@@ -58,7 +58,7 @@ namespace Valtatia.PCS.Mobile.Views
                 // keeps one decimal for the received quantity, e.g. 7.25 gives "7.3".
                 quantityGrid.Children.Add(CreateRowLabel("OrderDetailQty", "{0:F0}", 0));
                 quantityGrid.Children.Add(CreateRowLabel("OrderDetailItemType", null, 1));
-                quantityGrid.Children.Add(CreateRowLabel("OrderDetailQtyReceived", "{0:F1}", 3));
+                quantityGrid.Children.Add(CreateRowLabel("OrderDetailQtyReceived", "{0:F1}", 2));
                 itemGrid.Children.Add(quantityGrid);
 
                 var productGrid = new Grid();
