@@ -190,7 +190,11 @@ namespace Valtatia.PCS.Mobile.Views
             }
 
             // Save
-            Save_Transfer(null);
+            if (!Save_Transfer(null))
+            {
+                Item_Transfer.DisplayAlert(TITLE_ERROR, MSG_SAVE_FAILED);
+                return;
+            }
 
             // Notify
             if(App.Database.CanTransfer() == eOnOff.ON)
@@ -341,8 +345,8 @@ namespace Valtatia.PCS.Mobile.Views
             if (App.Database.CanTransfer() == eOnOff.ON)
             {
                 // Alert
-                Task.Run(() =>
-                   this.DisplayAlert(ALERT_SYNC_NULL_TITLE, ALERT_SYNC_NULL_Message, OK_BUTTON_TEXT));
+                Device.BeginInvokeOnMainThread(async () =>
+                   await this.DisplayAlert(ALERT_SYNC_NULL_TITLE, ALERT_SYNC_NULL_Message, OK_BUTTON_TEXT));
             }
 
             return WindowState.STOP;
