@@ -43,9 +43,9 @@ namespace Valtatia.PCS.Mobile.Views
             ViewModel.PopupClose();
         }
 
-        private void SelectEntry_Focused(Entry sender, FocusEventArgs e)
+        private void SelectEntry_Focused(object sender, FocusEventArgs e)
         {
-            ViewModel.SelectedEntry = sender;
+            ViewModel.SelectedEntry = sender as Entry;
         }
 
         private async void TxtWeight_Completed(object sender, EventArgs e)
