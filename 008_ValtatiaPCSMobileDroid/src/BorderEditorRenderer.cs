@@ -34,6 +34,11 @@ namespace Valtatia.PCS.Mobile.Droid
             Control.Gravity = GravityFlags.CenterVertical;
 
             BorderedEditor entryEx = Element as BorderedEditor;
+            if (entryEx == null)
+            {
+                return;
+            }
+
             UpdateBackground(entryEx);
             UpdatePadding(entryEx);
         }
@@ -42,7 +47,7 @@ namespace Valtatia.PCS.Mobile.Droid
         {
             base.OnElementPropertyChanged(sender, e);
 
-            if (Element == null)
+            if (!(Element is BorderedEditor))
             {
                 return;
             }
