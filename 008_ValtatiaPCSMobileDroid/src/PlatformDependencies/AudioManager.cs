@@ -20,7 +20,9 @@ namespace Valtatia.PCS.Mobile.Droid.PlatformDependencies
             // only after the whole asset is loaded.
             player.Reset();
             player.SetDataSource(fd);
+            fd.Close();
             player.Prepare();
+            player.Completion += (sender, e) => player.Release();
             player.Start();
         }
 
@@ -30,7 +32,9 @@ namespace Valtatia.PCS.Mobile.Droid.PlatformDependencies
             var fd = Application.Context.Assets.OpenFd("Failure.wav");
             player.Reset();
             player.SetDataSource(fd);
+            fd.Close();
             player.Prepare();
+            player.Completion += (sender, e) => player.Release();
             player.Start();
         }
 
@@ -40,7 +44,9 @@ namespace Valtatia.PCS.Mobile.Droid.PlatformDependencies
             var fd = Application.Context.Assets.OpenFd("Alert.wav");
             player.Reset();
             player.SetDataSource(fd);
+            fd.Close();
             player.Prepare();
+            player.Completion += (sender, e) => player.Release();
             player.Start();
         }
     }

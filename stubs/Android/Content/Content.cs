@@ -338,6 +338,7 @@ namespace Android.Content.Res
 		public AssetFileDescriptor(string strName, string strPath) { Name = strName; FilePath = strPath; }
 		public string Name { get; }
 		public string FilePath { get; }
+		public void Close() { }
 	}
 
 	public class Resources : Java.Lang.Object

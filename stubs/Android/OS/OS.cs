@@ -171,6 +171,9 @@ namespace Android.Media
 		private string m_strSource;
 		private bool m_blnPrepared;
 
+		/// <summary>Raised when playback ends; the stand-in plays nothing, so Start ends it at once.</summary>
+		public event EventHandler Completion;
+
 		public void Reset() { m_strSource = null; m_blnPrepared = false; }
 		public void SetDataSource(Android.Content.Res.AssetFileDescriptor afdFile) { m_strSource = afdFile.Name; }
 		public void SetDataSource(string strPath) { m_strSource = strPath; }
@@ -188,6 +191,7 @@ namespace Android.Media
 				throw new Java.Lang.IllegalStateException("Not prepared");
 			lock (AndroidDevice.SoundsPlayed)
 				AndroidDevice.SoundsPlayed.Add(m_strSource);
+			Completion?.Invoke(this, EventArgs.Empty);
 		}
 
 		public void Stop() { }
