@@ -244,7 +244,7 @@ namespace Valtatia.AndroidUpdate
                             DownloadProgress?.Invoke (this, new DownloadProgressEventArgs (intReceivedBytes, intTotalBytes));
                             await Task.Yield ();
 
-                            break;
+                            throw new EndOfStreamException ("The connection closed before the full content was received.");
                         }
 
                         intReceivedBytes += intRead;
