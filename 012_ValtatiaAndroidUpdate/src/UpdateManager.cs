@@ -258,9 +258,8 @@ namespace Valtatia.AndroidUpdate
             {
                 Device.BeginInvokeOnMainThread (async () =>
                 {
-                    await CheckForUpdates ();
-
-                    UpdateManager.UpdateAvailable?.Invoke ();
+                    if (await CheckForUpdates ())
+                        UpdateManager.UpdateAvailable?.Invoke ();
                 });
             }
         }
