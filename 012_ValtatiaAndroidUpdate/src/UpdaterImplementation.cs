@@ -186,22 +186,22 @@ namespace Valtatia.AndroidUpdate
         }
 
         /// <summary>
-        /// Installs the APK on older API levels by writing it to external storage and opening it with the
+        /// Installs the APK on older API levels by writing it to app storage and opening it with the
         /// package installer.
         /// </summary>
         /// <param name="abytApk">APK to install.</param>
         private static void InstallApiLevelVeryOld (byte [] abytApk)
         {
-            var sdcard = Android.OS.Environment.ExternalStorageDirectory;
-            var file = new Java.IO.File (sdcard + "/download/update.apk");
+            var dir = _appContext.FilesDir;
+            var file = new Java.IO.File (dir, "update.apk");
             if (!file.Exists ())
             {
                 file.CreateNewFile ();
             }
 
-            using (var fos = new FileOutputStream (file))
+            using (var fos = _appContext.OpenFileOutput ("update.apk", FileCreationMode.WorldReadable))
             {
-                fos.Write (abytApk);
+                fos.Write (abytApk, 0, abytApk.Length);
             }
 
             StrictMode.SetVmPolicy (new StrictMode.VmPolicy.Builder ().Build ());

@@ -28,6 +28,13 @@ namespace Android.Content
 		public virtual Java.IO.File FilesDir => new Java.IO.File(AndroidDevice.FilesDir);
 		public virtual Java.IO.File CacheDir => new Java.IO.File(AndroidDevice.CacheDir);
 
+		/// <summary>Opens a file in the app's files folder for writing, replacing what it held.</summary>
+		public virtual Stream OpenFileOutput(string strName, FileCreationMode fcmMode)
+		{
+			Directory.CreateDirectory(AndroidDevice.FilesDir);
+			return new FileStream(Path.Combine(AndroidDevice.FilesDir, strName), FileMode.Create);
+		}
+
 		/// <summary>Starts an activity: recorded on the device; an intent naming an activity class launches it.</summary>
 		public virtual void StartActivity(Intent intIntent)
 		{
@@ -144,6 +151,9 @@ namespace Android.Content
 
 		#endregion
 	}
+
+	[Flags]
+	public enum FileCreationMode { Private = 0, WorldReadable = 1 }
 
 	[Flags]
 	public enum ActivityFlags
