@@ -24,11 +24,14 @@ namespace Valtatia.Xamarin.HardwareBarcode
     {
       get
       {
-        return (Proxy.EnableBluetoothDevices);
+        return (Proxy != null && Proxy.EnableBluetoothDevices);
       }
       set
       {
-        Proxy.EnableBluetoothDevices = value;
+        if (Proxy != null)
+        {
+          Proxy.EnableBluetoothDevices = value;
+        }
       }
     }
     private static IScannerProxy        Proxy
@@ -106,7 +109,12 @@ namespace Valtatia.Xamarin.HardwareBarcode
     #region Static Methods
     public static Task<List<DeviceInfo>>    GetDevicesAsync()
     {
-      return (Proxy.GetDevicesAsync());
+      if (Proxy != null)
+      {
+        return (Proxy.GetDevicesAsync());
+      }
+
+      return (Task.FromResult(new List<DeviceInfo>()));
     }
     #endregion
 
