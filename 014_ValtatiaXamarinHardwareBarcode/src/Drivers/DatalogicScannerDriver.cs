@@ -55,7 +55,11 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 
 				//Check barcode manager initialization
 				if(m_bmDecoder.IsInitialized == false)
+				{
+					m_bmDecoder.Dispose();
+					m_bmDecoder = null;
 					throw new System.Exception("DataLogic scanner initialization failed.");
+				}
 				// Configuration and listener setup happen only on the first open. A decode error
 				// here is swallowed, which leaves the manager open but possibly without a
 				// listener.
