@@ -136,7 +136,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 		private async Task OpenBarcodeReader()
 		{
 			// READER_ALREADY_OPENED is treated as success so that defaults are still applied. Any
-			// other result leaves the reader unconfigured, with no error.
+			// other result releases the reader so that a later open tries again, with no error.
 			BarcodeReader.Result openResult = await m_brReader.OpenAsync();
 
 			if(openResult.Code == BarcodeReader.Result.Codes.SUCCESS ||
@@ -144,6 +144,12 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 			{
 				//Initially configure all symbologies to their default values
 				await SetConfig(new ScannerSettings());
+			}
+			else
+			{
+				m_brReader.BarcodeDataReady -= m_brReader_BarcodeDataReady;
+				m_brReader.Dispose();
+				m_brReader = null;
 			}
 		}
 
