@@ -44,6 +44,8 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
             {
                 // The claim gives this app exclusive use of the scanner until CloseAsync.
                 m_cbsClaimedScanner = await m_wbsScanner.ClaimScannerAsync();
+                if (m_cbsClaimedScanner == null)
+                    return;
 
                 // Handlers are attached before EnableAsync so that no scan arriving right after
                 // enabling is missed.
