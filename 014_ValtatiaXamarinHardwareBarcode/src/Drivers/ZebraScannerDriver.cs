@@ -24,6 +24,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 		private bool _enabled;
 		private bool _reconfiguring;
 		private bool _convertUpcAToEan13;
+		private bool _disabledByCaller;
 
 		public static bool IsValidDevice()
 		{
@@ -66,6 +67,8 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 
 		public override Task EnableAsync()
 		{
+			_disabledByCaller = false;
+
 			if (_scanner != null)
 			{
 				if (!_scanner.IsEnabled)
@@ -90,6 +93,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 		public override Task DisableAsync()
 		{
 			_enabled = false;
+			_disabledByCaller = true;
 
 			if (_scanner != null)
 			{
@@ -189,12 +193,15 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 						_scanner.Data += OnScannerData;
 						_scanner.Status += OnScannerStatus;
 
-						_scanner.Enable();
-						SetConfig(_settings);
-						_scanner.Read();
+						if (!_disabledByCaller)
+						{
+							_scanner.Enable();
+							SetConfig(_settings);
+							_scanner.Read();
+							_enabled = true;
+						}
 
 						_initialized = true;
-						_enabled = true;
 						_reconfiguring = false;
 					}
 				}
