@@ -82,6 +82,17 @@ namespace Valtatia.Barcoding.Tests
 			Assert.Null(new EAN128("37001210LOT7", true).BatchNumber);
 		}
 
+		[Fact]
+		public void PriceJustUnderAWholeUnitIsWrittenAsTheNextUnit()
+		{
+			EAN128 label = new EAN128 { GTIN = "09506000134352", PricePerUnit = 12.999m };
+
+			string compiled = label.Compile();
+
+			Assert.Equal("0109506000134352" + "8005001300", compiled);
+			Assert.Equal(13.00m, new EAN128(compiled).PricePerUnit);
+		}
+
 		#endregion
 	}
 
