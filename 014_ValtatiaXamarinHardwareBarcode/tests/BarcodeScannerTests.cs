@@ -80,6 +80,22 @@ namespace Valtatia.Xamarin.HardwareBarcode.Tests
 			Assert.Equal(strSymbology, e.Symbology);
 		}
 
+		[Fact]
+		public async Task ZebraDisabledByTheAppStaysDisabledAcrossPauseAndResume()
+		{
+			await m_bsScanner.OpenAsync(DeviceType.Zebra);
+			AndroidDevice.DrainMainThread();
+			await m_bsScanner.DisableAsync();
+
+			// The activity goes to the background and comes back while the app has the scanner off.
+			Hardware.HardwareScanner.OnPause();
+			Hardware.HardwareScanner.OnResume();
+
+			Assert.Null(await FeedAsync("ABC123", "CODE128"));
+			await m_bsScanner.EnableAsync();
+			Assert.Equal("ABC123", (await FeedAsync("ABC123", "CODE128"))?.Barcode);
+		}
+
 		[Theory]
 		[InlineData(nameof(DeviceType.Datalogic))]
 		[InlineData(nameof(DeviceType.Honeywell))]
