@@ -102,6 +102,13 @@ namespace Valtatia.PCS.Mobile.Tests
 				Assert.False(pbeBag.IsCarton);
 				Assert.True(pbeBag.HasPackets);
 				Assert.Equal(lngCarton, pbeBag.Packet.CartonID);
+
+				// A serial whose carton flag was never set is no carton either.
+				long lngLoose = AddTransaction(scConnection, strCode, 1, 2m, false);
+				Scalar(scConnection, "UPDATE [TRANSACTION] SET [fldTransactionCarton] = NULL WHERE [fldTransactionID] = @ID", lngLoose);
+				ProductBarcodeEntity pbeLoose = new ProductBarcodeEntity { ProductCode = strCode, ProductSerialNo = lngLoose.ToString() };
+				await pbeLoose.GetPacketQtyWgt(scConnection, true);
+				Assert.False(pbeLoose.IsCarton);
 			}
 		}
 

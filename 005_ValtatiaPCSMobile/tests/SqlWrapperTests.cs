@@ -166,6 +166,18 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		[Fact]
+		public void CheckForDefaultBatch_CreatesTheDefaultOnceThenFindsIt()
+		{
+			using (SqlConnection scConnection = Open())
+			{
+				long lngFirst = DBSQLBatch.CheckForDefaultBatch(scConnection);
+				long lngSecond = DBSQLBatch.CheckForDefaultBatch(scConnection);
+
+				Assert.Equal(lngFirst, lngSecond);
+			}
+		}
+
+		[Fact]
 		public void BulkInsert_ReturnsNewKeys_BulkUpdate_ChangesThoseRows()
 		{
 			string strProduct = "BULK" + NewBatchNo();
