@@ -68,6 +68,37 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		/// <summary>
+		/// PLU Stocktake By Location for a product whose only carton is at the location of its
+		/// category: the carton is scanned, then cleared, and the count committed; the carton is sold
+		/// and the product's stored level and weight fall to zero.
+		/// </summary>
+		[Fact]
+		public void ProductLocation_LastCartonClearedAndCommitted_LevelIsZero()
+		{
+			m_sfFixture.Run("INSERT INTO [ProductCategory] ([fldProductCategoryDescription], [fldProductCategoryActive]) VALUES ('CHILLER 2', 1)");
+			m_sfFixture.Run("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive], [fldProductCategoryID], [fldProductLevel], [fldProductLevelWeight]) SELECT 'VEAL1', '931000000003', 'Veal rack', 'V1', 1, MAX([fldProductCategoryID]), 1, 12.5 FROM [ProductCategory]; INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('VEAL1', '1')");
+			string strLabel = "0109310000000032" + "3103012500" + "21" + "6201";
+			long lngID = Convert.ToInt64(m_sfFixture.Run("INSERT INTO [TRANSACTION] ([fldProductCode], [fldTransactionNetWeight], [fldTransactionSold], [fldExternalSerial], [fldTransactionExpiryDate], [fldTransactionDateTime], [fldTransactionPieces], [fldTransactionStateID], [fldTransactionOrderID]) VALUES ('VEAL1', 12.5, 0, '" + strLabel + "', '2030-01-01', GETDATE(), 1, 1, 0); SELECT SCOPE_IDENTITY();"));
+			m_sfFixture.Run("INSERT INTO [TransactionAdditional] ([fldTransactionID], [fldPalletLocationID]) VALUES (" + lngID + ", 2)");
+			AppUser.Login(m_sfFixture);
+			var plmLocation = AppUser.Open<Views.Products.ProductLocationPageModel>();
+
+			Android.StandIn.AndroidDevice.AlertAnswers.Enqueue(true);
+			AppUser.Scan(strLabel);
+			AppUser.WaitFor(() => plmLocation.NewLevel == 1 && !plmLocation.IsBusy);
+			Android.StandIn.AndroidDevice.AlertAnswers.Enqueue(true);
+			AppUser.OnMain(() => AppUser.Page.ToolbarItems.First(t => t.Text == "Clear All").Command.Execute(null));
+			AppUser.WaitFor(() => plmLocation.NewLevel == 0 && !plmLocation.IsBusy);
+			Android.StandIn.AndroidDevice.AlertAnswers.Enqueue(true);
+			Tap("Commit");
+
+			AppUser.WaitFor(() => Android.StandIn.AndroidDevice.AlertsShown.Any(a => a.Contains("Stock Commited")));
+			Assert.True(Convert.ToBoolean(m_sfFixture.Run("SELECT [fldTransactionSold] FROM [TRANSACTION] WHERE [fldTransactionID] = " + lngID)), string.Join(" / ", Android.StandIn.AndroidDevice.AlertsShown));
+			Assert.Equal(0, Convert.ToInt32(m_sfFixture.Run("SELECT [fldProductLevel] FROM [PRODUCT] WHERE [fldProductCode] = 'VEAL1'")));
+			Assert.Equal(0m, Convert.ToDecimal(m_sfFixture.Run("SELECT [fldProductLevelWeight] FROM [PRODUCT] WHERE [fldProductCode] = 'VEAL1'")));
+		}
+
+		/// <summary>
 		/// Dispatch puts the cartons in transit (a location both tables hold, as the list reads the
 		/// stocktake location); receiving them at the chosen destination moves them there.
 		/// </summary>
