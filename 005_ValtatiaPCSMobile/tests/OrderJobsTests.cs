@@ -82,6 +82,33 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		[Fact]
+		public void PickedPallet_Removed_LineQuantityAndNoteTakenBack()
+		{
+			int intOrderID = m_ofFixture.NewOrder();
+			long lngPallet = Convert.ToInt64(OrderFixture.Sql(m_ofFixture.PcsConnection, "INSERT INTO [PALLET] ([fldPalletQuantity], [fldPalletWeight], [fldPalletCompleted]) VALUES (2, 30, 1); SELECT SCOPE_IDENTITY();"));
+			for (int i = 0; i < 2; i++)
+			{
+				long lngCarton = Convert.ToInt64(OrderFixture.Sql(m_ofFixture.PcsConnection, "INSERT INTO [TRANSACTION] ([fldProductCode], [fldTransactionNetWeight], [fldTransactionSold], [fldTransactionPieces], [fldTransactionOrderID]) VALUES ('PICK1', 15, 1, 1, @ID); SELECT SCOPE_IDENTITY();", ("@ID", intOrderID)));
+				OrderFixture.Sql(m_ofFixture.PcsConnection, "INSERT INTO [PalletDetails] ([fldPalletCartonSold], [fldTransactionID], [fldPalletID]) VALUES (1, @Carton, @Pallet)", ("@Carton", lngCarton), ("@Pallet", lngPallet));
+			}
+			OrderFixture.Sql(m_ofFixture.SmsConnection, "UPDATE [OrdersDetails] SET [ItemQuantity] = 3, [OrderItemQuantity] = 2, [OrderItemWeight] = 30, [OrderItemNote] = @Note WHERE [OrderID] = @ID", ("@Note", "PALLET NO: " + lngPallet), ("@ID", intOrderID));
+			OrderFixture.Sql(m_ofFixture.SmsConnection, "UPDATE [Orders] SET [OrderPalletCount] = 1 WHERE [OrderID] = @ID", ("@ID", intOrderID));
+			PickOrderByCustomerPageModel pcmOrders = AppUser.Open<PickOrderByCustomerPageModel>();
+			AppUser.WaitFor(() => pcmOrders.OrderList?.Count > 0 && !pcmOrders.IsBusy);
+			AppUser.Scan(intOrderID.ToString(), "CODE128");
+			AppUser.WaitFor(() => AppUser.Page is OrderPickingPage);
+			OrderPickingPageModel opmPick = Assert.IsType<OrderPickingPageModel>(AppUser.Page.BindingContext);
+			AppUser.WaitFor(() => opmPick.OrderDetailList?.Count == 1 && !opmPick.IsBusy);
+
+			AndroidDevice.AlertAnswers.Enqueue(true);
+			AppUser.OnMain(() => opmPick.RemovePalletAsync(lngPallet.ToString()));
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Any(a => a.Contains("Successfully Removed")) && !opmPick.IsBusy);
+
+			Assert.Equal(0m, Convert.ToDecimal(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] WHERE [OrderID] = @ID", ("@ID", intOrderID))));
+			Assert.DoesNotContain("PALLET NO", Convert.ToString(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemNote] FROM [OrdersDetails] WHERE [OrderID] = @ID", ("@ID", intOrderID))));
+		}
+
+		[Fact]
 		public void PickOrderByProduct_TappedProductOpensItsOrders()
 		{
 			OrderFixture.Sql(m_ofFixture.SmsConnection, "UPDATE [Orders] SET [OrderInactive] = 1");
@@ -135,6 +162,23 @@ namespace Valtatia.PCS.Mobile.Tests
 			AppUser.WaitFor(() => fnLine("OrderItemQuantity") == 2 && !opmPick.IsBusy);
 
 			Assert.Equal(4.334m, fnLine("OrderItemWeight"));
+		}
+
+		[Fact]
+		public void PickWithoutOrder_OkTappedAgainWhileTheOrderOpens_OneOrderMade()
+		{
+			var cpmCustomers = AppUser.Open<CreateOrderCustomersPageModel>();
+			ReceivingJobsTests.TapRow((Syncfusion.ListView.XForms.SfListView)AppUser.Page.FindByName("lstCustomers"), cpmCustomers.CustomerList.Single(c => c.CompanyName == "ACME"));
+			AppUser.OnMain(() => ((DatePicker)AppUser.Page.FindByName("datePickerCheckout")).Date = DateTime.Today.AddDays(5));
+			ReceivingJobsTests.Tap("Ok");
+			// The operator taps Ok again as soon as the screen takes taps while the order opens.
+			AppUser.WaitFor(() => AppUser.Page is OrderPickingPage || (cpmCustomers.OkCommand.CanExecute(null) && !cpmCustomers.IsBusy));
+			if (!(AppUser.Page is OrderPickingPage))
+				ReceivingJobsTests.Tap("Ok");
+			AppUser.WaitFor(() => AppUser.Page is OrderPickingPage && !((BasePageModel)AppUser.Page.BindingContext).IsBusy);
+			AppUser.WaitFor(() => false, 2);
+
+			Assert.Equal(1, Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT COUNT(*) FROM [Orders] WHERE [CompanyID] = 1 AND [OrderCheckoutDate] >= @Day", ("@Day", DateTime.Today.AddDays(5)))));
 		}
 
 		[Fact]
