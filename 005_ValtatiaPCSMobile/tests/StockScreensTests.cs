@@ -128,5 +128,40 @@ namespace Valtatia.PCS.Mobile.Tests
 
 			Assert.Equal(2L, Convert.ToInt64(m_sfFixture.Run("SELECT COUNT(*) FROM [StockTransfer] WHERE [StockTransferType] = 'RECEIVED' AND [fldStockTakeLocationID] = 2 AND [fldTransactionID] IN (" + lngFirst + ", " + lngSecond + ")")));
 		}
+
+		/// <summary>
+		/// A scanned pallet label moves the pallet's cartons and lists them, also where the screen is
+		/// not reloaded after each scan (PCSMobileStockTransferReloadScreen FALSE, downloaded at
+		/// login). The Transit rows are the ones StockTransfer_TwoCartonsDispatchedAndReceived makes;
+		/// they are removed again when made here, so that test can make them either way.
+		/// </summary>
+		[Fact]
+		public void StockTransfer_PalletScanned_ItsCartonsAreListed()
+		{
+			long lngFirst = m_sfFixture.Carton(6201);
+			long lngSecond = m_sfFixture.Carton(6202);
+			m_sfFixture.Run("INSERT INTO [TransactionAdditional] ([fldTransactionID], [fldPalletLocationID]) VALUES (" + lngFirst + ", 1), (" + lngSecond + ", 1); SET IDENTITY_INSERT [PALLET] ON; INSERT INTO [PALLET] ([fldPalletID], [fldPalletLocationID], [fldPalletQuantity], [fldPalletWeight]) VALUES (621, 1, 2, 25); SET IDENTITY_INSERT [PALLET] OFF; "
+				+ "INSERT INTO [PalletDetails] ([fldPalletID], [fldTransactionID], [fldPalletCartonSold]) VALUES (621, " + lngFirst + ", 0), (621, " + lngSecond + ", 0)");
+			bool blnTransit = Convert.ToInt32(m_sfFixture.Run("SELECT COUNT(*) FROM [PalletLocation] WHERE [fldPalletLocationID] = 9")) == 0;
+			if (blnTransit)
+				m_sfFixture.Run("SET IDENTITY_INSERT [PalletLocation] ON; INSERT INTO [PalletLocation] ([fldPalletLocationID], [fldPalletLocationDescription], [fldPalletLocationActive]) VALUES (9, 'Transit', 1); SET IDENTITY_INSERT [PalletLocation] OFF; INSERT INTO [StockTakeLocation] VALUES (9, 'TRANSIT')");
+			m_sfFixture.Run("DELETE FROM [CONFIG] WHERE [fldConfigKey] = 'PCSMobileStockTransferReloadScreen'; INSERT INTO [CONFIG] ([fldConfigKey], [fldConfigValue]) VALUES ('PCSMobileStockTransferReloadScreen', 'FALSE')");
+			try
+			{
+				AppUser.Login(m_sfFixture);
+				AppUser.Open<StockTransferPageModel>();
+
+				AppUser.Scan("000" + "0000000" + "000000621" + "0");
+
+				StockJobsTests.Shows("Cartons: 2   Weight: 25.000");
+				Assert.Equal(9L, Convert.ToInt64(m_sfFixture.Run("SELECT [fldPalletLocationID] FROM [PALLET] WHERE [fldPalletID] = 621")));
+			}
+			finally
+			{
+				m_sfFixture.Run("DELETE FROM [CONFIG] WHERE [fldConfigKey] = 'PCSMobileStockTransferReloadScreen'");
+				if (blnTransit)
+					m_sfFixture.Run("DELETE FROM [PalletLocation] WHERE [fldPalletLocationID] = 9; DELETE FROM [StockTakeLocation] WHERE [fldStockTakeLocationID] = 9");
+			}
+		}
 	}
 }
