@@ -114,6 +114,28 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [TRANSACTION] WHERE [fldProductCode] = 'BTR1' AND [fldBatchID] = @ID", ("@ID", lngBatchID))));
 		}
 
+		/// <summary>A bucket weighed at less than its tare books nothing.</summary>
+		[Fact]
+		public void Production_BucketWeighedUnderItsTare_BooksNothing()
+		{
+			Scalar("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductActive]) VALUES ('BKT1', '930000000035', 'Beef fat', 1); INSERT INTO [CONFIG] ([fldConfigKey], [fldConfigValue]) VALUES ('BoningRoomTare1', '0.5')");
+			long lngBucket = Convert.ToInt64(Scalar("INSERT INTO [PALLET] ([fldPalletQuantity], [fldPalletWeight], [fldPalletDateTime], [fldPalletNote], [fldPalletProductCode]) VALUES (1, 10, GETDATE(), 'Bucket 1', 'BKT1'); SELECT SCOPE_IDENTITY();"));
+			AppUser.Login(m_sfFixture);
+			ProductionPageModel ppmProduction = AppUser.Open<ProductionPageModel>();
+			AppUser.WaitFor(() => ppmProduction.PalletList.Any(p => p.PalletID == lngBucket) && ppmProduction.SelectedTareWeight != null && !ppmProduction.IsBusy);
+
+			ReceivingJobsTests.TapRow(AppUser.Page.FindByName<View>("lstPallets"), ppmProduction.PalletList.First(p => p.PalletID == lngBucket));
+			AppUser.WaitFor(() => ppmProduction.IsPopup);
+			Entry entWeight = null;
+			AppUser.WaitFor(() => (entWeight = PageTests.Descendants(AppUser.Page).OfType<Entry>().FirstOrDefault()) != null);
+			AppUser.OnMain(() => entWeight.Text = "0.3");
+			ReceivingJobsTests.Tap("Ok");
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0 && !ppmProduction.IsBusy);
+
+			Assert.Equal("Alert: Weight is Invalid!", Assert.Single(AndroidDevice.AlertsShown));
+			Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [TRANSACTION] WHERE [fldProductCode] = 'BKT1'")));
+		}
+
 		/// <summary>Scans each label and waits until the screen has listed it and is done with it.</summary>
 		static void ScanAll(BasePageModel bpmScreen, System.Collections.ICollection colRows, params string[] astrLabels)
 		{
