@@ -110,6 +110,43 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		[Fact]
+		public void CarcassDelivery_EachSwipedRow_IsDeleted()
+		{
+			CarcassFixture.Sql(m_cfFixture.PcsConnection, "SET IDENTITY_INSERT [KILL] ON; INSERT INTO [KILL] ([fldKillNumber], [fldKillDate], [fldKillWeight], [fldLotID], [fldBodyNo]) VALUES (1003, GETDATE(), 300, 1, 3), (1004, GETDATE(), 280, 1, 4); SET IDENTITY_INSERT [KILL] OFF;");
+			CarcassDeliveryPageModel cdpDelivery = AppUser.Open<CarcassDeliveryPageModel>();
+			AppUser.WaitFor(() => cdpDelivery.CustomerList.Count > 0);
+			AppUser.OnMain(() =>
+			{
+				AppUser.Page.FindByName<CustomSelectAllEntry>("txtTruckRego").Text = "TRK 02";
+				AppUser.Page.FindByName<CustomPicker>("pckCustomer").SelectedIndex = 0;
+			});
+			Press("btnNew");
+			AppUser.WaitFor(() => !string.IsNullOrEmpty(cdpDelivery.DeliveryID));
+			AppUser.Scan("1003", "CODE128");
+			AppUser.WaitFor(() => cdpDelivery.CarcassDeliveryItemList.Count == 1);
+			AppUser.Scan("1004", "CODE128");
+			AppUser.WaitFor(() => cdpDelivery.CarcassDeliveryItemList.Count == 2);
+
+			// each row is swiped open and its delete icon tapped, answering Yes
+			for (int intLeft = 1; intLeft >= 0; intLeft--)
+			{
+				AndroidDevice.AlertAnswers.Enqueue(true);
+				AppUser.OnMain(() =>
+				{
+					View vwGrid = AppUser.Page.FindByName<View>("dgCarcassDeliveryItems");
+					var vwRow = StockJobsTests.Descendants(vwGrid).OfType<View>().First(v => v.GestureRecognizers.OfType<SwipeGestureRecognizer>().Any());
+					vwRow.GestureRecognizers.OfType<SwipeGestureRecognizer>().First(g => g.Direction == SwipeDirection.Left).SendSwiped(vwRow, SwipeDirection.Left);
+					TapGestureRecognizer tgrDelete = StockJobsTests.Descendants(vwGrid).OfType<View>().SelectMany(v => v.GestureRecognizers.OfType<TapGestureRecognizer>()).FirstOrDefault(g => g.Command != null);
+					Assert.NotNull(tgrDelete);
+					tgrDelete.Command.Execute(tgrDelete.CommandParameter);
+				});
+				AppUser.WaitFor(() => cdpDelivery.CarcassDeliveryItemList.Count == intLeft && !cdpDelivery.IsBusy);
+				Assert.Equal(intLeft, cdpDelivery.CarcassDeliveryItemList.Count);
+			}
+			Assert.Equal(0L, Convert.ToInt64(CarcassFixture.Sql(m_cfFixture.PcsConnection, "SELECT COUNT(*) FROM [DELIVERYITEMS] WHERE [fldDeliveryID] = " + cdpDelivery.DeliveryID)));
+		}
+
+		[Fact]
 		public void MSAGrading_GradeFromTheOldWebService_OrTheDefaultGrade_DataSaved()
 		{
 			string strGrades = Path.Combine(TestSetup.DataFolder, "grades");

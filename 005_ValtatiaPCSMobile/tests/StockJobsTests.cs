@@ -211,6 +211,9 @@ namespace Valtatia.PCS.Mobile.Tests
 			}
 
 			Assert.Equal(2, Texts(vwGrid).Count(t => t == "Goat dice"));
+			// the source cartons are marked sold
+			foreach (long lngID in alngIDs)
+				Assert.True(Convert.ToBoolean(m_sfFixture.Run("SELECT [fldTransactionSold] FROM [TRANSACTION] WHERE [fldTransactionID] = " + lngID)));
 		}
 
 		[Fact]
