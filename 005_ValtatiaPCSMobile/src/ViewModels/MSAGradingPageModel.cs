@@ -64,7 +64,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         private string m_strFailMisc = "";
 
-        private bool m_strFatDist;
+        private bool m_blnFatDist;
 
         private string m_strPBR = "";
 
@@ -311,10 +311,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         public bool FatDist
         {
-            get => m_strFatDist;
+            get => m_blnFatDist;
             set
             {
-                m_strFatDist = value;
+                m_blnFatDist = value;
                 RaisePropertyChanged(nameof(FatDist));
             }
         }
@@ -809,11 +809,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
             // limits, for example the default "5.2,7.3". The whole-number GetMinMax would not hold
             // those limits.
             double dblValue = Convert.ToDouble(PHU);
-            double lngMinPHU = GetMinMaxDouble("MsaPHUMinMaxRange", 0);
-            double lngMaxPHU = GetMinMaxDouble("MsaPHUMinMaxRange", 1);
-            if (dblValue < lngMinPHU || dblValue > lngMaxPHU)
+            double dblMinPHU = GetMinMaxDouble("MsaPHUMinMaxRange", 0);
+            double dblMaxPHU = GetMinMaxDouble("MsaPHUMinMaxRange", 1);
+            if (dblValue < dblMinPHU || dblValue > dblMaxPHU)
             {
-                Errors[14] = "PH Is Not Between " + lngMinPHU + " To " + lngMaxPHU + ". ";
+                Errors[14] = "PH Is Not Between " + dblMinPHU + " To " + dblMaxPHU + ". ";
                 return false;
             }
             Errors[14] = string.Empty;

@@ -145,21 +145,21 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     intIndex = strNote.IndexOf(strKey + "S:");
                 }
 
-                int blnIndex = strNote.IndexOf("PALLET NO:");
-                if (blnIndex < 0)
+                int intPalletIndex = strNote.IndexOf("PALLET NO:");
+                if (intPalletIndex < 0)
                 {
-                    blnIndex = strNote.IndexOf("PALLET NOS:");
+                    intPalletIndex = strNote.IndexOf("PALLET NOS:");
                 }
 
                 if (intIndex > -1)
                 {
                     string line = strNote.Substring(intIndex);
-                    if (blnIndex > intIndex)
+                    if (intPalletIndex > intIndex)
                     {
                         // The section ends one character before the next key, so the separating
                         // character is excluded. This assumes exactly one character, normally a
                         // space, sits between the two lists.
-                        line = strNote.Substring(intIndex, blnIndex - intIndex - 1);
+                        line = strNote.Substring(intIndex, intPalletIndex - intIndex - 1);
                     }
 
                     // The plural prefix is stripped before the singular one. The singular "SERIAL
@@ -199,18 +199,18 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     intIndex = strNote.IndexOf(strKey + "S:");
                 }
 
-                int blnIndex = strNote.IndexOf("SERIAL NO:");
-                if (blnIndex < 0)
+                int intSerialIndex = strNote.IndexOf("SERIAL NO:");
+                if (intSerialIndex < 0)
                 {
-                    blnIndex = strNote.IndexOf("SERIAL NOS:");
+                    intSerialIndex = strNote.IndexOf("SERIAL NOS:");
                 }
 
                 if (intIndex > -1)
                 {
                     string line = strNote.Substring(intIndex);
-                    if (blnIndex > intIndex)
+                    if (intSerialIndex > intIndex)
                     {
-                        line = strNote.Substring(intIndex, blnIndex - intIndex - 1);
+                        line = strNote.Substring(intIndex, intSerialIndex - intIndex - 1);
                     }
 
                     // Unlike the serial branch, the pallet prefixes are matched as "PALLET NOS:",

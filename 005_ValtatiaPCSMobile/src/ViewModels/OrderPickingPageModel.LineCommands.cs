@@ -102,15 +102,15 @@ namespace Valtatia.PCS.Mobile.ViewModels
             await ScreenLoading();
             try
             {
-                decimal dblPickedQty = Converters.ConvertToDecimal(PickedQty);
-                decimal dblPickedWeight = Converters.ConvertToDecimal(PickedWeight);
+                decimal decPickedQty = Converters.ConvertToDecimal(PickedQty);
+                decimal decPickedWeight = Converters.ConvertToDecimal(PickedWeight);
 
                 PromptLocked(ItemIndex);
-                if (dblPickedQty == -1)
+                if (decPickedQty == -1)
                 {
                     throw new AlertException("The Picked Quantity is invalid");
                 }
-                if (dblPickedWeight == -1)
+                if (decPickedWeight == -1)
                 {
                     throw new AlertException("The Picked Weight is invalid");
                 }
@@ -120,8 +120,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                 // The new values go onto a clone. The list row keeps its old values until
                 // AdjustValues reports at least one row updated.
-                tempOrderDetail.OrderItemQuantity = dblPickedQty;
-                tempOrderDetail.OrderItemWeight = dblPickedWeight;
+                tempOrderDetail.OrderItemQuantity = decPickedQty;
+                tempOrderDetail.OrderItemWeight = decPickedWeight;
                 if (DBSQLSMSOrderDetail.AdjustValues(MyDeclaration.SQLSMSConnectionString, tempOrderDetail) < 1)
                 {
                     throw new AlertException("Unable to update Order Detail row!");

@@ -324,14 +324,14 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                         // Keeps one entry per OrderID and ProductID, so a line hit by several
                         // cartons is written once with its final totals.
-                        int lngIndex = lstOrderDetails.IndexOf(lstOrderDetails.FirstOrDefault(
+                        int intListIndex = lstOrderDetails.IndexOf(lstOrderDetails.FirstOrDefault(
                             o => o.OrderID == OrderDetailList[intIndex].OrderID &&
                             o.ProductID == OrderDetailList[intIndex].ProductID));
 
-                        if (lngIndex < 0)
+                        if (intListIndex < 0)
                             lstOrderDetails.Add(OrderDetailList[intIndex]);
                         else
-                            lstOrderDetails[lngIndex] = OrderDetailList[intIndex];
+                            lstOrderDetails[intListIndex] = OrderDetailList[intIndex];
                     }
                 }
 

@@ -696,13 +696,13 @@ namespace Valtatia.PCS.Mobile.ViewModels
         #endregion
 
         #region ProductSize
-        private int m_strProductSize;
+        private int m_intProductSize;
         public int ProductSize
         {
-            get { return m_strProductSize; }
+            get { return m_intProductSize; }
             set
             {
-                m_strProductSize = value;
+                m_intProductSize = value;
                 RaisePropertyChanged("ProductSize");
             }
         }

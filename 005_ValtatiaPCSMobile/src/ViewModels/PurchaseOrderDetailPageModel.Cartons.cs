@@ -379,8 +379,8 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                         long lngLocationID = this.GetLocationID(dtProduct.Rows[0]["fldProductCategoryDescription"].ToString(), tempOrderDetail.ProductCode);
 
-                        int blnSpeciesCode = Converters.ConvertToInteger(dtProduct.Rows[0]["fldSpecieCode"].ToString());
-                        DBSQLBatch.UpdateSpeciesCode(MyDeclaration.SQLConnectionString, this.lngBatchInID, blnSpeciesCode);
+                        int intSpeciesCode = Converters.ConvertToInteger(dtProduct.Rows[0]["fldSpecieCode"].ToString());
+                        DBSQLBatch.UpdateSpeciesCode(MyDeclaration.SQLConnectionString, this.lngBatchInID, intSpeciesCode);
 
                         // These tables are reused across calls. Clearing them ensures each bulk
                         // insert holds only this carton batch.

@@ -2804,11 +2804,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
         private string AppendSerialNoteByKey(string strKey, string strOrderNote, string strValue)
         {
             string strNote = strOrderNote;
-            int strIndex = strNote.IndexOf(strKey) + (strKey.Length + 1);
+            int intIndex = strNote.IndexOf(strKey) + (strKey.Length + 1);
 
             if (strNote.Contains(strKey) == true)
             {
-                return strNote.Insert(strIndex, strValue + ", ");
+                return strNote.Insert(intIndex, strValue + ", ");
             }
             else
             {

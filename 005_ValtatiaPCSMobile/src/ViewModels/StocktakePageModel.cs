@@ -38,7 +38,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         private string m_strWeightTypeText = "Entered Weight is total of the qty.";
         private bool m_blnIsWeightTypeVisible;
         private List<string> m_lstBarcodes = new List<string>();
-        private int m_blnPopupHeight = 350;
+        private int m_intPopupHeight = 350;
         private string m_strSerialNo = string.Empty;
         private List<PickerValue> m_lstSerialList = new List<PickerValue>();
         private List<PickerValue> m_lstFilteredSerialList = new List<PickerValue>();
@@ -174,10 +174,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         public int PopupHeight
         {
-            get { return m_blnPopupHeight; }
+            get { return m_intPopupHeight; }
             set
             {
-                m_blnPopupHeight = value;
+                m_intPopupHeight = value;
                 RaisePropertyChanged("PopupHeight");
             }
         }
