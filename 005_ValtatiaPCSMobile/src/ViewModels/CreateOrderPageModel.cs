@@ -780,12 +780,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 if (lngSerialNo < 0)
                 {
                     //Just incase there is a description behind the Serial No
-                    string[] Arrr = item.Trim().Split(new char[] { ' ' });
+                    string[] arrSerial = item.Trim().Split(new char[] { ' ' });
 
                     //Detecting for where no description datas are behing serial no
-                    if (Arrr.Length > 0)
+                    if (arrSerial.Length > 0)
                     {
-                        lngSerialNo = Converters.ConvertToLong(Arrr[0]);
+                        lngSerialNo = Converters.ConvertToLong(arrSerial[0]);
                         if (lngSerialNo > -1)
                         {
                             lstSerialNo.Add(lngSerialNo);

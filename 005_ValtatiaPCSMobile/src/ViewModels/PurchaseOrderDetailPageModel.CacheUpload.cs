@@ -146,9 +146,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                                         codOrderDetail.OrderDetailQtyWeightReceived -= ctInnerEmptyTransaction.fldTransactionNetWeight;
                                         codOrderDetail.OrderDetailQtyReceived -= (decimal)ctInnerEmptyTransaction.ProductQty;
-                                        OrderDetail odod = OrderDetailList.FirstOrDefault(od => od.OrderDetailID == codOrderDetail.OrderDetailID);
-                                        odod.OrderDetailQtyWeightReceived = codOrderDetail.OrderDetailQtyWeightReceived;
-                                        odod.OrderDetailQtyReceived = codOrderDetail.OrderDetailQtyReceived;
+                                        OrderDetail odOrderDetail = OrderDetailList.FirstOrDefault(od => od.OrderDetailID == codOrderDetail.OrderDetailID);
+                                        odOrderDetail.OrderDetailQtyWeightReceived = codOrderDetail.OrderDetailQtyWeightReceived;
+                                        odOrderDetail.OrderDetailQtyReceived = codOrderDetail.OrderDetailQtyReceived;
 
                                         await App.Database.CacheOrderDetail(codOrderDetail);
                                         await App.Database.RemoveCacheTransaction(ctInnerEmptyTransaction);
