@@ -852,7 +852,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                     // for the carcass weight of the chosen side, where "" stands
                                     // for no side.
                                     if (SelectedSize == "HALF BODY")
-                                        decWeight = (decimal)decHalfBody;
+                                        decWeight = decHalfBody;
                                     else
                                         decWeight = DBSQLKill.GetCarcassWeight(scConnection, lngKillNumber, SelectedSide);
                                     // Weight is stored as text because AddDeliveryItem reads it

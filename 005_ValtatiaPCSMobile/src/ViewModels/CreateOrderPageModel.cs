@@ -191,7 +191,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         }
                         break;
                     case 2:
-                        Exception objError = (Exception)objException;
+                        Exception objError = objException;
                         await ManageExceptions(objError, "An error has occured!", true);
                         break;
                 }
@@ -666,7 +666,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         else if (dtProductionDate != null && dtExpiryDate == null)
                         {
                             barcode.ProductionDate = (DateTime)dtProductionDate;
-                            barcode.UseBy = ((DateTime)dtProductionDate).AddDays((double)objTransaction.TransactionExpiryOffset);
+                            barcode.UseBy = ((DateTime)dtProductionDate).AddDays(objTransaction.TransactionExpiryOffset);
 
                         }
                         else if (dtProductionDate == null && dtExpiryDate != null)

@@ -221,7 +221,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             await scConnectionSMS.OpenAsync();
                             try
                             {
-                                soOrderDetail.OrderItemQuantity += (decimal)intQty;
+                                soOrderDetail.OrderItemQuantity += intQty;
                                 soOrderDetail.OrderItemWeight += decWeight;
                                 // Carton counts are reloaded from the server and then bumped only
                                 // for non-PCS lines, or for PCS lines when carton counting is
@@ -780,7 +780,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 if (!await CheckMaxWgtTolerance(OrderDetailList[ItemIndex], decProductWeight, intProductQuantity))
                     return;
                 LogCheckpoint("ProcessProductAsync 7");
-                tempOrderDetail.OrderItemQuantity += (decimal)intProductQuantity;
+                tempOrderDetail.OrderItemQuantity += intProductQuantity;
                 tempOrderDetail.OrderItemWeight += decProductWeight;
                 if ((strType != "PCS") || m_blnCartonCountIncrement)
                 {

@@ -194,7 +194,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         if (FindProduct(row["fldProductCode"].ToString()) < 0)
                         {
                             if (!lstNotInOrder.Contains(row["fldProductCode"].ToString()))
-                                lstNotInOrder.Add((string)row["fldProductCode"].ToString());
+                                lstNotInOrder.Add(row["fldProductCode"].ToString());
                         }
                     }
 

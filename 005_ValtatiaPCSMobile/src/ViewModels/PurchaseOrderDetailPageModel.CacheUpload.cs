@@ -145,7 +145,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                             .FirstOrDefault(c => c.CacheOrderDetailID == ctInnerEmptyTransaction.CacheOrderDetailID);
 
                                         codOrderDetail.OrderDetailQtyWeightReceived -= ctInnerEmptyTransaction.fldTransactionNetWeight;
-                                        codOrderDetail.OrderDetailQtyReceived -= (decimal)ctInnerEmptyTransaction.ProductQty;
+                                        codOrderDetail.OrderDetailQtyReceived -= ctInnerEmptyTransaction.ProductQty;
                                         OrderDetail odOrderDetail = OrderDetailList.FirstOrDefault(od => od.OrderDetailID == codOrderDetail.OrderDetailID);
                                         odOrderDetail.OrderDetailQtyWeightReceived = codOrderDetail.OrderDetailQtyWeightReceived;
                                         odOrderDetail.OrderDetailQtyReceived = codOrderDetail.OrderDetailQtyReceived;

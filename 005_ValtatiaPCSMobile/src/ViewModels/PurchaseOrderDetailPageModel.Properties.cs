@@ -312,7 +312,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 				// fresh, so -2 is fresh and -18 is not.
 				if(string.IsNullOrWhiteSpace(Temperature))
 					throw new AlertException("Order Temperature Invalid!");
-                bool blnTransactionFresh = decTemperature > (decimal)(-5);
+                bool blnTransactionFresh = decTemperature > -5;
 
                 int intTransactionExpiryOffset = 0;
 

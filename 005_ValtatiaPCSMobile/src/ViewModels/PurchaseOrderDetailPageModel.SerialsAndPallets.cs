@@ -323,7 +323,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     }
                     // The batch is checked before anything else because SelectedBatch.BatchNo is
                     // read on the very next lines.
-                    await CheckNewBatch((string)null);
+                    await CheckNewBatch(null);
                     long lngPalletID = barcode.PalletNo;
                     string strSupplierName = SelectedPurchaseOrder.SupplierName;
                     string strSupplierCode = SelectedPurchaseOrder.SupplierCode;

@@ -817,7 +817,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             }
                             break;
                         case 3:
-                            Exception exResult = (Exception)exProcess;
+                            Exception exResult = exProcess;
                             await ManageExceptions(exResult, "An error has occured processing the barcode!", true);
                             break;
                     }

@@ -826,7 +826,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             }
                             await DBSQLPalletDetail.MarkPalletAsUnSoldAsync(scConnection, stTransaction, objProductBarcodeEntity.PalletNo, lstTransactionID);
                             await DBSQLTransaction.RecallTransactionAsSubOpAsync(scConnection, stTransaction, lstTransactionID);
-                            await DBSQLPallet.FullPalletUpdateAsync(scConnection, stTransaction, (long)objProductBarcodeEntity.PalletNo);
+                            await DBSQLPallet.FullPalletUpdateAsync(scConnection, stTransaction, objProductBarcodeEntity.PalletNo);
                             // Commit comes before GroupAndSumSubOps, so the list only shows
                             // pallets whose recall was committed.
                             stTransaction.Commit();
@@ -940,7 +940,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             }
                             await DBSQLPalletDetail.MarkPalletAsUnSoldAsync(scConnection, stTransaction, intPalletNo, lstTransactionID);
                             await DBSQLTransaction.RecallTransactionAsSubOpAsync(scConnection, stTransaction, lstTransactionID);
-                            await DBSQLPallet.FullPalletUpdateAsync(scConnection, stTransaction, (long)intPalletNo);
+                            await DBSQLPallet.FullPalletUpdateAsync(scConnection, stTransaction, intPalletNo);
                             stTransaction.Commit();
                             EmitSuccess();
                             scConnection.Close();
@@ -1120,7 +1120,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             objSubOperation.ID = System.Guid.NewGuid();
             objSubOperation.BarcodeScanned = strData;
             objSubOperation.ProductDescription = ProductDesc;
-            objSubOperation.Qty = (decimal)ProductQty;
+            objSubOperation.Qty = ProductQty;
             objSubOperation.Weight = ProductWeight;
             objSubOperation.SerialNo = ProductSerialNo;
             objSubOperation.DateEntered = DateTime.Now;
@@ -1185,7 +1185,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             // Qty, weight, serial and product fields come from the page properties, so the caller
             // must set ProductQty, ProductWeight, ProductSerialNo and the rest for this carton
             // before calling.
-            objSubOperation.Qty = (decimal)ProductQty;
+            objSubOperation.Qty = ProductQty;
             objSubOperation.Weight = ProductWeight;
             objSubOperation.SerialNo = ProductSerialNo;
             objSubOperation.DateEntered = DateTime.Now;
@@ -1252,7 +1252,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             objSubOperation.ID = System.Guid.NewGuid();
             objSubOperation.BarcodeScanned = strData;
             objSubOperation.ProductDescription = ProductDesc;
-            objSubOperation.Qty = (decimal)ProductQty;
+            objSubOperation.Qty = ProductQty;
             objSubOperation.Weight = ProductWeight;
             objSubOperation.SerialNo = ProductSerialNo;
             objSubOperation.DateEntered = DateTime.Now;
@@ -1290,7 +1290,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             objSubOperation.ID = System.Guid.NewGuid();
             objSubOperation.BarcodeScanned = "";
             objSubOperation.ProductDescription = ProductDesc;
-            objSubOperation.Qty = (decimal)ProductQty;
+            objSubOperation.Qty = ProductQty;
             objSubOperation.Weight = ProductWeight;
             objSubOperation.SerialNo = ProductSerialNo;
             objSubOperation.DateEntered = DateTime.Now;

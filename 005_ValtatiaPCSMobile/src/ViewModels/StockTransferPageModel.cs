@@ -1301,14 +1301,14 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             // gives back the row so it can be shown without a reload.
                             if (m_blnIsReloadScreen == true)
                             {
-                                if (DBSQLStockTransfer.Insert(scConnection, DateTime.Now, lngTransactionID, (long)m_intPalletLocationTransitID, 0, "DISPATCH", m_guidGroupingID, PreviousLocation, guidTransferID, StockTransferNote) < 1)
+                                if (DBSQLStockTransfer.Insert(scConnection, DateTime.Now, lngTransactionID, m_intPalletLocationTransitID, 0, "DISPATCH", m_guidGroupingID, PreviousLocation, guidTransferID, StockTransferNote) < 1)
                                 {
                                     throw new AlertException("Unable to insert Stock Transfer!");
                                 }
                             }
                             else
                             {
-                                StockTransfer objStockTransfer = DBSQLStockTransfer.InsertReturn(scConnection, DateTime.Now, lngTransactionID, (long)m_intPalletLocationTransitID, 0, "DISPATCH", m_guidGroupingID, PreviousLocation, guidTransferID, objProductBarcodeEntity, StockTransferNote);
+                                StockTransfer objStockTransfer = DBSQLStockTransfer.InsertReturn(scConnection, DateTime.Now, lngTransactionID, m_intPalletLocationTransitID, 0, "DISPATCH", m_guidGroupingID, PreviousLocation, guidTransferID, objProductBarcodeEntity, StockTransferNote);
 
                                 if (objStockTransfer == null)
                                 {
@@ -1323,7 +1323,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             // Init checks once.
                             if (IsTransactionAdditional == true)
                             {
-                                if (DBSQLTransactionAdditional.Insert(scConnection, lngTransactionID, (long)m_intPalletLocationTransitID, DateTime.Now, DateTime.Now) < 1)
+                                if (DBSQLTransactionAdditional.Insert(scConnection, lngTransactionID, m_intPalletLocationTransitID, DateTime.Now, DateTime.Now) < 1)
                                 {
                                     throw new AlertException("Unable to insert TransactionAdditional row!");
                                 }
@@ -1465,14 +1465,14 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                             if (m_blnIsReloadScreen == true)
                             {
-                                if (DBSQLStockTransfer.Insert(scConnection, DateTime.Now, lngTransactionID, (long)m_intPalletLocationID, 0, "RECEIVED", m_guidGroupingID, PreviousLocation, guidTransferID, StockTransferNote, strSalesOrderNo) < 1)
+                                if (DBSQLStockTransfer.Insert(scConnection, DateTime.Now, lngTransactionID, m_intPalletLocationID, 0, "RECEIVED", m_guidGroupingID, PreviousLocation, guidTransferID, StockTransferNote, strSalesOrderNo) < 1)
                                 {
                                     throw new AlertException("Unable to insert Stock Transfer!");
                                 }
                             }
                             else
                             {
-                                StockTransfer objStockTransfer = DBSQLStockTransfer.InsertReturn(scConnection, DateTime.Now, lngTransactionID, (long)m_intPalletLocationID, 0, "RECEIVED", m_guidGroupingID, PreviousLocation, guidTransferID, objProductBarcodeEntity, StockTransferNote, strSalesOrderNo);
+                                StockTransfer objStockTransfer = DBSQLStockTransfer.InsertReturn(scConnection, DateTime.Now, lngTransactionID, m_intPalletLocationID, 0, "RECEIVED", m_guidGroupingID, PreviousLocation, guidTransferID, objProductBarcodeEntity, StockTransferNote, strSalesOrderNo);
 
                                 if (objStockTransfer == null)
                                 {
@@ -1484,7 +1484,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                             if (IsTransactionAdditional == true)
                             {
-                                if (DBSQLTransactionAdditional.Insert(scConnection, lngTransactionID, (long)m_intPalletLocationID, DateTime.Now, DateTime.Now) < 1)
+                                if (DBSQLTransactionAdditional.Insert(scConnection, lngTransactionID, m_intPalletLocationID, DateTime.Now, DateTime.Now) < 1)
                                 {
                                     throw new AlertException("Unable to insert TransactionAdditional row!");
                                 }
@@ -2944,14 +2944,14 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                     if (m_blnIsReloadScreen == true)
                     {
-                        if (DBSQLStockTransfer.Insert(scConnection, DateTime.Now, lngTransactionID, (long)m_intPalletLocationTransitID, 0, "DISPATCH", m_guidGroupingID, PreviousLocation) < 1)
+                        if (DBSQLStockTransfer.Insert(scConnection, DateTime.Now, lngTransactionID, m_intPalletLocationTransitID, 0, "DISPATCH", m_guidGroupingID, PreviousLocation) < 1)
                         {
                             throw new AlertException("Unable to insert Stock Transfer!");
                         }
                     }
                     else
                     {
-                        StockTransfer stockTransfer = DBSQLStockTransfer.InsertReturn(scConnection, DateTime.Now, lngTransactionID, (long)m_intPalletLocationTransitID, 0, "DISPATCH", m_guidGroupingID, PreviousLocation, Guid.Empty, objProductBarcodeEntity);
+                        StockTransfer stockTransfer = DBSQLStockTransfer.InsertReturn(scConnection, DateTime.Now, lngTransactionID, m_intPalletLocationTransitID, 0, "DISPATCH", m_guidGroupingID, PreviousLocation, Guid.Empty, objProductBarcodeEntity);
 
                         if (stockTransfer == null)
                         {
@@ -2963,7 +2963,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                     if (IsTransactionAdditional == true)
                     {
-                        if (DBSQLTransactionAdditional.Insert(scConnection, lngTransactionID, (long)m_intPalletLocationTransitID, DateTime.Now, DateTime.Now) < 1)
+                        if (DBSQLTransactionAdditional.Insert(scConnection, lngTransactionID, m_intPalletLocationTransitID, DateTime.Now, DateTime.Now) < 1)
                         {
                             throw new AlertException("Unable to insert TransactionAdditional row!");
                         }
@@ -2990,14 +2990,14 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                     if (m_blnIsReloadScreen == true)
                     {
-                        if (DBSQLStockTransfer.Insert(scConnection, DateTime.Now, lngTransactionID, (long)m_intPalletLocationID, 0, "RECEIVED", m_guidGroupingID, PreviousLocation) < 1)
+                        if (DBSQLStockTransfer.Insert(scConnection, DateTime.Now, lngTransactionID, m_intPalletLocationID, 0, "RECEIVED", m_guidGroupingID, PreviousLocation) < 1)
                         {
                             throw new AlertException("Unable to insert Stock Transfer!");
                         }
                     }
                     else
                     {
-                        StockTransfer stockTransfer = DBSQLStockTransfer.InsertReturn(scConnection, DateTime.Now, lngTransactionID, (long)m_intPalletLocationID, 0, "RECEIVED", m_guidGroupingID, PreviousLocation, Guid.Empty, objProductBarcodeEntity);
+                        StockTransfer stockTransfer = DBSQLStockTransfer.InsertReturn(scConnection, DateTime.Now, lngTransactionID, m_intPalletLocationID, 0, "RECEIVED", m_guidGroupingID, PreviousLocation, Guid.Empty, objProductBarcodeEntity);
 
                         if (stockTransfer == null)
                         {
@@ -3009,7 +3009,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                     if (IsTransactionAdditional == true)
                     {
-                        if (DBSQLTransactionAdditional.Insert(scConnection, lngTransactionID, (long)m_intPalletLocationID, DateTime.Now, DateTime.Now) < 1)
+                        if (DBSQLTransactionAdditional.Insert(scConnection, lngTransactionID, m_intPalletLocationID, DateTime.Now, DateTime.Now) < 1)
                         {
                             throw new AlertException("Unable to insert TransactionAdditional row!");
                         }

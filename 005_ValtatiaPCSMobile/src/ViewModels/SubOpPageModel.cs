@@ -2363,7 +2363,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
 
                 // The pallet lookup result is used without a null check.
-                Pallet objPallet = await DBSQLPallet.GetPalletAsync(MyDeclaration.SQLConnectionString, (long)CurrentBarcode.PalletNo);
+                Pallet objPallet = await DBSQLPallet.GetPalletAsync(MyDeclaration.SQLConnectionString, CurrentBarcode.PalletNo);
 
                 decimal palletWeight = objPallet.PalletWeight;
                 decimal enteredWeight = Converters.ConvertToDecimal(EnterWeight);
