@@ -1536,9 +1536,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
             // The expiry is looked up again by product, fresh flag and package, so the offset
             // shown is for display only.
-            var peResult = App.Database.GetProductExpiry(strProductCode, blnFresh, strPackageCode);
-
-            return peResult;
+            return App.Database.GetProductExpiry(strProductCode, blnFresh, strPackageCode);
       
         }
 

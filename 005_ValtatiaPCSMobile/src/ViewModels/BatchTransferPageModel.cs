@@ -143,8 +143,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     case 2:
                         // Any other failure shows only the exception message. Nothing else is
                         // retried or logged here.
-                        Exception exOthers = exe;
-                        await Error("Error", exOthers.Message, "OK");
+                        await Error("Error", exe.Message, "OK");
                         break;
                 }
             }

@@ -532,8 +532,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     if (initData is CreateOrder)
                     {
-                        CreateOrder CR = (CreateOrder)initData;
-                        m_coReturn = CR;
+                        m_coReturn = (CreateOrder)initData;
                     }
                 }
                 using (SqlConnection scConnectionSMS = new SqlConnection(MyDeclaration.SQLSMSConnectionString))

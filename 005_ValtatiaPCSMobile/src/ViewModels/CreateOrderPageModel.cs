@@ -191,8 +191,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         }
                         break;
                     case 2:
-                        Exception objError = objException;
-                        await ManageExceptions(objError, "An error has occured!", true);
+                        await ManageExceptions(objException, "An error has occured!", true);
                         break;
                 }
             }

@@ -335,8 +335,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                     // The pallet is inserted on the server first so the build page receives the
                     // database-assigned PalletID.
-                    long lngPalletID = await DBSQLPallet.InsertPalletAsync(MyDeclaration.SQLConnectionString, objPalletBuild);
-                    objPalletBuild.PalletID = lngPalletID;
+                    objPalletBuild.PalletID = await DBSQLPallet.InsertPalletAsync(MyDeclaration.SQLConnectionString, objPalletBuild);
 
                     await CoreMethods.PushPageModel<PalletBuildPageModel>(objPalletBuild);
 

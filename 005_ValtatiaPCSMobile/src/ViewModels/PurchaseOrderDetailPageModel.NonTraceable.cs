@@ -137,8 +137,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     }
                     else
                     {
-                        var tempIntExpiryOffset = await this.GetOffset(this.OrderDetailList[index], this.IsFrozen, scConnection);
-                        intExpiryOffset = tempIntExpiryOffset;
+                        intExpiryOffset = await this.GetOffset(this.OrderDetailList[index], this.IsFrozen, scConnection);
                         if (intExpiryOffset > 0)
                         {
                             dtExpiryDate = dtProductionDate.AddDays(intExpiryOffset);
@@ -317,8 +316,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                     decimal decPrice = this.GetPrice(this.OrderDetailList[ItemIndex].ProductCode, null);
 
-                    var tempIntExpiryOffset = await this.GetOffset(this.OrderDetailList[this.ItemIndex], this.IsFrozen, scConnection);
-                    intTransactionExpiryOffset = tempIntExpiryOffset;
+                    intTransactionExpiryOffset = await this.GetOffset(this.OrderDetailList[this.ItemIndex], this.IsFrozen, scConnection);
                     // A positive offset from GetOffset replaces ExpDate. Zero or negative leaves
                     // the entered expiry date in place.
                     if (intTransactionExpiryOffset > 0)

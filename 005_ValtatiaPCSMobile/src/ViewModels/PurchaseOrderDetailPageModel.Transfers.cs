@@ -663,8 +663,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         }
                         else
                         {
-                            var intOffset = await GetOffset(OrderDetailList[ProcessIndex], IsFrozen, scConnection);
-                            intExpiryOffset = intOffset;
+                            intExpiryOffset = await GetOffset(OrderDetailList[ProcessIndex], IsFrozen, scConnection);
                             if (intExpiryOffset > 0)
                             {
                                 dtExpiryDate = dtProductionDate.AddDays(intExpiryOffset);
@@ -817,8 +816,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             }
                             break;
                         case 3:
-                            Exception exResult = exProcess;
-                            await ManageExceptions(exResult, "An error has occured processing the barcode!", true);
+                            await ManageExceptions(exProcess, "An error has occured processing the barcode!", true);
                             break;
                     }
                 }

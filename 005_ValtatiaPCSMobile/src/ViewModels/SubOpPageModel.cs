@@ -1143,9 +1143,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// </summary>
         private string ExtractPalletNo(string strData)
         {
-            string strPallet = strData.Substring(strData.Length - 6);
-
-            return strPallet;
+            return strData.Substring(strData.Length - 6);
         }
 
         /// <summary>
@@ -2066,9 +2064,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
             string strTemplate = "9316458000000000";
             strTemplate = strTemplate.Substring(0, strTemplate.Length - strPalletNo.Length);
 
-            string strRes = "001" + strTemplate + strPalletNo + "0";
-
-            return strRes;
+            return "001" + strTemplate + strPalletNo + "0";
         }
 
         /// <summary>
@@ -2079,11 +2075,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             long lngKillID = await NewKill(scConnection, stTransaction, strSerialNo, decWeight, strfldGradeCode);
 
-            long lngBatchDetailID = -1;
-
-            lngBatchDetailID = await DBSQLBatchDetails.InsertAsync(scConnection, stTransaction, DateTime.Now, lngKillID, 1, decWeight, lngBatchID, decPrice, 0, 0, 0, 0, "Processed", 0);
-
-            return lngBatchDetailID;
+            return await DBSQLBatchDetails.InsertAsync(scConnection, stTransaction, DateTime.Now, lngKillID, 1, decWeight, lngBatchID, decPrice, 0, 0, 0, 0, "Processed", 0);
         }
 
         /// <summary>
