@@ -161,7 +161,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
             }
         }
 
-		//MT-1118
 		private SMSOrder m_soSelectedTransferOrder;
         public SMSOrder SelectedTransferOrder
         {
@@ -195,7 +194,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
 		/// </summary>
 		async Task RecieveBlank(int intIndex)
         {
-			//MT-1149
 			if (OrderDetailList[intIndex].OrderDetailQty<=0)
             {
                 return;
@@ -234,7 +232,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
 				// nothing for them and leaves the line unchanged.
 				if(blProduct.ProductTraceble)
 				{
-					//MT-1101
 					return;
 				}
 
@@ -249,15 +246,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 // single carton.
                 if (ReturnItemType(OrderDetailList[intIndex].OrderDetailItemType) == "KG")
                 {
-					//MT-1112
 					if(OrderDetailList[intIndex].OrderDetailQtyWeightReceived >=OrderDetailList[intIndex].OrderDetailQty)
 					{
 						return;
 					}
 
-                    //MT-1103
                     productWeight = OrderDetailList[intIndex].OrderDetailQty;
-					//MT-1105
 					if(OrderDetailList[intIndex].OrderDetailQtyWeightReceived>0)
 						productWeight = productWeight - OrderDetailList[intIndex].OrderDetailQtyWeightReceived;
 
@@ -273,13 +267,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 }
                 else
                 {
-					//MT-1112
 					if(OrderDetailList[intIndex].OrderDetailQtyReceived>=OrderDetailList[intIndex].OrderDetailQty)
 					{
 						return;
 					}
 
-					//MT-1105
                     decProductQty = OrderDetailList[intIndex].OrderDetailQty;
 
 					
@@ -350,7 +342,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 // When dividing is on, each carton row carries an equal share of the weight: 80 kg
                 // over 8 cartons gives 10 kg per row. Otherwise every row carries the full weight.
                 decimal decDividedWeight = productWeight;
-				//MT-1104
                 if (m_blnIsDivideWeightOnManual)
                     decDividedWeight = productWeight / decProductQty;
                 
@@ -359,7 +350,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 // while the full quantity is still added to the received totals.
                 int intTransactionCount = (int)decProductQty;
 
-				//MT-1123 manual recieve non carton to pieces
+				//manual recieve non carton to pieces
 				if(AppSettings.Instance.NonTraceableCartonToPieces)
 				{
 					// Only for non trace - call it Product per-carton
@@ -442,22 +433,21 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         drNewTransaction["fldBatchID"] = lngBatchOutID;
 						drNewTransaction["fldTransactionSold"] = false;
 						/// These variables are set when scanning a KILL carton
-						/// BUT not set when onmanual note - MT-141
+						/// BUT not set when onmanual note
 
-						//MT-60
 						drNewTransaction["fldExternalSerial"] = "";
                         drNewTransaction["fldTransactionCustomer"] = "";
                         drNewTransaction["fldTransactionTareWeight"] = 0;
                         drNewTransaction["fldTrasnactionNote"] = "";
                         drNewTransaction["fldTransactionStateID"] = m_lngStateID;
                         drNewTransaction["fldTransactionPrice"] = decPrice;
-                        //MT-415 - Store the Supplier Name (SaleID in the CS) ~ X
+                        //Store the Supplier Name (SaleID in the CS) ~ X
                         drNewTransaction["fldTransactionSupplier"] = SelectedPurchaseOrder.SupplierName +  "(" + SelectedPurchaseOrder.OrderNumber + ")";
 
                         m_dtTransactions.Rows.Add(drNewTransaction);
                     }
 
-                   //MT-406 - BulkUpload scanned records
+                   //BulkUpload scanned records
                     DataTable dtRecieveOrderDetails = SqlBulkOperations.BulkInsert(scConnection, "TRANSACTION", new string[] { "fldTransactionID" }, new[] { "fldTransactionID" }, m_dtTransactions, false);
 
                     var lngTransactionId = 0L;
@@ -638,7 +628,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     // the line's received totals match what was ordered.
                     tempOrderDetail.OrderDetailQtyReceived = tempOrderDetail.OrderDetailQtyReceived + decProductQty;
                     tempOrderDetail.OrderDetailQtyWeightReceived = tempOrderDetail.OrderDetailQtyWeightReceived + productWeight;
-                    //MT-1146
                     if (m_blnCacheScans)
                     {
                         var dr = m_lstCacheOrderDetails.FirstOrDefault(o => o.OrderID == tempOrderDetail.OrderID && o.OrderDetailID == tempOrderDetail.OrderDetailID);

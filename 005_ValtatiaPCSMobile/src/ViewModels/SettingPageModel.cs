@@ -112,7 +112,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 // default when the selection is raised.
                 Site = Helpers.AppSettings.Instance.DefaultSite;
 
-                // PCSAPP-88
                 if (App.Database.GetConfig("CartonCountMode") == null)
                 {
                     IsCartonCountMode = true;
@@ -898,7 +897,6 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         {
                             Helpers.AppSettings.Instance.QRCodeEnabled = QRCodeEnabled;
 
-                            // PCSAPP-21
                             Helpers.HardwareScanner.HardwareScannerEnableQRCode = Helpers.AppSettings.Instance.QRCodeEnabled;
                             await Helpers.HardwareScanner.SetSettings();
                         }
