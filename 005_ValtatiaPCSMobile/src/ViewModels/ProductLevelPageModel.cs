@@ -314,30 +314,30 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                         // unsold even if the previous call just marked them sold.
                                         DBSQLTransaction.SetAsUnSold(scConnection, stTransaction, lstLevels.Select(i => i.SerialNo).ToList());
 
-                                        foreach (ProductLevelCheck dr in lstLevels)
+                                        foreach (ProductLevelCheck plcLevel in lstLevels)
                                         {
-                                            long lngTransactionID = Converters.ConvertToLong(dr.SerialNo);
-                                            long lngDefaultLoc = dr.LocationID;
+                                            long lngTransactionID = Converters.ConvertToLong(plcLevel.SerialNo);
+                                            long lngDefaultLoc = plcLevel.LocationID;
 
                                             // Serials that do not convert and records without a
                                             // location are skipped. Those units still became
                                             // unsold above, but their location is not recorded.
                                             if (lngTransactionID > -1 && lngDefaultLoc > -1)
                                             {
-                                                DBSQLTransactionAdditional.InsertOrUpdate(scConnection, stTransaction, lngTransactionID, dr.LocationID);
+                                                DBSQLTransactionAdditional.InsertOrUpdate(scConnection, stTransaction, lngTransactionID, plcLevel.LocationID);
                                             }
                                         }
                                     }
                                     else
                                     {
                                         //> Non-Traceable
-                                        foreach (ProductLevelCheck dr in lstLevels)
+                                        foreach (ProductLevelCheck plcLevel in lstLevels)
                                         {
-                                            long lngLoc = dr.LocationID;
+                                            long lngLoc = plcLevel.LocationID;
                                             // Casting truncates the decimal count. For example, a
                                             // count of 7.9 becomes 7 units.
-                                            int nNewQty = (int)dr.Qty;
-                                            decimal dNewWt = dr.Weight;
+                                            int nNewQty = (int)plcLevel.Qty;
+                                            decimal dNewWt = plcLevel.Weight;
 
                                             if (AppSettings.Instance.NonTraceablePerTransaction == true)
                                             {

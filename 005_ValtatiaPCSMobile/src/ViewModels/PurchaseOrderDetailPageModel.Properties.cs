@@ -630,13 +630,13 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     tempOrderDetail.OrderDetailQtyWeightReceived = tempOrderDetail.OrderDetailQtyWeightReceived + productWeight;
                     if (m_blnCacheScans)
                     {
-                        var dr = m_lstCacheOrderDetails.FirstOrDefault(o => o.OrderID == tempOrderDetail.OrderID && o.OrderDetailID == tempOrderDetail.OrderDetailID);
-                        if (dr != null)
+                        var codOrderDetail = m_lstCacheOrderDetails.FirstOrDefault(o => o.OrderID == tempOrderDetail.OrderID && o.OrderDetailID == tempOrderDetail.OrderDetailID);
+                        if (codOrderDetail != null)
                         {
-                            dr.OrderDetailQty = tempOrderDetail.OrderDetailQty;
-                            dr.OrderDetailQtyReceived = tempOrderDetail.OrderDetailQtyReceived;
-                            dr.OrderDetailQtyWeightReceived = tempOrderDetail.OrderDetailQtyWeightReceived;
-                            await App.Database.CacheOrderDetail(dr);
+                            codOrderDetail.OrderDetailQty = tempOrderDetail.OrderDetailQty;
+                            codOrderDetail.OrderDetailQtyReceived = tempOrderDetail.OrderDetailQtyReceived;
+                            codOrderDetail.OrderDetailQtyWeightReceived = tempOrderDetail.OrderDetailQtyWeightReceived;
+                            await App.Database.CacheOrderDetail(codOrderDetail);
                         }
                     }
 

@@ -1602,14 +1602,14 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 strSQL = "SELECT t.[fldTransactionID], t.[fldProductCode], ta.[fldPalletLocationID] FROM [PalletDetails] pd INNER JOIN [TRANSACTION] t ON t.[fldTransactionID] = pd.[fldTransactionID] INNER JOIN [TransactionAdditional] ta ON ta.[fldTransactionID] = t.[fldTransactionID] WHERE pd.[fldPalletID] = @PalletID AND pd.[fldPalletCartonSold] = 0;";
                 SqlParameter[] ssqlParams = new SqlParameter[1];
                 ssqlParams[0] = new SqlParameter("@PalletID", lngPalletID);
-                DataTable dr = SQLHelper.GetDataTable(scConnection, strSQL, ssqlParams);
+                DataTable dtCartons = SQLHelper.GetDataTable(scConnection, strSQL, ssqlParams);
 
-                if (dr.Rows.Count == 0)
+                if (dtCartons.Rows.Count == 0)
                 {
                     throw new AlertException(string.Format("Pallet ID ({0}) has no valid cartons available. Either they are sold or removed!", lngPalletID));
                 }
 
-                foreach (DataRow drRow in dr.Rows)
+                foreach (DataRow drRow in dtCartons.Rows)
                 {
                     strProductCode = drRow["fldProductCode"].ToString();
                     lngTransactionID = Converters.ConvertToLong(drRow["fldTransactionID"].ToString());
