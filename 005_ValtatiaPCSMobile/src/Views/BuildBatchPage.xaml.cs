@@ -38,7 +38,7 @@ namespace Valtatia.PCS.Mobile.Views
         #endregion
 
         #region Templates
-        /// <summary>The select popup's batch list: header (.4) and rows (.5).</summary>
+        /// <summary>The select popup's batch list: header (BatchHeaderTemplate) and rows (BatchItemTemplate).</summary>
         private object LoadBatchListHeaderTemplate() => CreateBatchHeaderTemplate().CreateContent();
 
         private object LoadBatchListItemTemplate() => LoadDataTemplate().CreateContent();
