@@ -15,7 +15,7 @@ namespace Valtatia.PCS.Mobile.Views
             // The XAML holds the popup's panels (serial, transactions, non-traceable); the code UI
             // builds the page around them.
             InitializeComponent();
-            m_vwPopupContent = (View)Content;
+            m_vwPopupContent = Content;
             InitializeCodeComponent();
             AddToolbarItem();
 

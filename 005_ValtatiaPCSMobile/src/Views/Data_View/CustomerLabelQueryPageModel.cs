@@ -193,7 +193,7 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
                     // carton just written.
                     if (intOrderID > -1)
                     {
-                        m_lstScanLogs = DBSQLXScanLog.GetCartonLogs(connectionPCS, (long)intOrderID);
+                        m_lstScanLogs = DBSQLXScanLog.GetCartonLogs(connectionPCS, intOrderID);
                     }
                     connectionPCS.Close();
                 }
@@ -415,7 +415,7 @@ namespace Valtatia.PCS.Mobile.Views.Data_View
                         {
                             OrderID = m_oSalesOrder.OrderID.ToString();
                             ShipVia = DBSQLXScanLog.GetFreightOrder(connectionSMS, intOrderID);
-                            m_lstScanLogs = DBSQLXScanLog.GetCartonLogs(connectionPCS, (long)intOrderID);
+                            m_lstScanLogs = DBSQLXScanLog.GetCartonLogs(connectionPCS, intOrderID);
                         }
 
                         connectionSMS.Close();
