@@ -11,7 +11,7 @@ namespace Valtatia.PCS.Mobile.Views
         {
             // The factory runs once per rendered item, so each swipe panel gets its own icon and
             // handler subscription rather than sharing one view.
-            DataTemplate itemTemplate = new DataTemplate(() =>
+            return new DataTemplate(() =>
             {
                 var deleteIcon = new Image { HeightRequest = 35, WidthRequest = 35, BackgroundColor = Color.Transparent };
                 // Subscribed before any binding context is set, so the handler also sees the first
@@ -26,12 +26,8 @@ namespace Valtatia.PCS.Mobile.Views
                 // The inner grid keeps the icon centred while the outer grid fills the swipe area
                 // with red.
                 var deleteButton = new Grid { Children = { deleteIcon }, VerticalOptions = LayoutOptions.Center, HorizontalOptions = LayoutOptions.Center };
-                var mainGrid = new Grid { BackgroundColor = Color.FromHex("#dc595f"), VerticalOptions = LayoutOptions.Fill, HorizontalOptions = LayoutOptions.Fill, Children = { deleteButton } };
-
-                return mainGrid;
+                return new Grid { BackgroundColor = Color.FromHex("#dc595f"), VerticalOptions = LayoutOptions.Fill, HorizontalOptions = LayoutOptions.Fill, Children = { deleteButton } };
             });
-
-            return itemTemplate;
         }
     }
 }

@@ -384,11 +384,10 @@ namespace Valtatia.PCS.Mobile.Views
 				grdDetails.Children.Add(grdQuantity, 3, 0);
 				grdDetails.Children.Add(barcodeView, 5, 0);
 
-				var cell = new ViewCell
+				return new ViewCell
 				{
 					View = grdDetails
 				};
-				return cell;
 			});
 
 			nestedStackLayout.Children.Add(lvItems);

@@ -609,7 +609,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
 
 
 
-            var od = DBSQLSMSOrderDetail.InsertOrAdd(
+            return DBSQLSMSOrderDetail.InsertOrAdd(
                 scConnection,
                 intOrderID,
                 objSmsProduct.ProductID,
@@ -619,7 +619,6 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
                 "", 
                 decQty,
                 objSmsProduct.ProductTypeOrder);
-            return od;
         }
         /// <summary>
         /// Same flow as NewCredit but for the order itself, which must already exist.
@@ -655,7 +654,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
 
 
 
-            var od = DBSQLSMSOrderDetail.InsertOrAdd(
+            return DBSQLSMSOrderDetail.InsertOrAdd(
                 scConnection,
                 intOrderID,
                 objSmsProduct.ProductID,
@@ -665,7 +664,6 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
                 "", 
                 decQty,
                 objSmsProduct.ProductTypeOrder);
-            return od;
         }
         /// <summary>
         /// Creates a new header for the same company as the current order, with the current order
