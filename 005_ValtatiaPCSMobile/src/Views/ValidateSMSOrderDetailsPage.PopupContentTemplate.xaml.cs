@@ -3,7 +3,7 @@ using Xamarin.Forms.Internals;
 
 namespace Valtatia.PCS.Mobile.Views {
     public partial class ValidateSMSOrderDetailsPage : BasePage {
-        private sealed partial class amj {
+        private sealed partial class PopupContentTemplate {
             /// <summary>
             /// Builds the popup content afresh on each call, so no control is shared between two
             /// popups. Both panels are always added, and the bound IsPopupUpdate and
