@@ -28,10 +28,10 @@ namespace Valtatia.PCS.Mobile.Views.System
         private string m_strWeightAi;
         private decimal m_decWeight;
 
-        private string m_dtPackagingDate;
+        private string m_strPackagingDate;
         private string m_strPackagingDateAi;
 
-        private long m_strSerialNumber;
+        private long m_lngSerialNumber;
         private string m_strSerialNumberAi;
 
         private string m_strFullBarcode;
@@ -101,11 +101,11 @@ namespace Valtatia.PCS.Mobile.Views.System
         {
             get
             {
-                return m_dtPackagingDate;
+                return m_strPackagingDate;
             }
             set
             {
-                m_dtPackagingDate = value;
+                m_strPackagingDate = value;
                 RaisePropertyChanged(nameof(PackagingDate));
             }
         }
@@ -137,11 +137,11 @@ namespace Valtatia.PCS.Mobile.Views.System
         {
             get
             {
-                return m_strSerialNumber;
+                return m_lngSerialNumber;
             }
             set
             {
-                m_strSerialNumber = value;
+                m_lngSerialNumber = value;
                 RaisePropertyChanged(nameof(SerialNumber));
             }
         }
