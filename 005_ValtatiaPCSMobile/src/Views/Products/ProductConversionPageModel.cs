@@ -651,7 +651,7 @@ namespace Valtatia.PCS.Mobile.Views.Products
         {
             DateTime dteNow = DateTime.Now;
 
-            int lngDefaultBatchID = 0;
+            int intDefaultBatchID = 0;
 
             if (SelectedProductTo == null)
             {
@@ -689,11 +689,11 @@ namespace Valtatia.PCS.Mobile.Views.Products
 
                 // check transaction is not on transaction links
 
-                if ((await TransactionLnk.Find(scConnection, lngFromTransactionID)) is TransactionLnk tDulpicate)
+                if ((await TransactionLnk.Find(scConnection, lngFromTransactionID)) is TransactionLnk tDuplicate)
                 {
                     // A source carton that is already linked is rejected here, before it is marked
                     // sold a second time.
-                    throw new AlertException($"Label with the serial number ({lngFromTransactionID}) had already been scanned on {tDulpicate.TransactionLnkCreated:dd/MM/yyyy HH:mm}");
+                    throw new AlertException($"Label with the serial number ({lngFromTransactionID}) had already been scanned on {tDuplicate.TransactionLnkCreated:dd/MM/yyyy HH:mm}");
                 }
 
                 // update from transaction
@@ -702,7 +702,7 @@ namespace Valtatia.PCS.Mobile.Views.Products
                                                            new SqlParameter("@fldTransactionSold", true),
                                                            new SqlParameter("@fldTransactionCustomer", "N/A"),
                                                            new SqlParameter("@fldTrasnactionNote", $"{DateTime.Now:dd/MM/yyyy HH:mm:ss} - marked sold from product conversion"),
-                                                           new SqlParameter("@fldBatchID", lngDefaultBatchID),
+                                                           new SqlParameter("@fldBatchID", intDefaultBatchID),
                                                            new SqlParameter("@fldTransactionSubOp", true));
 
                 // add sub op
@@ -774,7 +774,7 @@ namespace Valtatia.PCS.Mobile.Views.Products
                 }
 
                 // save transaction link
-                tDulpicate = new TransactionLnk
+                tDuplicate = new TransactionLnk
                 {
                     TransactionLnkFrom = lngFromTransactionID,
                     TransactionLnkTo = lngNewTransactionID,
@@ -782,7 +782,7 @@ namespace Valtatia.PCS.Mobile.Views.Products
                     TransactionLnkMachine = AppSettings.Instance.DeviceName
                 };
                 // The variable from the duplicate check is reused here for the new link record.
-                await tDulpicate.SaveAsync(scConnection);
+                await tDuplicate.SaveAsync(scConnection);
 
                 // The list is refreshed while still inside the connection block, so the new link
                 // shows as the selected row.
