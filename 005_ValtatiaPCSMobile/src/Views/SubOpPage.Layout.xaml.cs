@@ -248,32 +248,32 @@ namespace Valtatia.PCS.Mobile.Views
 
 				mainGrid.Children.Add(labelTextQuantity, 3, 0);
 
-				Label labelScan = new Label()
+				Label labelQty = new Label()
 				{
 					Text = Language.LanguageResource.header_quantity,
 					FontAttributes = FontAttributes.Bold,
 					FontSize = 16,
 					TextColor = (Color)Application.Current.Resources["NavigationBarTextColor"]
 				};
-				mainGrid.Children.Add(labelScan, 5, 0);
+				mainGrid.Children.Add(labelQty, 5, 0);
 
-				Label labellview = new Label()
+				Label labelDelPost = new Label()
 				{
 					Text = Language.LanguageResource.header_del_post,
 					FontAttributes = FontAttributes.Bold,
 					FontSize = 16 ,
 					TextColor = (Color)Application.Current.Resources["NavigationBarTextColor"]
 				};
-				mainGrid.Children.Add(labellview, 6, 0);
+				mainGrid.Children.Add(labelDelPost, 6, 0);
 
-				Label labelList = new Label()
+				Label labelSerials = new Label()
 				{
 					Text = Language.LanguageResource.header_serials,
 					FontAttributes = FontAttributes.Bold,
 					FontSize = 16 ,
 					TextColor = (Color)Application.Current.Resources["NavigationBarTextColor"]
 				};
-				mainGrid.Children.Add(labelList, 7, 0);
+				mainGrid.Children.Add(labelSerials, 7, 0);
 
 				return mainGrid;
 			});
