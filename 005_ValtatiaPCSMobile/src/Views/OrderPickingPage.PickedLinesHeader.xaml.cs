@@ -19,13 +19,13 @@ namespace Valtatia.PCS.Mobile.Views
         /// Header row for the picked-lines list, built in code and wrapped in a DataTemplate so the
         /// list can create the view itself. Each read of this property returns a new DataTemplate.
         /// </summary>
-        private DataTemplate _dataTemplate
+        private DataTemplate PickedLinesHeaderTemplate
         {
             get
             {
                 // The list calls this factory each time it needs the header, so every call builds
                 // a new Grid and labels; no view instance is shared.
-                View _loadDataTemplate()
+                View LoadPickedLinesHeader()
                 {
                     Grid grid = new Grid();
                     // Direct indexer lookups throw at runtime if "GridHeaderColor" or
@@ -71,7 +71,7 @@ namespace Valtatia.PCS.Mobile.Views
                     return grid;
                 }
 
-                return new DataTemplate(_loadDataTemplate);
+                return new DataTemplate(LoadPickedLinesHeader);
             }
         }
 
