@@ -1,6 +1,6 @@
 ''' <summary>
-''' Shared helper functions module; clsDbWorkOrders.7 imports it. The helpers it once held now sit
-''' in clsMethods, so it holds none.
+''' Shared helper functions module; clsDbWorkOrders.ListsAndTypedTable imports it. The helpers it
+''' once held now sit in clsMethods, so it holds none.
 ''' </summary>
 Public Module mdlFunctions
 End Module
