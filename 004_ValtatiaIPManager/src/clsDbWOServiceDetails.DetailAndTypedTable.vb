@@ -33,9 +33,9 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
 				strSqlStatement = strSqlStatement & " WHERE " & Join(aryWhere.ToArray, " AND ")
 			End If
 
-			' BuildOrderBy6 throws ArgumentException on an empty or invalid sort. The catch below
+			' BuildUnqualifiedOrderBy throws ArgumentException on an empty or invalid sort. The catch below
 			' wraps it in ApplicationException, so the sorted variants always need a valid order.
-			strSqlStatement = strSqlStatement & " ORDER BY " & BuildOrderBy6(strOrderBy)
+			strSqlStatement = strSqlStatement & " ORDER BY " & BuildUnqualifiedOrderBy(strOrderBy)
 
 			'Here we create an instance of the SqlCommand class.
 			Using scCommand As New SqlClient.SqlCommand(strSqlStatement, scConnection, stTransaction)
@@ -138,7 +138,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
 				strSqlStatement = strSqlStatement & " WHERE " & Join(aryWhere.ToArray, " AND ")
 			End If
 
-			strSqlStatement = strSqlStatement & " ORDER BY " & BuildOrderBy6(strOrderBy)
+			strSqlStatement = strSqlStatement & " ORDER BY " & BuildUnqualifiedOrderBy(strOrderBy)
 
 			Using scCommand As New SqlClient.SqlCommand(strSqlStatement, scConnection, stTransaction)
 
@@ -196,7 +196,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
 	''' or DESC reach the SQL text. For example, "itemnumber desc, [Qty]" becomes "[ItemNumber]
 	''' DESC, [Qty]".
 	''' </summary>
-	Private Shared Function BuildOrderBy6(ByVal strOrderBy As String) As String
+	Private Shared Function BuildUnqualifiedOrderBy(ByVal strOrderBy As String) As String
 		Dim aryColumns As String() = {"ID", "WOServiceID", "ItemID", "ItemNumber", "ItemDescription", "Qty", "DateCreated"}
 		Dim aryTerms As New System.Collections.Generic.List(Of String)
 

@@ -317,9 +317,9 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
         Dim strSQL As String
 
         Try
-            ' CheckOrderBy5 runs while the string is built, so an invalid sort throws before any
+            ' CheckQualifiedOrderBy runs while the string is built, so an invalid sort throws before any
             ' command is created or any query is sent.
-            strSQL = "SELECT [ID], [WOServiceID], [ItemID], [ItemNumber], [ItemDescription], [Qty], [DateCreated] FROM [WOServiceDetails] ORDER BY " & CheckOrderBy5(strOrderBy)
+            strSQL = "SELECT [ID], [WOServiceID], [ItemID], [ItemNumber], [ItemDescription], [Qty], [DateCreated] FROM [WOServiceDetails] ORDER BY " & CheckQualifiedOrderBy(strOrderBy)
 
             Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
@@ -415,7 +415,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                 strSQL &= " WHERE " & Join(astrWhere.ToArray, " AND ")
             ' ORDER BY must follow WHERE in SQL, so the sort is appended only after the filter
             ' clause has been added.
-            strSQL &= " ORDER BY " & CheckOrderBy5(strOrderBy)
+            strSQL &= " ORDER BY " & CheckQualifiedOrderBy(strOrderBy)
 
             Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
                 scCommand.Parameters.AddRange(aspParams)
@@ -523,7 +523,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
 
             If astrWhere.Count > 0 Then _
                 strSQL &= " WHERE " & Join(astrWhere.ToArray, " AND ")
-            strSQL &= " ORDER BY " & CheckOrderBy5(strOrderBy)
+            strSQL &= " ORDER BY " & CheckQualifiedOrderBy(strOrderBy)
 
             Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
                 scCommand.Parameters.AddRange(aspParams)
@@ -587,7 +587,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
         Try
             ' The sort is still validated, and an invalid value throws even though the filter is
             ' on ID.
-            strSQL = "SELECT [ID], [WOServiceID], [ItemID], [ItemNumber], [ItemDescription], [Qty], [DateCreated] FROM [WOServiceDetails] WHERE [ID] = @ID ORDER BY " & CheckOrderBy5(strOrderBy)
+            strSQL = "SELECT [ID], [WOServiceID], [ItemID], [ItemNumber], [ItemDescription], [Qty], [DateCreated] FROM [WOServiceDetails] WHERE [ID] = @ID ORDER BY " & CheckQualifiedOrderBy(strOrderBy)
 
             Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
                 scCommand.Parameters.AddWithValue("@ID", guidID)
@@ -643,7 +643,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
     End Function
 
     ''' <summary>
-    ''' A sort string that fails CheckOrderBy5 surfaces as an ApplicationException wrapping the
+    ''' A sort string that fails CheckQualifiedOrderBy surfaces as an ApplicationException wrapping the
     ''' ArgumentException.
     ''' </summary>
     Friend Shared Function GetDataSetSort(ByVal strOrderBy As String, _
@@ -654,7 +654,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
         Dim strSQL As String
 
         Try
-            strSQL = "SELECT [ID], [WOServiceID], [ItemID], [ItemNumber], [ItemDescription], [Qty], [DateCreated] FROM [WOServiceDetails] ORDER BY " & CheckOrderBy5(strOrderBy)
+            strSQL = "SELECT [ID], [WOServiceID], [ItemID], [ItemNumber], [ItemDescription], [Qty], [DateCreated] FROM [WOServiceDetails] ORDER BY " & CheckQualifiedOrderBy(strOrderBy)
 
             Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
@@ -727,7 +727,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
 #Region " Helpers "
 
     ' Accepts only a comma-separated list of column names, each optionally followed by ASC or DESC.
-    Private Shared Function CheckOrderBy5(ByVal strOrderBy As String) As String
+    Private Shared Function CheckQualifiedOrderBy(ByVal strOrderBy As String) As String
 
         ' The pattern allows one or more comma-separated column names, each optionally prefixed by
         ' "name." and optionally in square brackets, each optionally followed by ASC or DESC in
