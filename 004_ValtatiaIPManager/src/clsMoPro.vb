@@ -8,10 +8,10 @@ Imports System.IO
 ''' </summary>
 Public Class clsMoPro
 
-    Private m_strMoProEGatewayPreifxPO As String = "EXI"
+    Private m_strMoProEGatewayPrefixPO As String = "EXI"
 
-    Public Sub New(ByVal strMoProEGatewayPreifxPO As String)
-        m_strMoProEGatewayPreifxPO = strMoProEGatewayPreifxPO
+    Public Sub New(ByVal strMoProEGatewayPrefixPO As String)
+        m_strMoProEGatewayPrefixPO = strMoProEGatewayPrefixPO
     End Sub
 
     ''' <summary>
@@ -52,7 +52,7 @@ Public Class clsMoPro
 
             ' Prefix plus AutoID zero-padded to 10, so "EXI" and "42" give "EXI0000000042". Longer
             ' IDs are not truncated.
-            strMoProOrderNumber = m_strMoProEGatewayPreifxPO & strAutoID.PadLeft(10, "0"c)
+            strMoProOrderNumber = m_strMoProEGatewayPrefixPO & strAutoID.PadLeft(10, "0"c)
 
             Dim docXML As New System.Xml.XmlDocument
             Dim sbXML As New StringBuilder

@@ -4,7 +4,7 @@ Imports System.Text
 Imports Infragistics.Win
 
 Public Class frmItemView
-    Private m_frmWatingStatus As frmWaitingStatus
+    Private m_frmWaitingStatus As frmWaitingStatus
     Private m_dtData As DataTable
     ''' <summary>
     ''' This default matches the "&lt;Item Code&gt;" label set in the designer.
@@ -104,9 +104,9 @@ Public Class frmItemView
                     If (MessageBox.Show("Are you sure you want to re-download items?", "Download Items", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes) Then
                         ' RunWorkerAsync is called before the modal ShowDialog, which blocks until
                         ' RunWorkerCompleted closes the waiting form.
-                        Me.m_frmWatingStatus = New frmWaitingStatus("Downloading Item. Please wait...", bgwDownload)
+                        Me.m_frmWaitingStatus = New frmWaitingStatus("Downloading Item. Please wait...", bgwDownload)
                         bgwDownload.RunWorkerAsync()
-                        Me.m_frmWatingStatus.ShowDialog()
+                        Me.m_frmWaitingStatus.ShowDialog()
                     End If
                 Case "ExportExcel"
                     If (m_dtData IsNot Nothing) AndAlso (m_dtData.Rows.Count > 0) Then
@@ -172,20 +172,20 @@ Public Class frmItemView
     End Sub
 
     Private Sub bgwDownload_ProgressChanged(sender As Object, e As ProgressChangedEventArgs) Handles bgwDownload.ProgressChanged
-        If m_frmWatingStatus IsNot Nothing Then m_frmWatingStatus.UltraProgressBar1.Value = e.ProgressPercentage
+        If m_frmWaitingStatus IsNot Nothing Then m_frmWaitingStatus.UltraProgressBar1.Value = e.ProgressPercentage
     End Sub
 
     Private Sub bgwDownload_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles bgwDownload.RunWorkerCompleted
-        If m_frmWatingStatus IsNot Nothing Then
-            m_frmWatingStatus.UltraProgressBar1.Value = 100
-            m_frmWatingStatus.lblStatus.Text = "Completed!"
+        If m_frmWaitingStatus IsNot Nothing Then
+            m_frmWaitingStatus.UltraProgressBar1.Value = 100
+            m_frmWaitingStatus.lblStatus.Text = "Completed!"
             ' DoEvents paints "Completed!" and the full bar, and the sleep keeps them visible for
             ' a second before the form closes.
             Application.DoEvents()
             Threading.Thread.Sleep(1000)
             ' Closed before it is disposed: a modal form disposed first leaves its owner disabled under Mono.
-            m_frmWatingStatus.Close()
-            m_frmWatingStatus.Dispose()
+            m_frmWaitingStatus.Close()
+            m_frmWaitingStatus.Dispose()
         End If
         LoadData()
     End Sub

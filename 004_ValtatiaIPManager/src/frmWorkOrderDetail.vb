@@ -18,7 +18,7 @@ Public Class frmWorkOrderDetail
     Private m_strAccountNumber As String = ""
     Private m_blnIsPartsRequest As Boolean = False
     Private m_strWorkOrderText As String = "Work Order"
-    Private m_frmWatingStatus As frmWaitingStatus
+    Private m_frmWaitingStatus As frmWaitingStatus
     Private m_blnIsSuccess As Boolean = False
 
     Private Sub LoadData()
@@ -164,11 +164,11 @@ Public Class frmWorkOrderDetail
                     If msgresult = Windows.Forms.DialogResult.Yes Then
                         ' The worker is started before ShowDialog because ShowDialog blocks until
                         ' the waiting form is closed in bgwUploadOrder_RunWorkerCompleted.
-                        m_frmWatingStatus = New frmWaitingStatus("Uploading " & m_strWorkOrderText & ". Please wait...", Me.bgwUploadOrder)
+                        m_frmWaitingStatus = New frmWaitingStatus("Uploading " & m_strWorkOrderText & ". Please wait...", Me.bgwUploadOrder)
                         ' Reset before every run so an earlier result is not reused.
                         m_blnIsSuccess = False
                         bgwUploadOrder.RunWorkerAsync()
-                        m_frmWatingStatus.ShowDialog()
+                        m_frmWaitingStatus.ShowDialog()
                     End If
 
                 Case "Cancel"
@@ -214,23 +214,23 @@ Public Class frmWorkOrderDetail
     End Sub
 
     Private Sub bgwUploadOrder_ProgressChanged(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles bgwUploadOrder.ProgressChanged
-        If m_frmWatingStatus IsNot Nothing Then
+        If m_frmWaitingStatus IsNot Nothing Then
             ' ProgressChanged is raised on the UI thread, so the waiting form's controls can be
             ' set here.
-            m_frmWatingStatus.UltraProgressBar1.Value = e.ProgressPercentage
+            m_frmWaitingStatus.UltraProgressBar1.Value = e.ProgressPercentage
         End If
     End Sub
 
     Private Sub bgwUploadOrder_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles bgwUploadOrder.RunWorkerCompleted
-        If m_frmWatingStatus IsNot Nothing Then
-            m_frmWatingStatus.UltraProgressBar1.Value = 100
-            m_frmWatingStatus.lblStatus.Text = "Completed!"
+        If m_frmWaitingStatus IsNot Nothing Then
+            m_frmWaitingStatus.UltraProgressBar1.Value = 100
+            m_frmWaitingStatus.lblStatus.Text = "Completed!"
             ' DoEvents lets "Completed!" and the full bar paint before the one-second pause holds
             ' the UI thread.
             Application.DoEvents()
             Thread.Sleep(1000)
-            m_frmWatingStatus.Dispose()
-            m_frmWatingStatus.Close()
+            m_frmWaitingStatus.Dispose()
+            m_frmWaitingStatus.Close()
         End If
 
         If m_blnIsSuccess Then
