@@ -12,7 +12,7 @@ Friend NotInheritable Class clsDbMoProInvoices
     ''' so a line with ext_total 150 and qty_supplied 4 gives 37.5.
     ''' </summary>
     Friend Shared Function GetDbMoProInvoices( _
-                ByVal arrWorkOrderNo As String) As DataTable
+                ByVal strWorkOrderNoList As String) As DataTable
         'NOTE:- the item (product) cost is estimated (average) using (Extended Total / Invoiced Qty) 
         'as MoPro store the  Disc_Travel (Risk) percentage and Disc_Profit  (Profit) percentages, on item level.
         'they should be on item (product) / order level, rather than on invoice (finalize invoice) level.
@@ -25,7 +25,7 @@ Friend NotInheritable Class clsDbMoProInvoices
         strSqlCommand += " INNER JOIN PUB.product ON debinvline.SKU=product.SKU"
         ' The caller passes a comma separated string, but each value is sent as its own parameter
         ' instead of being pasted into the SQL.
-        Dim lstWorkOrderNo As List(Of String) = SplitWorkOrderList(arrWorkOrderNo)
+        Dim lstWorkOrderNo As List(Of String) = SplitWorkOrderList(strWorkOrderNoList)
         Dim sbPlaceholders As New System.Text.StringBuilder()
         For intIndex As Integer = 0 To lstWorkOrderNo.Count - 1
             If intIndex > 0 Then

@@ -143,7 +143,7 @@ Public Class frmWorkOrderDetail
 
     End Sub
 
-    Private Sub frmSaleOrderDetail_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmWorkOrderDetail_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
             LoadData()
         Catch ex As Exception
