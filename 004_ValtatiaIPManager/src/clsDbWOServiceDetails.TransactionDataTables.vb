@@ -60,7 +60,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                     dsReturnValue = New clsDsWOServiceDetails
                     ' The table name maps the rows into the typed dataset's table of that name.
                     ' With a different name, Fill would create a separate untyped table instead.
-                    sdaAdapter.Fill(DirectCast(dsReturnValue, DataSet), "WOServiceDetails")
+                    sdaAdapter.Fill(dsReturnValue, "WOServiceDetails")
                 End Using
             End Using
 
@@ -100,7 +100,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
             Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     Using dtTable As New clsDbWOServiceDetails.clsDtWOServiceDetails
-                        sdaAdapter.Fill(DirectCast(dtTable, DataTable))
+                        sdaAdapter.Fill(dtTable)
 
                         ' An empty result leaves the return value as Nothing rather than raising
                         ' an error.
@@ -158,7 +158,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                 scCommand.Parameters.AddRange(aspParams)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     Using dtTable As New clsDbWOServiceDetails.clsDtWOServiceDetails
-                        sdaAdapter.Fill(DirectCast(dtTable, DataTable))
+                        sdaAdapter.Fill(dtTable)
 
                         If dtTable.Rows.Count > 0 Then
                             drReturnValue = DirectCast(dtTable.Rows(0), clsDbWOServiceDetails.clsDrWOServiceDetails)
@@ -216,7 +216,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                 scCommand.Parameters.AddRange(aspParams)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     Using dtTable As New clsDbWOServiceDetails.clsDtWOServiceDetails
-                        sdaAdapter.Fill(DirectCast(dtTable, DataTable))
+                        sdaAdapter.Fill(dtTable)
 
                         If dtTable.Rows.Count > 0 Then
                             drReturnValue = DirectCast(dtTable.Rows(0), clsDbWOServiceDetails.clsDrWOServiceDetails)
@@ -255,7 +255,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                 scCommand.Parameters.AddWithValue("@ID", guidID)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     Using dtTable As New clsDbWOServiceDetails.clsDtWOServiceDetails
-                        sdaAdapter.Fill(DirectCast(dtTable, DataTable))
+                        sdaAdapter.Fill(dtTable)
 
                         If dtTable.Rows.Count > 0 Then
                             drReturnValue = DirectCast(dtTable.Rows(0), Global.Valtatia.IP.Manager.clsDbWOServiceDetails.clsDrWOServiceDetails)
@@ -294,7 +294,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
             Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     dtReturnValue = New clsDbWOServiceDetails.clsDtWOServiceDetails
-                    sdaAdapter.Fill(DirectCast(dtReturnValue, DataTable))
+                    sdaAdapter.Fill(dtReturnValue)
                 End Using
             End Using
 
@@ -324,7 +324,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
             Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     dtReturnValue = New clsDbWOServiceDetails.clsDtWOServiceDetails
-                    sdaAdapter.Fill(DirectCast(dtReturnValue, DataTable))
+                    sdaAdapter.Fill(dtReturnValue)
                 End Using
             End Using
 
@@ -371,7 +371,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                 scCommand.Parameters.AddRange(aspParams)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     dtReturnValue = New clsDbWOServiceDetails.clsDtWOServiceDetails
-                    sdaAdapter.Fill(DirectCast(dtReturnValue, DataTable))
+                    sdaAdapter.Fill(dtReturnValue)
                 End Using
             End Using
 
@@ -421,7 +421,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                 scCommand.Parameters.AddRange(aspParams)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     dtReturnValue = New clsDbWOServiceDetails.clsDtWOServiceDetails
-                    sdaAdapter.Fill(DirectCast(dtReturnValue, DataTable))
+                    sdaAdapter.Fill(dtReturnValue)
                 End Using
             End Using
 
@@ -474,7 +474,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                 scCommand.Parameters.AddRange(aspParams)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     dtReturnValue = New clsDbWOServiceDetails.clsDtWOServiceDetails
-                    sdaAdapter.Fill(DirectCast(dtReturnValue, DataTable))
+                    sdaAdapter.Fill(dtReturnValue)
                 End Using
             End Using
 
@@ -529,7 +529,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                 scCommand.Parameters.AddRange(aspParams)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     dtReturnValue = New clsDbWOServiceDetails.clsDtWOServiceDetails
-                    sdaAdapter.Fill(DirectCast(dtReturnValue, DataTable))
+                    sdaAdapter.Fill(dtReturnValue)
                 End Using
             End Using
 
@@ -561,7 +561,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                 scCommand.Parameters.AddWithValue("@ID", guidID)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     dtReturnValue = New clsDbWOServiceDetails.clsDtWOServiceDetails
-                    sdaAdapter.Fill(DirectCast(dtReturnValue, DataTable))
+                    sdaAdapter.Fill(dtReturnValue)
                 End Using
             End Using
 
@@ -593,7 +593,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                 scCommand.Parameters.AddWithValue("@ID", guidID)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     dtReturnValue = New clsDbWOServiceDetails.clsDtWOServiceDetails
-                    sdaAdapter.Fill(DirectCast(dtReturnValue, DataTable))
+                    sdaAdapter.Fill(dtReturnValue)
                 End Using
             End Using
 
@@ -627,7 +627,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
             Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     dsReturnValue = New clsDsWOServiceDetails
-                    sdaAdapter.Fill(DirectCast(dsReturnValue, DataSet), "WOServiceDetails")
+                    sdaAdapter.Fill(dsReturnValue, "WOServiceDetails")
                 End Using
             End Using
 
@@ -659,7 +659,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
             Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     dsReturnValue = New clsDsWOServiceDetails
-                    sdaAdapter.Fill(DirectCast(dsReturnValue, DataSet), "WOServiceDetails")
+                    sdaAdapter.Fill(dsReturnValue, "WOServiceDetails")
                 End Using
             End Using
 
@@ -707,7 +707,7 @@ Partial Friend NotInheritable Class clsDbWOServiceDetails
                 scCommand.Parameters.AddRange(aspParams)
                 Using sdaAdapter As New SqlDataAdapter(scCommand)
                     dsReturnValue = New clsDsWOServiceDetails
-                    sdaAdapter.Fill(DirectCast(dsReturnValue, DataSet), "WOServiceDetails")
+                    sdaAdapter.Fill(dsReturnValue, "WOServiceDetails")
                 End Using
             End Using
 

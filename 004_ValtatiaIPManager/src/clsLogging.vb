@@ -54,7 +54,7 @@ Public Class clsLogging
         End If
 
         ' There is one file per day: the file name is followed directly by the date and .txt.
-        strLogFilePath = Path.Combine(m_strLoggingFolderPath, m_strLoggingFileName & Format(Today, "yyyy_MM_dd").ToString & ".txt")
+        strLogFilePath = Path.Combine(m_strLoggingFolderPath, m_strLoggingFileName & Format(Today, "yyyy_MM_dd") & ".txt")
         Return strLogFilePath
     End Function
 End Class

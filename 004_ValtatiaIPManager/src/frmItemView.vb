@@ -26,7 +26,7 @@ Public Class frmItemView
             ' If the ID column is missing, this throws and the error is shown by the Catch below.
             gvData.DisplayLayout.Bands(0).Columns("ID").Hidden = True
 
-            m_intTotalRecords = m_dtData.Rows.Count.ToString
+            m_intTotalRecords = m_dtData.Rows.Count
             ShowTotalRecords()
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Error")
