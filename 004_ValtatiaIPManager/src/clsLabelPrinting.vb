@@ -10,10 +10,9 @@ Public Class clsLabelPrinting
     Private Sub SendCommandsToExLabel(ByVal strExLabelProgramPath As String, ByVal strCommand As String)
         Try
             Dim shell = CreateObject("WScript.Shell")
-            Dim strProgramPath As String = strExLabelProgramPath
             ' The program path is quoted so that a path with spaces stays one argument. The
             ' arguments are appended exactly as the caller built them.
-            strCommand = """" & strProgramPath & """ " & strCommand
+            strCommand = """" & strExLabelProgramPath & """ " & strCommand
             ' Run is not asked to wait, so it returns once the program starts and printing errors
             ' are not reported here.
             Dim Returncode As Double = shell.Run(strCommand, AppWinStyle.MinimizedNoFocus)

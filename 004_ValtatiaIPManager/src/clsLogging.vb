@@ -46,7 +46,6 @@ Public Class clsLogging
     End Sub
 
     Public Function GetLogFile(ByVal strSubFolder As String) As String
-        Dim strLogFilePath = ""
         'Add sub folder for monthly logging and creation
         m_strLoggingFolderPath = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, strSubFolder)
         If Not System.IO.Directory.Exists(m_strLoggingFolderPath) Then
@@ -54,7 +53,6 @@ Public Class clsLogging
         End If
 
         ' There is one file per day: the file name is followed directly by the date and .txt.
-        strLogFilePath = Path.Combine(m_strLoggingFolderPath, m_strLoggingFileName & Format(Today, "yyyy_MM_dd") & ".txt")
-        Return strLogFilePath
+        Return Path.Combine(m_strLoggingFolderPath, m_strLoggingFileName & Format(Today, "yyyy_MM_dd") & ".txt")
     End Function
 End Class

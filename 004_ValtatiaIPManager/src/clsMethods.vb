@@ -29,11 +29,7 @@ Public Class clsMethods
 
     Public Shared Function BuildODBCConnectionString(ByVal strDSN As String, ByVal strUserID As String, ByVal strUserPass As String)
 
-        Dim strConnStr As String
-
-        strConnStr = "DSN=" & strDSN & "; Uid=" & strUserID & "; Pwd=" & strUserPass
-
-        Return strConnStr
+        Return "DSN=" & strDSN & "; Uid=" & strUserID & "; Pwd=" & strUserPass
 
     End Function
 
@@ -123,10 +119,8 @@ Public Class clsMethods
                 result.Add(strData)
                 strData = String.Empty
             Else
-                Dim length As Integer = maxLength
-
-                result.Add(strData.Substring(0, length))
-                strData = strData.Substring(length)
+                result.Add(strData.Substring(0, maxLength))
+                strData = strData.Substring(maxLength)
             End If
         End While
 
