@@ -11,7 +11,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Try
             Dim strSelectCmd As String
             Dim objParam As SqlClient.SqlParameter
-            Dim strWhere As New List(Of String)
+            Dim lstWhere As New List(Of String)
             ' Fill matches result columns to clsDtWorkOrders by name, so this column list and the
             ' typed table have to agree. Every query in this class repeats the same list.
             strSelectCmd = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders]"
@@ -28,12 +28,12 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                     ' "[WorkOrderNo] = @WorkOrderNo". Trim strips every leading and trailing '@',
                     ' so what remains must match a column of WorkOrders exactly or the server
                     ' rejects the query.
-                    strWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
+                    lstWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
                 End If
             Next
             ' With no parameters, no WHERE clause is added and the query covers the whole table.
-            If strWhere.Count > 0 Then
-                strSelectCmd &= " WHERE " & Join(strWhere.ToArray(), " AND ")
+            If lstWhere.Count > 0 Then
+                strSelectCmd &= " WHERE " & Join(lstWhere.ToArray(), " AND ")
             End If
             Using objConnection As New SqlClient.SqlConnection(g_strConnectionString)
                 objConnection.Open()
@@ -81,7 +81,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Try
             Dim strSelectCmd As String
             Dim objParam As SqlClient.SqlParameter
-            Dim strWhere As New List(Of String)
+            Dim lstWhere As New List(Of String)
             strSelectCmd = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders]"
             For Each objParam In aspParams
                 If Not objParam.ParameterName.StartsWith("@") Then
@@ -93,18 +93,18 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                     ' gives "[PurchaseOrderNo] LIKE @PurchaseOrderNo AND [IsActive] = @IsActive".
                     ' Besides '%', the server also treats '_' and '[' as pattern characters.
                     If TypeOf objParam.Value Is String Then
-                        strWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] LIKE " & objParam.ParameterName)
+                        lstWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] LIKE " & objParam.ParameterName)
                     Else
                         ' DBNull.Value is not a String, so a null criterion becomes "= @Name".
                         ' Under the default ANSI_NULLS setting that matches no row, not even rows
                         ' whose column is NULL.
-                        strWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
+                        lstWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
                     End If
 
                 End If
             Next
-            If strWhere.Count > 0 Then
-                strSelectCmd &= " WHERE " & Join(strWhere.ToArray(), " AND ")
+            If lstWhere.Count > 0 Then
+                strSelectCmd &= " WHERE " & Join(lstWhere.ToArray(), " AND ")
             End If
             Using objConnection As New SqlClient.SqlConnection(g_strConnectionString)
                 objConnection.Open()
@@ -239,7 +239,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Try
             Dim strSelectCmd As String
             Dim objParam As SqlClient.SqlParameter
-            Dim strWhere As New List(Of String)
+            Dim lstWhere As New List(Of String)
             strSelectCmd = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders]"
             For Each objParam In aspParams
                 If Not objParam.ParameterName.StartsWith("@") Then
@@ -248,11 +248,11 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                 Else
                     ' Same mapping as GetDataRow: each name minus its '@' is the column it
                     ' filters.
-                    strWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
+                    lstWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
                 End If
             Next
-            If strWhere.Count > 0 Then
-                strSelectCmd &= " WHERE " & Join(strWhere.ToArray(), " AND ")
+            If lstWhere.Count > 0 Then
+                strSelectCmd &= " WHERE " & Join(lstWhere.ToArray(), " AND ")
             End If
             Using objConnection As New SqlClient.SqlConnection(g_strConnectionString)
                 objConnection.Open()
@@ -285,18 +285,18 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Try
             Dim strSelectCmd As String
             Dim objParam As SqlClient.SqlParameter
-            Dim strWhere As New List(Of String)
+            Dim lstWhere As New List(Of String)
             strSelectCmd = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders]"
             For Each objParam In aspParams
                 If Not objParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & objParam.ParameterName)
 
                 Else
-                    strWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
+                    lstWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
                 End If
             Next
-            If strWhere.Count > 0 Then
-                strSelectCmd &= " WHERE " & Join(strWhere.ToArray(), " AND ")
+            If lstWhere.Count > 0 Then
+                strSelectCmd &= " WHERE " & Join(lstWhere.ToArray(), " AND ")
             End If
             ' ORDER BY must follow the WHERE clause, so it is appended only after the criteria are
             ' joined.
@@ -331,7 +331,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Try
             Dim strSelectCmd As String
             Dim objParam As SqlClient.SqlParameter
-            Dim strWhere As New List(Of String)
+            Dim lstWhere As New List(Of String)
             strSelectCmd = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders]"
             For Each objParam In aspParams
                 If Not objParam.ParameterName.StartsWith("@") Then
@@ -341,19 +341,19 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                     ' Same rule as GetDataRowLike: only String values use LIKE, and any '%' comes
                     ' from the value itself.
                     If TypeOf objParam.Value Is String Then
-                        strWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] LIKE " & objParam.ParameterName)
+                        lstWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] LIKE " & objParam.ParameterName)
                     Else
                         ' DBNull and other non-String values use '=', so a null criterion matches
                         ' no row.
-                        strWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
+                        lstWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
                     End If
 
                 End If
 
             Next
 
-            If strWhere.Count > 0 Then
-                strSelectCmd &= " WHERE " & Join(strWhere.ToArray(), " AND ")
+            If lstWhere.Count > 0 Then
+                strSelectCmd &= " WHERE " & Join(lstWhere.ToArray(), " AND ")
 
             End If
 
@@ -397,7 +397,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Try
             Dim strSelectCmd As String
             Dim objParam As SqlClient.SqlParameter
-            Dim strWhere As New List(Of String)
+            Dim lstWhere As New List(Of String)
             strSelectCmd = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders]"
             For Each objParam In aspParams
                 If Not objParam.ParameterName.StartsWith("@") Then
@@ -405,17 +405,17 @@ Partial Friend NotInheritable Class clsDbWorkOrders
 
                 Else
                     If TypeOf objParam.Value Is String Then
-                        strWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] LIKE " & objParam.ParameterName)
+                        lstWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] LIKE " & objParam.ParameterName)
                     Else
-                        strWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
+                        lstWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
                     End If
 
                 End If
 
             Next
 
-            If strWhere.Count > 0 Then
-                strSelectCmd &= " WHERE " & Join(strWhere.ToArray(), " AND ")
+            If lstWhere.Count > 0 Then
+                strSelectCmd &= " WHERE " & Join(lstWhere.ToArray(), " AND ")
 
             End If
 
@@ -580,18 +580,18 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Try
             Dim strSelectCmd As String
             Dim objParam As SqlClient.SqlParameter
-            Dim strWhere As New List(Of String)
+            Dim lstWhere As New List(Of String)
             strSelectCmd = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders]"
             For Each objParam In aspParams
                 If Not objParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & objParam.ParameterName)
 
                 Else
-                    strWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
+                    lstWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
                 End If
             Next
-            If strWhere.Count > 0 Then
-                strSelectCmd &= " WHERE " & Join(strWhere.ToArray(), " AND ")
+            If lstWhere.Count > 0 Then
+                strSelectCmd &= " WHERE " & Join(lstWhere.ToArray(), " AND ")
             End If
             Using objConnection As New SqlClient.SqlConnection(g_strConnectionString)
                 objConnection.Open()
@@ -625,18 +625,18 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Try
             Dim strSelectCmd As String
             Dim objParam As SqlClient.SqlParameter
-            Dim strWhere As New List(Of String)
+            Dim lstWhere As New List(Of String)
             strSelectCmd = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders]"
             For Each objParam In aspParams
                 If Not objParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & objParam.ParameterName)
 
                 Else
-                    strWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
+                    lstWhere.Add("[" & objParam.ParameterName.Trim(New Char() {"@"c}) & "] = " & objParam.ParameterName)
                 End If
             Next
-            If strWhere.Count > 0 Then
-                strSelectCmd &= " WHERE " & Join(strWhere.ToArray(), " AND ")
+            If lstWhere.Count > 0 Then
+                strSelectCmd &= " WHERE " & Join(lstWhere.ToArray(), " AND ")
             End If
             ' ORDER BY must follow the WHERE clause, so it is appended last.
             strSelectCmd &= " ORDER BY " & strOrderBy
