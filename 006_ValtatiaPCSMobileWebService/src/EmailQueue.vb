@@ -261,13 +261,13 @@ Friend Class EmailQueue
     ''' </summary>
     Protected Sub SetParamsInsert(scCommand As SqlCommand)
         scCommand.Parameters(0).Value = m_gEmailQueueID
-        scCommand.Parameters(1).Value = CType(m_strEmailQueueFrom, String)
-        scCommand.Parameters(2).Value = CType(m_strEmailQueueTo, String)
-        scCommand.Parameters(3).Value = CType(m_strEmailQueueSubject, String)
-        scCommand.Parameters(4).Value = CType(m_strEmailQueueBody, String)
-        scCommand.Parameters(5).Value = CType(m_dEmailQueueSubmitedUtc, Date)
-        scCommand.Parameters(6).Value = CType(m_blnEmailQueueReadyToSend, Boolean)
-        scCommand.Parameters(7).Value = CType(m_intEmailQueueSendTries, Integer)
+        scCommand.Parameters(1).Value = m_strEmailQueueFrom
+        scCommand.Parameters(2).Value = m_strEmailQueueTo
+        scCommand.Parameters(3).Value = m_strEmailQueueSubject
+        scCommand.Parameters(4).Value = m_strEmailQueueBody
+        scCommand.Parameters(5).Value = m_dEmailQueueSubmitedUtc
+        scCommand.Parameters(6).Value = m_blnEmailQueueReadyToSend
+        scCommand.Parameters(7).Value = m_intEmailQueueSendTries
         scCommand.Parameters(8).Value = If(m_dEmailQueueSentUtc.HasValue, m_dEmailQueueSentUtc.GetValueOrDefault(), DBNull.Value)
         scCommand.Parameters(9).Value = If(m_strEmailQueueError, DBNull.Value)
     End Sub
@@ -278,13 +278,13 @@ Friend Class EmailQueue
     ''' </summary>
     Protected Sub SetParamsUpdate(scCommand As SqlCommand)
         scCommand.Parameters(0).Value = m_gEmailQueueID
-        scCommand.Parameters(1).Value = CType(m_strEmailQueueFrom, String)
-        scCommand.Parameters(2).Value = CType(m_strEmailQueueTo, String)
-        scCommand.Parameters(3).Value = CType(m_strEmailQueueSubject, String)
-        scCommand.Parameters(4).Value = CType(m_strEmailQueueBody, String)
-        scCommand.Parameters(5).Value = CType(m_dEmailQueueSubmitedUtc, Date)
-        scCommand.Parameters(6).Value = CType(m_blnEmailQueueReadyToSend, Boolean)
-        scCommand.Parameters(7).Value = CType(m_intEmailQueueSendTries, Integer)
+        scCommand.Parameters(1).Value = m_strEmailQueueFrom
+        scCommand.Parameters(2).Value = m_strEmailQueueTo
+        scCommand.Parameters(3).Value = m_strEmailQueueSubject
+        scCommand.Parameters(4).Value = m_strEmailQueueBody
+        scCommand.Parameters(5).Value = m_dEmailQueueSubmitedUtc
+        scCommand.Parameters(6).Value = m_blnEmailQueueReadyToSend
+        scCommand.Parameters(7).Value = m_intEmailQueueSendTries
         scCommand.Parameters(8).Value = If(m_dEmailQueueSentUtc.HasValue, m_dEmailQueueSentUtc.GetValueOrDefault(), DBNull.Value)
         scCommand.Parameters(9).Value = If(m_strEmailQueueError, DBNull.Value)
     End Sub
@@ -298,13 +298,13 @@ Friend Class EmailQueue
     ''' </summary>
     Protected Sub SetRowMerge(drRow As DataRow)
         drRow(0) = m_gEmailQueueID
-        drRow(1) = CType(m_strEmailQueueFrom, String)
-        drRow(2) = CType(m_strEmailQueueTo, String)
-        drRow(3) = CType(m_strEmailQueueSubject, String)
-        drRow(4) = CType(m_strEmailQueueBody, String)
-        drRow(5) = CType(m_dEmailQueueSubmitedUtc, Date)
-        drRow(6) = CType(m_blnEmailQueueReadyToSend, Boolean)
-        drRow(7) = CType(m_intEmailQueueSendTries, Integer)
+        drRow(1) = m_strEmailQueueFrom
+        drRow(2) = m_strEmailQueueTo
+        drRow(3) = m_strEmailQueueSubject
+        drRow(4) = m_strEmailQueueBody
+        drRow(5) = m_dEmailQueueSubmitedUtc
+        drRow(6) = m_blnEmailQueueReadyToSend
+        drRow(7) = m_intEmailQueueSendTries
         drRow(8) = If(m_dEmailQueueSentUtc.HasValue, m_dEmailQueueSentUtc.GetValueOrDefault(), DBNull.Value)
         drRow(9) = If(m_strEmailQueueError, DBNull.Value)
     End Sub
