@@ -19,7 +19,7 @@ Friend NotInheritable Class clsDbBranches
                     If strName Is Nothing Then
                         cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = DBNull.Value
                     Else
-                        cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(strName, String)
+                        cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = strName
                     End If
                     If Not blnIsActive.HasValue Then
                         cmd.Parameters.Add("@IsActive", SqlDbType.Bit).Value = DBNull.Value
@@ -58,7 +58,7 @@ Friend NotInheritable Class clsDbBranches
                     If strName Is Nothing Then
                         cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = DBNull.Value
                     Else
-                        cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(strName, String)
+                        cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = strName
                     End If
                     If Not blnIsActive.HasValue Then
                         cmd.Parameters.Add("@IsActive", SqlDbType.Bit).Value = DBNull.Value
@@ -93,7 +93,7 @@ Friend NotInheritable Class clsDbBranches
                 If strName Is Nothing Then
                     cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = DBNull.Value
                 Else
-                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(strName, String)
+                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = strName
                 End If
                 If Not blnIsActive.HasValue Then
                     cmd.Parameters.Add("@IsActive", SqlDbType.Bit).Value = DBNull.Value
@@ -121,7 +121,7 @@ Friend NotInheritable Class clsDbBranches
                 If strName Is Nothing Then
                     cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = DBNull.Value
                 Else
-                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(strName, String)
+                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = strName
                 End If
                 If Not blnIsActive.HasValue Then
                     cmd.Parameters.Add("@IsActive", SqlDbType.Bit).Value = DBNull.Value
@@ -153,7 +153,7 @@ Friend NotInheritable Class clsDbBranches
                 If strName Is Nothing Then
                     cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = DBNull.Value
                 Else
-                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(strName, String)
+                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = strName
                 End If
                 If Not blnIsActive.HasValue Then
                     cmd.Parameters.Add("@IsActive", SqlDbType.Bit).Value = DBNull.Value
@@ -181,7 +181,7 @@ Friend NotInheritable Class clsDbBranches
                 If strName Is Nothing Then
                     cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = DBNull.Value
                 Else
-                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(strName, String)
+                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = strName
                 End If
                 If Not blnIsActive.HasValue Then
                     cmd.Parameters.Add("@IsActive", SqlDbType.Bit).Value = DBNull.Value
@@ -212,7 +212,7 @@ Friend NotInheritable Class clsDbBranches
                     If strName Is Nothing Then
                         cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = DBNull.Value
                     Else
-                        cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(strName, String)
+                        cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = strName
                     End If
                     If Not blnIsActive.HasValue Then
                         cmd.Parameters.Add("@IsActive", SqlDbType.Bit).Value = DBNull.Value
@@ -282,7 +282,7 @@ Friend NotInheritable Class clsDbBranches
                 If strName Is Nothing Then
                     cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = DBNull.Value
                 Else
-                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(strName, String)
+                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = strName
                 End If
                 If Not blnIsActive.HasValue Then
                     cmd.Parameters.Add("@IsActive", SqlDbType.Bit).Value = DBNull.Value
@@ -335,7 +335,7 @@ Friend NotInheritable Class clsDbBranches
                 If strName Is Nothing Then
                     cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = DBNull.Value
                 Else
-                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = CType(strName, String)
+                    cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = strName
                 End If
                 If Not blnIsActive.HasValue Then
                     cmd.Parameters.Add("@IsActive", SqlDbType.Bit).Value = DBNull.Value
@@ -2353,7 +2353,7 @@ Friend NotInheritable Class clsDbBranches
                 Return CType(objValue, Global.System.Guid)
             End Get
             Set(value As System.Guid)
-                Me(Me.m_dtBranches.IDColumn) = CType(value, Global.System.Guid)
+                Me(Me.m_dtBranches.IDColumn) = value
             End Set
         End Property
 
@@ -2372,7 +2372,7 @@ Friend NotInheritable Class clsDbBranches
             End Get
             Set(value As String)
                 ' Use SetNameNull to store NULL explicitly.
-                Me(Me.m_dtBranches.NameColumn) = CType(value, String)
+                Me(Me.m_dtBranches.NameColumn) = value
             End Set
         End Property
 
@@ -2405,7 +2405,7 @@ Friend NotInheritable Class clsDbBranches
                 End Try
             End Get
             Set(value As Boolean)
-                Me(Me.m_dtBranches.IsActiveColumn) = CType(value, Boolean)
+                Me(Me.m_dtBranches.IsActiveColumn) = value
             End Set
         End Property
 
