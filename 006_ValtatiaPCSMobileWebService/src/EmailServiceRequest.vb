@@ -14,7 +14,6 @@ End Class
 Public Class EmailServiceResponse
     Public Function Reponse() As ResponseMessageResult
         Dim objHttpResponseMessage As New HttpResponseMessage(Net.HttpStatusCode.OK)
-        Dim objResult As New ResponseMessageResult(objHttpResponseMessage)
-        Return objResult
+        Return New ResponseMessageResult(objHttpResponseMessage)
     End Function
 End Class

@@ -26,9 +26,7 @@ Partial Friend Class Orders
          & "INNER JOIN [#Source] s ON d.[OrderID] = s.[OrderID]"
         ' SqlClient requires a command on a connection with a pending transaction to carry that
         ' same transaction, so the one passed in is attached here.
-        Dim scCommand As New SqlCommand(stSQL, scConnection, stTransaction) With {.CommandTimeout = Orders.SQLTIMEOUT}
-
-        Return scCommand
+        Return New SqlCommand(stSQL, scConnection, stTransaction) With {.CommandTimeout = Orders.SQLTIMEOUT}
     End Function
 #End Region
 

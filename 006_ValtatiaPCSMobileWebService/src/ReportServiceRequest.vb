@@ -42,7 +42,6 @@ Public Class ReportServiceResponse
         Dim objHttpResponseMessage As New HttpResponseMessage(Net.HttpStatusCode.OK)
         objHttpResponseMessage.Content = New ByteArrayContent(Me.ExportFileBytes)
         objHttpResponseMessage.Content.Headers.ContentType = New MediaTypeHeaderValue(Me.MediaType)
-        Dim objResult As New ResponseMessageResult(objHttpResponseMessage)
-        Return objResult
+        Return New ResponseMessageResult(objHttpResponseMessage)
     End Function
 End Class

@@ -146,9 +146,7 @@ Public MustInherit Class SqlBulkOperations
         ' (a join column may be an identity key, which SQL Server refuses to update).
         ' astrJoinFields must be non-empty, otherwise the ON clause is left blank and the
         ' statement fails.
-        Dim strSql As String = "UPDATE d" & vbNewLine & String.Format("SET {0}", String.Join("," & vbNewLine, astrFields.Where(Function(f) Not astrJoinFields.Select(Function(j) EscapeName(j)).Contains(f)).Select(Function(f) String.Format("d.[{0}] = s.[{0}]", f)))) & vbNewLine & String.Format("FROM {0} d", strDestTable) & vbNewLine & String.Format("INNER JOIN {0} s ON {1}", strSourceTable, String.Join(" AND ", astrJoinFields.Select(Function(f) String.Format("d.[{0}] = s.[{0}]", EscapeName(f)))))
-
-        Return strSql
+        Return "UPDATE d" & vbNewLine & String.Format("SET {0}", String.Join("," & vbNewLine, astrFields.Where(Function(f) Not astrJoinFields.Select(Function(j) EscapeName(j)).Contains(f)).Select(Function(f) String.Format("d.[{0}] = s.[{0}]", f)))) & vbNewLine & String.Format("FROM {0} d", strDestTable) & vbNewLine & String.Format("INNER JOIN {0} s ON {1}", strSourceTable, String.Join(" AND ", astrJoinFields.Select(Function(f) String.Format("d.[{0}] = s.[{0}]", EscapeName(f)))))
     End Function
 
     Public Structure DataTableInfo
