@@ -2347,8 +2347,7 @@ Friend NotInheritable Class clsDbBranches
             Get
                 Dim objValue As Object = Me(Me.m_dtBranches.IDColumn)
                 If objValue Is Nothing Then
-                    Dim guid As New System.Guid()
-                    Return guid
+                    Return New System.Guid()
                 End If
                 Return CType(objValue, Global.System.Guid)
             End Get
