@@ -91,9 +91,7 @@ Public Class Invoice
         Dim strCommentFormula As String = crReport.TranslateStringToCRFormula(DefaultInvoiceComments)
         crReport.SetReportFomularValue(crReport.ReportDoc, "InvoicePromo", strCommentFormula)
 
-        Dim reportByteData As Byte() = crReport.ExportReport()
-
-        Return reportByteData
+        Return crReport.ExportReport()
     End Function
 
     ''' <summary>
