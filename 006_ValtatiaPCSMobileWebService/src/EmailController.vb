@@ -25,7 +25,7 @@ Public Class EmailController
         Dim strAcceptedBy As String = ""
         ' One content ID ties the [SignatureID] placeholder in the body to the signature
         ' attachment, so the body can refer to the inline image.
-        Dim gSignatureContentID As String = Guid.NewGuid.ToString
+        Dim strSignatureContentID As String = Guid.NewGuid.ToString
         Dim strReportPath As String = HostingEnvironment.MapPath("~/bin/App_Data/Reports")
         Dim srResponse As New EmailServiceResponse
 
@@ -112,7 +112,7 @@ Public Class EmailController
                     ' pairs here.
                     strEmailBody = strEmailBody.Replace("[CR][LF]", vbCrLf)
                     strEmailBody = strEmailBody.Replace("[AcceptedBy]", strAcceptedBy)
-                    strEmailBody = strEmailBody.Replace("[SignatureID]", gSignatureContentID)
+                    strEmailBody = strEmailBody.Replace("[SignatureID]", strSignatureContentID)
 
                     ' The queue row is saved first because each attachment row carries its
                     ' EmailQueueID. It is marked ready with zero send tries.
@@ -121,8 +121,8 @@ Public Class EmailController
 
                     ' The signature is always attached as signature.png, even when no order or
                     ' credit report follows.
-                    Dim scEmailAttachment As New EmailQueueAttachments With {.EmailQueueAttachmentID = Guid.NewGuid, .EmailQueueID = qsEmailQueue.EmailQueueID, .EmailQueueAttachmentContentID = gSignatureContentID, .EmailQueueAttachmentFileName = "signature.png", .EmailQueueAttachmentMimeType = "image/png", .EmailQueueAttachmentContent = bytSignature}
-                    scEmailAttachment.Save(scConnectionPCS, Nothing)
+                    Dim eqSignatureAttachment As New EmailQueueAttachments With {.EmailQueueAttachmentID = Guid.NewGuid, .EmailQueueID = qsEmailQueue.EmailQueueID, .EmailQueueAttachmentContentID = strSignatureContentID, .EmailQueueAttachmentFileName = "signature.png", .EmailQueueAttachmentMimeType = "image/png", .EmailQueueAttachmentContent = bytSignature}
+                    eqSignatureAttachment.Save(scConnectionPCS, Nothing)
 
                     'Attach the invoices and or credits
                     If lngOrderID > 0 Then
@@ -157,7 +157,7 @@ Public Class EmailController
                                           gEmailID As Guid, strHeader As String) As EmailQueueAttachments
         Dim strReportPath As String = HostingEnvironment.MapPath("~/bin/App_Data/Reports")
 
-        Dim scReport As New EmailQueueAttachments
+        Dim eqReport As New EmailQueueAttachments
         Dim liReport As Reporting.Invoice
         Dim bytReport As Byte() = Nothing
 
@@ -173,17 +173,17 @@ Public Class EmailController
                 Throw New ArgumentException($"Report file type not valid, ({esrRequest.ReportFileType})")
         End Select
 
-        scReport.EmailQueueAttachmentID = Guid.NewGuid
-        scReport.EmailQueueID = gEmailID
+        eqReport.EmailQueueAttachmentID = Guid.NewGuid
+        eqReport.EmailQueueID = gEmailID
         ' No content ID, so the report goes as a plain attachment rather than an inline part.
-        scReport.EmailQueueAttachmentContentID = Nothing
+        eqReport.EmailQueueAttachmentContentID = Nothing
         ' The name uses the report's own OrderID, not the lngOrderID argument, for example
         ' "Credit_57.pdf".
-        scReport.EmailQueueAttachmentFileName = $"{strHeader}_{liReport.OrderID}.pdf"
-        scReport.EmailQueueAttachmentMimeType = liReport.ExportContentType()
-        scReport.EmailQueueAttachmentContent = bytReport
+        eqReport.EmailQueueAttachmentFileName = $"{strHeader}_{liReport.OrderID}.pdf"
+        eqReport.EmailQueueAttachmentMimeType = liReport.ExportContentType()
+        eqReport.EmailQueueAttachmentContent = bytReport
 
-        Return scReport
+        Return eqReport
     End Function
 
     ''' <summary>

@@ -15,7 +15,7 @@ Public Class ReportsController
         Dim srResponse As New ReportServiceResponse(".pdf")
 
         Dim liReport As Reporting.Invoice
-        Dim intReportPrimaryKey As Long
+        Dim lngReportPrimaryKey As Long
         Dim bytReport As Byte() = Nothing
 
         If ApiKey <> My.Settings.ApiKey Then
@@ -24,7 +24,7 @@ Public Class ReportsController
 
         Try
             ' A non-numeric OrderID throws here and comes back as a 500, not a 400.
-            If Long.TryParse(OrderID, intReportPrimaryKey) Then
+            If Long.TryParse(OrderID, lngReportPrimaryKey) Then
                 Using scConnectionSMS As New SqlClient.SqlConnection(My.Settings.SMSConnectionString)
                     scConnectionSMS.Open()
 
@@ -34,7 +34,7 @@ Public Class ReportsController
                     ' Only CrystalReport yields a file; every other value ends as a 500.
                     Select Case ReportType
                         Case "CrystalReport"
-                            bytReport = liReport.GetInvoiceCrystalReport(scConnectionSMS, intReportPrimaryKey, "")
+                            bytReport = liReport.GetInvoiceCrystalReport(scConnectionSMS, lngReportPrimaryKey, "")
                         Case "ActiveReport"
                             Throw New ArgumentException($"Report file not implemented yet, ({ReportType})")
                         Case Else
@@ -63,7 +63,7 @@ Public Class ReportsController
         Dim strReportPath As String = HostingEnvironment.MapPath("~/bin/App_Data/Reports")
 
         Dim liReport As Reporting.Invoice
-        Dim intReportPrimaryKey As Long
+        Dim lngReportPrimaryKey As Long
         Dim bytReport As Byte() = Nothing
 
         If rsrRequest Is Nothing Then
@@ -78,7 +78,7 @@ Public Class ReportsController
         Try
             ' The key arrives as a string. "1234" becomes 1234, while "12a" throws and returns a
             ' 500.
-            If Long.TryParse(rsrRequest.ReportPrimaryKey, intReportPrimaryKey) Then
+            If Long.TryParse(rsrRequest.ReportPrimaryKey, lngReportPrimaryKey) Then
                 Using scConnectionSMS As New SqlClient.SqlConnection(My.Settings.SMSConnectionString)
                     scConnectionSMS.Open()
 
@@ -87,7 +87,7 @@ Public Class ReportsController
 
                     Select Case rsrRequest.ReportFileType
                         Case "CrystalReport"
-                            bytReport = liReport.GetInvoiceCrystalReport(scConnectionSMS, intReportPrimaryKey, "")
+                            bytReport = liReport.GetInvoiceCrystalReport(scConnectionSMS, lngReportPrimaryKey, "")
                         Case "ActiveReport"
                             Throw New ArgumentException($"Report file not implemented yet, ({rsrRequest.ReportFileType})")
                         Case Else
