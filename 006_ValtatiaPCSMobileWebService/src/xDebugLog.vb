@@ -321,26 +321,26 @@ Friend Class xDebugLog
     Private Shared Function ProcessMerge(ByVal atRecords() As xDebugLog, ByVal scMerge As SqlClient.SqlCommand, ByVal scConnection As SqlClient.SqlConnection, ByVal stTransaction As SqlClient.SqlTransaction) As Changes
         Using srMerge = scMerge.ExecuteReader
             Try
-                Dim lngInserted As Integer
-                Dim lngUpdated As Integer
-                Dim lngDeleted As Integer
+                Dim intInserted As Integer
+                Dim intUpdated As Integer
+                Dim intDeleted As Integer
 
                 While srMerge.Read
                     ' Matching is case-independent. Any other action text is ignored and not
                     ' counted.
                     Select Case CStr(srMerge(0)).ToLower
                         Case "insert"
-                            lngInserted += 1
+                            intInserted += 1
 
                         Case "update"
-                            lngUpdated += 1
+                            intUpdated += 1
 
                         Case "delete"
-                            lngDeleted += 1
+                            intDeleted += 1
                     End Select
                 End While
 
-                Return New Changes(lngInserted, lngUpdated, lngDeleted)
+                Return New Changes(intInserted, intUpdated, intDeleted)
             Finally
                 srMerge.Close()
             End Try
@@ -381,18 +381,18 @@ Friend Class xDebugLog
 
     Protected Shared Sub CreateDeleteSourceTempTable(ByVal scConnection As SqlClient.SqlConnection, ByVal stTransaction As SqlClient.SqlTransaction)
         ' Bulk delete only needs the key column.
-        Const MERGESOURCECREATE = "CREATE TABLE [#Source] ([DebugLogID] UNIQUEIDENTIFIER)"
-        Using scCreate As New SqlClient.SqlCommand(MERGESOURCECREATE, scConnection, stTransaction)
+        Const DELETESOURCECREATE = "CREATE TABLE [#Source] ([DebugLogID] UNIQUEIDENTIFIER)"
+        Using scCreate As New SqlClient.SqlCommand(DELETESOURCECREATE, scConnection, stTransaction)
             scCreate.CommandTimeout = SQLTIMEOUT
             scCreate.ExecuteNonQuery()
         End Using
     End Sub
 
     Protected Shared Sub DropSourceTempTable(ByVal scConnection As SqlClient.SqlConnection, ByVal stTransaction As SqlClient.SqlTransaction)
-        Const MERGESOURCECREATE = "DROP TABLE [#Source]"
-        Using scCreate As New SqlClient.SqlCommand(MERGESOURCECREATE, scConnection, stTransaction)
-            scCreate.CommandTimeout = SQLTIMEOUT
-            scCreate.ExecuteNonQuery()
+        Const SOURCEDROP = "DROP TABLE [#Source]"
+        Using scDrop As New SqlClient.SqlCommand(SOURCEDROP, scConnection, stTransaction)
+            scDrop.CommandTimeout = SQLTIMEOUT
+            scDrop.ExecuteNonQuery()
         End Using
     End Sub
 
@@ -747,24 +747,24 @@ Friend Class xDebugLog
     Private Shared Async Function ProcessMergeAsync(ByVal atRecords() As xDebugLog, ByVal scMerge As SqlClient.SqlCommand, ByVal scConnection As SqlClient.SqlConnection, ByVal stTransaction As SqlClient.SqlTransaction) As Task(Of Changes)
         Using srMerge = Await scMerge.ExecuteReaderAsync()
             Try
-                Dim lngInserted As Integer
-                Dim lngUpdated As Integer
-                Dim lngDeleted As Integer
+                Dim intInserted As Integer
+                Dim intUpdated As Integer
+                Dim intDeleted As Integer
 
                 While Await srMerge.ReadAsync()
                     Select Case CStr(srMerge(0)).ToLower
                         Case "insert"
-                            lngInserted += 1
+                            intInserted += 1
 
                         Case "update"
-                            lngUpdated += 1
+                            intUpdated += 1
 
                         Case "delete"
-                            lngDeleted += 1
+                            intDeleted += 1
                     End Select
                 End While
 
-                Return New Changes(lngInserted, lngUpdated, lngDeleted)
+                Return New Changes(intInserted, intUpdated, intDeleted)
             Finally
                 srMerge.Close()
             End Try
@@ -780,18 +780,18 @@ Friend Class xDebugLog
     End Function
 
     Protected Shared Async Function CreateDeleteSourceTempTableAsync(ByVal scConnection As SqlClient.SqlConnection, ByVal stTransaction As SqlClient.SqlTransaction) As Task
-        Const MERGESOURCECREATE = "CREATE TABLE [#Source] ([DebugLogID] UNIQUEIDENTIFIER)"
-        Using scCreate As New SqlClient.SqlCommand(MERGESOURCECREATE, scConnection, stTransaction)
+        Const DELETESOURCECREATE = "CREATE TABLE [#Source] ([DebugLogID] UNIQUEIDENTIFIER)"
+        Using scCreate As New SqlClient.SqlCommand(DELETESOURCECREATE, scConnection, stTransaction)
             scCreate.CommandTimeout = SQLTIMEOUT
             Await scCreate.ExecuteNonQueryAsync()
         End Using
     End Function
 
     Protected Shared Async Function DropSourceTempTableAsync(ByVal scConnection As SqlClient.SqlConnection, ByVal stTransaction As SqlClient.SqlTransaction) As Task
-        Const MERGESOURCECREATE = "DROP TABLE [#Source]"
-        Using scCreate As New SqlClient.SqlCommand(MERGESOURCECREATE, scConnection, stTransaction)
-            scCreate.CommandTimeout = SQLTIMEOUT
-            Await scCreate.ExecuteNonQueryAsync()
+        Const SOURCEDROP = "DROP TABLE [#Source]"
+        Using scDrop As New SqlClient.SqlCommand(SOURCEDROP, scConnection, stTransaction)
+            scDrop.CommandTimeout = SQLTIMEOUT
+            Await scDrop.ExecuteNonQueryAsync()
         End Using
     End Function
 
