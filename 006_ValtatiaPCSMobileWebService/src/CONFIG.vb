@@ -186,13 +186,13 @@ Partial Friend Class CONFIG
     Public Shared Function Save(ByVal lstRecords As List(Of CONFIG), ByVal scConnection As SqlConnection, Optional ByVal stTransaction As SqlTransaction = Nothing) As Changes
         ' Only new or dirty records go to the merge. Deletion is off, so rows not in the list
         ' stay.
-        Dim dctInsertedOrUpdated As New LinkedList(Of CONFIG)
+        Dim llInsertedOrUpdated As New LinkedList(Of CONFIG)
         For Each crecRecord As CONFIG In lstRecords
-            If crecRecord.m_blnIsNew OrElse crecRecord.m_blnIsDirty Then dctInsertedOrUpdated.AddLast(crecRecord)
+            If crecRecord.m_blnIsNew OrElse crecRecord.m_blnIsDirty Then llInsertedOrUpdated.AddLast(crecRecord)
         Next
         ' With no new or dirty records, the temp table is still created and dropped, and the
         ' result has all counts at zero.
-        Return BulkMerge(dctInsertedOrUpdated.ToArray, True, True, False, scConnection, stTransaction)
+        Return BulkMerge(llInsertedOrUpdated.ToArray, True, True, False, scConnection, stTransaction)
     End Function
     Public Shared Function Sync(ByVal lstRecords As List(Of CONFIG), ByVal scConnection As SqlConnection, Optional ByVal stTransaction As SqlTransaction = Nothing) As Changes
         ' Sync merges with deletion on and no partition fields, so every CONFIG row whose key
@@ -603,11 +603,11 @@ Partial Friend Class CONFIG
     ''' nothing is deleted.
     ''' </summary>
     Public Shared Async Function SaveAsync(ByVal lstRecords As List(Of CONFIG), ByVal scConnection As SqlConnection, Optional ByVal stTransaction As SqlTransaction = Nothing) As Task(Of Changes)
-        Dim dctInsertedOrUpdated As New LinkedList(Of CONFIG)
+        Dim llInsertedOrUpdated As New LinkedList(Of CONFIG)
         For Each crecRecord As CONFIG In lstRecords
-            If crecRecord.m_blnIsNew OrElse crecRecord.m_blnIsDirty Then dctInsertedOrUpdated.AddLast(crecRecord)
+            If crecRecord.m_blnIsNew OrElse crecRecord.m_blnIsDirty Then llInsertedOrUpdated.AddLast(crecRecord)
         Next
-        Return Await BulkMergeAsync(dctInsertedOrUpdated.ToArray, True, True, False, scConnection, stTransaction)
+        Return Await BulkMergeAsync(llInsertedOrUpdated.ToArray, True, True, False, scConnection, stTransaction)
     End Function
     ''' <summary>
     ''' As with Sync, an empty list deletes every CONFIG row.
