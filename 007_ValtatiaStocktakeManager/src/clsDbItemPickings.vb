@@ -1009,18 +1009,18 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
                 ' Trim removes '@' from both ends of the name. What remains must be a column of
                 ' ItemPickings.
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -1084,23 +1084,23 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
 
                 ' The test is on the runtime type of Value, not on the declared SqlDbType. Guid,
                 ' Boolean, Date and DBNull values fall through to "=".
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -1327,16 +1327,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -1388,16 +1388,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -1459,19 +1459,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -1527,19 +1527,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -1808,16 +1808,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -1872,16 +1872,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -1941,19 +1941,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -2009,19 +2009,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -2236,17 +2236,17 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -2300,20 +2300,20 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -2422,16 +2422,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -2484,21 +2484,21 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
 
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -2682,16 +2682,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -2738,16 +2738,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -2795,19 +2795,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -2855,19 +2855,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -3080,16 +3080,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -3136,16 +3136,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -3193,19 +3193,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -3253,19 +3253,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -3442,16 +3442,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -3498,20 +3498,20 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -3611,16 +3611,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -3672,21 +3672,21 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
 
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -3869,16 +3869,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -3925,16 +3925,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -3982,19 +3982,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -4042,19 +4042,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -4267,16 +4267,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -4323,16 +4323,16 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -4380,19 +4380,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -4440,19 +4440,19 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
@@ -4587,17 +4587,17 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
             Next
 
             If strWheres.Count > 0 Then
@@ -4643,20 +4643,20 @@ Friend NotInheritable Class clsDbItemPickings
 
             Dim strSQL As String
 
-            Dim strWhereItem As SqlParameter
+            Dim spWhereItem As SqlParameter
             Dim strWheres As New List(Of String)
 
 
             strSQL = "SELECT [ID], [Reference], [BranchName], [Comment], [IsActive], [DateCreated] FROM [ItemPickings]"
 
-            For Each strWhereItem In aspParams
-                If strWhereItem.ParameterName.StartsWith("@") = False Then
-                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & strWhereItem.ParameterName)
+            For Each spWhereItem In aspParams
+                If spWhereItem.ParameterName.StartsWith("@") = False Then
+                    Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spWhereItem.ParameterName)
                 End If
-                If TypeOf strWhereItem.Value Is String Then
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] LIKE " & strWhereItem.ParameterName)
+                If TypeOf spWhereItem.Value Is String Then
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] LIKE " & spWhereItem.ParameterName)
                 Else
-                    strWheres.Add("[" & strWhereItem.ParameterName.Trim("@"c) & "] = " & strWhereItem.ParameterName)
+                    strWheres.Add("[" & spWhereItem.ParameterName.Trim("@"c) & "] = " & spWhereItem.ParameterName)
                 End If
             Next
 
