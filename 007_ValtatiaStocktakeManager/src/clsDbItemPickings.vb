@@ -5266,14 +5266,14 @@ Friend NotInheritable Class clsDbItemPickings
 
         Public Property ID() As System.Guid
             Get
-                Dim dOut As System.Guid = Nothing
+                Dim guidValue As System.Guid = Nothing
                 Dim o As Object = Me.Item(Me.m_dtItemPickings.IDColumn)
                 If o Is Nothing Then
-                    dOut = Nothing
+                    guidValue = Nothing
                 Else
-                    dOut = DirectCast(o, Guid)
+                    guidValue = DirectCast(o, Guid)
                 End If
-                Return dOut
+                Return guidValue
             End Get
             Set(ByVal value As System.Guid)
                 Me.Item(Me.m_dtItemPickings.IDColumn) = value
