@@ -6,14 +6,14 @@ Public Class Rounding
     ''' </summary>
     Public Shared Function RoundCommon(decValue As Decimal, intPrecision As Integer) As Decimal
         Dim decBuff As Decimal
-        Dim decTwoTimesBuff As Decimal
+        Dim decScaledValue As Decimal
         Dim intSign As Integer
 
         intSign = Math.Sign(decValue)
         decBuff = CDec(10 ^ intPrecision)
-        decTwoTimesBuff = System.Math.Floor(System.Math.Abs(decValue) * decBuff + 0.5D)
+        decScaledValue = System.Math.Floor(System.Math.Abs(decValue) * decBuff + 0.5D)
 
-        Return CDec(intSign * decTwoTimesBuff / decBuff)
+        Return CDec(intSign * decScaledValue / decBuff)
     End Function
 
 End Class
