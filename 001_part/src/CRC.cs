@@ -177,14 +177,13 @@ public class CRC {
 
             if (UsedAlgorithm == CRCalgorithm.CRC_CCITT || UsedAlgorithm == CRCalgorithm.CRC_custom)
             {
-                crc_final = ccitt.crc;
-                return crc_final;
+                return ccitt.crc;
             }
 
 
 			// Reflection comes before the final XOR, so the mask applies to the reflected value.
 			if (cm_refout)
-				crc_final = (System.UInt32)(cm_xorout ^ crcReflect(cm_reg, cm_width));
+				crc_final = cm_xorout ^ crcReflect(cm_reg, cm_width);
 			else
 				crc_final = (cm_xorout ^ cm_reg);
 			
@@ -213,7 +212,7 @@ public class CRC {
 	{
 		// Reflect the lower b bits of variable v.
 		int j;
-		System.UInt32 temp = (System.UInt32)v;
+		System.UInt32 temp = v;
 
 		
 		for (j=0; j<b; ++j)
@@ -221,11 +220,11 @@ public class CRC {
 			// Reflecting some of the bits only
 			if ((temp & 0x01) != 0)
 			{
-				v |= (System.UInt32) crcBitmask(b - 1 - j);
+				v |= crcBitmask(b - 1 - j);
 			}
 			else
 			{
-				v &= ~ ((System.UInt32)crcBitmask(b - 1 - j));
+				v &= ~crcBitmask(b - 1 - j);
 			}
 			temp >>= 1;
 		}
@@ -302,7 +301,7 @@ class CRC_CCITT
     {
         // Reflect the lower b bits of variable v.
         int j;
-        System.UInt32 temp = (System.UInt32)v;
+        System.UInt32 temp = v;
 
 
         for (j = 0; j < b; ++j)
@@ -310,11 +309,11 @@ class CRC_CCITT
             // Reflecting some of the bits only
             if ((temp & 0x01) != 0)
             {
-                v |= (System.UInt32)Bitmask(b - 1 - j);
+                v |= Bitmask(b - 1 - j);
             }
             else
             {
-                v &= ~((System.UInt32)Bitmask(b - 1 - j));
+                v &= ~Bitmask(b - 1 - j);
             }
             temp >>= 1;
         }
