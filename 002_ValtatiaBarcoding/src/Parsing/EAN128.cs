@@ -1009,7 +1009,7 @@ namespace Valtatia.Barcoding.Parsing
 
             if (Count != null)
             {
-                strResult.Add("Count=" + Count.ToString().ToString());
+                strResult.Add("Count=" + Count.ToString());
             }
 
             if (NetWeight != null)
