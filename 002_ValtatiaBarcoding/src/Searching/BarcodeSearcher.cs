@@ -275,7 +275,7 @@ namespace Valtatia.Barcoding.Searching
       string alphanumeric = string.Empty;
       string weights = string.Empty;
       string price = string.Empty;
-      string countryCode = string.Empty;
+      string checkDigit = string.Empty;
 
       // Barcodes of another length never match, so a format of 13 characters only decodes
       // 13-character input.
@@ -297,7 +297,7 @@ namespace Valtatia.Barcoding.Searching
               price = price + barcodeChar;
               break;
             case 'C':
-              countryCode = countryCode + barcodeChar;
+              checkDigit = checkDigit + barcodeChar;
               break;
             case 'V':
               weights = weights + barcodeChar;
