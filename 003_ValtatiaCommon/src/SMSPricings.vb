@@ -190,7 +190,7 @@ Public Class SMSPricings
         Dim decResult As Decimal = 0
         Try
             intSign = Math.Sign(decValue)
-            Dim decMultiplier As Decimal = CType(Math.Pow(CType(10, Double), CType(intPrecision, Double)), Decimal)
+            Dim decMultiplier As Decimal = CType(Math.Pow(10, intPrecision), Decimal)
             decAbs = Math.Abs(decValue)
             ' Adding 0.5 before Floor rounds halves away from zero, unlike Math.Round's default
             ' banker's rounding. With precision 2, 2.345 gives 234.5 + 0.5 = 235, so 2.35; -2.345
@@ -725,7 +725,7 @@ Public Class SMSPricings
         ' 0 is not a usable precision here. It means "read DefaultUnitPriceDecimalPlaces", which
         ' defaults to 2.
         If intUnitPriceDecimalPlaces = 0 Then
-            intUnitPriceDecimalPlaces = ConversionUtils.ParseInteger(SMSDBConfig.GetValue(sqlConnSMS, "DefaultUnitPriceDecimalPlaces", CStr(2)), 2)
+            intUnitPriceDecimalPlaces = ConversionUtils.ParseInteger(SMSDBConfig.GetValue(sqlConnSMS, "DefaultUnitPriceDecimalPlaces", "2"), 2)
         End If
         ' Unit price and weight are rounded first, so the line total matches the figures shown.
         ' Price 2.345 becomes 2.35, quantity 3 and pieces 2 give 14.10.
@@ -782,7 +782,7 @@ Public Class SMSPricings
             Dim strInvoiceNumberPrefix = SMSDBConfig.GetValue(sqlConnSMS, "InvoiceNoPrefix", "S")
             Dim strCreditNumberPrefix = SMSDBConfig.GetValue(sqlConnSMS, "CreditNoPrefix", "CR")
             Dim strCustomerCustomization = SMSDBConfig.GetValue(sqlConnSMS, "DefaultCustomerCustomization", "")
-            Dim blnEnableCreditNoteOnInvoice = CStr(ConversionUtils.ParseBoolean(SMSDBConfig.GetValue(sqlConnSMS, "EnableCreditNoteOnInvoice", "FALSE")))
+            Dim blnEnableCreditNoteOnInvoice = ConversionUtils.ParseBoolean(SMSDBConfig.GetValue(sqlConnSMS, "EnableCreditNoteOnInvoice", "FALSE"))
             Dim intDefaultAccountingAccuracyDigits = ConversionUtils.ParseInteger(SMSDBConfig.GetValue(sqlConnSMS, "DefaultAccountingAccuracyDigits", "3"), 3)
             Dim intAmountDecimalPlaces = 2
 

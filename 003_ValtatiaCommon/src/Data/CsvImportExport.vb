@@ -711,7 +711,7 @@ Namespace Data
                 End If
 
                 ' For example, a,"b,c",d gives the three fields a, b,c and d.
-                If currChar = CStr(",") Then
+                If currChar = "," Then
                     addBuff.Add(UnescapeCsvField(bitBuffer.ToString()))
                     bitBuffer.Clear()
                 Else

@@ -385,7 +385,7 @@ Namespace Data
                     Exit Do
                 End If
 
-                If currChar = CStr(",") Then
+                If currChar = "," Then
                     addBuff.Add(UnescapeCsvField(bitBuffer.ToString()))
                     bitBuffer.Clear()
                 Else
