@@ -109,8 +109,8 @@ Namespace Hardware.Modbus
 #End Region
 #Region "Private methods"
         Private Shared Function GetCharLengthMs(ByVal baudRate As Integer, ByVal parity As System.IO.Ports.Parity, ByVal dataBits As Integer, ByVal stopBits As System.IO.Ports.StopBits) As Single
-            ' One start bit. Parity 0 is Parity.None, and any other parity adds one bit.
-            Dim totalLengthInBits As Single = 1 + dataBits + If(parity = 0, 0, 1) 'One start bit
+            ' One start bit. Any parity other than Parity.None adds one bit.
+            Dim totalLengthInBits As Single = 1 + dataBits + If(parity = System.IO.Ports.Parity.None, 0, 1) 'One start bit
             ' StopBits.None adds no bits.
             Select Case stopBits
                 Case System.IO.Ports.StopBits.One
