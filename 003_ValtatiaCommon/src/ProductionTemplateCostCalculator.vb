@@ -310,13 +310,13 @@ Public Class ProductionTemplateCostCalculator
             syncCommand.Parameters.Add("@code", SqlDbType.NVarChar)
             syncCommand.Parameters.Add("@cost", SqlDbType.Decimal)
 
-            Dim updatePCS = New SqlCommand("UPDATE [Product]
+            Dim updateSMS = New SqlCommand("UPDATE [Product]
                                 SET ProductCost = @cost
                                 WHERE ProductPLUCode = @code
                                 AND ProductCost <> @cost", smsConnection, smsTransaction)
-            updatePCS.CommandTimeout = 600
-            updatePCS.Parameters.Add("@code", SqlDbType.NVarChar)
-            updatePCS.Parameters.Add("@cost", SqlDbType.Decimal)
+            updateSMS.CommandTimeout = 600
+            updateSMS.Parameters.Add("@code", SqlDbType.NVarChar)
+            updateSMS.Parameters.Add("@cost", SqlDbType.Decimal)
 
             For Each key In updateRawMaterialValue.Keys
                 syncCommand.Parameters("@code").Value = key
@@ -325,9 +325,9 @@ Public Class ProductionTemplateCostCalculator
                 ' production database.
                 If syncCommand.ExecuteNonQuery() > 0 Then
                     Log.LogInfo(String.Format("Product '{0}' updated. fldProductValue := {1}", key, updateRawMaterialValue(key)(0)))
-                    updatePCS.Parameters("@code").Value = key
-                    updatePCS.Parameters("@cost").Value = updateRawMaterialValue(key)(1)
-                    If updatePCS.ExecuteNonQuery() > 0 Then
+                    updateSMS.Parameters("@code").Value = key
+                    updateSMS.Parameters("@cost").Value = updateRawMaterialValue(key)(1)
+                    If updateSMS.ExecuteNonQuery() > 0 Then
                         Log.LogInfo(String.Format("Product '{0}' updated in SMS. ProductCost := {1}", key, updateRawMaterialValue(key)(1)))
                     End If
                 End If
