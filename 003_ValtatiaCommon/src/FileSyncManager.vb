@@ -109,14 +109,14 @@ Public Class FileSyncManager
 
                 ' Only destinations whose on-disk hash differs are rewritten. A missing file
                 ' hashes to an empty string.
-                Dim filesLike = destinations.Where(Function(x) GetFileHash(x) <> itm("ServerHash")).ToList()
-                If (filesLike.Count > 0) Then
+                Dim filesToUpdate = destinations.Where(Function(x) GetFileHash(x) <> itm("ServerHash")).ToList()
+                If (filesToUpdate.Count > 0) Then
                     ' OPENROWSET reads the file on the database server, so SourcePath must be a
                     ' path that server can see. The bytes are read once and written to every
                     ' destination that needs them.
                     Dim bytes As Byte() = New SqlCommand("SELECT * FROM OPENROWSET(BULK N'" + Path.Combine(itm("SourcePath"), itm("SubDir"), itm("FileName")).Replace("'", "''") + "', SINGLE_BLOB) AS Contents", cn).ExecuteScalar
                     Dim success As Boolean = True
-                    For Each dest In filesLike
+                    For Each dest In filesToUpdate
                         ' A failed write throws rather than returning False, which ends the pass
                         ' in the Catch below.
                         success = success And WriteFile(dest, bytes)
