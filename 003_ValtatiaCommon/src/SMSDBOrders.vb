@@ -144,7 +144,7 @@ Public Class SMSDBOrders
                     Dim strDefaultCurrencyCode = SMSDBConfig.GetValue(sqlConnSMS, "DefaultCurrencyCode", "AUD")
 
                     ' Header columns are the same on every row, so the first row is enough.
-                    Dim invoiceDueDateDays As String = dtaOrderDetails.Rows(0)("OrderCreditDays") & "" ' The InvoiceDueDate will be set based on the Order Credit Days PX 6525
+                    Dim invoiceDueDateDays As String = dtaOrderDetails.Rows(0)("OrderCreditDays") & "" ' The InvoiceDueDate will be set based on the Order Credit Days
                     ' If the OrderCreditDays field is empty then use the CompanyCreditDays field
                     Dim companyCreditDays As String = dtaOrderDetails.Rows(0)("CompanyCreditDays") & ""
                     ' OrderCheckoutDate must not be NULL, because CDate of DBNull throws.

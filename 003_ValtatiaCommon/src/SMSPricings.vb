@@ -406,7 +406,7 @@ Public Class SMSPricings
             strOrderPricePriority = SMSDBConfig.GetValue(sqlConnSMS, "OrderPricePriority", "Rebate,Retail")
 
 
-            'Step 1: Get Company Pricing Level'
+            'Get Company Pricing Level'
             strSQL = "SELECT CompanyPricingLevel, GroupID FROM Company WHERE CompanyID = " & lngCompanyID.ToString
             Dim dtTable As DataTable = ReturnSQLDataTable(sqlConnSMS, strSQL)
             If dtTable.Rows.Count > 0 Then
@@ -421,7 +421,7 @@ Public Class SMSPricings
             End If
 
             'Proceed based on Pricing level of the company
-            'Step 2: Get based price based on Pricing level
+            'Get based price based on Pricing level
 
             'Test for Price and Price Level'
             If intCompanyPricingLevel = 0 Then
@@ -464,7 +464,7 @@ Public Class SMSPricings
                     dtProductDetailTable.Rows(0)("UnitPrice") = 0
                 End If
 
-                'Step 3: Check product level
+                'Check product level
                 'get compaany product pricing level exception'
                 Dim decException = GetCompanyProductException(sqlConnSMS, lngCompanyID, lngProductID)
                 Dim decSpecial As Decimal = 0
@@ -475,7 +475,7 @@ Public Class SMSPricings
                 End If
 
 
-                'Step 4: Check Product specials (Company and Product) 
+                'Check Product specials (Company and Product) 
                 'which apply to this company or all price levels
 
                 'Get Product Specials Price'
@@ -504,7 +504,7 @@ Public Class SMSPricings
                 For Each strGPMethod As String In arrGPMethod
                     Select Case strGPMethod.Trim.ToUpper
                         Case "RETAIL"
-                            '*********Step 7: Get price Logic'
+                            'Get price Logic'
                             'Get Price DBC '
 
                             'Check SMS.config RetailReadyEnable '
@@ -603,7 +603,7 @@ Public Class SMSPricings
 
                             End If
                         Case "REBATE"
-                            'Step 5: Adjust price based on Rebate'
+                            'Adjust price based on Rebate'
                             Dim decRebate As Decimal = GetCompanyRebate(sqlConnSMS, lngCompanyID)
                             Dim decBasePrice As Decimal = ConversionUtils.ParseDecimal(dtProductDetailTable.Rows(0)("UnitPrice"), -1, 0)
                             ' For DBC a zero base falls back to PriceLvl11 before the rebate is
@@ -623,7 +623,7 @@ Public Class SMSPricings
                                 ' with rebate -10 gives 10.00 * 90 / 100 = 9.00.
                                 dtProductDetailTable.Rows(0)("UnitPrice") = (decBasePrice * (100 + decRebate) / 100)
                             End If
-                            'Step 7: Get price Logic'
+                            'Get price Logic'
                             'Get Price DBC '
                             If strCustomerCustomization.Trim.ToUpper = "DBC" Then
                                 If intCompanyGroupId = 20 Then
@@ -648,7 +648,7 @@ Public Class SMSPricings
                 'Get Product price'
                 decUnitPrice = ConversionUtils.ParseDecimal(dtProductDetailTable.Rows(0)("UnitPrice"), -1, 0)
 
-                'Step 6b: Get price Logic'
+                'Get price Logic'
                 'Get Seasons Price'
                 'Get retail level
                 'Get retail level price if retail lewel > 0'
