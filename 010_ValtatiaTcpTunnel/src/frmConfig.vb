@@ -30,29 +30,29 @@ Public Class frmConfig
     End Sub
 
     Private Function SaveValues() As Boolean
-        Dim blnOpiniOK As Boolean = True
+        Dim blnAllOK As Boolean = True
         Dim ipaBind As Net.IPAddress = Net.IPAddress.Any
 
         ' Removes marks left by an earlier failed attempt.
         epError.Clear()
         If Not Net.IPAddress.TryParse(txtBindIP.Text, ipaBind) Then
             epError.SetError(txtBindIP, "Bind IP must be a valid IP address")
-            blnOpiniOK = False
+            blnAllOK = False
         End If
 
         If String.IsNullOrEmpty(txtForwardHost.Text) Then
             epError.SetError(txtForwardHost, "Forward Host must have a value")
-            blnOpiniOK = False
+            blnAllOK = False
         End If
 
         If String.IsNullOrEmpty(txtPreSharedKey.Text) Then
             epError.SetError(txtPreSharedKey, "Pre-shared Key must have a value")
-            blnOpiniOK = False
+            blnAllOK = False
         End If
 
         ' Every check runs before this return so all bad fields are flagged together; nothing is
         ' saved unless all pass.
-        If Not blnOpiniOK Then
+        If Not blnAllOK Then
             Return False
         End If
 
