@@ -51,36 +51,36 @@ Public Class Tunnel
     End Sub
     Private Sub OnConnection(ByVal ar As IAsyncResult)
         Dim iaForwardAddress As IPAddress
-        Dim tcClient2 As TcpClient = Nothing, tcClient1 As TcpClient
+        Dim tcForwardClient As TcpClient = Nothing, tcIncomingClient As TcpClient
         Dim cConnection As Connection = Nothing
 
         If m_tlListener IsNot Nothing AndAlso m_blnRunning Then
             ' the forwarding destination is expected to be persistently connected so set it up as a long running connection
             Try
                 iaForwardAddress = ResolveHost(m_strForwardHost) ' DNS name? ... resolve
-                tcClient2 = New TcpClient()
-                tcClient2.Connect(iaForwardAddress, m_intForwardPort)
+                tcForwardClient = New TcpClient()
+                tcForwardClient.Connect(iaForwardAddress, m_intForwardPort)
             Catch ex As Exception
                 Logging.Log.LogWarning($"New incomming connection, but failed to connect to forward destination. {ex.GetType.Name}: {ex.Message}")
                 Try
                     Try
-                        tcClient2?.Dispose()
+                        tcForwardClient?.Dispose()
                     Catch
                     End Try
                 Finally
-                    tcClient2 = Nothing
+                    tcForwardClient = Nothing
                 End Try
             End Try
 
             ' setup newly received connection
-            If tcClient2 IsNot Nothing Then
+            If tcForwardClient IsNot Nothing Then
                 Try
-                    tcClient1 = m_tlListener.EndAcceptTcpClient(ar)
+                    tcIncomingClient = m_tlListener.EndAcceptTcpClient(ar)
 
                     If m_cmMode = ConnectionMode.Server Then
-                        cConnection = New Connection(tcClient1, tcClient2, m_strSharedKey)
+                        cConnection = New Connection(tcIncomingClient, tcForwardClient, m_strSharedKey)
                     Else
-                        cConnection = New Connection(tcClient2, tcClient1, m_strSharedKey)
+                        cConnection = New Connection(tcForwardClient, tcIncomingClient, m_strSharedKey)
                     End If
 
                     ' configure event handlers
@@ -93,8 +93,8 @@ Public Class Tunnel
                     cConnection.Begin()
 
                     ' log
-                    Logging.Log.LogInfo($"Connection opened. {tcClient1.Client.RemoteEndPoint} -> {tcClient2.Client.RemoteEndPoint}")
-                    RaiseEvent Connected(Me, New ConnectionEventArgs(tcClient1.Client.RemoteEndPoint, tcClient2.Client.RemoteEndPoint))
+                    Logging.Log.LogInfo($"Connection opened. {tcIncomingClient.Client.RemoteEndPoint} -> {tcForwardClient.Client.RemoteEndPoint}")
+                    RaiseEvent Connected(Me, New ConnectionEventArgs(tcIncomingClient.Client.RemoteEndPoint, tcForwardClient.Client.RemoteEndPoint))
                 Catch ex As Exception
                     Logging.Log.LogWarning($"New incomming connection, but failed to provide tunnel. {ex.GetType.Name}: {ex.Message}")
                     Try : cConnection?.Dispose() : Catch : End Try
