@@ -229,7 +229,7 @@ Public NotInheritable Class Log
         ' Each property becomes one column. Indexed properties cannot be read with
         ' GetValue(row) and would throw.
         Dim properties As PropertyInfo() = GetType(T).GetProperties(BindingFlags.Instance Or BindingFlags.Public)
-        Dim writable = 0, value As Object
+        Dim column = 0, value As Object
         For Each prop In properties
             Call header.Add(prop.Name)
         Next
@@ -237,20 +237,20 @@ Public NotInheritable Class Log
         For Each row As T In source
             Dim newRow(properties.Length - 1) As String
 
-            writable = 0
+            column = 0
             For Each prop In properties
                 ' A Nothing element in source throws here.
                 value = prop.GetValue(row)
                 If value Is Nothing Then
                     ' Nothing gets the same marker that DBNull gets in tables, so both formats
                     ' read alike.
-                    newRow(writable) = "(dbnull)"
+                    newRow(column) = "(dbnull)"
                 Else
                     ' CR, LF and tab become "." so each item stays on a single row of the
                     ' grid.
-                    newRow(writable) = value.ToString().Replace(vbCr, ".").Replace(vbLf, ".").Replace(vbTab, ".")
+                    newRow(column) = value.ToString().Replace(vbCr, ".").Replace(vbLf, ".").Replace(vbTab, ".")
                 End If
-                writable += 1
+                column += 1
             Next
 
             Call rows.Add(newRow)
