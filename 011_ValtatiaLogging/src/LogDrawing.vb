@@ -284,30 +284,30 @@ Class LogDrawing
 		SyncLock _logCache
 			Dim drawRect As New Rectangle(0, 0, _backBuffer.Width, _backBuffer.Height)
 
-			Using m_gxCanvas As Graphics = Graphics.FromImage(_backBuffer)
-				Dim m_dpParameters As DrawParams = GetDrawParamsLocked(m_gxCanvas, intScrollPosY)
-				If m_dpParameters Is Nothing Then
-					m_gxCanvas.Clear(_backColor)
+			Using gxCanvas As Graphics = Graphics.FromImage(_backBuffer)
+				Dim dpParameters As DrawParams = GetDrawParamsLocked(gxCanvas, intScrollPosY)
+				If dpParameters Is Nothing Then
+					gxCanvas.Clear(_backColor)
 					Return
 				End If
 
 				' Clean up the new value
-				m_gxCanvas.Clear(_backColor)
+				gxCanvas.Clear(_backColor)
 
 				' Draw parts now
-				Dim intRowPosY = m_dpParameters.YStart
-				Dim m_lnEntryNode = GetLogNodeLocked(m_dpParameters.LogStartIndex)
-				For i = 0 To m_dpParameters.LogCount - 1
+				Dim intRowPosY = dpParameters.YStart
+				Dim lnEntryNode = GetLogNodeLocked(dpParameters.LogStartIndex)
+				For i = 0 To dpParameters.LogCount - 1
 					' GetLogNodeLocked returns Nothing when the start index is at or past the
 					' end of the cache, so no row is drawn.
-					If m_lnEntryNode Is Nothing Then
+					If lnEntryNode Is Nothing Then
 						Exit Sub
 					End If
 
-					DrawLogEntry(m_gxCanvas, m_dpParameters, m_lnEntryNode.Value, drawRect.Left, intRowPosY, drawRect.Width)
-					m_lnEntryNode = m_lnEntryNode.Next
+					DrawLogEntry(gxCanvas, dpParameters, lnEntryNode.Value, drawRect.Left, intRowPosY, drawRect.Width)
+					lnEntryNode = lnEntryNode.Next
 
-					intRowPosY += m_dpParameters.LineHeight
+					intRowPosY += dpParameters.LineHeight
 				Next
 			End Using
 		End SyncLock
@@ -488,22 +488,22 @@ Class LogDrawing
 			strLogText = strLogText & " " & strCustomProperties.ToString()
 		End If
 
-		Using m_brColor As New SolidBrush(logColor)
+		Using brColor As New SolidBrush(logColor)
 			' Each shown column takes its fixed width plus the spacing. Once x reaches the
 			' right edge, the remaining parts are skipped. For example, a 150 px timestamp
 			' with spacing 6 starts the next column at 156.
-			If _columnTimestampShow AndAlso (Not DrawLogPart(canvas, m_brColor, xPos, yPos, width, strTimestamp, params.TimestampWidth, params.LineHeight)) Then
+			If _columnTimestampShow AndAlso (Not DrawLogPart(canvas, brColor, xPos, yPos, width, strTimestamp, params.TimestampWidth, params.LineHeight)) Then
 				Exit Sub
 			End If
-			If _columnTagShow AndAlso (Not DrawLogPart(canvas, m_brColor, xPos, yPos, width, strTag, params.TagWidth, params.LineHeight)) Then
+			If _columnTagShow AndAlso (Not DrawLogPart(canvas, brColor, xPos, yPos, width, strTag, params.TagWidth, params.LineHeight)) Then
 				Exit Sub
 			End If
-			If _columnLevelShow AndAlso (Not DrawLogPart(canvas, m_brColor, xPos, yPos, width, strLogLevel, params.LogLevelWidth, params.LineHeight)) Then
+			If _columnLevelShow AndAlso (Not DrawLogPart(canvas, brColor, xPos, yPos, width, strLogLevel, params.LogLevelWidth, params.LineHeight)) Then
 				Exit Sub
 			End If
 			' Nothing means no fixed width, so the message takes whatever width remains and is
 			' trimmed with an ellipsis.
-			DrawLogPart(canvas, m_brColor, xPos, yPos, width, strLogText, Nothing, params.LineHeight)
+			DrawLogPart(canvas, brColor, xPos, yPos, width, strLogText, Nothing, params.LineHeight)
 		End Using
 	End Sub
 
@@ -518,12 +518,12 @@ Class LogDrawing
 			strRealText = strRealText.Substring(0, MAX_NEW_LOG_ENTRIES)
 		End If
 
-		Using m_sfFit As New StringFormat(StringFormatFlags.FitBlackBox Or StringFormatFlags.NoWrap)
+		Using sfFit As New StringFormat(StringFormatFlags.FitBlackBox Or StringFormatFlags.NoWrap)
 			Dim intLogTextWidth = CInt(Math.Ceiling(canvas.MeasureString(
 			 strRealText,
 			 _font,
 			 New PointF(0.0F, 0.0F),
-			 m_sfFit
+			 sfFit
 			).Width))
 
 			If intLogTextWidth > drawWidth Then
@@ -550,12 +550,12 @@ Class LogDrawing
 
 		Dim rect As New Rectangle(xPos, yPos, intWidthToDraw, lineHeight)
 
-		Using m_sfFit As New StringFormat(StringFormatFlags.FitBlackBox Or StringFormatFlags.NoWrap)
-			m_sfFit.Trimming = stTrimming
+		Using sfFit As New StringFormat(StringFormatFlags.FitBlackBox Or StringFormatFlags.NoWrap)
+			sfFit.Trimming = stTrimming
 			If text.Length > MAX_NEW_LOG_ENTRIES Then
-				canvas.DrawString(text.Substring(0, MAX_NEW_LOG_ENTRIES), _font, brush, rect, m_sfFit)
+				canvas.DrawString(text.Substring(0, MAX_NEW_LOG_ENTRIES), _font, brush, rect, sfFit)
 			Else
-				canvas.DrawString(text, _font, brush, rect, m_sfFit)
+				canvas.DrawString(text, _font, brush, rect, sfFit)
 			End If
 		End Using
 

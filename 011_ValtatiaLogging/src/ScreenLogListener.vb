@@ -192,10 +192,10 @@ Public Class ScreenLogListener
 	''' </summary>
 	Protected Overrides Sub OnPaint(e As PaintEventArgs)
 		' Ensure drawing is serialized with UI invocations to ensure our drawing object works
-		Using m_gxDisplay As Graphics = Me.CreateGraphics()
+		Using gxDisplay As Graphics = Me.CreateGraphics()
 			' AutoScrollPosition.Y is zero or negative, which is what LogDrawing's row
 			' skipping expects.
-			_drawing.Render(m_gxDisplay, Me.AutoScrollPosition.Y)
+			_drawing.Render(gxDisplay, Me.AutoScrollPosition.Y)
 		End Using
 	End Sub
 
