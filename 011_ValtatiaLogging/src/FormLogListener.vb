@@ -124,7 +124,7 @@ Public Class FormLogListener
 		End Try
 	End Sub
 
-	Private Sub m_frmLogDisplay_Closed(sender As Object, e As EventArgs) Handles _displayForm.Closed
+	Private Sub _displayForm_Closed(sender As Object, e As EventArgs) Handles _displayForm.Closed
 		SyncLock Me
 			' Clearing both fields makes IsVisible false and allows Show to start a fresh
 			' thread.

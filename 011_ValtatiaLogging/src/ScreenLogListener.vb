@@ -202,7 +202,7 @@ Public Class ScreenLogListener
 	''' <summary>
 	''' Repaint the display whenever the class says so.
 	''' </summary>
-	Private Sub m_dlDrawing_Invalidated(sender As Object, e As EventArgs) Handles _drawing.Invalidated
+	Private Sub _drawing_Invalidated(sender As Object, e As EventArgs) Handles _drawing.Invalidated
 		' Set autoscroll before invalidating
 		Me.AutoScrollMinSize = New Size(0, Me.Font.Height * _drawing.LogSize)
 		' Scrolls to the newest entry on every change. For example, font height 15, 100
