@@ -241,11 +241,11 @@ Public Class SMSPricings
                 If dtDate.Date >= dtStartDate And dtDate.Date <= dtEndDate Then
                     If decSpecial = 0 Or decSpecial > aRow("fldProductRetailSpecialCost") Then
                         decSpecial = aRow("fldProductRetailSpecialCost")
-                        Dim dtProductSpecialID As System.Guid
+                        Dim guidProductSpecialID As System.Guid
                         If aRow("ProductRetailSpecialID") Is DBNull.Value Then
-                            dtProductSpecialID = System.Guid.NewGuid
+                            guidProductSpecialID = System.Guid.NewGuid
                         Else
-                            dtProductSpecialID = CType(aRow("ProductRetailSpecialID"), System.Guid)
+                            guidProductSpecialID = CType(aRow("ProductRetailSpecialID"), System.Guid)
                         End If
                     End If
                 End If
@@ -253,11 +253,11 @@ Public Class SMSPricings
                 If decSpecial = 0 Or decSpecial > aRow("fldProductRetailSpecialCost") Then
 
                     decSpecial = aRow("fldProductRetailSpecialCost")
-                    Dim dtProductSpecialID As System.Guid
+                    Dim guidProductSpecialID As System.Guid
                     If aRow("ProductRetailSpecialID") Is DBNull.Value Then
-                        dtProductSpecialID = System.Guid.NewGuid
+                        guidProductSpecialID = System.Guid.NewGuid
                     Else
-                        dtProductSpecialID = CType(aRow("ProductRetailSpecialID"), System.Guid)
+                        guidProductSpecialID = CType(aRow("ProductRetailSpecialID"), System.Guid)
                     End If
                 End If
             End If
