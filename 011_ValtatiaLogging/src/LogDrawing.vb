@@ -20,7 +20,7 @@ Class LogDrawing
 	Private Const MAX_NEW_LOG_ENTRIES As Integer = 1000
 
 	''' <summary>
-	''' By default, leave this at false as it causes minscreeny strange paint effects.
+	''' By default, leave this at false as it causes strange paint effects.
 	''' </summary>
 	Private Const DRAW_BORDER As Boolean = False
 
