@@ -19,14 +19,12 @@ namespace Valtatia.PCS.Mobile.Droid
             base.OnCreate(savedInstanceState);
 
             Intent mainIntent = new Intent(this, typeof(MainActivity));
-            string textIntent = string.Empty;
             if (Intent != null && Intent.Extras != null
                 && Intent.Extras.ContainsKey(Intent.ExtraText))
             {
                 // Shared text and backup settings are passed on; MainActivity gives the text
                 // priority. Without either entry, the main screen starts with no extra.
-                textIntent = Intent.Extras.GetString(Intent.ExtraText);
-                mainIntent.PutExtra(Intent.ExtraText, textIntent);
+                mainIntent.PutExtra(Intent.ExtraText, Intent.Extras.GetString(Intent.ExtraText));
             }
             if (Intent != null && Intent.Extras != null
                 && Intent.Extras.ContainsKey("BACK_UP_SETTINGS"))

@@ -133,10 +133,8 @@ namespace Valtatia.AndroidUpdate
         {
             try
             {
-                byte[] abytResult = await ProcessHttpQueryWithProgress ("UpdateDownload.ashx",
+                return await ProcessHttpQueryWithProgress ("UpdateDownload.ashx",
                     new Param ("package", strPackageName));
-
-                return abytResult;
             }
             catch (Exception)
             {

@@ -271,9 +271,7 @@ namespace Valtatia.AndroidUpdate
         /// <returns>The exception.</returns>
         private static Exception NotImplementedInReferenceAssembly ()
         {
-            Exception ex = new NotImplementedException ("This functionality is not implemented in the portable version of this assembly.  You should reference the NuGet package from your main application project in order to reference the platform-specific implementation.");
-
-            return ex;
+            return new NotImplementedException ("This functionality is not implemented in the portable version of this assembly.  You should reference the NuGet package from your main application project in order to reference the platform-specific implementation.");
         }
 
         #endregion

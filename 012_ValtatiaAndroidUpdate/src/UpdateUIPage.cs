@@ -137,9 +137,7 @@ namespace Valtatia.AndroidUpdate
                 });
 
                 // Step 2: Trigger PlatformUpdater for platform-specific code and an update of the platform
-                string strInstallResult = await UpdateManager.InstallUpdate(abytApk);
-
-                strResult = strInstallResult;
+                strResult = await UpdateManager.InstallUpdate(abytApk);
 
                 #region Once things are back on the UI thread, finish the experience
 

@@ -338,8 +338,7 @@ namespace Valtatia.Stubs.SqlServer
 		{
 			string name = d.Name.BaseIdentifier.Value;
 			var args = (d as ParameterizedDataTypeReference)?.Parameters.Select(p => p is MaxLiteral ? "max" : p.Value).ToList() ?? new List<string>();
-			var t = SqlType.Parse(name + (args.Count > 0 ? "(" + string.Join(",", args) + ")" : ""));
-			return t;
+			return SqlType.Parse(name + (args.Count > 0 ? "(" + string.Join(",", args) + ")" : ""));
 		}
 
 		string Cast(DataTypeReference d, ScalarExpression value, ScalarExpression style, bool tryCast)
