@@ -451,7 +451,7 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 
 		private static string PageHeader(Page pPage)
 		{
-			string strModel = pPage.BindingContext != null && pPage.BindingContext != (object)pPage ? " (" + pPage.BindingContext.GetType().Name + ")" : "";
+			string strModel = pPage.BindingContext != null && pPage.BindingContext != pPage ? " (" + pPage.BindingContext.GetType().Name + ")" : "";
 			string strTitle = string.IsNullOrEmpty(pPage.Title) ? "" : " \"" + pPage.Title + "\"";
 			string strState = pPage.IsEnabled ? "" : " [disabled]";
 			return pPage.GetType().Name + strModel + strTitle + strState;

@@ -21,7 +21,7 @@ namespace Valtatia.PCS.Mobile.Droid
             {
                 var activity = context as Activity;
                 // The token is null when no view in the activity has focus.
-                var token = (context as Activity).CurrentFocus?.WindowToken;
+                var token = activity.CurrentFocus?.WindowToken;
              
 
                 inputMethodManager.HideSoftInputFromWindow(token, HideSoftInputFlags.None);

@@ -177,7 +177,7 @@ namespace Valtatia.AndroidUpdate
         {
             if (e.Total > 0)
             {
-                m_pbProgress.Progress = (double)e.Progress / (double)e.Total;
+                m_pbProgress.Progress = (double)e.Progress / e.Total;
             }
         }
 

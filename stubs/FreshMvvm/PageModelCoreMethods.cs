@@ -90,7 +90,7 @@ namespace FreshMvvm
 
 		public Task PushPageModel<T>() where T : FreshBasePageModel
 		{
-			return PushPageModel<T>((object)null);
+			return PushPageModel<T>(null);
 		}
 
 		/// <summary>
