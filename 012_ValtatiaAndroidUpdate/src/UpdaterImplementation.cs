@@ -96,7 +96,7 @@ namespace Valtatia.AndroidUpdate
 
         public bool PlatformHasInstallPermission ()
         {
-            if ((int)Build.VERSION.SdkInt >= 26)
+            if (Build.VERSION.SdkInt >= BuildVersionCodes.O)
             {
                 return Application.Context.PackageManager.CanRequestPackageInstalls ();
             }
@@ -138,7 +138,7 @@ namespace Valtatia.AndroidUpdate
         /// <param name="abytApk">APK to install.</param>
         public async Task<string> PlatformDoUpdate (byte [] abytApk)
         {
-            if ((int)Build.VERSION.SdkInt >= 24)
+            if (Build.VERSION.SdkInt >= BuildVersionCodes.N)
             {
                 InstallApiLevel24 (abytApk);
             }

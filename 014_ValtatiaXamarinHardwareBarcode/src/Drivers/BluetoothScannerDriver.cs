@@ -127,7 +127,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 			try
 			{
 				//Create the socket
-				if((int)Build.VERSION.SdkInt >= 10)
+				if(Build.VERSION.SdkInt >= BuildVersionCodes.GingerbreadMr1)
 					m_bsSocket = m_bdDevice.CreateInsecureRfcommSocketToServiceRecord(UUID.FromString(BLUETOOTH_RFCOMM_UUID));
 				else
 					m_bsSocket = m_bdDevice.CreateRfcommSocketToServiceRecord(UUID.FromString(BLUETOOTH_RFCOMM_UUID));
