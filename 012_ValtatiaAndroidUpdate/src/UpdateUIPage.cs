@@ -128,7 +128,7 @@ namespace Valtatia.AndroidUpdate
                     m_lblStatus.Text = "Downloading update...";
                 });
 
-                // Step 1: Download the result from the server asynchronously
+                // Download the result from the server asynchronously
                 byte[] abytApk = await m_ucClient.DownloadUpdate(UpdateManager.PackageName);
 
                 Device.BeginInvokeOnMainThread(() =>
@@ -136,17 +136,17 @@ namespace Valtatia.AndroidUpdate
                     m_lblStatus.Text = "Installing update...";
                 });
 
-                // Step 2: Trigger PlatformUpdater for platform-specific code and an update of the platform
+                // Trigger PlatformUpdater for platform-specific code and an update of the platform
                 strResult = await UpdateManager.InstallUpdate(abytApk);
 
                 #region Once things are back on the UI thread, finish the experience
 
                 Device.BeginInvokeOnMainThread(() =>
                 {
-                    // Step 3: Notify user we are done
+                    // Notify user we are done
                     m_lblStatus.Text = string.IsNullOrEmpty(strResult) ? "Success, app should now close" : "Failure: " + strResult;
 
-                    // Step 4: Allow user to press the return button
+                    // Allow user to press the return button
                     m_butReturn.IsEnabled = true;
                 });
 
