@@ -23,11 +23,11 @@ namespace Valtatia.AndroidUpdate.Logging {
 
         static ILogger LoggerInstance {
             get {
-                var geolocator = ms_lImplementation.Value;
-                if (geolocator == null) {
+                var logger = ms_lImplementation.Value;
+                if (logger == null) {
                     throw NotImplementedInReferenceAssembly();
                 }
-                return geolocator;
+                return logger;
             }
         }
 
