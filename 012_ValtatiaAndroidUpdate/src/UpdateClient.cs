@@ -164,13 +164,13 @@ namespace Valtatia.AndroidUpdate
 
             if (apParams != null && apParams.Length > 0)
             {
-                List<string> strQuery = new List<string> ();
+                List<string> lstQuery = new List<string> ();
                 foreach (Param p in apParams)
                 {
-                    strQuery.Add (p.AsQuery ());
+                    lstQuery.Add (p.AsQuery ());
                 }
 
-                uriRequest = new Uri (strBase + "?" + string.Join ("&", strQuery));
+                uriRequest = new Uri (strBase + "?" + string.Join ("&", lstQuery));
             }
 
             #endregion
@@ -207,13 +207,13 @@ namespace Valtatia.AndroidUpdate
 
             if (apParams != null && apParams.Length > 0)
             {
-                List<string> strQuery = new List<string> ();
+                List<string> lstQuery = new List<string> ();
                 foreach (Param p in apParams)
                 {
-                    strQuery.Add (p.AsQuery ());
+                    lstQuery.Add (p.AsQuery ());
                 }
 
-                uriRequest = new Uri (strBase + "?" + string.Join ("&", strQuery));
+                uriRequest = new Uri (strBase + "?" + string.Join ("&", lstQuery));
             }
 
             #endregion
