@@ -33,14 +33,14 @@ namespace Valtatia.PCS.Mobile.Droid
 
             Control.Gravity = GravityFlags.CenterVertical;
 
-            BorderedEditor entryEx = Element as BorderedEditor;
-            if (entryEx == null)
+            BorderedEditor editorEx = Element as BorderedEditor;
+            if (editorEx == null)
             {
                 return;
             }
 
-            UpdateBackground(entryEx);
-            UpdatePadding(entryEx);
+            UpdateBackground(editorEx);
+            UpdatePadding(editorEx);
         }
 
         protected override void OnElementPropertyChanged(object sender, PropertyChangedEventArgs e)
@@ -52,7 +52,7 @@ namespace Valtatia.PCS.Mobile.Droid
                 return;
             }
 
-            BorderedEditor entryEx = Element as BorderedEditor;
+            BorderedEditor editorEx = Element as BorderedEditor;
 
             // Any border or background change rebuilds the whole drawable. Padding changes only
             // reset the padding.
@@ -61,12 +61,12 @@ namespace Valtatia.PCS.Mobile.Droid
                 e.PropertyName == BorderedEditor.BorderRadiusProperty.PropertyName ||
                 e.PropertyName == VisualElement.BackgroundColorProperty.PropertyName)
             {
-                UpdateBackground(entryEx);
+                UpdateBackground(editorEx);
             }
             else if ((e.PropertyName == BorderedEntry.LeftPaddingProperty.PropertyName) ||
                      (e.PropertyName == BorderedEntry.RightPaddingProperty.PropertyName))
             {
-                UpdatePadding(entryEx);
+                UpdatePadding(editorEx);
             }
         }
 
@@ -85,7 +85,7 @@ namespace Valtatia.PCS.Mobile.Droid
             }
         }
 
-        private void UpdateBackground(BorderedEditor entryEx)
+        private void UpdateBackground(BorderedEditor editorEx)
         {
             // The previous renderer is disposed before replacement so its drawable is released.
             if (_renderer != null)
@@ -95,15 +95,15 @@ namespace Valtatia.PCS.Mobile.Droid
             }
 
             _renderer = new BorderRenderer();
-            Control.Background = _renderer.GetBorderBackground(entryEx.BorderColor, entryEx.BackgroundColor,
-                                    entryEx.BorderWidth, entryEx.BorderRadius);
+            Control.Background = _renderer.GetBorderBackground(editorEx.BorderColor, editorEx.BackgroundColor,
+                                    editorEx.BorderWidth, editorEx.BorderRadius);
         }
 
-        private void UpdatePadding(BorderedEditor entryEx)
+        private void UpdatePadding(BorderedEditor editorEx)
         {
             // Padding is converted from device-independent units to pixels; at density 2,
             // LeftPadding 8 gives 16 px. Top and bottom are always 0.
-            Control.SetPadding((int)Android.App.Application.Context.ToPixels(entryEx.LeftPadding), 0, (int)Android.App.Application.Context.ToPixels(entryEx.RightPadding), 0);
+            Control.SetPadding((int)Android.App.Application.Context.ToPixels(editorEx.LeftPadding), 0, (int)Android.App.Application.Context.ToPixels(editorEx.RightPadding), 0);
         }
     }
 }

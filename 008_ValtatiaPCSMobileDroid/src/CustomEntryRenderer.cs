@@ -37,10 +37,10 @@ namespace Valtatia.PCS.Mobile.Droid
 
             // HandleKeyboardOnFocus is looked up by name through reflection. If no such field is
             // found, this step is skipped without error.
-            var tr = this.GetType().GetField("HandleKeyboardOnFocus", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
-            if (tr != null)
+            var fiHandleKeyboard = this.GetType().GetField("HandleKeyboardOnFocus", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
+            if (fiHandleKeyboard != null)
             {
-                tr.SetValue(this, false);
+                fiHandleKeyboard.SetValue(this, false);
             }
         }
 

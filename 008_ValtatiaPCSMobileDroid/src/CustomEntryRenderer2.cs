@@ -27,10 +27,10 @@ namespace Valtatia.PCS.Mobile.Droid
             }
 
             // Reflection lookup by field name; when the field is absent nothing is set.
-            var tr = this.GetType().GetField("HandleKeyboardOnFocus", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
-            if (tr != null)
+            var fiHandleKeyboard = this.GetType().GetField("HandleKeyboardOnFocus", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance);
+            if (fiHandleKeyboard != null)
             {
-                tr.SetValue(this, false);
+                fiHandleKeyboard.SetValue(this, false);
             }
         }
 
