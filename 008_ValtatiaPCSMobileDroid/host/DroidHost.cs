@@ -399,8 +399,8 @@ namespace Valtatia.PCS.Mobile.Droid.Host
 			{
 				for (; m_intActivitiesSeen < AndroidDevice.StartedActivities.Count; m_intActivitiesSeen++)
 				{
-					Intent intIntent = AndroidDevice.StartedActivities[m_intActivitiesSeen];
-					sbText.AppendLine("activity: " + (intIntent.ComponentType?.Name ?? intIntent.Action) + (intIntent.Data != null ? " " + intIntent.Data : ""));
+					Intent intent = AndroidDevice.StartedActivities[m_intActivitiesSeen];
+					sbText.AppendLine("activity: " + (intent.ComponentType?.Name ?? intent.Action) + (intent.Data != null ? " " + intent.Data : ""));
 				}
 			}
 			Page pPage = null;

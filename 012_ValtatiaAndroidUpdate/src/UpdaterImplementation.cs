@@ -108,9 +108,9 @@ namespace Valtatia.AndroidUpdate
 
         public void PlatformShowInstallPermissionScreen ()
         {
-            Intent intScreen = new Intent (Android.Provider.Settings.ActionApplicationDetailsSettings, Android.Net.Uri.Parse ("package:" + Application.Context.PackageName));
+            Intent intentScreen = new Intent (Android.Provider.Settings.ActionApplicationDetailsSettings, Android.Net.Uri.Parse ("package:" + Application.Context.PackageName));
 
-            _activity.StartActivity (intScreen);
+            _activity.StartActivity (intentScreen);
         }
 
         /// <summary>

@@ -109,10 +109,10 @@ namespace Valtatia.AndroidUpdate.Tests
 			Assert.Equal("", strResult);
 			string strApk = Path.Combine(AndroidDevice.DataDir, "files", "updates", "update.apk");
 			Assert.Equal(abytApk, File.ReadAllBytes(strApk));
-			Intent intInstall = AndroidDevice.StartedActivities.Single();
-			Assert.Equal(Intent.ActionInstallPackage, intInstall.Action);
-			Assert.Equal("content://" + AndroidDevice.PackageName + ".AndroidUpdate.fileprovider/update.apk", intInstall.Data.ToString());
-			Assert.Equal(ActivityFlags.GrantReadUriPermission, intInstall.Flags);
+			Intent intentInstall = AndroidDevice.StartedActivities.Single();
+			Assert.Equal(Intent.ActionInstallPackage, intentInstall.Action);
+			Assert.Equal("content://" + AndroidDevice.PackageName + ".AndroidUpdate.fileprovider/update.apk", intentInstall.Data.ToString());
+			Assert.Equal(ActivityFlags.GrantReadUriPermission, intentInstall.Flags);
 		}
 
 		/// <summary>Waits until the page's status label shows a final text.</summary>

@@ -68,7 +68,7 @@ namespace Android.App
 		/// the activity in front is paused (and, if it is NoHistory, stopped and destroyed), then the
 		/// new one is created and gets OnCreate, OnStart and OnResume. Returns when that has run.
 		/// </summary>
-		public static Activity Launch(Type tActivity, Intent intIntent)
+		public static Activity Launch(Type tActivity, Intent intent)
 		{
 			Activity actActivity = null;
 			AndroidDevice.InvokeOnMainThread(() =>
@@ -86,7 +86,7 @@ namespace Android.App
 					}
 				}
 				actActivity = (Activity)System.Activator.CreateInstance(tActivity);
-				actActivity.Intent = intIntent ?? new Intent();
+				actActivity.Intent = intent ?? new Intent();
 				Current = actActivity;
 				actActivity.OnCreate(null);
 				actActivity.OnStart();
@@ -106,12 +106,12 @@ namespace Android.App
 				var aaActivity = (ActivityAttribute)Attribute.GetCustomAttribute(tType, typeof(ActivityAttribute));
 				if (aaActivity != null && aaActivity.MainLauncher)
 				{
-					var intMain = new Intent(Intent.ActionMain);
+					var intentMain = new Intent(Intent.ActionMain);
 					if (dicExtras != null)
 						foreach (var kvp in dicExtras)
-							intMain.PutExtra(kvp.Key, kvp.Value);
-					AndroidDevice.OnActivityStarted(intMain);
-					return Launch(tType, intMain);
+							intentMain.PutExtra(kvp.Key, kvp.Value);
+					AndroidDevice.OnActivityStarted(intentMain);
+					return Launch(tType, intentMain);
 				}
 			}
 			throw new InvalidOperationException("No MainLauncher activity in " + aApp.GetName().Name);

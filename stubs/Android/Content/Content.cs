@@ -36,12 +36,12 @@ namespace Android.Content
 		}
 
 		/// <summary>Starts an activity: recorded on the device; an intent naming an activity class launches it.</summary>
-		public virtual void StartActivity(Intent intIntent)
+		public virtual void StartActivity(Intent intent)
 		{
-			AndroidDevice.OnActivityStarted(intIntent);
+			AndroidDevice.OnActivityStarted(intent);
 			// As on a device, the new activity starts after the caller's current callback returns.
-			if (intIntent.ComponentType != null && typeof(Android.App.Activity).IsAssignableFrom(intIntent.ComponentType))
-				AndroidDevice.BeginInvokeOnMainThread(() => Android.App.Activity.Launch(intIntent.ComponentType, intIntent));
+			if (intent.ComponentType != null && typeof(Android.App.Activity).IsAssignableFrom(intent.ComponentType))
+				AndroidDevice.BeginInvokeOnMainThread(() => Android.App.Activity.Launch(intent.ComponentType, intent));
 		}
 
 		public virtual object GetSystemService(string strName)
@@ -64,9 +64,9 @@ namespace Android.Content
 				AndroidDevice.Receivers.RemoveAll(t => t.Item1 == brReceiver);
 		}
 
-		public virtual void SendBroadcast(Intent intIntent)
+		public virtual void SendBroadcast(Intent intent)
 		{
-			AndroidDevice.SendBroadcast(intIntent);
+			AndroidDevice.SendBroadcast(intent);
 		}
 
 		public virtual Permission CheckSelfPermission(string strPermission)

@@ -235,13 +235,13 @@ namespace Xamarin.Essentials
 
 		internal static void StartView(Android.Net.Uri uUri, string strType)
 		{
-			var intView = new Android.Content.Intent(Android.Content.Intent.ActionView);
+			var intentView = new Android.Content.Intent(Android.Content.Intent.ActionView);
 			if (strType != null)
-				intView.SetDataAndType(uUri, strType);
+				intentView.SetDataAndType(uUri, strType);
 			else
-				intView.SetData(uUri);
-			intView.SetFlags(Android.Content.ActivityFlags.GrantReadUriPermission | Android.Content.ActivityFlags.NewTask);
-			Android.App.Application.Context.StartActivity(intView);
+				intentView.SetData(uUri);
+			intentView.SetFlags(Android.Content.ActivityFlags.GrantReadUriPermission | Android.Content.ActivityFlags.NewTask);
+			Android.App.Application.Context.StartActivity(intentView);
 		}
 	}
 

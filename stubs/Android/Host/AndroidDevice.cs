@@ -179,11 +179,11 @@ namespace Android.StandIn
 		/// <summary>Raised when an activity is started.</summary>
 		public static event Action<Intent> ActivityStarted;
 
-		internal static void OnActivityStarted(Intent intIntent)
+		internal static void OnActivityStarted(Intent intent)
 		{
 			lock (StartedActivities)
-				StartedActivities.Add(intIntent);
-			ActivityStarted?.Invoke(intIntent);
+				StartedActivities.Add(intent);
+			ActivityStarted?.Invoke(intent);
 		}
 
 		/// <summary>Every sound the app played (asset names), recorded rather than played.</summary>
@@ -208,14 +208,14 @@ namespace Android.StandIn
 		internal static List<Tuple<BroadcastReceiver, IntentFilter>> Receivers { get; } = new List<Tuple<BroadcastReceiver, IntentFilter>>();
 
 		/// <summary>Sends a broadcast to each registered receiver whose filter names its action.</summary>
-		public static void SendBroadcast(Intent intIntent)
+		public static void SendBroadcast(Intent intent)
 		{
 			Tuple<BroadcastReceiver, IntentFilter>[] atReceivers;
 			lock (Receivers)
 				atReceivers = Receivers.ToArray();
 			foreach (var tReceiver in atReceivers)
-				if (tReceiver.Item2.HasAction(intIntent.Action))
-					tReceiver.Item1.OnReceive(App.Application.Context, intIntent);
+				if (tReceiver.Item2.HasAction(intent.Action))
+					tReceiver.Item1.OnReceive(App.Application.Context, intent);
 		}
 
 		/// <summary>Forgets what happened (activities, sounds, alerts, receivers) and the settings read.</summary>

@@ -54,10 +54,10 @@ namespace Android.Device
 			if (OutScanMode != 0)
 				return;
 			byte[] abytBarcode = Encoding.ASCII.GetBytes(strBarcode);
-			var intScan = new Intent("scan.rcv.message");
-			intScan.PutExtra("barocode", abytBarcode);
-			intScan.PutExtra("length", abytBarcode.Length);
-			AndroidDevice.SendBroadcast(intScan);
+			var intentScan = new Intent("scan.rcv.message");
+			intentScan.PutExtra("barocode", abytBarcode);
+			intentScan.PutExtra("length", abytBarcode.Length);
+			AndroidDevice.SendBroadcast(intentScan);
 		}
 	}
 }
