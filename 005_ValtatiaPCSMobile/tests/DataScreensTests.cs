@@ -14,7 +14,7 @@ namespace Valtatia.PCS.Mobile.Tests
 {
 	/// <summary>
 	/// The data members the screens call (DBSQLTransaction, DBSQLSMSOrder, DBSQLGeneral,
-	/// DBSQLProductReturn *.screens.cs), in direct mode against the SQL Server stand-in.
+	/// DBSQLProductReturn), in direct mode against the SQL Server stand-in.
 	/// </summary>
 	[Collection("Data")]
 	public class DataScreensTests
