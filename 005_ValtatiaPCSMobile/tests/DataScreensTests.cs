@@ -204,11 +204,11 @@ namespace Valtatia.PCS.Mobile.Tests
 		}
 
 		[Fact]
-		public async Task AddNonValtaTialumn_AddsAMissingColumnOnce()
+		public async Task AddNonExistingColumn_AddsAMissingColumnOnce()
 		{
 			string strColumn = NewCode("Col");
-			Assert.True(await DBSQLGeneral.AddNonValtaTialumn(m_dfFixture.SmsConnection, "Orders", strColumn, "VARCHAR(50)", "NULL"));
-			Assert.False(await DBSQLGeneral.AddNonValtaTialumn(m_dfFixture.SmsConnection, "Orders", strColumn, "VARCHAR(50)", "NULL"));
+			Assert.True(await DBSQLGeneral.AddNonExistingColumn(m_dfFixture.SmsConnection, "Orders", strColumn, "VARCHAR(50)", "NULL"));
+			Assert.False(await DBSQLGeneral.AddNonExistingColumn(m_dfFixture.SmsConnection, "Orders", strColumn, "VARCHAR(50)", "NULL"));
 			using (SqlConnection scConnection = Open(m_dfFixture.SmsConnection))
 				Assert.True(await DBSQLGeneral.CheckColumnExistsAsync(scConnection, "Orders", strColumn));
 		}

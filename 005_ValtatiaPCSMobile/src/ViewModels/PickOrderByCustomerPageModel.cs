@@ -875,9 +875,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                 // These lock columns are added to the server order tables if they do not exist
                 // yet. The order lock checks use them.
-                await DBSQLGeneral.AddNonValtaTialumn(AppSettings.Instance.SQLSMSConnectionString, "Orders", "OrderLockBy", "VARCHAR(50)", "NULL");
-                await DBSQLGeneral.AddNonValtaTialumn(AppSettings.Instance.SQLSMSConnectionString, "Orders", "OrderLockMachine", "VARCHAR(50)", "NULL");
-                await DBSQLGeneral.AddNonValtaTialumn(AppSettings.Instance.SQLSMSConnectionString, "OrdersDetails", "OrdersDetailLockBy", "VARCHAR(50)", "NULL");
+                await DBSQLGeneral.AddNonExistingColumn(AppSettings.Instance.SQLSMSConnectionString, "Orders", "OrderLockBy", "VARCHAR(50)", "NULL");
+                await DBSQLGeneral.AddNonExistingColumn(AppSettings.Instance.SQLSMSConnectionString, "Orders", "OrderLockMachine", "VARCHAR(50)", "NULL");
+                await DBSQLGeneral.AddNonExistingColumn(AppSettings.Instance.SQLSMSConnectionString, "OrdersDetails", "OrdersDetailLockBy", "VARCHAR(50)", "NULL");
             }
             catch (Exception ex)
             {

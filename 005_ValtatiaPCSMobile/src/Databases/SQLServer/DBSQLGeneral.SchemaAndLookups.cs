@@ -39,7 +39,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 		/// <summary>
 		/// Adds the column to the table unless the table has it already. True when it was added.
 		/// </summary>
-		public static async Task<bool> AddNonValtaTialumn(string strConnection, string strTableName, string strColumnName, string strType, string strNull)
+		public static async Task<bool> AddNonExistingColumn(string strConnection, string strTableName, string strColumnName, string strType, string strNull)
 		{
 			using (SqlConnection scConnection = new SqlConnection(strConnection))
 			{

@@ -749,9 +749,9 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             base.Init(initData);
             try
             {
-                await DBSQLGeneral.AddNonValtaTialumn(AppSettings.Instance.SQLSMSConnectionString, "Orders", "OrderLockBy", "VARCHAR(50)", "NULL");
-                await DBSQLGeneral.AddNonValtaTialumn(AppSettings.Instance.SQLSMSConnectionString, "Orders", "OrderLockMachine", "VARCHAR(50)", "NULL");
-                await DBSQLGeneral.AddNonValtaTialumn(AppSettings.Instance.SQLSMSConnectionString, "OrdersDetails", "OrdersDetailLockBy", "VARCHAR(50)", "NULL");
+                await DBSQLGeneral.AddNonExistingColumn(AppSettings.Instance.SQLSMSConnectionString, "Orders", "OrderLockBy", "VARCHAR(50)", "NULL");
+                await DBSQLGeneral.AddNonExistingColumn(AppSettings.Instance.SQLSMSConnectionString, "Orders", "OrderLockMachine", "VARCHAR(50)", "NULL");
+                await DBSQLGeneral.AddNonExistingColumn(AppSettings.Instance.SQLSMSConnectionString, "OrdersDetails", "OrdersDetailLockBy", "VARCHAR(50)", "NULL");
             }
             catch (Exception ex)
             {
