@@ -135,7 +135,7 @@ namespace Valtatia.PCS.Mobile.Models
         /// </summary>
         public static decimal GetSellPrice(SqlConnection scConnection, string strProductCode, int intRetailLevel)
         {
-            decimal dblSellPrice = 0;
+            decimal decSellPrice = 0;
 
             try
             {
@@ -145,7 +145,7 @@ namespace Valtatia.PCS.Mobile.Models
                     scCommand.Parameters.Add(new SqlParameter("@fldProductCode", strProductCode));
                     scCommand.Parameters.Add(new SqlParameter("@ProductRetailPricingLevel", intRetailLevel));
 
-                    dblSellPrice = Convert.ToDecimal(scCommand.ExecuteScalar());
+                    decSellPrice = Convert.ToDecimal(scCommand.ExecuteScalar());
                 }
             }
             catch (Exception)
@@ -153,7 +153,7 @@ namespace Valtatia.PCS.Mobile.Models
 
             }
 
-            return dblSellPrice;
+            return decSellPrice;
         }
 
         /// <summary>

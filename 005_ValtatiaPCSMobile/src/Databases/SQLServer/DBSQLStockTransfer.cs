@@ -1568,7 +1568,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             // -1 means no PalletDetails row was found. The > 0 test also treats a converted value
             // of 0 as "not on a pallet".
-            long intPallet = -1;
+            long lngPallet = -1;
             try
             {
                 using (SqlConnection connection = new SqlConnection(strConnection))
@@ -1584,7 +1584,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                             {
                                 if (reader.HasRows && reader.Read())
                                 {
-                                    intPallet = Converters.ConvertToLong(reader["fldPalletID"].ToString());
+                                    lngPallet = Converters.ConvertToLong(reader["fldPalletID"].ToString());
                                 }
                             }
                             finally
@@ -1597,12 +1597,12 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     connection.Close();
                 }
 
-                if (intPallet > 0)
+                if (lngPallet > 0)
                 {
                     // These two calls use MyDeclaration.SQLConnectionString, not strConnection.
                     // They go to whatever database that setting points at.
-                    DBSQLPalletDetail.DeletePalletDetailFull(MyDeclaration.SQLConnectionString, intPallet, lngSerialNo);
-                    string strNew = "R " + intPallet.ToString() + " " + DateTime.Now.ToString("yyyy-MM-dd");
+                    DBSQLPalletDetail.DeletePalletDetailFull(MyDeclaration.SQLConnectionString, lngPallet, lngSerialNo);
+                    string strNew = "R " + lngPallet.ToString() + " " + DateTime.Now.ToString("yyyy-MM-dd");
                     DBSQLTransaction.AppendTransactionNote(MyDeclaration.SQLConnectionString, lngSerialNo, strNew);
                 }
             }
@@ -1619,7 +1619,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         /// </summary>
         public static long CheckIfPallet(SqlConnection scConnection, long lngSerialNo)
         {
-            long intPallet = -1;
+            long lngPallet = -1;
             try
             {
                 string strSQL = "SELECT [fldPalletID] FROM [PalletDetails] WHERE fldTransactionID = @SerialNo;";
@@ -1632,7 +1632,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                         {
                             if (reader.HasRows && reader.Read())
                             {
-                                intPallet = Converters.ConvertToLong(reader["fldPalletID"].ToString());
+                                lngPallet = Converters.ConvertToLong(reader["fldPalletID"].ToString());
                             }
                         }
                         finally
@@ -1648,7 +1648,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 
             }
 
-            return intPallet;
+            return lngPallet;
         }
 
         public static int TransferPallet(string strConnection, long lngPalletID, String strStockTransferType, long lngStocktakeLocationID, long lngTransactionStateID, Guid gGroupingID)

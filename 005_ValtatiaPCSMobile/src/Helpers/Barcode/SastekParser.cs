@@ -14,14 +14,14 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
         {
             Result = false;
 
-            int strDataLength = strData.Trim().Length;
+            int intDataLength = strData.Trim().Length;
             decimal bacodeWeightLostPercentage = Converters.ConvertToDecimal(strBatchSastekBarcodeWeightLoss);
 
             //41,42,44,46,54
             //0320281811020001603735881------04593----0
             //0320281920300001603653422------04104----0
             //320281923290001603707050------х03920----42
-            if (strDataLength == 16)     //Sastek 041 045 only
+            if (intDataLength == 16)     //Sastek 041 045 only
             {
                 // The kill number is characters 9 to 11 followed by the first seven characters.
                 KillNumber = strData.Substring(9, 3) + strData.Substring(0, 7);
@@ -43,7 +43,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                 Result = true;
                 return;
             }
-            if (strDataLength >= 39)  //Sastek 364 etc ...
+            if (intDataLength >= 39)  //Sastek 364 etc ...
             {
                 // Labels of 39 or more characters carry a six-digit weight at position 20, and the
                 // loss is always applied to them.
