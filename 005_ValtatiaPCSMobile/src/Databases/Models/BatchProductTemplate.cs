@@ -68,9 +68,9 @@ namespace Valtatia.PCS.Mobile.Databases.Models
                 {
                     // The wildcards on both sides make this a contains match. A % or _ typed by
                     // the user also acts as a wildcard.
-                    scCommand.Parameters.Add("@fldBatchProductTemplateProductCode", (object)("%" + strCode + "%"));
-                    scCommand.Parameters.Add("@fldBatchProductTemplateName", (object)("%" + strDesc + "%"));
-                    scCommand.Parameters.Add("@fldBatchProductTemplateActive", (object)blnActive);
+                    scCommand.Parameters.Add("@fldBatchProductTemplateProductCode", "%" + strCode + "%");
+                    scCommand.Parameters.Add("@fldBatchProductTemplateName", "%" + strDesc + "%");
+                    scCommand.Parameters.Add("@fldBatchProductTemplateActive", blnActive);
 
                     using (SqlDataReader sdrReader = await scCommand.ExecuteReaderAsync())
                     {

@@ -151,7 +151,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
 
             using (SqlCommand scCommand = new SqlCommand(strSql, scConnection, null))
             {
-                scCommand.Parameters.Add("@fldProductCode", (object)strProductCode);
+                scCommand.Parameters.Add("@fldProductCode", strProductCode);
 
                 using (SqlDataReader sdrReader = await scCommand.ExecuteReaderAsync())
                 {
@@ -183,7 +183,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
 
             using (SqlCommand scCommand = new SqlCommand(strSql, scConnection, null))
             {
-                scCommand.Parameters.Add("@fldBatchProductTemplateID", (object)intBatchProductTemplateID);
+                scCommand.Parameters.Add("@fldBatchProductTemplateID", intBatchProductTemplateID);
 
                 using (SqlDataReader sdrReader = await scCommand.ExecuteReaderAsync())
                 {

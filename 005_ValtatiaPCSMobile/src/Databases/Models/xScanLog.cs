@@ -281,7 +281,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
                 using (SqlCommand scCommand = new SqlCommand(strSql, scConnection))
                 {
                     // The device name is read from the app settings at call time, not passed in.
-                    scCommand.Parameters.Add("@ScanLogMachine", (object)AppSettings.Instance.DeviceName);
+                    scCommand.Parameters.Add("@ScanLogMachine", AppSettings.Instance.DeviceName);
                     scCommand.Parameters.Add("@OrderID", lngOrderID);
 
                     intResult = scCommand.ExecuteNonQuery();
@@ -308,7 +308,7 @@ namespace Valtatia.PCS.Mobile.Databases.Models
 
                 using (SqlCommand scCommand = new SqlCommand(strSql, scConnection))
                 {
-                    scCommand.Parameters.Add("@ScanLogMachine", (object)AppSettings.Instance.DeviceName);
+                    scCommand.Parameters.Add("@ScanLogMachine", AppSettings.Instance.DeviceName);
                     scCommand.Parameters.Add("@ScanLogReceived", intScanLogReceived);
                     scCommand.Parameters.Add("@OrderID", lngOrderID);
 

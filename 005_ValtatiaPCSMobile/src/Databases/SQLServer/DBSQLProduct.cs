@@ -1170,7 +1170,7 @@ WHERE p.[fldProductCode] = @fldProductCode;";
                     {
                         // The parameter value is never null, because a null product code is sent
                         // as an empty string.
-                        cmd.Parameters.Add(new SqlParameter("@ProductCode" + intIndex, (object)lstProductCodes[intIndex] ?? string.Empty));
+                        cmd.Parameters.Add(new SqlParameter("@ProductCode" + intIndex, lstProductCodes[intIndex] ?? string.Empty));
                     }
                     using (SqlDataAdapter da = new SqlDataAdapter(cmd))
                     {
@@ -1229,7 +1229,7 @@ WHERE p.[fldProductCode] = @fldProductCode;";
                 {
                     for (int intIndex = 0; intIndex < lstProductCodes.Count; intIndex++)
                     {
-                        cmd.Parameters.Add(new SqlParameter("@ProductCode" + intIndex, (object)lstProductCodes[intIndex] ?? string.Empty));
+                        cmd.Parameters.Add(new SqlParameter("@ProductCode" + intIndex, lstProductCodes[intIndex] ?? string.Empty));
                     }
                     using (SqlDataAdapter da = new SqlDataAdapter(cmd))
                     {
