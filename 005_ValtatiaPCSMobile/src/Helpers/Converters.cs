@@ -218,9 +218,7 @@ namespace Valtatia.PCS.Mobile.Helpers
         {
             string strInvalidPart = "9316458000000000";
             strInvalidPart = strInvalidPart.Substring(0, strInvalidPart.Length - strPalletNo.Length);
-            string strCorrectPart = $"001{strInvalidPart}{strPalletNo}0";
-
-            return strCorrectPart;
+            return $"001{strInvalidPart}{strPalletNo}0";
         }
         /// <summary>
         /// Pulls the numbers after "KEY:" or "KEYS:" in a note. The text is cut at the other key

@@ -372,8 +372,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 				DataColumn dcCol = dtTable.Columns[strField];
 				lstFields.Add($"[{dcCol.ColumnName}] {SqlWebServiceDataConversion.GetSqlTypeString(dcCol.DataType)}" + (dcCol.AllowDBNull ? string.Empty : " NOT NULL"));
 			}
-			string strTableVar = $"DECLARE {strVariableName} TABLE({string.Join(", ", lstFields)}); ";
-			return strTableVar;
+			return $"DECLARE {strVariableName} TABLE({string.Join(", ", lstFields)}); ";
 		}
 		/// <summary>
 		/// Column mappings are by name, so the staging table's column order does not matter.
@@ -449,8 +448,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			string strSql = GenerateBulkUpdateSql(strSourceTable, strTable, astrFields, astrIDFields);
 			using (SqlCommand scmCmd = new SqlCommand(strSql, scConnection))
 			{
-				int intResult = scmCmd.ExecuteNonQuery();
-				return intResult;
+				return scmCmd.ExecuteNonQuery();
 			}
 		}
 		public static int UpdateFrom(SqlConnection scConnection, SqlTransaction stTransaction, string strTable, string[] astrIDFields, string[] astrFields, string strSourceTable)
@@ -458,8 +456,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			string strSql = GenerateBulkUpdateSql(strSourceTable, strTable, astrFields, astrIDFields);
 			using (SqlCommand scmCmd = new SqlCommand(strSql, scConnection, stTransaction))
 			{
-				int intResult = scmCmd.ExecuteNonQuery();
-				return intResult;
+				return scmCmd.ExecuteNonQuery();
 			}
 		}
 		/// <summary>
