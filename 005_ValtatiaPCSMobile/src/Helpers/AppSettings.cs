@@ -316,7 +316,7 @@ namespace Valtatia.PCS.Mobile.Helpers
         /// </summary>
         public int PCSReducePacketSizeValue
         {
-            get { return Settings.GetValueOrDefault(nameof(PCSReducePacketSizeValue), 1000, null); }
+            get { return Settings.GetValueOrDefault(nameof(PCSReducePacketSizeValue), MyDeclaration.ReducedPacketSizeValue, null); }
             set { Settings.AddOrUpdateValue(nameof(PCSReducePacketSizeValue), value); }
         }
 
@@ -371,7 +371,7 @@ namespace Valtatia.PCS.Mobile.Helpers
         /// </summary>
         public int SMSReducePacketSizeValue
         {
-            get { return Settings.GetValueOrDefault(nameof(SMSReducePacketSizeValue), 1000, null); }
+            get { return Settings.GetValueOrDefault(nameof(SMSReducePacketSizeValue), MyDeclaration.ReducedPacketSizeValue, null); }
             set { Settings.AddOrUpdateValue(nameof(SMSReducePacketSizeValue), value); }
         }
 
@@ -423,7 +423,7 @@ namespace Valtatia.PCS.Mobile.Helpers
         /// </summary>
         public int MPReducePacketSizeValue
         {
-            get { return Settings.GetValueOrDefault(nameof(MPReducePacketSizeValue), 1000, null); }
+            get { return Settings.GetValueOrDefault(nameof(MPReducePacketSizeValue), MyDeclaration.ReducedPacketSizeValue, null); }
             set { Settings.AddOrUpdateValue(nameof(MPReducePacketSizeValue), value); }
         }
 
