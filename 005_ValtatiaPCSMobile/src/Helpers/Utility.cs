@@ -111,10 +111,10 @@ namespace Valtatia.PCS.Mobile.Helpers
 		{
 			if (strKey == "SERIAL NO")
 			{
-				var POSangovayjann = strNote.IndexOf(strKey + ":");
-				if (POSangovayjann < 0)
+				var keyPOS = strNote.IndexOf(strKey + ":");
+				if (keyPOS < 0)
 				{
-					POSangovayjann = strNote.IndexOf(strKey + "S:");
+					keyPOS = strNote.IndexOf(strKey + "S:");
 				}
 
 				var palletPOS = strNote.IndexOf("PALLET NO:");
@@ -123,15 +123,15 @@ namespace Valtatia.PCS.Mobile.Helpers
 					palletPOS = strNote.IndexOf("PALLET NOS:");
 				}
 
-				if (POSangovayjann > -1)
+				if (keyPOS > -1)
 				{
 
-					var toRemoveSerialsWithCommas = strNote.Substring(POSangovayjann);
+					var toRemoveSerialsWithCommas = strNote.Substring(keyPOS);
 				
 
-					if (palletPOS > POSangovayjann)
+					if (palletPOS > keyPOS)
 					{
-						toRemoveSerialsWithCommas = strNote.Substring(POSangovayjann, palletPOS - POSangovayjann);
+						toRemoveSerialsWithCommas = strNote.Substring(keyPOS, palletPOS - keyPOS);
 					}
 
 					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + "S: ", "").Trim();
@@ -148,7 +148,7 @@ namespace Valtatia.PCS.Mobile.Helpers
 					var serialsNew = string.Join(",", SerialsArr).Trim();
 
 					// The replacement is made only at this section's position in the note.
-					var sectionPOS = strNote.IndexOf(toRemoveSerialsWithCommas, POSangovayjann);
+					var sectionPOS = strNote.IndexOf(toRemoveSerialsWithCommas, keyPOS);
 					strNote = strNote.Remove(sectionPOS, toRemoveSerialsWithCommas.Length).Insert(sectionPOS, serialsNew);
 					if (serialsNew.Trim() == "" || serialsNew.Trim() == string.Empty)
 					{
@@ -159,10 +159,10 @@ namespace Valtatia.PCS.Mobile.Helpers
 			}
 			else if (strKey == "PALLET NO")
 			{
-				var POSangovayjann = strNote.IndexOf(strKey + ":");
-				if (POSangovayjann < 0)
+				var keyPOS = strNote.IndexOf(strKey + ":");
+				if (keyPOS < 0)
 				{
-					POSangovayjann = strNote.IndexOf(strKey + "S:");
+					keyPOS = strNote.IndexOf(strKey + "S:");
 				}
 
 				var serialPOS = strNote.IndexOf("SERIAL NO:");
@@ -171,13 +171,13 @@ namespace Valtatia.PCS.Mobile.Helpers
 					serialPOS = strNote.IndexOf("SERIAL NOS:");
 				}
 
-				if (POSangovayjann > -1)
+				if (keyPOS > -1)
 				{
-					var toRemoveSerialsWithCommas = strNote.Substring(POSangovayjann);
+					var toRemoveSerialsWithCommas = strNote.Substring(keyPOS);
 
-					if (serialPOS > POSangovayjann)
+					if (serialPOS > keyPOS)
 					{
-						toRemoveSerialsWithCommas = strNote.Substring(POSangovayjann, serialPOS - POSangovayjann);
+						toRemoveSerialsWithCommas = strNote.Substring(keyPOS, serialPOS - keyPOS);
 					}
 
 					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + "S:", "").Trim();
@@ -193,7 +193,7 @@ namespace Valtatia.PCS.Mobile.Helpers
 
 					var serialsNew = string.Join(",", SerialsArr).Trim();
 
-					var sectionPOS = strNote.IndexOf(toRemoveSerialsWithCommas, POSangovayjann);
+					var sectionPOS = strNote.IndexOf(toRemoveSerialsWithCommas, keyPOS);
 					strNote = strNote.Remove(sectionPOS, toRemoveSerialsWithCommas.Length).Insert(sectionPOS, serialsNew);
 				}
 
