@@ -860,18 +860,21 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 
         #region CheckForDefaultBatch
 
+        /// <summary>
+        /// Checks for a row whose identity is 0, or for a default row already inserted earlier
+        /// (fldBatchNo 0, description 'Default'); when neither exists, inserts with fldBatchNo 0 and
+        /// lets the identity be generated. Returns 0 when batch 0 exists, else the id of the
+        /// existing default row, otherwise the new identity.
+        /// </summary>
+        internal const string DefaultBatchSql = "IF EXISTS (SELECT * FROM [Batch] WHERE [fldBatchID] = 0 OR ([fldBatchNo] = 0 AND [fldBatchDescription] = 'Default')) BEGIN SELECT MIN([fldBatchID]) FROM [Batch] WHERE [fldBatchID] = 0 OR ([fldBatchNo] = 0 AND [fldBatchDescription] = 'Default') END ELSE BEGIN INSERT INTO [Batch] ([fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchComment], [fldBatchService], [fldSpecieCode], [fldBatchCount], [fldBatchWeight], [fldBatchProcessed], [fldBatchFreight], [fldBatchLocationID], [fldBatchColour], [fldBatchActive], [fldBatchOperator]) VALUES(0, CURRENT_TIMESTAMP, 'Default', 'Default', 0, 0, 0, 0.00, 0, 0.0000, 0, 0, 1, 1); SELECT SCOPE_IDENTITY(); END";
+
         public static long CheckForDefaultBatch(string strConnection)
         {
             long lngBatchID;
             using (SqlConnection scConnection = new SqlConnection(strConnection))
             {
                 scConnection.Open();
-                // Checks for a row whose identity is 0, or for a default row already inserted
-                // earlier (fldBatchNo 0, description 'Default'); when neither exists, inserts with
-                // fldBatchNo 0 and lets the identity be generated. Returns 0 when batch 0 exists,
-                // else the id of the existing default row, otherwise the new identity.
-                string strSQL = "IF EXISTS (SELECT * FROM [Batch] WHERE [fldBatchID] = 0 OR ([fldBatchNo] = 0 AND [fldBatchDescription] = 'Default')) BEGIN SELECT MIN([fldBatchID]) FROM [Batch] WHERE [fldBatchID] = 0 OR ([fldBatchNo] = 0 AND [fldBatchDescription] = 'Default') END ELSE BEGIN INSERT INTO [Batch] ([fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchComment], [fldBatchService], [fldSpecieCode], [fldBatchCount], [fldBatchWeight], [fldBatchProcessed], [fldBatchFreight], [fldBatchLocationID], [fldBatchColour], [fldBatchActive], [fldBatchOperator]) VALUES(0, CURRENT_TIMESTAMP, 'Default', 'Default', 0, 0, 0, 0.00, 0, 0.0000, 0, 0, 1, 1); SELECT SCOPE_IDENTITY(); END";
-                using (SqlCommand scCommand = new SqlCommand(strSQL, scConnection))
+                using (SqlCommand scCommand = new SqlCommand(DefaultBatchSql, scConnection))
                 {
                     // The SQL text never references @OperatorCode; the inserted operator is the
                     // literal 1.
@@ -886,10 +889,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         public static long CheckForDefaultBatch(SqlConnection scConnection)
         {
             long lngBatchID;
-            // Same statement as the string-connection overload; returns 0 if a batch with id 0
-            // exists, else the id of the existing default batch or the newly generated id.
-            string strSQL = "IF EXISTS (SELECT * FROM [Batch] WHERE [fldBatchID] = 0 OR ([fldBatchNo] = 0 AND [fldBatchDescription] = 'Default')) BEGIN SELECT MIN([fldBatchID]) FROM [Batch] WHERE [fldBatchID] = 0 OR ([fldBatchNo] = 0 AND [fldBatchDescription] = 'Default') END ELSE BEGIN INSERT INTO [Batch] ([fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchComment], [fldBatchService], [fldSpecieCode], [fldBatchCount], [fldBatchWeight], [fldBatchProcessed], [fldBatchFreight], [fldBatchLocationID], [fldBatchColour], [fldBatchActive], [fldBatchOperator]) VALUES(0, CURRENT_TIMESTAMP, 'Default', 'Default', 0, 0, 0, 0.00, 0, 0.0000, 0, 0, 1, 1); SELECT SCOPE_IDENTITY(); END";
-            using (SqlCommand scCommand = new SqlCommand(strSQL, scConnection))
+            using (SqlCommand scCommand = new SqlCommand(DefaultBatchSql, scConnection))
             {
                 scCommand.Parameters.Add("@OperatorCode", System.Data.SqlDbType.BigInt).Value = AppSettings.Instance.Operator.OperatorCode;
                 lngBatchID = Converters.ConvertToLong(scCommand.ExecuteScalar().ToString());
@@ -926,8 +926,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             long lngBatchID;
             try
             {
-                string strSQL = "IF EXISTS (SELECT * FROM [Batch] WHERE [fldBatchID] = 0 OR ([fldBatchNo] = 0 AND [fldBatchDescription] = 'Default')) BEGIN SELECT MIN([fldBatchID]) FROM [Batch] WHERE [fldBatchID] = 0 OR ([fldBatchNo] = 0 AND [fldBatchDescription] = 'Default') END ELSE BEGIN INSERT INTO [Batch] ([fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchComment], [fldBatchService], [fldSpecieCode], [fldBatchCount], [fldBatchWeight], [fldBatchProcessed], [fldBatchFreight], [fldBatchLocationID], [fldBatchColour], [fldBatchActive], [fldBatchOperator]) VALUES(0, CURRENT_TIMESTAMP, 'Default', 'Default', 0, 0, 0, 0.00, 0, 0.0000, 0, 0, 1, 1); SELECT SCOPE_IDENTITY(); END";
-                using (SqlCommand scCommand = new SqlCommand(strSQL, scConnection, stTransaction))
+                using (SqlCommand scCommand = new SqlCommand(DefaultBatchSql, scConnection, stTransaction))
                 {
                     scCommand.Parameters.Add("@OperatorCode", System.Data.SqlDbType.BigInt).Value = AppSettings.Instance.Operator.OperatorCode;
                     lngBatchID = Converters.ConvertToLong(scCommand.ExecuteScalar().ToString());
