@@ -15,6 +15,15 @@ Public Class CarcassRow
     Public Property Killed As Date?
 End Class
 
+Public Class CarcassTag
+    Public Property Grade As CarcassGrade?
+    Public ReadOnly Property Label As String
+        Get
+            Return "Grade " & Grade.ToString()
+        End Get
+    End Property
+End Class
+
 Public Class CsvImportExportTests
     Implements IDisposable
 
@@ -75,6 +84,15 @@ Public Class CsvImportExportTests
         ' An empty cell reads back as an empty string.
         Assert.Equal({"B" & vbLf & "2", ""}, dtRead.Rows(1).ItemArray)
         Assert.Equal(CsvImportExport.WriteDataTableToString(dtSource, True), CsvImportExport.WriteDataTableToString(dtRead, True))
+    End Function
+
+    <Fact>
+    Public Async Function ReadOnlyAndNullableEnumMembersReadBack() As Task
+        Dim strCsv = CsvImportExport.WriteDataModelToString(New List(Of CarcassTag) From {New CarcassTag With {.Grade = CarcassGrade.Choice}}, True)
+
+        Assert.Equal(CarcassGrade.Choice, CsvImportExport.ReadDataModelFromString(Of CarcassTag)(strCsv, True).Single().Grade)
+        Dim lstRows = Await CsvImportExport.ReadDataModelFromStreamAsync(Of CarcassTag)(New MemoryStream(Text.Encoding.UTF8.GetBytes(strCsv)), True)
+        Assert.Equal(CarcassGrade.Choice, lstRows.Single().Grade)
     End Function
 
     <Fact>

@@ -427,7 +427,7 @@ Namespace Data
                                     readValues.Item(i),
                                     memberType,
                                     memberValue) Then
-                                DirectCast(dataModelMember.MemberInfo, PropertyInfo).SetValue(dataRow, memberValue)
+                                If DirectCast(dataModelMember.MemberInfo, PropertyInfo).CanWrite Then DirectCast(dataModelMember.MemberInfo, PropertyInfo).SetValue(dataRow, memberValue)
                             End If
 
                         End If
@@ -491,7 +491,7 @@ Namespace Data
         Private Shared Function SerializeValue(value As Object) As String
 
             If value Is Nothing Then Return String.Empty
-            If value.GetType.IsEnum Then Return System.Enum.GetName(value.GetType, value)
+            If value.GetType.IsEnum Then Return If(System.Enum.GetName(value.GetType, value), value.ToString)
             If Nullable.GetUnderlyingType(value.GetType) IsNot Nothing Then
                 value = value.GetType.GetProperty("Value").GetValue(value)
             End If
@@ -543,6 +543,7 @@ Namespace Data
                             Return True
                         End If
                         type = Nullable.GetUnderlyingType(type)
+                        If type.IsEnum Then Return TryParseValue(value, type, output)
                     End If
 
                     ' Empty text for a non-nullable numeric type fails to parse, so the member

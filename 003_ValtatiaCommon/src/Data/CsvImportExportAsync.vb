@@ -282,7 +282,7 @@ Namespace Data
                                     readValues.Item(i),
                                     memberType,
                                     memberValue) Then
-                                DirectCast(dataModelMember.MemberInfo, PropertyInfo).SetValue(dataRow, memberValue)
+                                If DirectCast(dataModelMember.MemberInfo, PropertyInfo).CanWrite Then DirectCast(dataModelMember.MemberInfo, PropertyInfo).SetValue(dataRow, memberValue)
                             End If
 
                         End If
