@@ -45,7 +45,7 @@ Public Class FileSyncManager
 
 #Region " Private functions "
     Private Function GetSychronisedFileTable() As DataTable
-        Dim cn As New SqlClient.SqlConnection(m_connString)
+        Using cn As New SqlClient.SqlConnection(m_connString)
         ' A per-host exception row overrides the hash and supplies SubDir. Without one, SubDir is
         ' empty and Path.Combine skips it. LocalHash is always NULL from the server and is filled
         ' in memory.
@@ -63,6 +63,7 @@ Public Class FileSyncManager
         cn.Close()
         ds.Tables(0).TableName = "SynchronisedFile"
         Return ds.Tables("SynchronisedFile")
+        End Using
     End Function
 
     Private Sub SynchroniseFiles()
@@ -95,7 +96,7 @@ Public Class FileSyncManager
 
             Dim paths = GetFileLocationBaseDirectories()
 
-            Dim cn As New SqlConnection(m_connString)
+            Using cn As New SqlConnection(m_connString)
             cn.Open()
             For Each itm In changes
                 Dim destinations As New List(Of String)
@@ -131,6 +132,7 @@ Public Class FileSyncManager
                 End If
             Next
             cn.Close()
+            End Using
 
             ' Reached only when the whole pass succeeds. After an error the old register is kept,
             ' so unfinished files are retried next time.
@@ -174,7 +176,7 @@ Public Class FileSyncManager
     ''' </summary>
     Private Function GetFileLocationBaseDirectories() As BasePaths
         Dim paths As New BasePaths
-        Dim cn As New SqlConnection(m_connString)
+        Using cn As New SqlConnection(m_connString)
         Dim appLocation As String = New FileInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).DirectoryName
         cn.Open()
 
@@ -190,6 +192,7 @@ Public Class FileSyncManager
 
         cn.Close()
         Return paths
+        End Using
     End Function
 #End Region
 
