@@ -140,6 +140,7 @@ Namespace Performance
         ' this tag. The block then ends without recording time.
         If newEntry Is Nothing Then
           ' Pokud z nějakého důvodu ještě není
+          _storage.CurrentTagPath = _storage.CurrentTagPath.Take(entryIndex).ToList()
           Return
         End If
 
