@@ -20,10 +20,10 @@ Public Class ProductionTemplateCostCalculator
 
         Dim cmd As New SqlCommand("SELECT fldConfigValue FROM Config WHERE fldConfigKey = @key", conn)
         cmd.Parameters.AddWithValue("@key", key)
-        Dim value As String = cmd.ExecuteScalar()
+        Dim value As Object = cmd.ExecuteScalar()
         ' A missing key gives "" rather than Nothing, so callers can call ToString and ToUpper
         ' on the result.
-        Return IIf(value Is Nothing, "", value)
+        Return IIf(value Is Nothing OrElse value Is DBNull.Value, "", value)
     End Function
 
     ''' <summary>
@@ -77,6 +77,9 @@ Public Class ProductionTemplateCostCalculator
         pcsTransaction = Nothing
         smsTransaction = Nothing
 
+        Dim pcsConnection As SqlConnection = Nothing
+        Dim smsConnection As SqlConnection = Nothing
+
         Try
             ' Null numeric columns count as 0.
             Dim nullAsZero = Function([field]) IIf([field] IsNot DBNull.Value, [field], 0)
@@ -87,9 +90,6 @@ Public Class ProductionTemplateCostCalculator
                                Next
                                Return result
                            End Function
-
-            Dim pcsConnection As SqlConnection = Nothing
-            Dim smsConnection As SqlConnection = Nothing
 
             'Defining necessary information ----------------------------------------------------------------------------------------------------------------------------------------------------------------
 
@@ -335,6 +335,7 @@ Public Class ProductionTemplateCostCalculator
             Next
 
             pcsTransaction.Commit()
+            pcsTransaction = Nothing
             smsTransaction.Commit()
 
         Catch ex As Exception
@@ -348,6 +349,13 @@ Public Class ProductionTemplateCostCalculator
                 smsTransaction.Rollback()
             End If
             Log.LogError(ex.Message, ex)
+        Finally
+            If smsConnection IsNot Nothing Then
+                smsConnection.Dispose()
+            End If
+            If pcsConnection IsNot Nothing Then
+                pcsConnection.Dispose()
+            End If
         End Try
         Return _errors
     End Function
