@@ -35,7 +35,7 @@ Public Class SMSDBOrders
                 ' days.
                 dtmInvoiceDueDate = dtmInvoiceDate.AddDays(CInt(strCompanyCreditDays))
             ElseIf strCompanyCreditDays = "COD" Then  ' if the credit days = "COD", set up the due date as invoicedate
-                dtmInvoiceDueDate = dtmInvoiceDate.ToUniversalTime()
+                dtmInvoiceDueDate = dtmInvoiceDate
             ElseIf strCompanyCreditDays.Contains("EOM") Then ' if the credit days contains "EOM" word
                 If strCompanyCreditDays = "EOM" Then ' if the credit is "EOM"
                     ' InvoiceDueDate = the last day of this month
@@ -218,6 +218,7 @@ Public Class SMSDBOrders
             End Using
 
         Catch ex As Exception
+            Throw
         End Try
 
         Return dtaOrderDetails
