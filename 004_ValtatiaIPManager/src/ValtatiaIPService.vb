@@ -152,17 +152,18 @@ Public Class ValtatiaIPService
     End Sub
 
     Private Sub m_Timer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles m_Timer.Elapsed
+        Dim objTimer As System.Timers.Timer = DirectCast(sender, System.Timers.Timer)
         Try
             ' Elapsed fires on a pool thread, and disabling the timer stops a second pass from
             ' overlapping this one. The gap between passes is therefore the run time plus the
             ' interval.
-            m_Timer.Enabled = False
+            objTimer.Enabled = False
             CreateMoProXMLSaleInvoices()
         Catch ex As Exception
             Log.LogError("m_Timer_Elapsed(). " & ex.Message)
         Finally
             ' The timer is re-enabled in Finally so that a failed pass does not stop later passes.
-            m_Timer.Enabled = True
+            If Not CBool(m_blnServiceIsStopping) AndAlso m_Timer Is objTimer Then objTimer.Enabled = True
         End Try
     End Sub
 
