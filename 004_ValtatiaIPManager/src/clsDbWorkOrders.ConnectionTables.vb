@@ -659,11 +659,13 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     Private Shared Sub ValidateOrderBy(ByVal strOrderBy As String)
         ' Callers must pass a non-empty sort clause. A null clause skips the check and an empty
         ' one matches the pattern, so both get through here. The caller then appends a bare "
-        ' ORDER BY ", which the server rejects. The pattern allows only letters, digits and
-        ' underscore (\w, Unicode included), whitespace, square brackets, dots and commas.
+        ' ORDER BY ", which the server rejects. Each comma-separated item must be one column
+        ' name, plain (\w, Unicode included) or in square brackets, optionally dotted, followed
+        ' by at most ASC or DESC.
         ' Example: "[WorkOrderNo] DESC, DateCreated" passes, but any quote, semicolon, hyphen or
         ' parenthesis throws.
-        If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^[\w\s\[\]\.,]*$") Then
+        Dim strItem As String = "(?:\[[\w\s\.]+\]|\w+)(?:\.(?:\[[\w\s\.]+\]|\w+))*(?:\s+(?:ASC|DESC))?"
+        If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^\s*(?:" & strItem & "(?:\s*,\s*" & strItem & ")*)?\s*$", RegexOptions.IgnoreCase) Then
             Throw New ApplicationException("Invalid sort clause: " & strOrderBy)
         End If
     End Sub
