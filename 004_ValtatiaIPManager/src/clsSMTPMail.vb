@@ -14,9 +14,10 @@ Public Class clsSMTPMail
     Public Shared Sub SendMail(ByVal strFromMailAddress As String, ByVal strToMailAddress As String, ByVal strSubject As String, ByVal strBody As String, Optional ByVal strSMTPServer As String = "", Optional ByVal strSMTPUser As String = "", Optional ByVal strSMTPPass As String = "", Optional ByVal strSMTPPort As String = "", Optional ByVal blnSMTPSSLRequired As Boolean = True, Optional ByVal strCC As String = "", Optional ByVal strBCC As String = "", Optional ByVal strAttachmentFiles As String = "")
 
         Dim mMailClient As System.Net.Mail.SmtpClient = Nothing
+        Dim mMailMessage As MailMessage = Nothing
 
         Try
-            Dim mMailMessage As New MailMessage()
+            mMailMessage = New MailMessage()
 
             With mMailMessage
 
@@ -88,6 +89,11 @@ Public Class clsSMTPMail
         Finally
             ' Disposing in Finally closes the connection whether or not Send succeeded.
             If mMailClient IsNot Nothing Then mMailClient.Dispose()
+            If mMailMessage IsNot Nothing Then
+                ' Mono's MailMessage.Dispose leaves the attachment files open, so they are closed here.
+                mMailMessage.Attachments.Dispose()
+                mMailMessage.Dispose()
+            End If
         End Try
 
     End Sub
