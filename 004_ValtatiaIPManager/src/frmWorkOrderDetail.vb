@@ -117,6 +117,9 @@ Public Class frmWorkOrderDetail
                 paras.Add(New SqlClient.SqlParameter("@IsUploaded", True))
                 paras.Add(New SqlClient.SqlParameter("@DateUploaded", Date.Now))
                 clsDbWorkOrders.Update(m_guidWorkOrderID, paras.ToArray)
+                m_blnIsSuccess = True
+            Else
+                MessageBox.Show("Could not create the " & m_strWorkOrderText & " file in the gateway folder.", "Error")
             End If
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Error")
@@ -207,7 +210,6 @@ Public Class frmWorkOrderDetail
     Private Sub bgwUploadOrder_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles bgwUploadOrder.DoWork
         Try
             UploadSaleOrder()
-            m_blnIsSuccess = True
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Error")
         End Try

@@ -108,11 +108,14 @@ Public Class WindowTests
     <Fact>
     Public Sub WorkOrder_OpensDetailWhoseUploadWritesXmlAndMarksOrder()
         Dim guidWorkOrder As Guid = m_fixture.AddInvoicedWorkOrder(8801, "WOU-8801", False, "RIV-100", "BLT-200")
-        g_AppSettings.MoProEGatewayInboxPath = Path.GetDirectoryName(TempPath("x"))
+        ' The first upload finds no inbox folder: it is reported and the window stays open.
+        g_AppSettings.MoProEGatewayInboxPath = TempPath("missing")
         UiRunner.Run(Sub(ui)
                          Dim intDetailRows As Integer = -1
                          ui.WhenShown(Of frmWorkOrderDetail)(Sub(frm)
                                                                   intDetailRows = frm.gvOrders.Rows.Count
+                                                                  UiRunner.ClickTool(frm.UltraToolbarsManager1, "UploadWorkOrder")
+                                                                  g_AppSettings.MoProEGatewayInboxPath = Path.GetDirectoryName(g_AppSettings.MoProEGatewayInboxPath)
                                                                   UiRunner.ClickTool(frm.UltraToolbarsManager1, "UploadWorkOrder")
                                                               End Sub)
                          Using frmMain As New frmMain
@@ -126,7 +129,7 @@ Public Class WindowTests
                              frm.gvData.ActiveRow = frm.gvData.Rows(0)
                              UiRunner.ClickTool(frm.UltraToolbarsManager1, "OpenWorkOrder")
                              Assert.Equal(2, intDetailRows)
-                             Assert.Equal(New String() {"Are you sure you want to upload this Work Order?"}, ui.Messages.ToArray())
+                             Assert.Equal(New String() {"Are you sure you want to upload this Work Order?", "Could not create the Work Order file in the gateway folder.", "Are you sure you want to upload this Work Order?"}, ui.Messages.ToArray())
                          End Using
                      End Sub)
         Assert.True(File.Exists(Path.Combine(g_AppSettings.MoProEGatewayInboxPath, "WOU-8801-0000008801.xml")))
