@@ -116,7 +116,7 @@ Public Class EmailController
 
                     ' The queue row is saved first because each attachment row carries its
                     ' EmailQueueID. It is marked ready with zero send tries.
-                    Dim qsEmailQueue As New EmailQueue With {.EmailQueueID = Guid.NewGuid, .EmailQueueFrom = strEmailAddressFrom, .EmailQueueTo = strEmailAddressTo, .EmailQueueSubject = strEmailSubject, .EmailQueueBody = strEmailBody, .EmailQueueSubmitedUtc = Now, .EmailQueueReadyToSend = True, .EmailQueueSendTries = 0}
+                    Dim qsEmailQueue As New EmailQueue With {.EmailQueueID = Guid.NewGuid, .EmailQueueFrom = strEmailAddressFrom, .EmailQueueTo = strEmailAddressTo, .EmailQueueSubject = strEmailSubject, .EmailQueueBody = strEmailBody, .EmailQueueSubmitedUtc = DateTime.UtcNow, .EmailQueueReadyToSend = True, .EmailQueueSendTries = 0}
                     qsEmailQueue.Save(scConnectionPCS, Nothing)
 
                     ' The signature is always attached as signature.png, even when no order or

@@ -136,7 +136,7 @@ CREATE TABLE [EmailQueue] (
     [EmailQueueTo] NVARCHAR(MAX) NOT NULL DEFAULT '',
     [EmailQueueSubject] NVARCHAR(MAX) NOT NULL DEFAULT '',
     [EmailQueueBody] NVARCHAR(MAX) NOT NULL DEFAULT '',
-    [EmailQueueSubmitedUtc] DATETIME2(7) NOT NULL DEFAULT GETDATE(),
+    [EmailQueueSubmitedUtc] DATETIME2(7) NOT NULL DEFAULT GETUTCDATE(),
     [EmailQueueReadyToSend] BIT NOT NULL DEFAULT 0,
     [EmailQueueSendTries] INT NOT NULL DEFAULT 0,
     [EmailQueueSentUtc] DATETIME2(7) NULL,
