@@ -18,7 +18,7 @@ Friend Class EmailQueueAttachments
 
     ''' <summary>
     ''' CommandTimeout is measured in seconds, so 30000 lets each command run for up to about 8
-    ''' hours 20 minutes. SqlBulkCopy does not use this value and keeps its own BulkCopyTimeout.
+    ''' hours 20 minutes. SqlBulkCopy keeps its own BulkCopyTimeout, which the merge upload sets to this value.
     ''' </summary>
     Public Const SQLTIMEOUT As Integer = 30000 'A longer timeout because of the sheer volume of work that must be done on save.
 
@@ -465,9 +465,10 @@ Friend Class EmailQueueAttachments
                 dtSource.Rows.Add(drRow)
             Next erCurrent
 
-            ' Bulk copy runs under its own BulkCopyTimeout, not SQLTIMEOUT.
+            ' Bulk copy runs under its own BulkCopyTimeout, which is set to SQLTIMEOUT here.
             Using bcCopy As SqlBulkCopy = New SqlBulkCopy(scConnection, SqlBulkCopyOptions.Default, stTransaction) With {
-               .DestinationTableName = "#Source"
+               .DestinationTableName = "#Source",
+               .BulkCopyTimeout = EmailQueueAttachments.SQLTIMEOUT
             }
                 For Each dcColumn As DataColumn In dtSource.Columns
                     bcCopy.ColumnMappings.Add(New SqlBulkCopyColumnMapping(dcColumn.ColumnName, dcColumn.ColumnName))
