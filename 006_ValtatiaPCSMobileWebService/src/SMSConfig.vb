@@ -295,7 +295,7 @@ Friend Class SMSConfig
     Protected Shared Sub CreateMergeSourceTempTable(scConnection As SqlConnection, stTransaction As SqlTransaction)
         ' __RecordIndex__ is filled by the server, starting at 0 and stepping by 1, and the merge
         ' outputs it alongside each action.
-        Dim strSQL As String = <![CDATA[CREATE TABLE [#Source] ([fldConfigKey] VARCHAR(MAX), [fldConfigValue] VARCHAR(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))]]>.Value
+        Dim strSQL As String = <![CDATA[CREATE TABLE [#Source] ([fldConfigKey] NVARCHAR(MAX), [fldConfigValue] NVARCHAR(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))]]>.Value
 
         Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
             scCommand.CommandTimeout = SQLTIMEOUT
@@ -304,7 +304,7 @@ Friend Class SMSConfig
     End Sub
 
     Protected Shared Sub CreateDeleteSourceTempTable(scConnection As SqlConnection, stTransaction As SqlTransaction)
-        Dim strSQL As String = <![CDATA[CREATE TABLE [#Source] ([fldConfigKey] VARCHAR(MAX))]]>.Value
+        Dim strSQL As String = <![CDATA[CREATE TABLE [#Source] ([fldConfigKey] NVARCHAR(MAX))]]>.Value
 
         Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
             scCommand.CommandTimeout = SQLTIMEOUT
@@ -441,7 +441,7 @@ Friend Class SMSConfig
         Dim strSQL As String = "DECLARE @Output TABLE([__Action__] NVARCHAR(10), [__RecordIndex__] BIGINT);" & vbNewLine & _
                                "MERGE INTO [Config] AS d" & vbNewLine & _
                                "USING [#Source] AS s" & vbNewLine & _
-                               "ON (d.[fldConfigKey] = s.[fldConfigKey])" & vbNewLine
+                               "ON (d.[fldConfigKey] = s.[fldConfigKey] COLLATE DATABASE_DEFAULT)" & vbNewLine
 
         ' Extra equality conditions narrow the match. Every caller here passes Nothing, so rows
         ' match on key alone.
@@ -495,7 +495,7 @@ Friend Class SMSConfig
     Private Shared Function CreateBulkDelete(scConnection As SqlConnection, stTransaction As SqlTransaction) As SqlCommand
         Dim strSQL As String = "DELETE d" & vbNewLine & _
                                "FROM [Config] d" & vbNewLine & _
-                               "INNER JOIN [#Source] s ON d.[fldConfigKey] = s.[fldConfigKey]"
+                               "INNER JOIN [#Source] s ON d.[fldConfigKey] = s.[fldConfigKey] COLLATE DATABASE_DEFAULT"
 
         Return New SqlCommand(strSQL, scConnection, stTransaction) With { _
             .CommandTimeout = SQLTIMEOUT _
@@ -683,7 +683,7 @@ Friend Class SMSConfig
     End Function
 
     Protected Shared Async Function CreateMergeSourceTempTableAsync(scConnection As SqlConnection, stTransaction As SqlTransaction) As Task
-        Dim strSQL As String = <![CDATA[CREATE TABLE [#Source] ([fldConfigKey] VARCHAR(MAX), [fldConfigValue] VARCHAR(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))]]>.Value
+        Dim strSQL As String = <![CDATA[CREATE TABLE [#Source] ([fldConfigKey] NVARCHAR(MAX), [fldConfigValue] NVARCHAR(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))]]>.Value
 
         Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
             scCommand.CommandTimeout = SQLTIMEOUT
@@ -692,7 +692,7 @@ Friend Class SMSConfig
     End Function
 
     Protected Shared Async Function CreateDeleteSourceTempTableAsync(scConnection As SqlConnection, stTransaction As SqlTransaction) As Task
-        Dim strSQL As String = <![CDATA[CREATE TABLE [#Source] ([fldConfigKey] VARCHAR(MAX))]]>.Value
+        Dim strSQL As String = <![CDATA[CREATE TABLE [#Source] ([fldConfigKey] NVARCHAR(MAX))]]>.Value
 
         Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
             scCommand.CommandTimeout = SQLTIMEOUT
