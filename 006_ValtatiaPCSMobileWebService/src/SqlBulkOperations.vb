@@ -16,12 +16,14 @@ Public MustInherit Class SqlBulkOperations
             lstFields.Add(EscapeName(dcColumn.ColumnName))
         Next
 
+        Dim blnCreated As Boolean = False
         Try
             ' The temporary table lives only as long as this session, so the connection must
             ' stay open from creation through the insert. A second call on the same connection
             ' before this one drops it would collide on the name.
             Dim strSourceTable = "[#Source]"
             CreateTable(scConnection, strSourceTable, dtSource)
+            blnCreated = True
             BulkCopy(scConnection, strSourceTable, dtSource)
             Using scCommand As SqlCommand = New SqlCommand(GenerateBulkInsertSql(strSourceTable, String.Format("[{0}]", EscapeName(strDestTable)), lstFields.ToArray(), astrReturnFields), scConnection)
                 Using sdaAdapter As SqlDataAdapter = New SqlDataAdapter(scCommand)
@@ -31,7 +33,9 @@ Public MustInherit Class SqlBulkOperations
         Finally
             ' Runs even when a step above throws, so the staging table does not outlive the
             ' call on a pooled or reused connection.
-            DropTable(scConnection, "[#Source]")
+            If blnCreated Then
+                DropTable(scConnection, "[#Source]")
+            End If
         End Try
 
         Return dtTable
@@ -44,9 +48,11 @@ Public MustInherit Class SqlBulkOperations
             lstFields.Add(EscapeName(dcColumn.ColumnName))
         Next
 
+        Dim blnCreated As Boolean = False
         Try
             Dim strSourceTable = "[#Source]"
             CreateTable(scConnection, strSourceTable, dtSource)
+            blnCreated = True
             BulkCopy(scConnection, strSourceTable, dtSource)
             Using scCommand As SqlCommand = New SqlCommand(GenerateBulkUpdateSql(strSourceTable, String.Format("[{0}]", EscapeName(strDestTable)), lstFields.ToArray(), astrJoinFields), scConnection)
                 ' The count covers only destination rows matched on the join fields. Unmatched
@@ -54,7 +60,9 @@ Public MustInherit Class SqlBulkOperations
                 intRecords = scCommand.ExecuteNonQuery()
             End Using
         Finally
-            DropTable(scConnection, "[#Source]")
+            If blnCreated Then
+                DropTable(scConnection, "[#Source]")
+            End If
         End Try
 
         Return intRecords
