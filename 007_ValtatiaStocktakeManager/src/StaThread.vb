@@ -78,6 +78,8 @@ Public Class StaThread
           Me.m_mreClose.Dispose()
           Me.m_mreClose = Nothing
         End If
+        Me.m_areStartTask.Dispose()
+        Me.m_areTaskFinished.Dispose()
 
       End If
 
