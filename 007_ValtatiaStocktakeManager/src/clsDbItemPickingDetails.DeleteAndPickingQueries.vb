@@ -400,8 +400,8 @@ Partial Friend NotInheritable Class clsDbItemPickingDetails
     End Function
     ''' <summary>
     ''' Returns the lines whose picking header was created on the calendar date of dtDateTime, from
-    ''' 00:00:00 to 23:59:59; the time of day in dtDateTime is ignored. The column aliases become
-    ''' the exported column names.
+    ''' 00:00:00 up to, but not including, the next midnight; the time of day in dtDateTime is
+    ''' ignored. The column aliases become the exported column names.
     ''' </summary>
     Friend Shared Function GetItemPickingDetailForExporting(ByVal strBranch As String, ByVal dtDateTime As DateTime) As DataTable
         Dim strSQL As String
@@ -414,7 +414,7 @@ Partial Friend NotInheritable Class clsDbItemPickingDetails
         strSQL += " INNER JOIN ItemPickings AS ip  ON ipd.[ItemPickingID] = ip.[ID]"
         ' In "yyyy-MM-dd" the hyphens are literal, so the date text does not depend on the current
         ' culture.
-        strSQL += " WHERE (ip.[DateCreated] BETWEEN CONVERT(DATETIME, '" & Format(dtDateTime, "yyyy-MM-dd") & " 00:00:00', 102) AND CONVERT(DATETIME, '" & Format(dtDateTime, "yyyy-MM-dd") & " 23:59:59', 102))"
+        strSQL += " WHERE (ip.[DateCreated] >= CONVERT(DATETIME, '" & Format(dtDateTime, "yyyy-MM-dd") & " 00:00:00', 102) AND ip.[DateCreated] < CONVERT(DATETIME, '" & Format(dtDateTime.AddDays(1), "yyyy-MM-dd") & " 00:00:00', 102))"
         ' A blank or whitespace-only branch means all branches. strBranch must not be Nothing,
         ' because Trim would throw.
         If strBranch.Trim <> "" Then

@@ -106,7 +106,7 @@ Public Class ItemPickingDetailsTests
     <Fact>
     Public Sub GetItemPickingDetailForExporting_LinesOfTheDayByBranch()
         Dim guidNorth As Guid = clsDbItemPickings.Insert("P1", "North", Nothing, True, m_dtDay.AddHours(8))
-        Dim guidSouth As Guid = clsDbItemPickings.Insert("P2", "South", Nothing, True, m_dtDay.AddHours(23).AddMinutes(30))
+        Dim guidSouth As Guid = clsDbItemPickings.Insert("P2", "South", Nothing, True, m_dtDay.AddDays(1).AddMilliseconds(-500))
         Dim guidOtherDay As Guid = clsDbItemPickings.Insert("P3", "North", Nothing, True, m_dtDay.AddDays(1))
         clsDbItemPickingDetails.Insert(guidNorth, "A", "111", "S1", 1.5D, m_dtDay.AddHours(9))
         clsDbItemPickingDetails.Insert(guidSouth, "B", "222", "S2", 2D, m_dtDay.AddHours(23).AddMinutes(40))
