@@ -4897,15 +4897,15 @@ Friend NotInheritable Class clsDbItemPickings
         ' DISTINCT gives one row per branch name. Rows with a NULL BranchName together produce a
         ' single NULL row, which sorts first under ASC.
         strSelect = "SELECT DISTINCT BranchName FROM ItemPickings " & _
-                    " WHERE [IsActive]=1 AND (DateCreated BETWEEN @FromDate AND @ToDate)" & _
+                    " WHERE [IsActive]=1 AND (DateCreated >= @FromDate AND DateCreated < @ToDate)" & _
                     " ORDER BY BranchName ASC"
 
         Using Connection As New SqlClient.SqlConnection(g_strConnectionString)
             Dim cmd As New SqlClient.SqlCommand(strSelect, Connection)
             ' The time of day in dtDateTime is dropped. For example, any time on a given day gives
-            ' a range from 00:00:00 to 23:59:59 of that same day, and BETWEEN includes both ends.
+            ' a range from 00:00:00 of that day up to, but not including, 00:00:00 of the next day.
             cmd.Parameters.Add("@FromDate", SqlDbType.DateTime).Value = dtDateTime.Date
-            cmd.Parameters.Add("@ToDate", SqlDbType.DateTime).Value = dtDateTime.Date.Add(New TimeSpan(23, 59, 59))
+            cmd.Parameters.Add("@ToDate", SqlDbType.DateTime).Value = dtDateTime.Date.AddDays(1)
             Connection.Open()
             Dim _da As New SqlClient.SqlDataAdapter(cmd)
             _da.Fill(_dt)

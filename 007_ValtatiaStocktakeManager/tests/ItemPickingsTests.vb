@@ -104,7 +104,7 @@ Public Class ItemPickingsTests
 
     <Fact>
     Public Sub GetAllBranches_DistinctActiveBranchesOfThatDay()
-        clsDbItemPickings.Insert("P1", "South", Nothing, True, m_dtDay.AddHours(23).AddMinutes(59))
+        clsDbItemPickings.Insert("P1", "South", Nothing, True, m_dtDay.AddDays(1).AddMilliseconds(-500))
         clsDbItemPickings.Insert("P2", "North", Nothing, True, m_dtDay.AddHours(6))
         clsDbItemPickings.Insert("P3", "North", Nothing, True, m_dtDay.AddHours(12))
         clsDbItemPickings.Insert("P4", "East", Nothing, False, m_dtDay.AddHours(12))
