@@ -20,7 +20,7 @@ Public Class clsSMTPMail
                                , Optional ByVal strBCC As String = "" _
                                , Optional ByVal strAttachmentFiles As String = "")
 
-        Dim Message As MailMessage
+        Dim Message As MailMessage = Nothing
         Dim SmtpMail As SmtpClient = Nothing
         Try
         Message = New MailMessage
@@ -88,6 +88,11 @@ Public Class clsSMTPMail
             ' SmtpMail is still Nothing when building the message failed.
             If SmtpMail IsNot Nothing Then
                 SmtpMail.Dispose()
+            End If
+            If Message IsNot Nothing Then
+                ' Mono's MailMessage.Dispose leaves the attachment files open, so they are closed here.
+                Message.Attachments.Dispose()
+                Message.Dispose()
             End If
         End Try
 

@@ -40,6 +40,8 @@ Public Class SMTPMailTests
                 Assert.Contains("text/html", strMessage)
                 Assert.Contains(Path.GetFileName(strAttachment), strMessage)
                 Assert.Contains(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("Branch,Barcode,Quantity")), strMessage)
+                ' The attachment file is released once SendMail returns, so it can be written again.
+                File.WriteAllText(strAttachment, "Branch,Barcode,Quantity")
             Finally
                 prc.Kill()
                 File.Delete(strAttachment)
