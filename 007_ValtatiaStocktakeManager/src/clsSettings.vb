@@ -164,7 +164,7 @@ Public Class clsSettings
             End If
 
             If settFile.Exists Then
-                Using fs As New FileStream(settFile.FullName, FileMode.Open)
+                Using fs As New FileStream(settFile.FullName, FileMode.Open, FileAccess.Read)
                     Dim s As New XmlSerializer(GetType(clsSettings))
                     ' XmlSerializer builds the object through the default constructor, so field
                     ' initializers apply to any element absent from the file.
@@ -192,7 +192,7 @@ Public Class clsSettings
             End If
 
             If settFile.Exists Then
-                Using fs As New FileStream(settFile.FullName, FileMode.Open)
+                Using fs As New FileStream(settFile.FullName, FileMode.Open, FileAccess.Read)
                     Dim s As New XmlSerializer(GetType(clsSettings))
                     Dim obj As clsSettings = DirectCast(s.Deserialize(fs), clsSettings)
                     fs.Close()

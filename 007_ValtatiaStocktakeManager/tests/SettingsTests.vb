@@ -29,6 +29,10 @@ Public Class SettingsTests
             Assert.Equal(clsSettings.SyncScheduleType.Interval, objLoaded.ScheduleType)
             Assert.Equal(15, objLoaded.ScheduleIntervalInMinute)
             Assert.Equal("11:00 PM", objLoaded.ScheduleTime)
+            ' Loading only reads, so a file that another reader holds open still loads.
+            Using fsReader As FileStream = File.OpenRead(strFile)
+                Assert.Equal("2525", clsSettings.LoadSettings(strFile).SMTPPort)
+            End Using
 
             Dim objDefaults As clsSettings = clsSettings.LoadSettings(Path.Combine(strFolder, "none.xml"))
             Assert.Equal("0", objDefaults.SMTPPort)
