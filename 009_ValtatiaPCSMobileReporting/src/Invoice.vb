@@ -221,7 +221,7 @@ Public Class Invoice
 
             'if credit days is 'COD' then due date = invoice date
         ElseIf strCompanyCreditDays = "COD" Then
-            dtmResult = dtmInvoiceDate.ToUniversalTime
+            dtmResult = dtmInvoiceDate
 
             'if credit days has EOM then get the cutofff day at end of month then add the number of days .
             'if no number with EOM then set it to cutoff time
