@@ -24,6 +24,7 @@ Public Class Connection
     Private m_acLocalReadCallback As AsyncCallback
 
     Private Shared ReadOnly ms_abytSalt() As Byte = New Byte() {&H0, &H1, &H2, &H3, &H4, &H5, &H6, &H7}
+    Private ReadOnly m_oDropLock As New Object
 
     Private m_blnDisposed As Boolean
     Public ReadOnly Property RemoteEndpoint As IPEndPoint
@@ -99,6 +100,7 @@ Public Class Connection
     Private Sub DropConnection()
         Dim blnWasConnected As Boolean
 
+        SyncLock m_oDropLock
         ' internet facing stream
         Try
             m_cRemoteCrypt?.Close()
@@ -142,6 +144,7 @@ Public Class Connection
         Finally
             m_tcLocalClient = Nothing
         End Try
+        End SyncLock
 
         If blnWasConnected Then
             RaiseEvent ConnectionDropped(Me)
