@@ -23,6 +23,7 @@ Public Class ApplicationInsightsListenerNet48
     Private _tSubmitThread As Thread
     Private _blnDisposed As Boolean
     Private ReadOnly _traceTelemetry As TelemetryClient
+    Private ReadOnly _telemetryConfiguration As TelemetryConfiguration
     Private ReadOnly _tagLogLevels As New ConcurrentDictionary(Of String, LogLevel)
     Private _MinLogLevel As LogLevel
 
@@ -40,6 +41,7 @@ Public Class ApplicationInsightsListenerNet48
         ' The client is built before the submit thread starts, so SubmitLogs never sees it
         ' unset.
         configuration.ConnectionString = strConnectionString
+        _telemetryConfiguration = configuration
         _traceTelemetry = New TelemetryClient(configuration)
         _tSubmitThread.Start()
     End Sub
@@ -188,11 +190,15 @@ Public Class ApplicationInsightsListenerNet48
                 ' The wait blocks until the submit thread has left its loop, so the handles
                 ' are not disposed while the thread still waits on them.
                 _mreThreadExited.WaitOne()
+                _traceTelemetry.Flush()
 
+                _areEntryWaiting.Dispose()
+                _areEntryWaiting = Nothing
                 _mreExitThread.Dispose()
                 _mreExitThread = Nothing
                 _mreThreadExited.Dispose()
                 _mreThreadExited = Nothing
+                _telemetryConfiguration.Dispose()
 
             End If
         End If
