@@ -60,14 +60,14 @@ Public Class FormLogListener
 	Public Sub WriteLog(entry As LogEntry) Implements ILogListener.WriteLog
 		' Entries are forwarded only after the form exists and reports FormReady. Entries that
 		' arrive earlier are dropped. BeginInvoke moves the work onto the form's own thread.
-		If _displayForm?.FormReady Then
-			SyncLock Me
+		SyncLock Me
+			If _displayForm?.FormReady Then
 				_displayForm.BeginInvoke(Sub()
 					                         ' Search for the form; maybe it was closed while we were asking...
 					                         _displayForm?.OnLogEntry(entry)
 				                         End Sub)
-			End SyncLock
-		End If
+			End If
+		End SyncLock
 	End Sub
 
 
@@ -96,8 +96,11 @@ Public Class FormLogListener
 		End If
 
 		SyncLock Me
+			If _displayForm Is Nothing OrElse Not _displayForm.IsHandleCreated Then
+				Return
+			End If
 			_displayForm.BeginInvoke(Sub()
-				                         _displayForm.Close()
+				                         _displayForm?.Close()
 			                         End Sub)
 		End SyncLock
 	End Sub
