@@ -100,10 +100,8 @@ Friend Class InternalLogDisplay
     End Sub
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
-        Using g As Graphics = Me.CreateGraphics()
-            ' AutoScrollPosition.Y is zero or negative once the view is scrolled down.
-            _drawing.Render(g, AutoScrollPosition.Y)
-        End Using
+        ' AutoScrollPosition.Y is zero or negative once the view is scrolled down.
+        _drawing.Render(e.Graphics, AutoScrollPosition.Y)
     End Sub
 
     Private Sub _drawing_Invalidated(ByVal sender As Object, ByVal e As EventArgs) Handles _drawing.Invalidated
