@@ -54,7 +54,18 @@ Class LogDrawing
 			End SyncLock
 		End Get
 		Set(value As Font)
-			SetValueAndInvalidate(_font, value)
+			' Column widths were measured with the old font, so every column, and the tag of
+			' every cached entry, is measured again at the next redraw.
+			SyncLock _logCache
+				_columnTimestampWidth = 0
+				_columnTagWidth = 0
+				_columnLogLevelWidth = 0
+				_columnTimestampWidthSet = False
+				_columnLogLevelWidthSet = False
+				_newLogs.Clear()
+				_newLogs.AddRange(_logCache)
+				SetValueAndInvalidate(_font, value)
+			End SyncLock
 		End Set
 	End Property
 
@@ -210,6 +221,8 @@ Class LogDrawing
 			_columnLogLevelWidth = 0
 			_columnTimestampWidthSet = False
 			_columnLogLevelWidthSet = False
+			_redraw = True
+			Invalidate()
 		End SyncLock
 	End Sub
 

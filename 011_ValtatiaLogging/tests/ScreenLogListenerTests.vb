@@ -24,7 +24,10 @@ Public Class ScreenLogListenerTests
             ' One row per entry shown: the scroll range is two rows high.
             Assert.Equal(2 * sllScreen.Font.Height, sllScreen.AutoScrollMinSize.Height)
 
+            ' Clearing asks for a redraw: the scroll range shrinks to nothing.
             sllScreen.ClearLog()
+            Application.DoEvents()
+            Assert.Equal(0, sllScreen.AutoScrollMinSize.Height)
             frmHost.Close()
         End Using
     End Sub
