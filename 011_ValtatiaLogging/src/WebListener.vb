@@ -278,14 +278,14 @@ Public Class WebListener
                                     ' timeout.
                                     SubmitLogs(logs)
                                 End If
+
+                                ' Signal that entries have been processed
+                                _submitted.Set()
                             Finally
                                 ' Allow other threads to submit to the web log server
                                 _submissionMutex.ReleaseMutex()
                             End Try
                         End If
-
-                        ' Signal that entries have been processed
-                        _submitted.Set()
                     End If
                 Loop While nResult <> 1
             Catch
@@ -350,13 +350,22 @@ Public Class WebListener
     ''' </summary>
     Private Function EscapeJsonString(ByVal jsonString As String) As String
         ' http://www.json.org/
-        Return jsonString.Replace("\", "\\") _
+        Dim escaped = jsonString.Replace("\", "\\") _
             .Replace(vbBack, "\b") _
             .Replace(vbFormFeed, "\f") _
             .Replace(vbLf, "\n") _
             .Replace(vbCr, "\r") _
             .Replace(vbTab, "\t") _
             .Replace("""", "\""")
+        Dim sb As New StringBuilder(escaped.Length)
+        For Each ch In escaped
+            If AscW(ch) < &H20 Then
+                sb.AppendFormat("\u{0:x4}", AscW(ch))
+            Else
+                sb.Append(ch)
+            End If
+        Next
+        Return sb.ToString()
     End Function
 
     ''' <summary>
@@ -366,7 +375,7 @@ Public Class WebListener
     Private Function SerializeMetaData(ByVal metaData As Dictionary(Of String, String)) As String
         Dim metaLines As New List(Of String)
         For Each kvpMeta In metaData
-            metaLines.Add(String.Format("""{0}"":""{1}""", EscapeJsonString(kvpMeta.Key), EscapeJsonString(kvpMeta.Value)))
+            metaLines.Add(String.Format("""{0}"":""{1}""", EscapeJsonString(kvpMeta.Key), EscapeJsonString(If(kvpMeta.Value, String.Empty))))
         Next
         Return "{" & String.Join(",", metaLines) & "}"
     End Function

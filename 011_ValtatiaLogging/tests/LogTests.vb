@@ -158,4 +158,35 @@ Public Class WebListenerTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub WebListenerSendsControlCharactersAndEmptyMetaValuesAsValidJson()
+        Dim tcpProbe As New TcpListener(IPAddress.Loopback, 0)
+        tcpProbe.Start()
+        Dim strUrl = "http://127.0.0.1:" & CType(tcpProbe.LocalEndpoint, IPEndPoint).Port & "/Log.ashx/"
+        tcpProbe.Stop()
+        Dim hlServer As New HttpListener()
+        hlServer.Prefixes.Add(strUrl)
+        hlServer.Start()
+        Try
+            Dim tskReceive = Tasks.Task.Run(Function()
+                                                Dim ctx = hlServer.GetContext()
+                                                Using sr As New StreamReader(ctx.Request.InputStream, Encoding.UTF8)
+                                                    Dim strBody = sr.ReadToEnd()
+                                                    ctx.Response.Close()
+                                                    Return strBody
+                                                End Using
+                                            End Function)
+
+            Using wl As New WebListener(LogLevel.Info, strUrl)
+                wl.WriteLog(New LogEntry(LogLevel.Warning, "bell" & ChrW(7), New Dictionary(Of String, String) From {{"user", Nothing}}))
+                Assert.True(wl.FlushToWebLogServer(TimeSpan.FromSeconds(5)))
+            End Using
+
+            Assert.True(tskReceive.Wait(TimeSpan.FromSeconds(5)))
+            Assert.Equal("[{""level"":2,""msg"":""bell\u0007"",""meta"":{""user"":""""}}]", tskReceive.Result)
+        Finally
+            hlServer.Close()
+        End Try
+    End Sub
+
 End Class
