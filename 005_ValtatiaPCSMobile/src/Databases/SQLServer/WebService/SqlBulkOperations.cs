@@ -24,12 +24,13 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			{
 				DataTable dtResult = new DataTable(strDestTable);
 				List<string> lstInsertColumns = new List<string>();
+				// #Source lives per session, so it is created fresh on each call and dropped
+				// in the finally block. If a drop were skipped, the next CREATE on the same
+				// connection would fail because the name already exists. A failed CREATE leaves
+				// nothing to drop, so it stands before the try.
+				CreateTable(scConnection, "#Source", dtSource);
 				try
 				{
-					// #Source lives per session, so it is created fresh on each call and dropped
-					// in the finally block. If a drop were skipped, the next CREATE on the same
-					// connection would fail because the name already exists.
-					CreateTable(scConnection, "#Source", dtSource);
 					BulkCopy(scConnection, "#Source", dtSource);
 					if (blnIncludeSourceIDsInInsert)
 					{
@@ -101,9 +102,9 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			{
 				DataTable dtResult = new DataTable(strDestTable);
 				List<string> lstInsertColumns = new List<string>();
+				CreateTable(scConnection, stTransaction, "#Source", dtSource);
 				try
 				{
-					CreateTable(scConnection, stTransaction, "#Source", dtSource);
 					BulkCopy(scConnection, stTransaction, "#Source", dtSource);
 					if (blnIncludeSourceIDsInInsert)
 					{
@@ -164,9 +165,9 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			if (scConnection.m_scRealConnection != null)
 			{
 				List<string> lstUpdateColumns;
+				CreateTable(scConnection, "#Source", dtSource);
 				try
 				{
-					CreateTable(scConnection, "#Source", dtSource);
 					BulkCopy(scConnection, "#Source", dtSource);
 					lstUpdateColumns = new List<string>();
 					foreach (DataColumn dcCol in dtSource.Columns)
@@ -212,9 +213,9 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			if (scConnection.m_scRealConnection != null)
 			{
 				List<string> lstUpdateColumns;
+				CreateTable(scConnection, stTransaction, "#Source", dtSource);
 				try
 				{
-					CreateTable(scConnection, stTransaction, "#Source", dtSource);
 					BulkCopy(scConnection, stTransaction, "#Source", dtSource);
 					lstUpdateColumns = new List<string>();
 					foreach (DataColumn dcCol in dtSource.Columns)
