@@ -731,11 +731,14 @@ Partial Friend NotInheritable Class clsDbPurchaseOrders
   ''' Allows only column names, brackets, dots, commas and sort keywords in an ORDER BY list
   ''' </summary>
   Private Shared Function SafeOrderBy(strOrderBy As String) As String
-    ' Only word characters, whitespace, square brackets, dots and commas are allowed.
-    ' "[DateCreated] DESC, PurchaseOrderNo" passes; quotes, semicolons, parentheses and dashes
-    ' fail, so no expression, function call or comment can be added. Digits are word characters,
-    ' so a column ordinal such as "2" also passes. Nothing skips the check.
-    If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^[\w\s\[\]\.,]+$") Then
+    ' Each comma-separated item must be one column name, plain or in square brackets, optionally
+    ' dotted, followed by at most ASC or DESC.
+    ' "[DateCreated] DESC, PurchaseOrderNo" passes; quotes, semicolons, parentheses, dashes and
+    ' further words fail, so no expression, function call, comment or statement can be added.
+    ' Digits are word characters, so a column ordinal such as "2" also passes. Nothing skips the
+    ' check.
+    Dim strItem As String = "(?:\[[\w\s\.]+\]|\w+)(?:\.(?:\[[\w\s\.]+\]|\w+))*(?:\s+(?:ASC|DESC))?"
+    If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^\s*" & strItem & "(?:\s*,\s*" & strItem & ")*\s*$", RegexOptions.IgnoreCase) Then
       Throw New ApplicationException("Invalid ORDER BY clause: " & strOrderBy)
     End If
     ' The text is returned exactly as given. This method only validates and never quotes or

@@ -4549,12 +4549,13 @@ Partial Friend NotInheritable Class clsDbStores
     ''' <param name="strOrderBy">String containing the ORDER BY clause</param>
     ''' <returns>The unchanged ORDER BY clause</returns>
     Private Shared Function CheckOrderBy(strOrderBy As String) As String
-        ' Only letters, digits, underscore, square brackets, dots, whitespace and commas pass,
-        ' so "[Name] ASC, [EntityCode] DESC" is accepted while anything holding ';', '(', a
-        ' quote or '-' is rejected. Nothing and "" both pass the check, and the caller then
-        ' sends "ORDER BY " with no column after it, which the server rejects when the command
-        ' runs.
-        If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^[\w\[\]\.\s,]*$") Then
+        ' Each comma-separated item must be one column name, plain or in square brackets,
+        ' optionally dotted, followed by at most ASC or DESC, so "[Name] ASC, [EntityCode] DESC"
+        ' is accepted while anything holding ';', '(', a quote, '-' or a further word is
+        ' rejected. Nothing and "" both pass the check, and the caller then sends "ORDER BY "
+        ' with no column after it, which the server rejects when the command runs.
+        Dim strItem As String = "(?:\[[\w\s\.]+\]|\w+)(?:\.(?:\[[\w\s\.]+\]|\w+))*(?:\s+(?:ASC|DESC))?"
+        If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^\s*(?:" & strItem & "(?:\s*,\s*" & strItem & ")*)?\s*$", RegexOptions.IgnoreCase) Then
             Throw New ApplicationException("Invalid ORDER BY clause.")
         End If
         Return strOrderBy
