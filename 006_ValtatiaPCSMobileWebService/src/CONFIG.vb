@@ -310,7 +310,7 @@ Partial Friend Class CONFIG
     Protected Shared Sub CreateMergeSourceTempTable(ByVal scConnection As SqlConnection, ByVal stTransaction As SqlTransaction)
         ' __RecordIndex__ is not a DataTable column, so the bulk copy leaves it to the server,
         ' which numbers the rows 0, 1, 2 and so on.
-        Dim strSQL As String = "CREATE TABLE [#Source] ([fldConfigKey] VARCHAR(MAX), [fldConfigValue] VARCHAR(MAX), [ConfigDescription] NVARCHAR(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))"
+        Dim strSQL As String = "CREATE TABLE [#Source] ([fldConfigKey] NVARCHAR(MAX), [fldConfigValue] NVARCHAR(MAX), [ConfigDescription] NVARCHAR(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))"
         Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
             scCommand.CommandTimeout = SQLTIMEOUT
             scCommand.ExecuteNonQuery()
@@ -318,7 +318,7 @@ Partial Friend Class CONFIG
     End Sub
     Protected Shared Sub CreateDeleteSourceTempTable(ByVal scConnection As SqlConnection, ByVal stTransaction As SqlTransaction)
         ' The delete source holds keys only, matching CreateBulkDeleteTable.
-        Dim strSQL As String = "CREATE TABLE [#Source] ([fldConfigKey] VARCHAR(MAX))"
+        Dim strSQL As String = "CREATE TABLE [#Source] ([fldConfigKey] NVARCHAR(MAX))"
         Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
             scCommand.CommandTimeout = SQLTIMEOUT
             scCommand.ExecuteNonQuery()
@@ -457,7 +457,7 @@ Partial Friend Class CONFIG
         Dim strSQL As String = "DECLARE @Output TABLE([__Action__] NVARCHAR(10), [__RecordIndex__] BIGINT);" & vbCrLf &
                                "MERGE INTO [CONFIG] AS d" & vbCrLf &
                                "USING [#Source] AS s" & vbCrLf &
-                               "ON (d.[fldConfigKey] = s.[fldConfigKey])" & vbCrLf
+                               "ON (d.[fldConfigKey] = s.[fldConfigKey] COLLATE DATABASE_DEFAULT)" & vbCrLf
         ' Partition fields would restrict matching and deletion to rows with equal values in
         ' those columns. Every caller here passes Nothing, so matching uses the key alone.
         If astrPartitionFields IsNot Nothing AndAlso astrPartitionFields.Length > 0 Then
@@ -502,7 +502,7 @@ Partial Friend Class CONFIG
         ' The join deletes each matching CONFIG row.
         Dim strSQL As String = "DELETE d" & vbCrLf &
                                "FROM [CONFIG] d" & vbCrLf &
-                               "INNER JOIN [#Source] s ON d.[fldConfigKey] = s.[fldConfigKey]"
+                               "INNER JOIN [#Source] s ON d.[fldConfigKey] = s.[fldConfigKey] COLLATE DATABASE_DEFAULT"
         Return New SqlCommand(strSQL, scConnection, stTransaction) With {.CommandTimeout = SQLTIMEOUT}
     End Function
 #End Region
@@ -691,14 +691,14 @@ Partial Friend Class CONFIG
 
 #Region "Create Temp Tables"
     Protected Shared Async Function CreateMergeSourceTempTableAsync(ByVal scConnection As SqlConnection, ByVal stTransaction As SqlTransaction) As Task
-        Dim strSQL As String = "CREATE TABLE [#Source] ([fldConfigKey] VARCHAR(MAX), [fldConfigValue] VARCHAR(MAX), [ConfigDescription] NVARCHAR(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))"
+        Dim strSQL As String = "CREATE TABLE [#Source] ([fldConfigKey] NVARCHAR(MAX), [fldConfigValue] NVARCHAR(MAX), [ConfigDescription] NVARCHAR(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))"
         Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
             scCommand.CommandTimeout = SQLTIMEOUT
             Await scCommand.ExecuteNonQueryAsync
         End Using
     End Function
     Protected Shared Async Function CreateDeleteSourceTempTableAsync(ByVal scConnection As SqlConnection, ByVal stTransaction As SqlTransaction) As Task
-        Dim strSQL As String = "CREATE TABLE [#Source] ([fldConfigKey] VARCHAR(MAX))"
+        Dim strSQL As String = "CREATE TABLE [#Source] ([fldConfigKey] NVARCHAR(MAX))"
         Using scCommand As New SqlCommand(strSQL, scConnection, stTransaction)
             scCommand.CommandTimeout = SQLTIMEOUT
             Await scCommand.ExecuteNonQueryAsync

@@ -181,43 +181,43 @@ Partial Friend Class Company
                 "CREATE TABLE [#Source] (" &
                 "[CompanyID] INT, " &
                 "[SuburbID] INT, " &
-                "[CompanyName] VARCHAR(MAX), " &
-                "[CompanyAddress] VARCHAR(MAX), " &
+                "[CompanyName] NVARCHAR(MAX), " &
+                "[CompanyAddress] NVARCHAR(MAX), " &
                 "[StateID] INT, " &
                 "[CompanyPricingLevel] SMALLINT, " &
                 "[CompanyInactive] BIT, " &
-                "[CompanyWebsite] VARCHAR(MAX), " &
+                "[CompanyWebsite] NVARCHAR(MAX), " &
                 "[CompanyTruckRunNo] INT, " &
                 "[CompanyDeliveryPriority] INT, " &
                 "[CompanyTerminalNo] BIGINT, " &
                 "[CompanyTypeID] SMALLINT, " &
-                "[CompanyCode] VARCHAR(MAX), " &
-                "[CompanyPostalAddress] VARCHAR(MAX), " &
+                "[CompanyCode] NVARCHAR(MAX), " &
+                "[CompanyPostalAddress] NVARCHAR(MAX), " &
                 "[CompanyStatus] SMALLINT, " &
                 "[CompanyEditDate] DATETIME, " &
                 "[CompanyRebate] SMALLMONEY, " &
                 "[GroupID] INT, " &
-                "[CompanyCreditDays] VARCHAR(MAX), " &
+                "[CompanyCreditDays] NVARCHAR(MAX), " &
                 "[CompanyRequiresOrderNo] BIT, " &
-                "[CompanyEmailAddress] VARCHAR(MAX), " &
-                "[CompanyFax] VARCHAR(MAX), " &
-                "[CompanyTel] VARCHAR(MAX), " &
-                "[CompanyCustomText3] VARCHAR(MAX), " &
-                "[CompanyCustomText2] VARCHAR(MAX), " &
-                "[CompanyCustomText1] VARCHAR(MAX), " &
-                "[CompanyCustomText5] VARCHAR(MAX), " &
-                "[CompanyCustomText4] VARCHAR(MAX), " &
+                "[CompanyEmailAddress] NVARCHAR(MAX), " &
+                "[CompanyFax] NVARCHAR(MAX), " &
+                "[CompanyTel] NVARCHAR(MAX), " &
+                "[CompanyCustomText3] NVARCHAR(MAX), " &
+                "[CompanyCustomText2] NVARCHAR(MAX), " &
+                "[CompanyCustomText1] NVARCHAR(MAX), " &
+                "[CompanyCustomText5] NVARCHAR(MAX), " &
+                "[CompanyCustomText4] NVARCHAR(MAX), " &
                 "[CompanyStandingOrderNoDate] DATETIME, " &
-                "[CompanyStandingOrderNo] VARCHAR(MAX), " &
-                "[CompanyNote] VARCHAR(MAX), " &
+                "[CompanyStandingOrderNo] NVARCHAR(MAX), " &
+                "[CompanyNote] NVARCHAR(MAX), " &
                 "[HooksOnLoan] INT, " &
-                "[CompanyReferenceCode] VARCHAR(MAX), " &
+                "[CompanyReferenceCode] NVARCHAR(MAX), " &
                 "[CompanyDiscount] SMALLMONEY, " &
-                "[CompanyOrderNote] VARCHAR(MAX), " &
-                "[CompanySalesNote] VARCHAR(MAX), " &
-                "[CompanyEntity] VARCHAR(MAX), " &
-                "[CompanyPostcode] VARCHAR(MAX), " &
-                "[CompanyContact] VARCHAR(MAX), " &
+                "[CompanyOrderNote] NVARCHAR(MAX), " &
+                "[CompanySalesNote] NVARCHAR(MAX), " &
+                "[CompanyEntity] NVARCHAR(MAX), " &
+                "[CompanyPostcode] NVARCHAR(MAX), " &
+                "[CompanyContact] NVARCHAR(MAX), " &
                 "[CompanyIsSynch] BIT, " &
                 "[CompanyIsEnableCarton] BIT, " &
                 "[HQID] INT, " &
@@ -238,21 +238,21 @@ Partial Friend Class Company
                 "[VendorNo] NVARCHAR(MAX), " &
                 "[VendorName] NVARCHAR(MAX), " &
                 "[SalesForceAccountSFID] NVARCHAR(MAX), " &
-                "[SaleManager] VARCHAR(MAX), " &
+                "[SaleManager] NVARCHAR(MAX), " &
                 "[ExcludeEmailInvoice] BIT, " &
-                "[CompanyCurrencyCode] VARCHAR(MAX), " &
+                "[CompanyCurrencyCode] NVARCHAR(MAX), " &
                 "[IsDistributionCentre] BIT, " &
                 "[PaymentTermID] INT, " &
                 "[IncotermID] INT, " &
                 "[MinDeliveryDays] INT, " &
                 "[IntegrationSystemCompanyID] NVARCHAR(MAX), " &
                 "[CompanyExcludeReport] BIT, " &
-                "[CompanyDeliveryNote] VARCHAR(MAX), " &
-                "[CompanyShopKey] VARCHAR(MAX), " &
-                "[CompanyOpeningTime] VARCHAR(MAX), " &
+                "[CompanyDeliveryNote] NVARCHAR(MAX), " &
+                "[CompanyShopKey] NVARCHAR(MAX), " &
+                "[CompanyOpeningTime] NVARCHAR(MAX), " &
                 "[FuelLevyMode] INT, " &
                 "[FuelLevyCost] DECIMAL(29,9), " &
-                "[IntegrationSystemCompanySource] VARCHAR(MAX), " &
+                "[IntegrationSystemCompanySource] NVARCHAR(MAX), " &
                 "[__RecordIndex__] BIGINT IDENTITY(0, 1))", scConnection, stTransaction)
 
             ' __RecordIndex__ numbers the uploaded rows from 0 in steps of 1, so the first row

@@ -483,7 +483,7 @@ Friend Class EmailQueueAttachments
         ' __RecordIndex__ is an IDENTITY starting at 0 that the server fills in upload order.
         ' The first uploaded record gets 0, the second gets 1, and so on. The DataTable has no
         ' such column, so bulk copy leaves it to the server.
-        Dim strSQL As String = "CREATE TABLE [#Source] ([EmailQueueAttachmentID] UNIQUEIDENTIFIER, [EmailQueueID] UNIQUEIDENTIFIER, [EmailQueueAttachmentContentID] VARCHAR(MAX), [EmailQueueAttachmentFileName] NVARCHAR(MAX), [EmailQueueAttachmentMimeType] VARCHAR(MAX), [EmailQueueAttachmentContent] VARBINARY(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))"
+        Dim strSQL As String = "CREATE TABLE [#Source] ([EmailQueueAttachmentID] UNIQUEIDENTIFIER, [EmailQueueID] UNIQUEIDENTIFIER, [EmailQueueAttachmentContentID] NVARCHAR(MAX), [EmailQueueAttachmentFileName] NVARCHAR(MAX), [EmailQueueAttachmentMimeType] NVARCHAR(MAX), [EmailQueueAttachmentContent] VARBINARY(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))"
 
         Using scCommand As SqlCommand = New SqlCommand(strSQL, scConnection, stTransaction) With {
            .CommandTimeout = EmailQueueAttachments.SQLTIMEOUT
@@ -973,7 +973,7 @@ Friend Class EmailQueueAttachments
     End Function 'ProcessMergeAsync
 
     Protected Shared Async Function CreateMergeSourceTempTableAsync(ByVal scConnection As SqlConnection, ByVal stTransaction As SqlTransaction) As Threading.Tasks.Task
-        Dim strSQL As String = "CREATE TABLE [#Source] ([EmailQueueAttachmentID] UNIQUEIDENTIFIER, [EmailQueueID] UNIQUEIDENTIFIER, [EmailQueueAttachmentContentID] VARCHAR(MAX), [EmailQueueAttachmentFileName] NVARCHAR(MAX), [EmailQueueAttachmentMimeType] VARCHAR(MAX), [EmailQueueAttachmentContent] VARBINARY(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))"
+        Dim strSQL As String = "CREATE TABLE [#Source] ([EmailQueueAttachmentID] UNIQUEIDENTIFIER, [EmailQueueID] UNIQUEIDENTIFIER, [EmailQueueAttachmentContentID] NVARCHAR(MAX), [EmailQueueAttachmentFileName] NVARCHAR(MAX), [EmailQueueAttachmentMimeType] NVARCHAR(MAX), [EmailQueueAttachmentContent] VARBINARY(MAX), [__RecordIndex__] BIGINT IDENTITY(0, 1))"
 
         Using scCommand As SqlCommand = New SqlCommand(strSQL, scConnection, stTransaction) With {
            .CommandTimeout = EmailQueueAttachments.SQLTIMEOUT
