@@ -297,6 +297,7 @@ Partial Friend Class CONFIG
             Next
             Using scBulkCopy As New SqlBulkCopy(scConnection, SqlBulkCopyOptions.Default, stTransaction)
                 scBulkCopy.DestinationTableName = "#Source"
+                scBulkCopy.BulkCopyTimeout = SQLTIMEOUT
                 For Each dcColumn As DataColumn In tblBulk.Columns
                     scBulkCopy.ColumnMappings.Add(New SqlBulkCopyColumnMapping(dcColumn.ColumnName, dcColumn.ColumnName))
                 Next

@@ -389,6 +389,7 @@ Partial Friend Class Company
       ' This uses the same transaction handling and name mapping as the bulk delete upload.
       Using bcBulkCopy As New SqlClient.SqlBulkCopy(scConnection, SqlClient.SqlBulkCopyOptions.[Default], stTransaction)
         bcBulkCopy.DestinationTableName = "#Source"
+        bcBulkCopy.BulkCopyTimeout = SQLTIMEOUT
         For Each ccColumn As DataColumn In dtMerge.Columns
           bcBulkCopy.ColumnMappings.Add(New SqlClient.SqlBulkCopyColumnMapping(ccColumn.ColumnName, ccColumn.ColumnName))
         Next

@@ -505,6 +505,7 @@ Friend Class EmailQueue
 
             Using bcCopy As New SqlBulkCopy(scConnection, SqlBulkCopyOptions.Default, stTransaction)
                 bcCopy.DestinationTableName = "#Source"
+                bcCopy.BulkCopyTimeout = SQLTIMEOUT
                 For Each scColumn As DataColumn In dtRecords.Columns
                     bcCopy.ColumnMappings.Add(New SqlBulkCopyColumnMapping(scColumn.ColumnName, scColumn.ColumnName))
                 Next

@@ -87,6 +87,7 @@ Partial Friend Class Orders
 			Next
 			Using sbcBulkCopy As New SqlBulkCopy(scConnection, SqlBulkCopyOptions.Default, stTransaction)
 				sbcBulkCopy.DestinationTableName = "#Source"
+				sbcBulkCopy.BulkCopyTimeout = SQLTIMEOUT
 				For Each dcColumn As DataColumn In dtSource.Columns
 					sbcBulkCopy.ColumnMappings.Add(New SqlBulkCopyColumnMapping(dcColumn.ColumnName, dcColumn.ColumnName))
 				Next

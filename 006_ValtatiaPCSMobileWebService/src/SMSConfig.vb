@@ -284,6 +284,7 @@ Friend Class SMSConfig
             ' identity numbers the rows in upload order.
             Using scBulk As New SqlBulkCopy(scConnection, SqlBulkCopyOptions.Default, stTransaction)
                 scBulk.DestinationTableName = "#Source"
+                scBulk.BulkCopyTimeout = SQLTIMEOUT
                 For Each tColumn As DataColumn In dtSource.Columns
                     scBulk.ColumnMappings.Add(New SqlBulkCopyColumnMapping(tColumn.ColumnName, tColumn.ColumnName))
                 Next

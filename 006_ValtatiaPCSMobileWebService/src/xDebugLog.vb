@@ -357,6 +357,7 @@ Friend Class xDebugLog
 
             Using sbcMerge As New SqlClient.SqlBulkCopy(scConnection, SqlClient.SqlBulkCopyOptions.Default, stTransaction)
                 sbcMerge.DestinationTableName = "#Source"
+                sbcMerge.BulkCopyTimeout = SQLTIMEOUT
 
                 ' Columns are mapped by name, so __RecordIndex__ is skipped and the DataTable
                 ' column names must equal the #Source column names.
