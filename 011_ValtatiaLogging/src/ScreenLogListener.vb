@@ -191,12 +191,9 @@ Public Class ScreenLogListener
 	''' Override the painting routine to redraw something from the back buffer.
 	''' </summary>
 	Protected Overrides Sub OnPaint(e As PaintEventArgs)
-		' Ensure drawing is serialized with UI invocations to ensure our drawing object works
-		Using gxDisplay As Graphics = Me.CreateGraphics()
-			' AutoScrollPosition.Y is zero or negative, which is what LogDrawing's row
-			' skipping expects.
-			_drawing.Render(gxDisplay, Me.AutoScrollPosition.Y)
-		End Using
+		' AutoScrollPosition.Y is zero or negative, which is what LogDrawing's row
+		' skipping expects.
+		_drawing.Render(e.Graphics, Me.AutoScrollPosition.Y)
 	End Sub
 
 	''' <summary>
