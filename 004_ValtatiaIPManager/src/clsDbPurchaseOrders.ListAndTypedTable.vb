@@ -156,9 +156,9 @@ Partial Friend NotInheritable Class clsDbPurchaseOrders
                 sSQL = sSQL & " AND ([IsHidden]=0 OR [IsHidden] IS NULL)"
             End If
             ' Only dtFromDate decides whether the date filter applies, and dtToDate is then
-            ' used as the upper bound. BETWEEN includes both ends. A ToDate at midnight
-            ' therefore excludes orders created later that same day, such as at 09:00.
-            If dtFromDate IsNot Nothing Then sSQL = sSQL & " AND ([DateCreated] BETWEEN @FromDate AND @ToDate )"
+            ' used as the upper bound, which is left out. A ToDate at midnight therefore
+            ' excludes every order created that day.
+            If dtFromDate IsNot Nothing Then sSQL = sSQL & " AND ([DateCreated] >= @FromDate AND [DateCreated] < @ToDate )"
             ' "ALL", in any letter case, means no entity filter.
             If strEntityCode.ToUpper <> "ALL" Then sSQL = sSQL & " AND [EntityCode] = @EntityCode"
             ' An empty PO number means no number filter. Otherwise the match is a substring

@@ -319,7 +319,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
             End If
 
             If dtFromDate.HasValue Then
-                strSQL += " AND ([DateCreated] BETWEEN @FromDate AND @ToDate )"
+                strSQL += " AND ([DateCreated] >= @FromDate AND [DateCreated] < @ToDate )"
             End If
 
             If strWorkOrderNo.Length > 0 Then

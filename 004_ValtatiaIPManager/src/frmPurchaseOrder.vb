@@ -26,7 +26,7 @@ Public Class frmPurchaseOrder
             Dim dtFromDate As Date? = Nothing
             ' The end date counts in full, so orders created during that day are listed.
             If chkDateFilter.Checked Then dtFromDate = dtpFromDate.Value.Date
-            m_dtData = clsDbPurchaseOrders.GetPurchaseOrderList(dtFromDate, dtpToDate.Value.Date.AddDays(1).AddSeconds(-1), cboEntityCode.Text, txtPurchaseOrderNo.Text.Trim, chkIncludeHidden.Checked)
+            m_dtData = clsDbPurchaseOrders.GetPurchaseOrderList(dtFromDate, dtpToDate.Value.Date.AddDays(1), cboEntityCode.Text, txtPurchaseOrderNo.Text.Trim, chkIncludeHidden.Checked)
             gvData.DataSource = m_dtData
             gvData.DisplayLayout.Bands(0).Columns("ID").Hidden = True
 

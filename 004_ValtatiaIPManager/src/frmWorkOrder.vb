@@ -39,7 +39,7 @@ Public Class frmWorkOrder
         Try
             Dim dtFromDate As Date? = Nothing
             If chkDateFilter.Checked Then dtFromDate = dtpFromDate.Value.Date
-            m_dtData = clsDbWorkOrders.GetWorkOrderList(dtFromDate, dtpToDate.Value.Date.AddDays(1).AddSeconds(-1), txtWorkOrderNo.Text.Trim, cboEntityCode.Text, chkIncludeExported.Checked, m_blnIsPartsRequest)
+            m_dtData = clsDbWorkOrders.GetWorkOrderList(dtFromDate, dtpToDate.Value.Date.AddDays(1), txtWorkOrderNo.Text.Trim, cboEntityCode.Text, chkIncludeExported.Checked, m_blnIsPartsRequest)
             gvData.DataSource = m_dtData
             gvData.DisplayLayout.Bands(0).Columns("ID").Hidden = True
 
