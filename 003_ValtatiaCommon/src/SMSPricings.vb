@@ -579,11 +579,11 @@ Public Class SMSPricings
 
 
                                     dtStartDate = dtStartDate.Date
-                                    ' The end date is widened to 23:59:59 of its day so the whole
-                                    ' last day counts.
+                                    ' The end date is widened to the last tick of its day so the
+                                    ' whole last day counts.
                                     Dim dtEndOfDay As Date = dtEndDate.Date
                                     dtEndOfDay = dtEndOfDay.AddDays(1)
-                                    dtEndDate = dtEndOfDay.AddSeconds(-1)
+                                    dtEndDate = dtEndOfDay.AddTicks(-1)
                                     ' Date-dependent specials test now, or the checkout date when
                                     ' DefaultRetailReadySpecialsCheckOutDate is set.
                                     If blnDateDependent Then
