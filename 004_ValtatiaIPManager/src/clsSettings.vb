@@ -168,7 +168,7 @@ Public Class clsSettings
             End If
 
             If fiConFile.Exists Then
-                Using reader = New FileStream(fiConFile.FullName, FileMode.Open)
+                Using reader = New FileStream(fiConFile.FullName, FileMode.Open, FileAccess.Read)
                     Dim serializer = New XmlSerializer(GetType(clsSettings))
 
                     Dim objSettings = DirectCast(serializer.Deserialize(reader), clsSettings)
@@ -197,7 +197,7 @@ Public Class clsSettings
             End If
 
             If fiConFile.Exists Then
-                Using reader = New FileStream(fiConFile.FullName, FileMode.Open)
+                Using reader = New FileStream(fiConFile.FullName, FileMode.Open, FileAccess.Read)
                     Dim serializer = New XmlSerializer(GetType(clsSettings))
 
                     Dim objSettings = DirectCast(serializer.Deserialize(reader), clsSettings)
