@@ -66,7 +66,7 @@ Public Class SettingsContainer
         End If
 
         If fiPath.Exists Then
-            Using fsFile As New FileStream(fiPath.FullName, FileMode.Open)
+            Using fsFile As New FileStream(fiPath.FullName, FileMode.Open, FileAccess.Read)
                 Dim xs As New XmlSerializer(GetType(SettingsContainer))
                 ret = DirectCast(xs.Deserialize(fsFile), SettingsContainer)
 
