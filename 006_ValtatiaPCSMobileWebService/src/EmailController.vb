@@ -26,7 +26,6 @@ Public Class EmailController
         ' One content ID ties the [SignatureID] placeholder in the body to the signature
         ' attachment, so the body can refer to the inline image.
         Dim strSignatureContentID As String = Guid.NewGuid.ToString
-        Dim strReportPath As String = HostingEnvironment.MapPath("~/bin/App_Data/Reports")
         Dim srResponse As New EmailServiceResponse
 
         If esrRequest Is Nothing Then
@@ -82,10 +81,10 @@ Public Class EmailController
                         Throw New Exception($"Order ID ({lngOrderID}) not found!")
                     End If
 
-                    Dim lngCompanyID As Long = objOrder.CompanyID.Value
-                    objCompany = Company.LoadByID(CInt(lngCompanyID), scConnectionSMS, Nothing)
+                    Dim intCompanyID As Integer = objOrder.CompanyID.Value
+                    objCompany = Company.LoadByID(intCompanyID, scConnectionSMS, Nothing)
                     If objCompany Is Nothing Then
-                        Throw New Exception($"Company ID ({lngCompanyID}) not found!")
+                        Throw New Exception($"Company ID ({intCompanyID}) not found!")
                     End If
 
                     Dim strEmailAddressFrom As String = If(scEmailFrom.fldConfigValue, "")
