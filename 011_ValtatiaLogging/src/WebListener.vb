@@ -305,7 +305,7 @@ Public Class WebListener
         Dim logData = "[" & String.Join(",", logs.Select(Function(llLine) SerializeLogLine(llLine))) & "]"
 
         ' Create http web request
-        Dim request = DirectCast(WebRequest.Create(_submitUrl), HttpWebRequest)
+        Dim request = WebRequest.Create(_submitUrl)
         request.Method = "POST"
         request.ContentType = "text/json"
         Dim byteArray = Encoding.UTF8.GetBytes(logData)
