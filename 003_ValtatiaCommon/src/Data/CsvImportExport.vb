@@ -200,21 +200,21 @@ Namespace Data
                                                          includeHeaders As Boolean,
                                                          dataRows As List(Of T))
 
-            Dim readValues As New List(Of String)
+            Dim writeValues As New List(Of String)
             Dim dataModelMemberToColumn = GetDataModelMemberToColumn(Of T)()
 
             If includeHeaders Then
 
                 For Each columnNameFromDictionary In dataModelMemberToColumn
-                    readValues.Add(columnNameFromDictionary.Value.ColumnName)
+                    writeValues.Add(columnNameFromDictionary.Value.ColumnName)
                 Next
-                writer.WriteLine(BuildCsvLine(readValues))
+                writer.WriteLine(BuildCsvLine(writeValues))
 
             End If
 
             For Each dataRow In dataRows
 
-                readValues.Clear()
+                writeValues.Clear()
                 Dim value As Object
 
                 ' A getter that throws, such as an indexed property called without arguments,
@@ -228,16 +228,16 @@ Namespace Data
                         Else
                             value = Nothing
                         End If
-                        readValues.Add(SerializeValue(value))
+                        writeValues.Add(SerializeValue(value))
                     Catch
-                        readValues.Add(String.Empty)
+                        writeValues.Add(String.Empty)
                     End Try
 
                 Next
 
                 ' WriteLine ends each record with Environment.NewLine. On Windows that is CRLF,
                 ' which the reader splits on the CR, skipping the LF.
-                writer.WriteLine(BuildCsvLine(readValues))
+                writer.WriteLine(BuildCsvLine(writeValues))
 
             Next
 
@@ -247,36 +247,36 @@ Namespace Data
                                           includeHeaders As Boolean,
                                           table As DataTable)
 
-            Dim readValues As New List(Of String)
+            Dim writeValues As New List(Of String)
 
             If includeHeaders Then
 
                 For Each dataColumn As DataColumn In table.Columns
-                    readValues.Add(dataColumn.ColumnName)
+                    writeValues.Add(dataColumn.ColumnName)
                 Next
-                writer.WriteLine(BuildCsvLine(readValues))
+                writer.WriteLine(BuildCsvLine(writeValues))
 
             End If
 
             For Each dataRow As DataRow In table.Rows
 
-                readValues.Clear()
+                writeValues.Clear()
 
                 For Each dataColumn As DataColumn In table.Columns
                     Try
                         ' DBNull and an empty string both become an empty field, so reading the
                         ' file back yields empty strings, never DBNull.
-                        readValues.Add(If(
+                        writeValues.Add(If(
                             dataRow.IsNull(dataColumn),
                             String.Empty,
                             SerializeValue(dataRow(dataColumn)))
                         )
                     Catch
-                        readValues.Add(String.Empty)
+                        writeValues.Add(String.Empty)
                     End Try
                 Next
 
-                writer.WriteLine(BuildCsvLine(readValues))
+                writer.WriteLine(BuildCsvLine(writeValues))
 
             Next
 

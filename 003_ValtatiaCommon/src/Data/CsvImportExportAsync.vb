@@ -81,21 +81,21 @@ Namespace Data
                                                        includeHeaders As Boolean,
                                                        dataRows As List(Of T)) As Task
 
-            Dim readValues As New List(Of String)
+            Dim writeValues As New List(Of String)
             Dim dataModelMemberToColumn = GetDataModelMemberToColumn(Of T)()
 
             If includeHeaders Then
 
                 For Each columnNameFromDictionary In dataModelMemberToColumn
-                    readValues.Add(columnNameFromDictionary.Value.ColumnName)
+                    writeValues.Add(columnNameFromDictionary.Value.ColumnName)
                 Next
-                Await writer.WriteLineAsync(BuildCsvLine(readValues))
+                Await writer.WriteLineAsync(BuildCsvLine(writeValues))
 
             End If
 
             For Each dataRow In dataRows
 
-                readValues.Clear()
+                writeValues.Clear()
                 Dim value As Object
 
                 ' A getter that throws writes an empty field instead of faulting the returned
@@ -109,14 +109,14 @@ Namespace Data
                         Else
                             value = Nothing
                         End If
-                        readValues.Add(SerializeValue(value))
+                        writeValues.Add(SerializeValue(value))
                     Catch
-                        readValues.Add(String.Empty)
+                        writeValues.Add(String.Empty)
                     End Try
 
                 Next
 
-                Await writer.WriteLineAsync(BuildCsvLine(readValues))
+                Await writer.WriteLineAsync(BuildCsvLine(writeValues))
 
             Next
 
@@ -126,36 +126,36 @@ Namespace Data
                            includeHeaders As Boolean,
                            table As DataTable) As Task
 
-            Dim readValues As New List(Of String)
+            Dim writeValues As New List(Of String)
 
             If includeHeaders Then
 
                 For Each dataColumn As DataColumn In table.Columns
-                    readValues.Add(dataColumn.ColumnName)
+                    writeValues.Add(dataColumn.ColumnName)
                 Next
-                Await writer.WriteLineAsync(BuildCsvLine(readValues))
+                Await writer.WriteLineAsync(BuildCsvLine(writeValues))
 
             End If
 
             For Each dataRow As DataRow In table.Rows
 
-                readValues.Clear()
+                writeValues.Clear()
 
                 For Each dataColumn As DataColumn In table.Columns
                     Try
                         ' DBNull and an empty string both become an empty field, so a read-back
                         ' gives empty strings, not DBNull.
-                        readValues.Add(If(
+                        writeValues.Add(If(
                             dataRow.IsNull(dataColumn),
                             String.Empty,
                             SerializeValue(dataRow(dataColumn)))
                         )
                     Catch
-                        readValues.Add(String.Empty)
+                        writeValues.Add(String.Empty)
                     End Try
                 Next
 
-                Await writer.WriteLineAsync(BuildCsvLine(readValues))
+                Await writer.WriteLineAsync(BuildCsvLine(writeValues))
 
             Next
 
