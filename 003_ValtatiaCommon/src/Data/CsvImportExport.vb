@@ -664,16 +664,16 @@ Namespace Data
         Private Shared Function ReadCsvLine(reader As TextReader,
                                             readerState As ReaderState) As List(Of String)
 
-            Dim bitChar(0) As Char
+            Dim readChar(0) As Char
             Dim currChar As Char
-            Dim bitBuffer As New System.Text.StringBuilder(64)
-            Dim addBuff As New List(Of String)
+            Dim fieldBuffer As New System.Text.StringBuilder(64)
+            Dim recordFields As New List(Of String)
             Dim inQuote As Boolean
 
             Do
-                If reader.Read(bitChar, 0, 1) = 0 Then
+                If reader.Read(readChar, 0, 1) = 0 Then
 
-                    If addBuff.Count = 0 AndAlso bitBuffer.Length = 0 Then
+                    If recordFields.Count = 0 AndAlso fieldBuffer.Length = 0 Then
                         ' EOF
                         Return Nothing
                     Else
@@ -683,7 +683,7 @@ Namespace Data
 
                 End If
 
-                currChar = bitChar(0)
+                currChar = readChar(0)
 
                 ' Inside quotes, commas, CR and LF are kept as data and ProcessChar is skipped, so
                 ' a line break within a quoted field neither ends the record nor sets the
@@ -695,7 +695,7 @@ Namespace Data
                         inQuote = Not inQuote
                     End If
 
-                    bitBuffer.Append(currChar)
+                    fieldBuffer.Append(currChar)
 
                     Continue Do
 
@@ -713,24 +713,24 @@ Namespace Data
 
                 ' For example, a,"b,c",d gives the three fields a, b,c and d.
                 If currChar = "," Then
-                    addBuff.Add(UnescapeCsvField(bitBuffer.ToString()))
-                    bitBuffer.Clear()
+                    recordFields.Add(UnescapeCsvField(fieldBuffer.ToString()))
+                    fieldBuffer.Clear()
                 Else
 
                     If currChar = """"c Then
                         inQuote = Not inQuote
                     End If
 
-                    bitBuffer.Append(currChar)
+                    fieldBuffer.Append(currChar)
                 End If
 
             Loop
 
             ' The field after the last comma is always added, so a trailing comma yields an empty
             ' last field and a blank line yields one empty field.
-            addBuff.Add(UnescapeCsvField(bitBuffer.ToString()))
+            recordFields.Add(UnescapeCsvField(fieldBuffer.ToString()))
 
-            Return addBuff
+            Return recordFields
 
         End Function
 

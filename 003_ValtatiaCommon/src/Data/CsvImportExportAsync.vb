@@ -341,16 +341,16 @@ Namespace Data
         Private Shared Async Function ReadCsvLineAsync(reader As TextReader,
                                            readerState As ReaderState) As Task(Of List(Of String))
 
-            Dim bitChar(0) As Char
+            Dim readChar(0) As Char
             Dim currChar As Char
-            Dim bitBuffer As New StringBuilder(64)
-            Dim addBuff As New List(Of String)
+            Dim fieldBuffer As New StringBuilder(64)
+            Dim recordFields As New List(Of String)
             Dim inQuote As Boolean
 
             Do
-                If Await reader.ReadAsync(bitChar, 0, 1) = 0 Then
+                If Await reader.ReadAsync(readChar, 0, 1) = 0 Then
 
-                    If addBuff.Count = 0 AndAlso bitBuffer.Length = 0 Then
+                    If recordFields.Count = 0 AndAlso fieldBuffer.Length = 0 Then
                         ' EOF
                         Return Nothing
                     Else
@@ -360,7 +360,7 @@ Namespace Data
 
                 End If
 
-                currChar = bitChar(0)
+                currChar = readChar(0)
 
                 ' Quoted text keeps commas and line breaks as data and bypasses ProcessChar.
                 If inQuote Then
@@ -369,7 +369,7 @@ Namespace Data
                         inQuote = Not inQuote
                     End If
 
-                    bitBuffer.Append(currChar)
+                    fieldBuffer.Append(currChar)
 
                     Continue Do
 
@@ -386,24 +386,24 @@ Namespace Data
                 End If
 
                 If currChar = "," Then
-                    addBuff.Add(UnescapeCsvField(bitBuffer.ToString()))
-                    bitBuffer.Clear()
+                    recordFields.Add(UnescapeCsvField(fieldBuffer.ToString()))
+                    fieldBuffer.Clear()
                 Else
 
                     If currChar = """"c Then
                         inQuote = Not inQuote
                     End If
 
-                    bitBuffer.Append(currChar)
+                    fieldBuffer.Append(currChar)
                 End If
 
             Loop
 
             ' The last field is always added, so a blank line yields one empty field rather than
             ' Nothing.
-            addBuff.Add(UnescapeCsvField(bitBuffer.ToString()))
+            recordFields.Add(UnescapeCsvField(fieldBuffer.ToString()))
 
-            Return addBuff
+            Return recordFields
 
         End Function
 #End Region
