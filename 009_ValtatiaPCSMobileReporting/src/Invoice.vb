@@ -178,9 +178,9 @@ Public Class Invoice
                 ' The whole order shares one due date. A blank order currency gets the
                 ' configured default.
                 For Each row As DataRow In dsReport.Tables(0).Rows
-                    Dim buffer As String = row("OrderCurrencyCode") & ""
+                    Dim strCurrencyCode As String = row("OrderCurrencyCode") & ""
                     row("InvoiceDueDate") = dtmDueDate
-                    If buffer.Trim.Length = 0 Then
+                    If strCurrencyCode.Trim.Length = 0 Then
                         row("OrderCurrencyCode") = DefaultCurrencyCode
                     End If
                 Next
