@@ -200,7 +200,7 @@ Public Class Invoice
     ''' rather than the invoice date. A number too large for Integer throws OverflowException.
     ''' </summary>
     Private Function GetDueDateFromCompanyCreditsDays(dtmInvoiceDate As Date, strCompanyCreditDays As String) As Date
-        Dim strDueDate As String
+        Dim strDays As String
         Dim dtmDueDate As Date = DateTime.Now
         ' Today at 23:59:59, used as the fallback due date.
         dtmDueDate = New Date(dtmDueDate.Year, dtmDueDate.Month, dtmDueDate.Day, 23, 59, 59)
@@ -232,9 +232,9 @@ Public Class Invoice
                 ' Everything from "EOM" onwards is dropped. "30 EOM" gives cutoff plus 30
                 ' days, while "EOM 30" keeps no digits and falls back to today.
                 strCompanyCreditDays = strCompanyCreditDays.Remove(strCompanyCreditDays.IndexOf("EOM"))
-                strDueDate = Regex.Replace(strCompanyCreditDays, "[^\d]", "")
-                If strDueDate.Trim.Length > 0 AndAlso IsNumeric(strDueDate) Then
-                    dtmResult = dtmCutOff.AddDays(CInt(strDueDate))
+                strDays = Regex.Replace(strCompanyCreditDays, "[^\d]", "")
+                If strDays.Trim.Length > 0 AndAlso IsNumeric(strDays) Then
+                    dtmResult = dtmCutOff.AddDays(CInt(strDays))
                 Else
                     dtmResult = dtmDueDate
                 End If
@@ -243,9 +243,9 @@ Public Class Invoice
             'default case, extract the number and if no number then set it to cutoff time
         Else
             ' All digits are joined into one number. "NET 30" gives 30 days.
-            strDueDate = Regex.Replace(strCompanyCreditDays, "[^\d]", "")
-            If strDueDate.Trim.Length > 0 AndAlso IsNumeric(strDueDate) Then
-                dtmResult = dtmInvoiceDate.AddDays(CInt(strDueDate))
+            strDays = Regex.Replace(strCompanyCreditDays, "[^\d]", "")
+            If strDays.Trim.Length > 0 AndAlso IsNumeric(strDays) Then
+                dtmResult = dtmInvoiceDate.AddDays(CInt(strDays))
             Else
                 dtmResult = dtmDueDate
             End If
