@@ -627,16 +627,16 @@ Public Class SMSPricings
                             'Get Price DBC '
                             If strCustomerCustomization.Trim.ToUpper = "DBC" Then
                                 If intCompanyGroupId = 20 Then
-                                    Dim strCustomeText5 As String = dtProductDetailTable.Rows(0)("ProductCustomText5") & ""
-                                    Dim decCustomerText5_1 As Decimal = ConversionUtils.ParseDecimal(strCustomeText5, -1, -1)
+                                    Dim strCustomText5 As String = dtProductDetailTable.Rows(0)("ProductCustomText5") & ""
+                                    Dim decCustomText5 As Decimal = ConversionUtils.ParseDecimal(strCustomText5, -1, -1)
                                     ' ParseDecimal's -1 default means text that is empty or not a
                                     ' number skips this adjustment.
-                                    If decCustomerText5_1 >= 0 Then
+                                    If decCustomText5 >= 0 Then
                                         ' This replaces the rebated price rather than adjusting
                                         ' it. It starts again from the pre-rebate base plus
                                         ' ProductCustomText5 and is worked in Single. Base 10.00,
                                         ' text 2.00, rebate 20 gives 12 / 0.8 = 15.00.
-                                        dtProductDetailTable.Rows(0)("UnitPrice") = (CType(decBasePrice, Single) + CType(strCustomeText5, Single)) / Convert.ToSingle((100 - decRebate) / 100)
+                                        dtProductDetailTable.Rows(0)("UnitPrice") = (CType(decBasePrice, Single) + CType(strCustomText5, Single)) / Convert.ToSingle((100 - decRebate) / 100)
                                     End If
                                 End If
 
