@@ -4892,7 +4892,7 @@ Friend NotInheritable Class clsDbItemPickings
     ''' </summary>
     Friend Shared Function GetAllBranches(ByVal dtDateTime As Date) As DataTable
 
-        Dim _dt As New DataTable
+        Dim dtBranches As New DataTable
         Dim strSelect As String
         ' DISTINCT gives one row per branch name. Rows with a NULL BranchName together produce a
         ' single NULL row, which sorts first under ASC.
@@ -4900,19 +4900,19 @@ Friend NotInheritable Class clsDbItemPickings
                     " WHERE [IsActive]=1 AND (DateCreated >= @FromDate AND DateCreated < @ToDate)" & _
                     " ORDER BY BranchName ASC"
 
-        Using Connection As New SqlClient.SqlConnection(g_strConnectionString)
-            Dim cmd As New SqlClient.SqlCommand(strSelect, Connection)
+        Using scConnection As New SqlClient.SqlConnection(g_strConnectionString)
+            Dim cmd As New SqlClient.SqlCommand(strSelect, scConnection)
             ' The time of day in dtDateTime is dropped. For example, any time on a given day gives
             ' a range from 00:00:00 of that day up to, but not including, 00:00:00 of the next day.
             cmd.Parameters.Add("@FromDate", SqlDbType.DateTime).Value = dtDateTime.Date
             cmd.Parameters.Add("@ToDate", SqlDbType.DateTime).Value = dtDateTime.Date.AddDays(1)
-            Connection.Open()
-            Dim _da As New SqlClient.SqlDataAdapter(cmd)
-            _da.Fill(_dt)
-            Connection.Close()
+            scConnection.Open()
+            Dim sdaBranches As New SqlClient.SqlDataAdapter(cmd)
+            sdaBranches.Fill(dtBranches)
+            scConnection.Close()
         End Using
 
-        Return _dt
+        Return dtBranches
 
     End Function
 
