@@ -430,7 +430,7 @@ Partial Friend NotInheritable Class clsDbItemPickingDetails
                         ' This must be added under the same test as the WHERE clause above. If the
                         ' SQL names @BranchName but the parameter is missing, SQL Server rejects
                         ' the query.
-                        .Parameters.AddWithValue("@BranchName", strBranch).Value = strBranch
+                        .Parameters.AddWithValue("@BranchName", strBranch)
                     End If
 
                 End With
