@@ -175,11 +175,11 @@ namespace Valtatia.AndroidUpdate
 
             #endregion
 
-            using (Stream sGetAPK = await wcClient.OpenReadTaskAsync (uriRequest))
+            using (Stream sStream = await wcClient.OpenReadTaskAsync (uriRequest))
             {
                 using (MemoryStream msOut = new MemoryStream ())
                 {
-                    sGetAPK.CopyTo (msOut);
+                    sStream.CopyTo (msOut);
 
                     return msOut.ToArray ();
                 }
