@@ -147,12 +147,12 @@ namespace Valtatia.AndroidUpdate.Logging {
         private static void CycleLogs () {
             string strPath1 = Path.Combine(LogPath, LOG_FILE_PATH1);
             string strPath2 = Path.Combine(LogPath, LOG_FILE_PATH2);
-            string strPath3 = Path.Combine(LogPath, LOG_FILE_LAST);
+            string strPathLast = Path.Combine(LogPath, LOG_FILE_LAST);
             string strLog = String.Empty;
             lock (ms_objSyncRoot) {
                 if (File.Exists(strPath2)) strLog += File.ReadAllText(strPath2);
                 if (File.Exists(strPath1)) strLog += File.ReadAllText(strPath1);
-                File.WriteAllText(strPath3, strLog);
+                File.WriteAllText(strPathLast, strLog);
                 if (File.Exists(strPath1)) File.Delete(strPath1);
                 if (File.Exists(strPath2)) File.Delete(strPath2);
             }
