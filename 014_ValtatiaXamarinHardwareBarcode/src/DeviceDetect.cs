@@ -111,14 +111,14 @@ static class DeviceDetect
     {
         try
         {
-            var appinfos = Android.App.Application.Context.PackageManager?.
+            var apiPackages = Android.App.Application.Context.PackageManager?.
                 GetInstalledPackages(Android.Content.PM.PackageInfoFlags.SharedLibraryFiles);
             var astrMatches = new List<string>();
-            foreach (var appinfo in appinfos)
+            foreach (var piPackage in apiPackages)
             {
-                if (appinfo.PackageName.Equals(strPackageName))
+                if (piPackage.PackageName.Equals(strPackageName))
                 {
-                    astrMatches.Add(appinfo.PackageName);
+                    astrMatches.Add(piPackage.PackageName);
                     continue;
                 }
             }
@@ -136,13 +136,13 @@ static class DeviceDetect
     {
         try
         {
-            var appinfos = Android.App.Application.Context.PackageManager?.
+            var apiPackages = Android.App.Application.Context.PackageManager?.
                 GetInstalledPackages(Android.Content.PM.PackageInfoFlags.SharedLibraryFiles);
             var astrMatches = new List<string>();
-            foreach (var appinfo in appinfos)
+            foreach (var piPackage in apiPackages)
             {
-                if (appinfo.PackageName.Contains(strPartialPackageName))
-                    astrMatches.Add(appinfo.PackageName);
+                if (piPackage.PackageName.Contains(strPartialPackageName))
+                    astrMatches.Add(piPackage.PackageName);
             }
             return astrMatches.Count > 0;
         }
