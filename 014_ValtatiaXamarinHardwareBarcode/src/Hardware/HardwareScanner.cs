@@ -94,7 +94,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Hardware
 				ms_sdDriver.DeviceID = strDeviceID;
 				// The driver is subscribed before opening so that no scan raised during open or
 				// enable is missed.
-				ms_sdDriver.BarcodeScanned += m_sdDriver_BarcodeScanned;
+				ms_sdDriver.BarcodeScanned += ms_sdDriver_BarcodeScanned;
 				// If OpenAsync throws, the driver stays assigned and subscribed, so a later
 				// OpenAsync or CloseAsync still reaches it.
 				await ms_sdDriver.OpenAsync();
@@ -116,7 +116,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Hardware
 				await ms_sdDriver.DisableAsync();
 				await ms_sdDriver.CloseAsync();
 				ms_sdDriver.Dispose();
-				ms_sdDriver.BarcodeScanned -= m_sdDriver_BarcodeScanned;
+				ms_sdDriver.BarcodeScanned -= ms_sdDriver_BarcodeScanned;
 				ms_sdDriver = null;
 			}
 		}
@@ -211,7 +211,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Hardware
 		/// <summary>
 		/// Handles a barcode scanned event
 		/// </summary>
-		private static void m_sdDriver_BarcodeScanned(string strBarcode, string strSymbology)
+		private static void ms_sdDriver_BarcodeScanned(string strBarcode, string strSymbology)
 		{
 			HardwareScannerBarcodeScanned?.Invoke(strBarcode, strSymbology);
 		}
