@@ -22,11 +22,11 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 		{
 			try
 			{
-				var d = new ScanDevice();
+				var device = new ScanDevice();
 				// Reading IsScanOpened forces a call into the scanner service, so a device without
 				// it throws here and _device is never assigned.
-				_ = d.IsScanOpened;
-				_device = d;
+				_ = device.IsScanOpened;
+				_device = device;
 			}
 			catch
 			{
@@ -46,9 +46,9 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 				// The receiver is registered even when _device is null, and OnReceive then fails
 				// on StopScan and swallows the error.
 				_receiver = new ScanBroadcastReceiver(_device, this);
-				var f = new IntentFilter();
-				f.AddAction("scan.rcv.message");
-				Application.Context.RegisterReceiver(_receiver, f);
+				var filter = new IntentFilter();
+				filter.AddAction("scan.rcv.message");
+				Application.Context.RegisterReceiver(_receiver, filter);
 			}
 
 			if (_device != null)
