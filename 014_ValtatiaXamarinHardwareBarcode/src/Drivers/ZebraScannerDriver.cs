@@ -152,9 +152,9 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 			DeinitScanner();
 		}
 
-		public void OnOpened(EMDKManager p0)
+		public void OnOpened(EMDKManager emdkManager)
 		{
-			_emdkManager = p0;
+			_emdkManager = emdkManager;
 			InitScanner();
 		}
 
