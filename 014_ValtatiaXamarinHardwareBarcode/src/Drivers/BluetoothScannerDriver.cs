@@ -233,10 +233,10 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 					for(intOffset = 0; intOffset < intRead; ++intOffset)
 					{
 						//Get raw character
-						byte bytByte = abytBuffer[intOffset];
+						byte bytReceived = abytBuffer[intOffset];
 
 						//Check for end of barcode character
-						if(bytByte == 0 || (bytByte >= 0x09 && bytByte <= 0x0D))
+						if(bytReceived == 0 || (bytReceived >= 0x09 && bytReceived <= 0x0D))
 						{
 							//Check for a barcode
 							if(sbBarcode.Length > 0)
@@ -252,7 +252,7 @@ namespace Valtatia.Xamarin.HardwareBarcode.Drivers
 						else
 						{
 							//Add to barcode
-							sbBarcode.Append((char)bytByte);
+							sbBarcode.Append((char)bytReceived);
 						}
 					}
 				}
