@@ -31,7 +31,7 @@ namespace Valtatia.PCS.Mobile.Droid
                 return;
             }
 
-            Control.Gravity = GravityFlags.CenterVertical;
+            Control.Gravity = DefaultGravity;
 
             BorderedEditor editorEx = Element as BorderedEditor;
             if (editorEx == null)
