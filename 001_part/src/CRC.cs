@@ -137,7 +137,7 @@ public class CRC {
         }
 
 		System.UInt32 topbit;
-		System.UInt32 inbyte = (System.UInt32)ch;  // We work all the time with System.UInt32 but the actual value of the CRC MUST occupy only cm_width bits!
+		System.UInt32 inbyte = ch;  // We work all the time with System.UInt32 but the actual value of the CRC MUST occupy only cm_width bits!
 
 		topbit = crcBitmask(cm_width - 1);
 
@@ -200,7 +200,7 @@ public class CRC {
 	private uint crcWideMask()
 	{
 		// Return mask with cm_width one-bits set
-		return (uint)(((uint)1 << (cm_width - 1)) - 1) << 1 | (uint)1;
+		return (((uint)1 << (cm_width - 1)) - 1) << 1 | (uint)1;
 	}
 
 
@@ -370,7 +370,7 @@ class CRC_CCITT
     /// <param name="width">The number of width to set in the returned number, counting from LSB to MSB</param>
     private UInt32 WideMask(int width)
     {
-        return (uint)(((uint)1 << (width - 1)) - 1) << 1 | (uint)1;
+        return (((uint)1 << (width - 1)) - 1) << 1 | (uint)1;
     }
 
     private UInt32 Bitmask(int offset)
@@ -387,7 +387,7 @@ class CRC_CCITT
         UInt32 topbit = Bitmask(_width - 1);
 
 
-        UInt32 c = (UInt32)b;
+        UInt32 c = b;
         // The cast keeps only the 8 reflected bits.
         if (_reflectIn) c = (byte)Reflect(c, 8);
         for (int i = 0; i < width; i++)
