@@ -246,17 +246,17 @@ public class CRC {
 	/// <param name="FileName">Which file</param>
 	public System.UInt32 GetFileCrc(string FileName)
 	{
-		System.UInt32 crc1;
+		System.UInt32 fileCrc;
 
         FileStream inputStream = new FileStream(FileName, FileMode.Open, FileAccess.Read);
         BinaryReader binaryReader = new BinaryReader(inputStream);
 
-        crc1 = GetStreamCrc(binaryReader);
+        fileCrc = GetStreamCrc(binaryReader);
 
         inputStream.Close();
         binaryReader.Close();
 
-		return crc1;
+		return fileCrc;
 	}
 
 	/// <summary>
@@ -379,10 +379,10 @@ class CRC_CCITT
     }
 
     /// <summary>
-    /// Shifts in the lowest `width` bits of b, MSB first. The register width comes from _width, not
+    /// Shifts in the lowest `bitCount` bits of b, MSB first. The register width comes from _width, not
     /// from this parameter.
     /// </summary>
-    private UInt32 OneByte(UInt32 startcrc, byte b, int width)
+    private UInt32 OneByte(UInt32 startcrc, byte b, int bitCount)
     {
         UInt32 topbit = Bitmask(_width - 1);
 
@@ -390,11 +390,11 @@ class CRC_CCITT
         UInt32 c = b;
         // The cast keeps only the 8 reflected bits.
         if (_reflectIn) c = (byte)Reflect(c, 8);
-        for (int i = 0; i < width; i++)
+        for (int i = 0; i < bitCount; i++)
         {
             UInt32 bit = startcrc & topbit;
             startcrc <<= 1;
-            UInt32 cbit = c & Bitmask(width - 1 - i);
+            UInt32 cbit = c & Bitmask(bitCount - 1 - i);
             if (cbit != 0) cbit = 1;
             startcrc |= cbit;
             // The poly is XOR-ed in when the bit shifted out of the top was set.
