@@ -226,7 +226,7 @@ namespace Valtatia.Barcoding.Parsing
 
                 // Returns the first known identifier that is a prefix of the remaining text, so
                 // the list order decides which AI wins when one code is a prefix of another.
-                var section = GetDataBlockLength(strData);
+                var section = GetApplicationIdentifier(strData);
 
                 // Remove unknown codes up to the next recognizable block
                 if (section == null)
@@ -237,7 +237,7 @@ namespace Valtatia.Barcoding.Parsing
                 }
 
                 int intDataLength;
-                int intHaveDelim;
+                int intDelimLength;
 
                 // Fixed-length AIs take exactly MaxLength data characters and never consume a
                 // delimiter, even if one follows; a following delimiter is skipped as an unknown
@@ -245,7 +245,7 @@ namespace Valtatia.Barcoding.Parsing
                 if (!section.IsVariable)
                 {
                     intDataLength = section.MaxLength;
-                    intHaveDelim = 0;
+                    intDelimLength = 0;
                 }
                 else
                 {
@@ -254,12 +254,12 @@ namespace Valtatia.Barcoding.Parsing
                     if (intDataLength < 0)
                     {
                         intDataLength = strData.Length;
-                        intHaveDelim = 0;
+                        intDelimLength = 0;
                     }
                     else
                     {
                         // Counts the delimiter so that it is removed together with the field.
-                        intHaveDelim = 1;
+                        intDelimLength = 1;
                     }
 
                     // Subtact code length as it's included in the delimited distance, but we
@@ -282,13 +282,13 @@ namespace Valtatia.Barcoding.Parsing
 
                 // Extract the values
                 string strCode = strData.Substring(0, section.CodeLength);
-                string strDat = strData.Substring(section.CodeLength, intDataLength);
+                string strValue = strData.Substring(section.CodeLength, intDataLength);
 
                 // Decode the value
-                ParseEntry(strCode, strDat, blnIgnoreBadData);
+                ParseEntry(strCode, strValue, blnIgnoreBadData);
 
                 // Remove the instance of the key-value pair we've just processed
-                sbData.Remove(0, section.CodeLength + intDataLength + intHaveDelim);
+                sbData.Remove(0, section.CodeLength + intDataLength + intDelimLength);
             }
         }
 
@@ -664,7 +664,7 @@ namespace Valtatia.Barcoding.Parsing
         /// </summary>
         /// <param name="strData">String of code, EAN128, or "AI Element String"</param>
         /// <returns>A the AI/code it started with or null if unknown.</returns>
-        private GS1ApplicationIdentifier GetDataBlockLength(string strData)
+        private GS1ApplicationIdentifier GetApplicationIdentifier(string strData)
         {
             foreach (var identifier in GS1ApplicationIdentifier.Identifiers)
             {
