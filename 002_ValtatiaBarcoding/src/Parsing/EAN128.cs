@@ -765,96 +765,96 @@ namespace Valtatia.Barcoding.Parsing
         /// <returns></returns>
         public string Compile()
         {
-            List<string> strResult = new List<string>();
+            List<string> lstResult = new List<string>();
 
             // It might be the GTIN must come first, so just slamming this call first to ensure.
             if (GTIN != null)
             {
-                strResult.Add("01" + FormatGtin(GTIN));
+                lstResult.Add("01" + FormatGtin(GTIN));
             }
 
             if (GTINContained != null)
             {
-                strResult.Add("02" + FormatGtin(GTINContained));
+                lstResult.Add("02" + FormatGtin(GTINContained));
             }
 
             if (BatchNumber != null)
             {
                 // Variable-length fields end with the delimiter so the next AI can be found;
                 // fixed-length ones need none.
-                strResult.Add("10" + BatchNumber + FIELD_DELIM);
+                lstResult.Add("10" + BatchNumber + FIELD_DELIM);
             }
 
             if (ProductionDate != null)
             {
-                strResult.Add("11" + SetDate(ProductionDate.Value));
+                lstResult.Add("11" + SetDate(ProductionDate.Value));
             }
 
             if (DueDate != null)
             {
-                strResult.Add("12" + SetDate(DueDate.Value));
+                lstResult.Add("12" + SetDate(DueDate.Value));
             }
 
             if (PackDate != null)
             {
-                strResult.Add("13" + SetDate(PackDate.Value));
+                lstResult.Add("13" + SetDate(PackDate.Value));
             }
 
             if (BestBeforeDate != null)
             {
-                strResult.Add("15" + SetDate(BestBeforeDate.Value));
+                lstResult.Add("15" + SetDate(BestBeforeDate.Value));
             }
 
             if (UseBy != null)
             {
-                strResult.Add("17" + SetDate(UseBy.Value));
+                lstResult.Add("17" + SetDate(UseBy.Value));
             }
 
             if (SerialNo != null)
             {
-                strResult.Add("21" + SerialNo + FIELD_DELIM);
+                lstResult.Add("21" + SerialNo + FIELD_DELIM);
             }
 
             if (LotNumber0 != null)
             {
-                strResult.Add("230" + LotNumber0 + FIELD_DELIM);
+                lstResult.Add("230" + LotNumber0 + FIELD_DELIM);
             }
 
             if (Count != null)
             {
-                strResult.Add("30" + Count.ToString() + FIELD_DELIM);
+                lstResult.Add("30" + Count.ToString() + FIELD_DELIM);
             }
 
             if (NetWeight != null)
             {
                 // Always written with six digits; the decimal count chosen by SetDecimal completes
                 // the 310x code.
-                strResult.Add("310" + SetDecimal(NetWeight.Value, 6, 6));
+                lstResult.Add("310" + SetDecimal(NetWeight.Value, 6, 6));
             }
 
             if (Quantity != null)
             {
-                strResult.Add("37" + Quantity.ToString() + FIELD_DELIM);
+                lstResult.Add("37" + Quantity.ToString() + FIELD_DELIM);
             }
 
             if (AmountPayable != null)
             {
                 // No padding here, as this field is variable length and delimited.
-                strResult.Add("390" + SetDecimal(AmountPayable.Value, 0, 15) + FIELD_DELIM);
+                lstResult.Add("390" + SetDecimal(AmountPayable.Value, 0, 15) + FIELD_DELIM);
             }
 
             if (PricePerUnitSingleMonetaryArea != null)
             {
-                strResult.Add("395" + SetDecimal(PricePerUnitSingleMonetaryArea.Value, 6, 6));
+                lstResult.Add("395" + SetDecimal(PricePerUnitSingleMonetaryArea.Value, 6, 6));
             }
 
             if (PricePerUnit != null)
             {
-                strResult.Add("8005" + SetPrice(PricePerUnit.Value, 6));
+                lstResult.Add("8005" + SetPrice(PricePerUnit.Value, 6));
             }
 
             // The last field needs no closing delimiter, so a trailing one is dropped.
-            return String.Join("", strResult.ToArray()).TrimEnd(FIELD_DELIM);
+            return String.Join("", lstResult.ToArray()).TrimEnd(FIELD_DELIM);
         }
 
         /// <summary>
@@ -865,178 +865,178 @@ namespace Valtatia.Barcoding.Parsing
         /// <returns></returns>
         public string ToHumanReadable()
         {
-            List<string> strResult = new List<string>();
+            List<string> lstResult = new List<string>();
 
             // It might be the GTIN must come first, so just slamming this call first to ensure.
             if (GTIN != null)
             {
-                strResult.Add("(01)" + FormatGtin(GTIN));
+                lstResult.Add("(01)" + FormatGtin(GTIN));
             }
 
             if (GTINContained != null)
             {
-                strResult.Add("(02)" + FormatGtin(GTINContained));
+                lstResult.Add("(02)" + FormatGtin(GTINContained));
             }
 
             if (BatchNumber != null)
             {
-                strResult.Add("(10)" + BatchNumber);
+                lstResult.Add("(10)" + BatchNumber);
             }
 
             if (ProductionDate != null)
             {
-                strResult.Add("(11)" + SetDate(ProductionDate.Value));
+                lstResult.Add("(11)" + SetDate(ProductionDate.Value));
             }
 
             if (DueDate != null)
             {
-                strResult.Add("(12)" + SetDate(DueDate.Value));
+                lstResult.Add("(12)" + SetDate(DueDate.Value));
             }
 
             if (PackDate != null)
             {
-                strResult.Add("(13)" + SetDate(PackDate.Value));
+                lstResult.Add("(13)" + SetDate(PackDate.Value));
             }
 
             if (BestBeforeDate != null)
             {
-                strResult.Add("(15)" + SetDate(BestBeforeDate.Value));
+                lstResult.Add("(15)" + SetDate(BestBeforeDate.Value));
             }
 
             if (UseBy != null)
             {
-                strResult.Add("(17)" + SetDate(UseBy.Value));
+                lstResult.Add("(17)" + SetDate(UseBy.Value));
             }
 
             if (SerialNo != null)
             {
-                strResult.Add("(21)" + SerialNo);
+                lstResult.Add("(21)" + SerialNo);
             }
 
             if (LotNumber0 != null)
             {
-                strResult.Add("(230)" + LotNumber0);
+                lstResult.Add("(230)" + LotNumber0);
             }
 
             if (Count != null)
             {
-                strResult.Add("(30)" + Count.ToString());
+                lstResult.Add("(30)" + Count.ToString());
             }
 
             if (NetWeight != null)
             {
                 // The ")" from SetDecimal closes the bracket after the decimal digit, e.g.
                 // "(3102)001250".
-                strResult.Add("(310" + SetDecimal(NetWeight.Value, 6, 6, true));
+                lstResult.Add("(310" + SetDecimal(NetWeight.Value, 6, 6, true));
             }
 
             if (Quantity != null)
             {
-                strResult.Add("(37)" + Quantity.ToString());
+                lstResult.Add("(37)" + Quantity.ToString());
             }
 
             if (AmountPayable != null)
             {
-                strResult.Add("(390" + SetDecimal(AmountPayable.Value, 0, 15, true));
+                lstResult.Add("(390" + SetDecimal(AmountPayable.Value, 0, 15, true));
             }
 
             if (PricePerUnitSingleMonetaryArea != null)
             {
-                strResult.Add("(395" + SetDecimal(PricePerUnitSingleMonetaryArea.Value, 6, 6, true));
+                lstResult.Add("(395" + SetDecimal(PricePerUnitSingleMonetaryArea.Value, 6, 6, true));
             }
 
             if (PricePerUnit != null)
             {
-                strResult.Add("(8005)" + SetPrice(PricePerUnit.Value, 6));
+                lstResult.Add("(8005)" + SetPrice(PricePerUnit.Value, 6));
             }
-            return String.Join(" ", strResult.ToArray());
+            return String.Join(" ", lstResult.ToArray());
         }
 
         public override string ToString()
         {
-            List<string> strResult = new List<string>();
+            List<string> lstResult = new List<string>();
 
             // It might be the GTIN must come first, so just slamming this call first to ensure.
             if (GTIN != null)
             {
-                strResult.Add("GTIN=" + GTIN);
+                lstResult.Add("GTIN=" + GTIN);
             }
 
             if (GTINContained != null)
             {
-                strResult.Add("GTINContained=" + GTINContained);
+                lstResult.Add("GTINContained=" + GTINContained);
             }
 
             if (BatchNumber != null)
             {
-                strResult.Add("BatchNumber=" + BatchNumber);
+                lstResult.Add("BatchNumber=" + BatchNumber);
             }
 
             if (ProductionDate != null)
             {
-                strResult.Add("ProductionDate=" + ProductionDate.Value.ToString("yyyy/MM/dd"));
+                lstResult.Add("ProductionDate=" + ProductionDate.Value.ToString("yyyy/MM/dd"));
             }
 
             if (DueDate != null)
             {
-                strResult.Add("DueDate=" + DueDate.Value.ToString("yyyy/MM/dd"));
+                lstResult.Add("DueDate=" + DueDate.Value.ToString("yyyy/MM/dd"));
             }
 
             if (PackDate != null)
             {
-                strResult.Add("PackDate=" + PackDate.Value.ToString("yyyy/MM/dd"));
+                lstResult.Add("PackDate=" + PackDate.Value.ToString("yyyy/MM/dd"));
             }
 
             if (BestBeforeDate != null)
             {
-                strResult.Add("BestBeforeDate=" + BestBeforeDate.Value.ToString("yyyy/MM/dd"));
+                lstResult.Add("BestBeforeDate=" + BestBeforeDate.Value.ToString("yyyy/MM/dd"));
             }
 
             if (UseBy != null)
             {
-                strResult.Add("UseBy=" + UseBy.Value.ToString("yyyy/MM/dd"));
+                lstResult.Add("UseBy=" + UseBy.Value.ToString("yyyy/MM/dd"));
             }
 
             if (SerialNo != null)
             {
-                strResult.Add("SerialNo=" + SerialNo);
+                lstResult.Add("SerialNo=" + SerialNo);
             }
 
             if (LotNumber0 != null)
             {
-                strResult.Add("LotNumber0=" + LotNumber0);
+                lstResult.Add("LotNumber0=" + LotNumber0);
             }
 
             if (Count != null)
             {
-                strResult.Add("Count=" + Count.ToString());
+                lstResult.Add("Count=" + Count.ToString());
             }
 
             if (NetWeight != null)
             {
-                strResult.Add("NetWeight=" + NetWeight.Value.ToString());
+                lstResult.Add("NetWeight=" + NetWeight.Value.ToString());
             }
 
             if (Quantity != null)
             {
-                strResult.Add("Quantity=" + Quantity.ToString());
+                lstResult.Add("Quantity=" + Quantity.ToString());
             }
 
             if (AmountPayable != null)
             {
-                strResult.Add("AmountPayable=" + AmountPayable.Value.ToString());
+                lstResult.Add("AmountPayable=" + AmountPayable.Value.ToString());
             }
 
             if (PricePerUnitSingleMonetaryArea != null)
             {
-                strResult.Add("UnitPriceSingleArea=" + PricePerUnitSingleMonetaryArea.Value.ToString());
+                lstResult.Add("UnitPriceSingleArea=" + PricePerUnitSingleMonetaryArea.Value.ToString());
             }
 
             if (PricePerUnit != null)
             {
-                strResult.Add("UnitPrice=" + PricePerUnit.Value.ToString());
+                lstResult.Add("UnitPrice=" + PricePerUnit.Value.ToString());
             }
-            return "{" + String.Join(", ", strResult.ToArray()) + "}";
+            return "{" + String.Join(", ", lstResult.ToArray()) + "}";
         }
     }
 }
