@@ -271,8 +271,8 @@ namespace Valtatia.Barcoding.Searching
 
     private BarcodeDecodeResult ExtractBarcodeData(string barcode, string format)
     {
-      string number = string.Empty;
-      string alphanumeric = string.Empty;
+      string fixedDigits = string.Empty;
+      string itemCode = string.Empty;
       string weights = string.Empty;
       string price = string.Empty;
       string checkDigit = string.Empty;
@@ -290,7 +290,7 @@ namespace Valtatia.Barcoding.Searching
           {
             case 'A':
               // Item code
-              alphanumeric = alphanumeric + barcodeChar;
+              itemCode = itemCode + barcodeChar;
               break;
             case 'P':
               // Price
@@ -308,18 +308,18 @@ namespace Valtatia.Barcoding.Searching
               {
                 if (barcodeChar != formatChar)
                   return null;
-                number = number + barcodeChar;
+                fixedDigits = fixedDigits + barcodeChar;
               }
               break;
           }
         }
 
         // Parsing uses the current culture; non-digit price characters make the whole format fail.
-        if (number.Length + alphanumeric.Length > 0 && price.Length > 0 && decimal.TryParse(price, out decimal priceNumber))
+        if (fixedDigits.Length + itemCode.Length > 0 && price.Length > 0 && decimal.TryParse(price, out decimal priceNumber))
         {
           // Price is stored in hundredths, e.g. P digits "01250" give 12.50; the fixed prefix is
           // kept in the code, e.g. "2112345012507" gives "2112345".
-          return new BarcodeDecodeResult(number + alphanumeric, priceNumber / 100);
+          return new BarcodeDecodeResult(fixedDigits + itemCode, priceNumber / 100);
         }
       }
 
