@@ -551,7 +551,7 @@ Partial Friend NotInheritable Class clsDbStores
         ' Updates only the columns named by aspParams and leaves the other fields as they are.
         Try
             ' Collects one "[Column] = @Column" pair for each parameter.
-            Dim alsBuffer As New List(Of String)
+            Dim alsSet As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 ' This check runs inside Try, so its error is wrapped again. The caller sees
                 ' "clsDbStores.Update: Error updating record in table "Stores": Parameter name
@@ -562,13 +562,13 @@ Partial Friend NotInheritable Class clsDbStores
                     ' The column name is taken from the parameter name: "@EntityCode" gives
                     ' "[EntityCode] = @EntityCode". The parameter name must therefore match a
                     ' Stores column exactly.
-                    alsBuffer.Add("[" & spParam.ParameterName.TrimStart("@") & "] = " & spParam.ParameterName)
+                    alsSet.Add("[" & spParam.ParameterName.TrimStart("@") & "] = " & spParam.ParameterName)
                 End If
             Next
             ' With two parameters, the statement becomes "UPDATE [Stores] SET [Name] = @Name,
             ' [RivetCode] = @RivetCode WHERE [ID] = @ID". With none, the SET list is empty,
             ' and the server rejects the statement.
-            Dim strSql As String = "UPDATE [Stores] SET " & String.Join(", ", alsBuffer.ToArray) & " WHERE [ID] = @ID"
+            Dim strSql As String = "UPDATE [Stores] SET " & String.Join(", ", alsSet.ToArray) & " WHERE [ID] = @ID"
 
             Using scConnection As New SqlConnection(g_strConnectionString)
                 scConnection.Open()
@@ -680,19 +680,19 @@ Partial Friend NotInheritable Class clsDbStores
         ' change.
         Try
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsSet As New List(Of String)
             ' Every name must start with '@'. The rest of the name, after '@' is removed,
             ' becomes the column name in the SET list.
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.TrimStart("@") & "] = " & spParam.ParameterName)
+                    alsSet.Add("[" & spParam.ParameterName.TrimStart("@") & "] = " & spParam.ParameterName)
                 End If
             Next
             ' An empty aspParams produces "SET  WHERE", which the server rejects when the
             ' command runs.
-            Dim strSql As String = "UPDATE [Stores] SET " & String.Join(", ", alsBuffer.ToArray) & " WHERE [ID] = @ID"
+            Dim strSql As String = "UPDATE [Stores] SET " & String.Join(", ", alsSet.ToArray) & " WHERE [ID] = @ID"
 
             Using scCommand As New SqlCommand(strSql, scConnection)
 
@@ -795,7 +795,7 @@ Partial Friend NotInheritable Class clsDbStores
         ' Partial update inside the caller's transaction; only the columns named in aspParams
         ' change.
         Try
-            Dim alsBuffer As New List(Of String)
+            Dim alsSet As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 ' The rejection happens before any SQL is sent, and it is wrapped by the Catch
                 ' below.
@@ -804,11 +804,11 @@ Partial Friend NotInheritable Class clsDbStores
                 Else
                     ' "@Name" gives "[Name] = @Name"; several parameters are joined with
                     ' commas.
-                    alsBuffer.Add("[" & spParam.ParameterName.TrimStart("@") & "] = " & spParam.ParameterName)
+                    alsSet.Add("[" & spParam.ParameterName.TrimStart("@") & "] = " & spParam.ParameterName)
                 End If
             Next
             ' With no parameters, the SET list is empty, and the server rejects the statement.
-            Dim strSql As String = "UPDATE [Stores] SET " & String.Join(", ", alsBuffer.ToArray) & " WHERE [ID] = @ID"
+            Dim strSql As String = "UPDATE [Stores] SET " & String.Join(", ", alsSet.ToArray) & " WHERE [ID] = @ID"
 
             Using scCommand As New SqlCommand(strSql, scConnection, stTransaction)
 
@@ -901,7 +901,7 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 ' This check runs inside Try, so a name without '@' reaches the caller wrapped
                 ' under GetDataRow.
@@ -910,12 +910,12 @@ Partial Friend NotInheritable Class clsDbStores
                 Else
                     ' Trim removes '@' from both ends of the name to get the column. Two
                     ' parameters give "WHERE [Name] = @Name AND [RivetCode] = @RivetCode".
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
             ' With no parameters, no WHERE clause is added, and the method behaves like
             ' GetDataRow() on the whole table.
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scConnection As New SqlConnection(g_strConnectionString)
                 scConnection.Open()
@@ -970,7 +970,7 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
@@ -979,15 +979,15 @@ Partial Friend NotInheritable Class clsDbStores
                     ' supplies any wildcards. A value of "NOR%" matches every Name starting
                     ' with NOR, while "NOR" with no wildcard matches only that exact text.
                     ' Guids, numbers and DBNull values fall through to "=".
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
                     ' Non-string values, including DBNull, use "="; a DBNull value therefore
                     ' matches no row.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
             ' Conditions are joined with AND, so every parameter must match.
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scConnection As New SqlConnection(g_strConnectionString)
                 scConnection.Open()
@@ -1190,7 +1190,7 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 ' A missing '@' is reported before any SQL is sent, wrapped under
                 ' GetDataTable.
@@ -1199,11 +1199,11 @@ Partial Friend NotInheritable Class clsDbStores
                 Else
                     ' The column comes from the parameter name with '@' trimmed, so the name
                     ' must match a Stores column.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
             ' No parameters means no WHERE clause, so all rows are returned.
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scConnection As New SqlConnection(g_strConnectionString)
                 scConnection.Open()
@@ -1254,17 +1254,17 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
                     ' "@RivetCode" gives "[RivetCode] = @RivetCode"; several conditions are
                     ' joined with AND.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             ' ORDER BY is appended after WHERE, as SQL requires. A rejected clause throws
             ' here, inside Try, and is wrapped.
@@ -1317,20 +1317,20 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
                     ' The caller adds wildcards: "%Store" matches names ending in Store.
                     ' Without '%' or '_', LIKE matches only the exact text.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
             ' An empty aspParams gives no WHERE clause and returns the whole table.
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scConnection As New SqlConnection(g_strConnectionString)
                 scConnection.Open()
@@ -1378,18 +1378,18 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
                     ' Only values typed as String get LIKE; a Guid value still uses "=".
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             ' The sort is appended after the WHERE built above; an empty or Nothing clause
             ' leaves a bare ORDER BY, which the server rejects.
@@ -1624,17 +1624,17 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
                     ' Trim removes '@' from both ends to get the column name.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
             ' Conditions are joined with AND; with none, the statement has no WHERE clause.
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scConnection As New SqlConnection(g_strConnectionString)
                 scConnection.Open()
@@ -1684,15 +1684,15 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             ' The sort must come after WHERE; a Nothing or empty clause leaves a bare ORDER
             ' BY, which the server rejects.
@@ -1743,20 +1743,20 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
                     ' Example: "@Name" set to "A%" gives "[Name] LIKE @Name" and matches names
                     ' starting with A.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
                     ' Non-string values use equality, and DBNull matches nothing.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scConnection As New SqlConnection(g_strConnectionString)
                 scConnection.Open()
@@ -1805,17 +1805,17 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             ' Appended after WHERE; the clause has already been checked before any connection
             ' opens.
@@ -2010,18 +2010,18 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
                     ' The column name comes from the parameter name, and conditions are joined
                     ' with AND.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
             ' With no parameters, every row is returned.
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scConnection As New SqlConnection(g_strConnectionString)
                 scConnection.Open()
@@ -2068,18 +2068,18 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
                     ' Wildcards come from the caller's value, such as "%North%".
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scConnection As New SqlConnection(g_strConnectionString)
                 scConnection.Open()
@@ -2173,17 +2173,17 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
                     ' "@EntityCode" gives "[EntityCode] = @EntityCode"; several conditions are
                     ' joined with AND.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection)
 
@@ -2233,18 +2233,18 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
                     ' The caller supplies the '%' or '_' wildcards in String values.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection)
 
@@ -2419,16 +2419,16 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
                     ' The column name is taken from the parameter name with '@' trimmed.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection)
 
@@ -2474,15 +2474,15 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             ' Appended after WHERE; an empty clause leaves a bare ORDER BY, which the server
             ' rejects.
@@ -2529,19 +2529,19 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
                     ' LIKE applies only to String values, with wildcards supplied by the
                     ' caller.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection)
 
@@ -2585,17 +2585,17 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             ' The sort must follow the WHERE clause built above.
             strSql &= " ORDER BY " & CheckOrderBy(strOrderBy)
@@ -2806,16 +2806,16 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
             ' With no parameters, no WHERE clause is added.
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection)
 
@@ -2860,15 +2860,15 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             ' ORDER BY must come after WHERE.
             strSql &= " ORDER BY " & CheckOrderBy(strOrderBy)
@@ -2914,18 +2914,18 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
                     ' String values use LIKE; all others use "=".
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection)
 
@@ -2970,17 +2970,17 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             ' Appended after WHERE; the clause is rejected here if it contains characters
             ' outside the allowed set.
@@ -3154,16 +3154,16 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
                     ' Conditions are joined with AND, one for each parameter.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection)
 
@@ -3206,18 +3206,18 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
                     ' The caller includes wildcards in String values.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection)
 
@@ -3311,16 +3311,16 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
                     ' "@Name" gives "[Name] = @Name"; several conditions are joined with AND.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection, stTransaction)
 
@@ -3370,18 +3370,18 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
                     ' The caller supplies the wildcards in String values.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection, stTransaction)
 
@@ -3564,16 +3564,16 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
                     ' The column name is taken from the parameter name with '@' trimmed.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection, stTransaction)
 
@@ -3620,15 +3620,15 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             ' The sort is appended after WHERE.
             strSql &= " ORDER BY " & CheckOrderBy(strOrderBy)
@@ -3676,18 +3676,18 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
                     ' LIKE applies only to String values.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection, stTransaction)
 
@@ -3733,17 +3733,17 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             ' A Nothing or empty clause leaves a bare ORDER BY, which the server rejects.
             strSql &= " ORDER BY " & CheckOrderBy(strOrderBy)
@@ -3962,15 +3962,15 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection, stTransaction)
 
@@ -4018,15 +4018,15 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             ' ORDER BY must follow WHERE.
             strSql &= " ORDER BY " & CheckOrderBy(strOrderBy)
@@ -4074,18 +4074,18 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
                     ' The caller's wildcards decide how much of the value must match.
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection, stTransaction)
 
@@ -4132,17 +4132,17 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             strSql &= " ORDER BY " & CheckOrderBy(strOrderBy)
 
@@ -4277,15 +4277,15 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection, stTransaction)
 
@@ -4331,17 +4331,17 @@ Partial Friend NotInheritable Class clsDbStores
                 "[ID], [Name], [EntityCode], [RivetCode] " & _
                 "FROM [Stores]"
 
-            Dim alsBuffer As New List(Of String)
+            Dim alsWhere As New List(Of String)
             For Each spParam As SqlParameter In aspParams
                 If Not spParam.ParameterName.StartsWith("@") Then
                     Throw New ApplicationException("Parameter name missing leading '@'. Parameter: " & spParam.ParameterName)
                 ElseIf TypeOf spParam.Value Is String Then
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] LIKE " & spParam.ParameterName)
                 Else
-                    alsBuffer.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
+                    alsWhere.Add("[" & spParam.ParameterName.Trim("@") & "] = " & spParam.ParameterName)
                 End If
             Next
-            If alsBuffer.Count > 0 Then strSql &= " WHERE " & Join(alsBuffer.ToArray, " AND ")
+            If alsWhere.Count > 0 Then strSql &= " WHERE " & Join(alsWhere.ToArray, " AND ")
 
             Using scCommand As New SqlCommand(strSql, scConnection, stTransaction)
 
