@@ -15,7 +15,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     ''' </param>
     Friend Shared Function GetDataSetLike(ByVal ParamArray aspParams() As SqlParameter) As clsDsWorkOrders
         ' When nothing matches, this returns a dataset whose table is empty, not Nothing.
-        Dim dsT As clsDsWorkOrders
+        Dim dsWorkOrders As clsDsWorkOrders
         Try
             Dim strSelect As String
             Dim prm As SqlParameter
@@ -65,10 +65,10 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                     ' each call instead of reusing the same instances.
                     cm.Parameters.AddRange(aspParams)
                     Using da As New SqlDataAdapter(cm)
-                        dsT = New clsDsWorkOrders
+                        dsWorkOrders = New clsDsWorkOrders
                         ' Fill puts the rows into the dataset table named "WorkOrders". If no
                         ' table has that name, it adds a new plain table instead.
-                        da.Fill(dsT, "WorkOrders")
+                        da.Fill(dsWorkOrders, "WorkOrders")
                     End Using
                 End Using
                 cn.Close()
@@ -82,7 +82,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
             ' ApplicationException with the original exception as InnerException.
             Throw New ApplicationException("clsDbWorkOrders.GetDataSet: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return dsT
+        Return dsWorkOrders
     End Function
 
     ''' <summary>
@@ -99,7 +99,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     ''' </param>
     Friend Shared Function GetDataSetLikeSort(ByVal strOrderBy As String, _
             ByVal ParamArray aspParams() As SqlParameter) As clsDsWorkOrders
-        Dim dsT As clsDsWorkOrders
+        Dim dsWorkOrders As clsDsWorkOrders
         Try
             Dim strSelect As String
             Dim prm As SqlParameter
@@ -134,8 +134,8 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                 Using cm As New SqlCommand(strSelect, cn)
                     cm.Parameters.AddRange(aspParams)
                     Using da As New SqlDataAdapter(cm)
-                        dsT = New clsDsWorkOrders
-                        da.Fill(dsT, "WorkOrders")
+                        dsWorkOrders = New clsDsWorkOrders
+                        da.Fill(dsWorkOrders, "WorkOrders")
                     End Using
                 End Using
                 cn.Close()
@@ -145,7 +145,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetDataSet: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return dsT
+        Return dsWorkOrders
     End Function
 
     ''' <summary>
@@ -155,7 +155,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     ''' Unique identifier for a given [WorkOrders] record.
     ''' </param>
     Friend Shared Function GetDataSet(ByVal guidID As Guid) As clsDsWorkOrders
-        Dim dsT As clsDsWorkOrders
+        Dim dsWorkOrders As clsDsWorkOrders
         Try
             Dim strSelect As String
             ' Returns a dataset with an empty table, not Nothing, when no row has this ID.
@@ -165,8 +165,8 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                 Using cm As New SqlCommand(strSelect, cn)
                     cm.Parameters.AddWithValue("@ID", guidID)
                     Using da As New SqlDataAdapter(cm)
-                        dsT = New clsDsWorkOrders
-                        da.Fill(dsT, "WorkOrders")
+                        dsWorkOrders = New clsDsWorkOrders
+                        da.Fill(dsWorkOrders, "WorkOrders")
                     End Using
                 End Using
                 cn.Close()
@@ -176,7 +176,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetDataSet: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return dsT
+        Return dsWorkOrders
     End Function
 
     ''' <summary>
@@ -190,7 +190,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     ''' E.g. "Name, NumberOfEmployees DESC, City"
     ''' </param>
     Friend Shared Function GetDataSetSort(ByVal strOrderBy As String, ByVal guidID As Guid) As clsDsWorkOrders
-        Dim dsT As clsDsWorkOrders
+        Dim dsWorkOrders As clsDsWorkOrders
         Try
             Dim strSelect As String
             ' The sort clause is concatenated into the SQL text, because SQL Server cannot take
@@ -202,8 +202,8 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                 Using cm As New SqlCommand(strSelect, cn)
                     cm.Parameters.AddWithValue("@ID", guidID)
                     Using da As New SqlDataAdapter(cm)
-                        dsT = New clsDsWorkOrders
-                        da.Fill(dsT, "WorkOrders")
+                        dsWorkOrders = New clsDsWorkOrders
+                        da.Fill(dsWorkOrders, "WorkOrders")
                     End Using
                 End Using
                 cn.Close()
@@ -213,7 +213,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetDataSet: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return dsT
+        Return dsWorkOrders
     End Function
 
     ''' <summary>
@@ -225,7 +225,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     Friend Shared Function GetRecord(ByVal guidID As Guid) As clsDsWorkOrders
         ' Same query and result as GetDataSet(Guid). Only the method name in the error message
         ' differs.
-        Dim dsT As clsDsWorkOrders
+        Dim dsWorkOrders As clsDsWorkOrders
         Try
             Dim strSelect As String
             strSelect = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders] WHERE [ID] = @ID"
@@ -234,8 +234,8 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                 Using cm As New SqlCommand(strSelect, cn)
                     cm.Parameters.AddWithValue("@ID", guidID)
                     Using da As New SqlDataAdapter(cm)
-                        dsT = New clsDsWorkOrders
-                        da.Fill(dsT, "WorkOrders")
+                        dsWorkOrders = New clsDsWorkOrders
+                        da.Fill(dsWorkOrders, "WorkOrders")
                     End Using
                 End Using
                 cn.Close()
@@ -245,7 +245,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetRecord: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return dsT
+        Return dsWorkOrders
     End Function
 
     ''' <summary>
@@ -258,7 +258,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     Friend Shared Function GetRecord(ByVal ParamArray aspParams() As SqlParameter) As clsDsWorkOrders
         ' Unlike GetRecordLike, every parameter uses "=". String values therefore match exactly,
         ' and % or _ in them are literal characters.
-        Dim dsT As clsDsWorkOrders
+        Dim dsWorkOrders As clsDsWorkOrders
         Try
             Dim strSelect As String
             Dim prm As SqlParameter
@@ -282,8 +282,8 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                 Using cm As New SqlCommand(strSelect, cn)
                     cm.Parameters.AddRange(aspParams)
                     Using da As New SqlDataAdapter(cm)
-                        dsT = New clsDsWorkOrders
-                        da.Fill(dsT, "WorkOrders")
+                        dsWorkOrders = New clsDsWorkOrders
+                        da.Fill(dsWorkOrders, "WorkOrders")
                     End Using
                 End Using
                 cn.Close()
@@ -293,7 +293,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetRecord: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return dsT
+        Return dsWorkOrders
     End Function
 
     ''' <summary>
@@ -307,7 +307,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     Friend Shared Function GetRecordLike(ByVal ParamArray aspParams() As SqlParameter) As clsDsWorkOrders
         ' Same criteria rules as GetDataSetLike: string values use LIKE, and everything else uses
         ' "=".
-        Dim dsT As clsDsWorkOrders
+        Dim dsWorkOrders As clsDsWorkOrders
         Try
             Dim strSelect As String
             Dim prm As SqlParameter
@@ -338,8 +338,8 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                 Using cm As New SqlCommand(strSelect, cn)
                     cm.Parameters.AddRange(aspParams)
                     Using da As New SqlDataAdapter(cm)
-                        dsT = New clsDsWorkOrders
-                        da.Fill(dsT, "WorkOrders")
+                        dsWorkOrders = New clsDsWorkOrders
+                        da.Fill(dsWorkOrders, "WorkOrders")
                     End Using
                 End Using
                 cn.Close()
@@ -349,7 +349,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetRecord: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return dsT
+        Return dsWorkOrders
     End Function
 
 #End Region
@@ -362,7 +362,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     ''' BY, which row comes first is up to the server. Returns Nothing when the table is empty.
     ''' </summary>
     Friend Shared Function GetDataRow(ByVal scConnection As SqlConnection) As clsDrWorkOrders
-        Dim drT As clsDrWorkOrders = Nothing
+        Dim drWorkOrders As clsDrWorkOrders = Nothing
         Try
             Dim strSelect As String
             strSelect = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders]"
@@ -375,7 +375,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                         If dt.Rows.Count > 0 Then
                             ' Only the first row is kept. Any further rows are dropped along with
                             ' the table.
-                            drT = CType(dt.Rows(0), clsDbWorkOrders.clsDrWorkOrders)
+                            drWorkOrders = CType(dt.Rows(0), clsDbWorkOrders.clsDrWorkOrders)
                         End If
                     End Using
                 End Using
@@ -385,7 +385,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetDataRow: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return drT
+        Return drWorkOrders
     End Function
 
     ''' <summary>
@@ -395,7 +395,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     Friend Shared Function GetDataRow(ByVal scConnection As SqlConnection, _
         ByVal ParamArray aspParams() As SqlParameter) As clsDrWorkOrders
 
-        Dim drT As clsDrWorkOrders = Nothing
+        Dim drWorkOrders As clsDrWorkOrders = Nothing
         Try
             Dim strSelect As String
             Dim prm As SqlParameter
@@ -420,7 +420,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                     Using dt As New clsDtWorkOrders
                         da.Fill(dt)
                         If dt.Rows.Count > 0 Then
-                            drT = CType(dt.Rows(0), clsDbWorkOrders.clsDrWorkOrders)
+                            drWorkOrders = CType(dt.Rows(0), clsDbWorkOrders.clsDrWorkOrders)
                         End If
                     End Using
                 End Using
@@ -430,7 +430,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetDataRow: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return drT
+        Return drWorkOrders
     End Function
 
     ''' <summary>
@@ -440,7 +440,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     Friend Shared Function GetDataRowLike(ByVal scConnection As SqlConnection, _
         ByVal ParamArray aspParams() As SqlParameter) As clsDrWorkOrders
 
-        Dim drT As clsDrWorkOrders = Nothing
+        Dim drWorkOrders As clsDrWorkOrders = Nothing
         Try
             Dim strSelect As String
             Dim prm As SqlParameter
@@ -472,7 +472,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                     Using dt As New clsDtWorkOrders
                         da.Fill(dt)
                         If dt.Rows.Count > 0 Then
-                            drT = CType(dt.Rows(0), clsDbWorkOrders.clsDrWorkOrders)
+                            drWorkOrders = CType(dt.Rows(0), clsDbWorkOrders.clsDrWorkOrders)
                         End If
                     End Using
                 End Using
@@ -482,7 +482,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetDataRow: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return drT
+        Return drWorkOrders
     End Function
 
     ''' <summary>
@@ -497,7 +497,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     Friend Shared Function GetDataRow(ByVal scConnection As SqlConnection, _
             ByVal guidID As Guid) As clsDrWorkOrders
         ' Returns Nothing when no row has this ID.
-        Dim drT As clsDrWorkOrders = Nothing
+        Dim drWorkOrders As clsDrWorkOrders = Nothing
         Try
             Dim strSelect As String
             strSelect = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders] WHERE [ID] = @ID"
@@ -507,7 +507,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
                     Using dt As New clsDtWorkOrders
                         da.Fill(dt)
                         If dt.Rows.Count > 0 Then
-                            drT = CType(dt.Rows(0), clsDbWorkOrders.clsDrWorkOrders)
+                            drWorkOrders = CType(dt.Rows(0), clsDbWorkOrders.clsDrWorkOrders)
                         End If
                     End Using
                 End Using
@@ -517,7 +517,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetDataRow: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return drT
+        Return drWorkOrders
     End Function
 
 #End Region
@@ -529,14 +529,14 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     ''' is whatever the server returns.
     ''' </summary>
     Friend Shared Function GetDataTable(ByVal scConnection As SqlConnection) As clsDtWorkOrders
-        Dim dtT As clsDtWorkOrders
+        Dim dtWorkOrders As clsDtWorkOrders
         Try
             Dim strSelect As String
             strSelect = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders]"
             Using cm As New SqlCommand(strSelect, scConnection)
                 Using da As New SqlDataAdapter(cm)
-                    dtT = New clsDtWorkOrders
-                    da.Fill(dtT)
+                    dtWorkOrders = New clsDtWorkOrders
+                    da.Fill(dtWorkOrders)
                 End Using
             End Using
         Catch excT As System.Threading.ThreadAbortException
@@ -544,7 +544,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetDataTable: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return dtT
+        Return dtWorkOrders
     End Function
 
     ''' <summary>
@@ -552,15 +552,15 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     ''' the server as a bare ORDER BY.
     ''' </summary>
     Friend Shared Function GetDataTableSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection) As clsDtWorkOrders
-        Dim dtT As clsDtWorkOrders
+        Dim dtWorkOrders As clsDtWorkOrders
         Try
             Dim strSelect As String
             ValidateOrderBy(strOrderBy)
             strSelect = "SELECT [ID], [AutoID], [PurchaseOrderNo], [WorkOrderNo], [AssetCode], [EntityCode], [BayName], [IsUploaded], [IsExported], [IsActive], [DateInvoiced], [DateCreated], [DateUploaded], [DateExported] FROM [WorkOrders] ORDER BY " & strOrderBy
             Using cm As New SqlCommand(strSelect, scConnection)
                 Using da As New SqlDataAdapter(cm)
-                    dtT = New clsDtWorkOrders
-                    da.Fill(dtT)
+                    dtWorkOrders = New clsDtWorkOrders
+                    da.Fill(dtWorkOrders)
                 End Using
             End Using
         Catch excT As System.Threading.ThreadAbortException
@@ -568,7 +568,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetDataTable: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return dtT
+        Return dtWorkOrders
     End Function
 
     ''' <summary>
@@ -576,7 +576,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     ''' nothing matches.
     ''' </summary>
     Friend Shared Function GetDataTable(ByVal scConnection As SqlConnection, ByVal ParamArray aspParams() As SqlParameter) As clsDtWorkOrders
-        Dim dtT As clsDtWorkOrders
+        Dim dtWorkOrders As clsDtWorkOrders
         Try
             Dim strSelect As String
             Dim prm As SqlParameter
@@ -598,8 +598,8 @@ Partial Friend NotInheritable Class clsDbWorkOrders
             Using cm As New SqlCommand(strSelect, scConnection)
                 cm.Parameters.AddRange(aspParams)
                 Using da As New SqlDataAdapter(cm)
-                    dtT = New clsDtWorkOrders
-                    da.Fill(dtT)
+                    dtWorkOrders = New clsDtWorkOrders
+                    da.Fill(dtWorkOrders)
                 End Using
             End Using
         Catch excT As System.Threading.ThreadAbortException
@@ -607,7 +607,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetDataTable: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return dtT
+        Return dtWorkOrders
     End Function
 
     ''' <summary>
@@ -615,7 +615,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
     ''' parameter name is reported first.
     ''' </summary>
     Friend Shared Function GetDataTableSort(ByVal strOrderBy As String, ByVal scConnection As SqlConnection, ByVal ParamArray aspParams() As SqlParameter) As clsDtWorkOrders
-        Dim dtT As clsDtWorkOrders
+        Dim dtWorkOrders As clsDtWorkOrders
         Try
             Dim strSelect As String
             Dim prm As SqlParameter
@@ -639,8 +639,8 @@ Partial Friend NotInheritable Class clsDbWorkOrders
             Using cm As New SqlCommand(strSelect, scConnection)
                 cm.Parameters.AddRange(aspParams)
                 Using da As New SqlDataAdapter(cm)
-                    dtT = New clsDtWorkOrders
-                    da.Fill(dtT)
+                    dtWorkOrders = New clsDtWorkOrders
+                    da.Fill(dtWorkOrders)
                 End Using
             End Using
         Catch excT As System.Threading.ThreadAbortException
@@ -648,7 +648,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         Catch exc As Exception
             Throw New ApplicationException("clsDbWorkOrders.GetDataTable: Error retrieving data from table ""WorkOrders"": " & exc.Message, exc)
         End Try
-        Return dtT
+        Return dtWorkOrders
     End Function
 
 #End Region

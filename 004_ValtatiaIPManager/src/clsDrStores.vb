@@ -149,13 +149,13 @@ Partial Friend NotInheritable Class clsDbStores
             Dim drStores As clsDrStores = CType(NewRow, clsDrStores)
             ' The order must match the column order from InitClass: ID, Name, EntityCode,
             ' RivetCode. ItemArray assigns values by position.
-            Dim buff As Object() = New Object() { _
+            Dim columnValuesArray As Object() = New Object() { _
                   ID _
                 , Name _
                 , EntityCode _
                 , RivetCode _
                 }
-            drStores.ItemArray = buff
+            drStores.ItemArray = columnValuesArray
             Me.Rows.Add(drStores)
             Return drStores
         End Function
