@@ -61,7 +61,7 @@ Public Class ValtatiaIPService
             Dim blnResult As Boolean = False
             Dim blnIsPartsRequest As Boolean = False
             Dim strOutputPath As String = ""
-            Dim strPrefixXMLElementRootName As String = ""
+            Dim strWOLabelHeader As String = ""
 
             ' Each order has its own Try, so one bad row is logged and the remaining orders still
             ' run.
@@ -73,14 +73,14 @@ Public Class ValtatiaIPService
                 strSoldToCode = drWorkOrder.Item("EntityCode") & ""
                 strSoldToAccountNumber = drWorkOrder.Item("AccountNumber") & ""
                 blnIsPartsRequest = clsMethods.ParseBoolean(drWorkOrder.Item("IsPartsRequest"))
-                ' Parts requests go to the second inbox with a different root-name prefix. All
+                ' Parts requests go to the second inbox with a different work order label. All
                 ' other orders go to the main inbox.
                 If blnIsPartsRequest = True Then
                     strOutputPath = m_strMoProEGatewayInboxPath_Qube
-                    strPrefixXMLElementRootName = "Team Leader: "
+                    strWOLabelHeader = "Team Leader: "
                 Else
                     strOutputPath = m_strMoProEGatewayInboxPath
-                    strPrefixXMLElementRootName = "Work Order: "
+                    strWOLabelHeader = "Work Order: "
                 End If
 
                 ' A null ID or DateInvoiced throws here. The row is then logged and left
@@ -93,7 +93,7 @@ Public Class ValtatiaIPService
                 ' An order with no detail rows keeps blnResult False. It is warned about and
                 ' retried on every pass.
                 If dtWorkOrderDetailList.Rows.Count > 0 Then
-                    blnResult = objMopro.CreateSaleOrderXML(strOutputPath, strPrefixXMLElementRootName, strAutoID, strPONumber, strSoldToCode, strSoldToAccountNumber, strWorkOrderNo, strAssetCode, datDateInvoiced, dtWorkOrderDetailList)
+                    blnResult = objMopro.CreateSaleOrderXML(strOutputPath, strWOLabelHeader, strAutoID, strPONumber, strSoldToCode, strSoldToAccountNumber, strWorkOrderNo, strAssetCode, datDateInvoiced, dtWorkOrderDetailList)
                 Else
                     Log.LogWarning("No detail record for WO '" & strWorkOrderNo)
                 End If
