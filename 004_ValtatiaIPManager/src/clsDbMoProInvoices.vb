@@ -36,7 +36,7 @@ Friend NotInheritable Class clsDbMoProInvoices
         ' Only lines with a positive quantity are kept, which also stops the UnitCost division
         ' from dividing by zero.
         strSqlCommand += " WHERE debinv.Finalised=1 AND debinvline.qty_supplied >0 AND debinv.category1 IN (" & sbPlaceholders.ToString() & ")"
-        Dim odtMoProPaymentDetails As System.Data.DataTable
+        Dim odtMoProInvoices As System.Data.DataTable
         Try
             Using ccnMoProConnection As New OdbcConnection(g_strMoProODBCConnectionString)
                 ccnMoProConnection.Open()
@@ -46,9 +46,9 @@ Friend NotInheritable Class clsDbMoProInvoices
                         ' they must be added in list order.
                         cmdMoProCommand.Parameters.Add(New OdbcParameter("@category1_" & intIndex.ToString(), lstWorkOrderNo(intIndex)))
                     Next
-                    Using dadMoProPaymentDetails As Odbc.OdbcDataAdapter = New OdbcDataAdapter(cmdMoProCommand)
-                        odtMoProPaymentDetails = New DataTable("debinv")
-                        dadMoProPaymentDetails.Fill(odtMoProPaymentDetails)
+                    Using dadMoProInvoices As Odbc.OdbcDataAdapter = New OdbcDataAdapter(cmdMoProCommand)
+                        odtMoProInvoices = New DataTable("debinv")
+                        dadMoProInvoices.Fill(odtMoProInvoices)
                     End Using
                 End Using
                 ccnMoProConnection.Close()
@@ -57,7 +57,7 @@ Friend NotInheritable Class clsDbMoProInvoices
             ' The original exception is kept as the inner exception.
             Throw New System.ApplicationException("clsDbMoProInvoices.GetDbMoProInvoices: Error retrieving data from table ""debinv"": " & excError.Message, excError)
         End Try
-        Return odtMoProPaymentDetails
+        Return odtMoProInvoices
     End Function
 
     'Splits a comma separated list of work order numbers (optionally in single quotes) into its values.
