@@ -12,11 +12,7 @@ Public Class frmMain
     Private Sub UltraToolbarsManager1_ToolClick(ByVal sender As Object, ByVal e As Infragistics.Win.UltraWinToolbars.ToolClickEventArgs) Handles UltraToolbarsManager1.ToolClick
         Try
 
-            Dim sKey As String
-
-            sKey = e.Tool.Key
-
-            Select Case sKey
+            Select Case e.Tool.Key
                 ' This is the tool's Key, while the ribbon caption reads "Configuration".
                 Case "Database"
                     Using frm As New frmConfiguration
