@@ -111,8 +111,7 @@ Public Class frmItemView
                 Case "ExportExcel"
                     If (m_dtData IsNot Nothing) AndAlso (m_dtData.Rows.Count > 0) Then
                         If (SaveFileDialog1.ShowDialog() = DialogResult.OK) Then
-                            Dim strFileName As String = SaveFileDialog1.FileName
-                            UltraGridExcelExporter1.Export(gvData, strFileName)
+                            UltraGridExcelExporter1.Export(gvData, SaveFileDialog1.FileName)
                             MessageBox.Show("Exported Successfully!", "Information")
                         End If
                     Else
@@ -124,22 +123,20 @@ Public Class frmItemView
                     ' An active row is required, but label lines come only from the selected rows.
                     ' The header line is always written first.
                     If gvData.ActiveRow IsNot Nothing Then
-                        Dim clsLabelPrinting As New clsLabelPrinting(g_strExLabelAppPath)
-                        Dim strData As New StringBuilder
+                        Dim objLabelPrinting As New clsLabelPrinting(g_strExLabelAppPath)
+                        Dim sbData As New StringBuilder
 
-                        Dim strHeader As String = """ItemNumber"", ""ItemDescription"""
-                        strData.AppendLine(strHeader)
+                        sbData.AppendLine("""ItemNumber"", ""ItemDescription""")
 
                         For Each row As UltraWinGrid.UltraGridRow In gvData.Selected.Rows
                             Dim strItemNumber As String = row.Cells("ItemNumber").Value & ""
                             Dim strItemDescription As String = row.Cells("ItemDescription").Value & ""
 
-                            Dim strContent As String = """" & strItemNumber & """, """ & strItemDescription & """"
-                            strData.AppendLine(strContent)
+                            sbData.AppendLine("""" & strItemNumber & """, """ & strItemDescription & """")
                         Next
 
-                        clsLabelPrinting.WriteExLabelData(g_strExLabelDataPath, strData.ToString)
-                        clsLabelPrinting.PrintLabel(g_strExLabelTemplatePath, g_strExLabelDataPath, "", 1)
+                        objLabelPrinting.WriteExLabelData(g_strExLabelDataPath, sbData.ToString)
+                        objLabelPrinting.PrintLabel(g_strExLabelTemplatePath, g_strExLabelDataPath, "", 1)
                     End If
             End Select
         Catch ex As Exception
@@ -150,18 +147,18 @@ Public Class frmItemView
     Private Sub gvData_InitializeLayout(sender As Object, e As Infragistics.Win.UltraWinGrid.InitializeLayoutEventArgs) Handles gvData.InitializeLayout
         Try
             Dim layout As Infragistics.Win.UltraWinGrid.UltraGridLayout = e.Layout
-            Dim _gridbandBase As UltraWinGrid.UltraGridBand = layout.Bands(0)
+            Dim band As UltraWinGrid.UltraGridBand = layout.Bands(0)
 
             layout.AutoFitStyle = UltraWinGrid.AutoFitStyle.ResizeAllColumns
-            _gridbandBase.Columns("ItemNumber").Header.Caption = "Item Code"
+            band.Columns("ItemNumber").Header.Caption = "Item Code"
             ' AutoFit resizes all columns, but the item code column is capped at 250 pixels.
-            _gridbandBase.Columns("ItemNumber").MaxWidth = 250
-            _gridbandBase.Columns("ItemDescription").Header.Caption = "Item Description"
-            _gridbandBase.Columns("BasePrice").Header.Caption = "Base Price"
+            band.Columns("ItemNumber").MaxWidth = 250
+            band.Columns("ItemDescription").Header.Caption = "Item Description"
+            band.Columns("BasePrice").Header.Caption = "Base Price"
             ' For example, 1234.5 shows as $1,234.50.
-            _gridbandBase.Columns("BasePrice").Format = "$#,##0.00"
-            _gridbandBase.Columns("Price").Header.Caption = "Rivet's Price"
-            _gridbandBase.Columns("Price").Format = "$#,##0.00"
+            band.Columns("BasePrice").Format = "$#,##0.00"
+            band.Columns("Price").Header.Caption = "Rivet's Price"
+            band.Columns("Price").Format = "$#,##0.00"
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Error")
         End Try
