@@ -1,16 +1,16 @@
 Imports System.ComponentModel
 
 Public Class frmWaitingStatus
-    Dim m_bgWorkerSyncData As BackgroundWorker = Nothing
+    Dim m_bgWorker As BackgroundWorker = Nothing
 
-    Public Sub New(ByVal strFormTitle As String, ByVal bgWorkerSyncData As BackgroundWorker)
+    Public Sub New(ByVal strStatusText As String, ByVal bgWorker As BackgroundWorker)
 
         ' This call is required by the designer.
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        m_bgWorkerSyncData = bgWorkerSyncData
-        Me.lblStatus.Text = strFormTitle
+        m_bgWorker = bgWorker
+        Me.lblStatus.Text = strStatusText
     End Sub
 
     ''' <summary>
@@ -29,7 +29,7 @@ Public Class frmWaitingStatus
     ''' </summary>
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         If MessageBox.Show("Are you sure you want to stop it?", "Confirm...", System.Windows.Forms.MessageBoxButtons.YesNo, MessageBoxIcon.Question) = Windows.Forms.DialogResult.Yes Then
-            m_bgWorkerSyncData.CancelAsync()
+            m_bgWorker.CancelAsync()
             ' Closed before it is disposed: a modal form disposed first leaves its owner disabled under Mono.
             Me.Close()
             Me.Dispose()
