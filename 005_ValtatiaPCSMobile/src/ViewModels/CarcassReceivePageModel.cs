@@ -392,7 +392,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 // reported by the catch below.
                 DateTime dteProductionDate = objBarcode.CarcassDate.Value;
 
-                long lngKillNumber_GT = -1;
+                long lngInternalKillNumber = -1;
                 int intPigID = 0;
                 int intSide = 1;
 
@@ -408,7 +408,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 // character 5 ("2").
                 if (strKillNumber.Trim().Length == 10)
                 {
-                    lngKillNumber_GT = Converters.ConvertToLong(strKillNumber.Trim().Substring(0, 5) + dteProductionDate.ToString("yyMMdd"));
+                    lngInternalKillNumber = Converters.ConvertToLong(strKillNumber.Trim().Substring(0, 5) + dteProductionDate.ToString("yyMMdd"));
                     intPigID = Converters.ConvertToInteger(strKillNumber.Trim().Substring(1, 4));
                     intSide = Converters.ConvertToInteger(strKillNumber.Trim().Substring(5, 1));
                 }
@@ -419,20 +419,20 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                 // ConvertToLong gives a negative value here when the combined text is not numeric;
                 // such a value is rejected.
-                if (lngKillNumber_GT < 0)
+                if (lngInternalKillNumber < 0)
                 {
                     throw new AlertException("Kill Number is Invalid!");
                 }
 
                 //Check if Kill is already associated with a different batch
-                string strBatchNo = DBSQLBatchDetails.GetBatchNo(MyDeclaration.SQLConnectionString, lngKillNumber_GT);
+                string strBatchNo = DBSQLBatchDetails.GetBatchNo(MyDeclaration.SQLConnectionString, lngInternalKillNumber);
                 // A null batch number means the kill is in no batch yet. A kill already in this
                 // same batch is allowed, so further sides or quarters can be added to it.
                 if (strBatchNo != null)
                 {
                     if (Converters.ConvertToLong(strBatchNo) != SelectedBatch.BatchNo)
                     {
-                        throw new AlertException("Kill Number (" + lngKillNumber_GT.ToString() + ") is already associated with Batch No " + strBatchNo + "!");
+                        throw new AlertException("Kill Number (" + lngInternalKillNumber.ToString() + ") is already associated with Batch No " + strBatchNo + "!");
                     }
                 }
 
@@ -440,7 +440,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 // exact same label is refused; other sides of the same body pass.
                 if (!DBSQLKill.CheckKillDone(MyDeclaration.SQLConnectionString, strKillNumber, intPigID, dteProductionDate))
                 {
-                    await SaveDataAsync(strKillNumber, lngKillNumber_GT, intPigID, intSide, decWeight, SelectedSize, dteProductionDate, objBarcode.GradeCode, strProductCode);
+                    await SaveDataAsync(strKillNumber, lngInternalKillNumber, intPigID, intSide, decWeight, SelectedSize, dteProductionDate, objBarcode.GradeCode, strProductCode);
                     EmitSuccess();
                 }
                 else
@@ -525,62 +525,60 @@ namespace Valtatia.PCS.Mobile.ViewModels
         private async Task SaveDataAsync(string strKillNumber, long lngInternalKillNumber, int intBodyNo, int intSide, decimal decWgt, PCSSize objSize, DateTime dteCarcassDate, string strfldGradeCode, string strProductCode = "")
         {
             //Save Kill Number
-            long lngInternalKillNumber_ = lngInternalKillNumber;
-            string strClass = "";
+            string strfldKillNLISNo = "";
             DateTime dteDateofKill = dteCarcassDate;
             decimal decWarmCarcass = decWgt;
-            short shtSex = 0;
+            short shtfldKillFatScore = 0;
             short shtOperator = (short)AppSettings.Instance.Operator.OperatorCode;
-            bool bleNotGrading = false;
-            string strTemp = "";
-            string strShift = "";
-            string strID = "";
-            int intBodyNo_ = intBodyNo;
-            short shtRFI = 0;
-            bool bleKO = false;
-            short shtSupervisor = 0;
-            string strKillBatchClosure = "";
-            string strKillNote = "";
-            decimal decfldKillPercentageBoneless = decimal.Zero;
-            decimal decfldKillPercentageBonein = decimal.Zero;
-            int intfldKillSupervisorEditTotal = 0;
-            int intfldKillOperatorEditTotal = 0;
-            int intfldKillQATransferTotal = 0;
-            string strfldKillGradingDoneBy = "";
-            decimal decfldKillWeight = decimal.Zero;
-            string strfldKillCreatedBy = "";
-            long lngfldKillBatchID = 0;
-            decimal decfldKillTempCarcassWeight1 = decimal.Zero;
-            decimal decfldKillTempCarcassWeight2 = decimal.Zero;
-            string strfldKillSide1WeightReason = "";
-            string strfldKillSide2WeightReason = "";
-            string strfldKillSide3WeightReason = "";
-            string strfldKillSide4WeightReason = "";
-            string strfldKillGrade = "";
-            string strfldKillD2D = "";
-            string strfldKillDefectFound = "";
-            string strfldKillCarcassEANBarcode = "";
-            decimal decfldKillBarcodeWeight = decimal.Zero;
-            bool blnfldKillAutoWeightingOverride = false;
-            short shtfldKillCondemnFrom = 0;
-            short shtfldKillCondemnTo = 0;
-            short shtfldKillScanningMode = 0;
-            short shtfldKillLefSideRFI = 0;
-            short shtfldKillRightSideRFI = 0;
+            bool blnfldKillNLISExported = false;
+            string strfldRFID = "";
+            string strfldBruiseRight = "";
+            string strfldBruiseLeft = "";
+            short shtfldMSAOSS = 0;
+            bool blnfldMSAFatDist = false;
+            short shtfldMSAHumpHeight = 0;
+            string strfldMSADNABarcode = "";
+            string strfldMSAMeatColour = "";
+            decimal decfldMSAPHU = decimal.Zero;
+            decimal decfldMSAAUSMB = decimal.Zero;
+            int intfldMSAMB = 0;
+            int intfldKillTrim = 0;
+            int intfldKillDentition = 0;
+            string strfldKillNote = "";
+            decimal decfldPriceAdjust = decimal.Zero;
+            string strfldMuscleScore = "";
+            long lngfldLotID = 0;
+            decimal decfldKillRightSideWeight = decimal.Zero;
             decimal decfldKillLeftSideWeight = decimal.Zero;
-            string strfldKillMitchellGradeCode = "";
-            string strfldKillNewZealandGradeCode = "";
-            int intfldKillLeftSideBodyNumber = 0;
-            int intfldKillRightSideBodyNumber = 0;
-            int intfldKillLegBodyNumber = 0;
-            string strfldKillLeftSideCarcassEANBarcode = "";
-            int intfldKillLeftSideScanQty = 0;
-            int intfldKillRightSideScanQty = 0;
-            string strfldKillRightSideCarcassEANBarcode = "";
-            string strfldKillRENotes = "";
-            decimal decfldKillColdCarcassWeight = decimal.Zero;
-            string strfldKillQACheckedBy = "";
-            string strfldKillCarcassWeightBarcode = "";
+            string strfldMSABoningGroup = "";
+            string strfldEarTag = "";
+            string strfldKillNLISUploadNo = "";
+            string strfldKillLeftCondemedReason = "";
+            string strfldKillLeftCondemed = "";
+            string strfldKillRightCondemedReason = "";
+            string strfldKillRightCondemed = "";
+            string strfldKillTailtag = "";
+            decimal decfldKillTareWeight = decimal.Zero;
+            bool blnfldKillDataModified = false;
+            short shtfldMSAGradeCode = 0;
+            short shtfldMSARib = 0;
+            short shtfldMSARibFat = 0;
+            short shtfldMSAEMA = 0;
+            short shtfldMSAFatColour = 0;
+            decimal decfldMSALoinTemp = decimal.Zero;
+            string strfldMSAGrader = "";
+            string strfldKillSex = "";
+            int intfldMSAChainNo = 0;
+            int intfldMSAHidePullerDamage = 0;
+            int intfldMSAFailMisc = 0;
+            string strfldMSAButtShape = "";
+            int intfldMSAWeightClass = 0;
+            int intfldMSAIndex = 0;
+            string strfldMSAFatClass = "";
+            string strfldKillDamageNote = "";
+            decimal decfldKillLiveWgt = decimal.Zero;
+            string strKillRFIDRight = "";
+            string strKillRFIDLeft = "";
 
             long lngBatchDetailID = -1;
             BatchDetails objBatchDetail = null;
@@ -613,64 +611,64 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     // date, warm weight, operator, grade code, body number and default kill
                     // destination come from this scan.
                     DBSQLKill.InsertWithKey(MyDeclaration.SQLConnectionString,
-                                            lngInternalKillNumber_,
-                                            strClass,
+                                            lngInternalKillNumber,
+                                            strfldKillNLISNo,
                                             dteDateofKill,
                                             decWarmCarcass,
-                                            shtSex,
+                                            shtfldKillFatScore,
                                             shtOperator,
-                                            bleNotGrading,
-                                            strTemp,
+                                            blnfldKillNLISExported,
+                                            strfldRFID,
                                             strfldGradeCode,
-                                            strShift,
-                                            strID,
-                                            intBodyNo_,
-                                            shtRFI,
-                                            bleKO,
-                                            shtSupervisor,
-                                            strKillBatchClosure,
-                                            strKillNote,
-                                            decfldKillPercentageBoneless,
-                                            decfldKillPercentageBonein,
-                                            intfldKillSupervisorEditTotal,
-                                            intfldKillOperatorEditTotal,
-                                            intfldKillQATransferTotal,
-                                            strfldKillGradingDoneBy,
-                                            decfldKillWeight,
-                                            strfldKillCreatedBy,
-                                            lngfldKillBatchID,
-                                            decfldKillTempCarcassWeight1,
-                                            decfldKillTempCarcassWeight2,
-                                            strfldKillSide1WeightReason,
-                                            strfldKillSide2WeightReason,
-                                            strfldKillSide3WeightReason,
-                                            strfldKillSide4WeightReason,
-                                            strfldKillGrade,
-                                            strfldKillD2D,
-                                            strfldKillDefectFound,
-                                            strfldKillCarcassEANBarcode,
-                                            decfldKillBarcodeWeight,
-                                            blnfldKillAutoWeightingOverride,
-                                            shtfldKillCondemnFrom,
-                                            shtfldKillCondemnTo,
-                                            shtfldKillScanningMode,
-                                            shtfldKillLefSideRFI,
-                                            shtfldKillRightSideRFI,
+                                            strfldBruiseRight,
+                                            strfldBruiseLeft,
+                                            intBodyNo,
+                                            shtfldMSAOSS,
+                                            blnfldMSAFatDist,
+                                            shtfldMSAHumpHeight,
+                                            strfldMSADNABarcode,
+                                            strfldMSAMeatColour,
+                                            decfldMSAPHU,
+                                            decfldMSAAUSMB,
+                                            intfldMSAMB,
+                                            intfldKillTrim,
+                                            intfldKillDentition,
+                                            strfldKillNote,
+                                            decfldPriceAdjust,
+                                            strfldMuscleScore,
+                                            lngfldLotID,
+                                            decfldKillRightSideWeight,
                                             decfldKillLeftSideWeight,
-                                            strfldKillMitchellGradeCode,
-                                            strfldKillNewZealandGradeCode,
-                                            intfldKillLeftSideBodyNumber,
-                                            intfldKillRightSideBodyNumber,
-                                            intfldKillLegBodyNumber,
-                                            strfldKillLeftSideCarcassEANBarcode,
-                                            intfldKillLeftSideScanQty,
-                                            intfldKillRightSideScanQty,
-                                            strfldKillRightSideCarcassEANBarcode,
-                                            strfldKillRENotes,
+                                            strfldMSABoningGroup,
+                                            strfldEarTag,
+                                            strfldKillNLISUploadNo,
+                                            strfldKillLeftCondemedReason,
+                                            strfldKillLeftCondemed,
+                                            strfldKillRightCondemedReason,
+                                            strfldKillRightCondemed,
+                                            strfldKillTailtag,
+                                            decfldKillTareWeight,
+                                            blnfldKillDataModified,
+                                            shtfldMSAGradeCode,
+                                            shtfldMSARib,
+                                            shtfldMSARibFat,
+                                            shtfldMSAEMA,
+                                            shtfldMSAFatColour,
+                                            decfldMSALoinTemp,
+                                            strfldMSAGrader,
+                                            strfldKillSex,
+                                            intfldMSAChainNo,
+                                            intfldMSAHidePullerDamage,
+                                            intfldMSAFailMisc,
+                                            strfldMSAButtShape,
+                                            intfldMSAWeightClass,
+                                            intfldMSAIndex,
+                                            strfldMSAFatClass,
+                                            strfldKillDamageNote,
                                             m_lngfldKillDestinationID,
-                                            decfldKillColdCarcassWeight,
-                                            strfldKillQACheckedBy,
-                                            strfldKillCarcassWeightBarcode);
+                                            decfldKillLiveWgt,
+                                            strKillRFIDRight,
+                                            strKillRFIDLeft);
 
                     // Runs only right after the insert, never for a kill that already existed.
                     DBSQLKill.UpdateKill(MyDeclaration.SQLConnectionString, lngInternalKillNumber);
@@ -1215,13 +1213,13 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     throw new AlertException("Kill Number is invalid!");
                 }
 
-                long lngKillNumber_GT = -1;
+                long lngInternalKillNumber = -1;
                 int intPigID = 0;
                 int intSide = 1;
 
                 if (strKillNo.Trim().Length == 10)
                 {
-                    lngKillNumber_GT = Converters.ConvertToLong(strKillNo.Trim().Substring(0, 5) + dteProductionDate.ToString("yyMMdd"));
+                    lngInternalKillNumber = Converters.ConvertToLong(strKillNo.Trim().Substring(0, 5) + dteProductionDate.ToString("yyMMdd"));
                     intPigID = Converters.ConvertToInteger(strKillNo.Trim().Substring(1, 4));
                     intSide = Converters.ConvertToInteger(strKillNo.Trim().Substring(5, 1));
                 }
@@ -1230,24 +1228,24 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     throw new AlertException("Kill Number is invalid (" + strKillNo + ")!");
                 }
 
-                if (lngKillNumber_GT < 0)
+                if (lngInternalKillNumber < 0)
                 {
                     throw new AlertException("Kill Number is Invalid!");
                 }
 
                 //Check if Kill is already associated with a different batch
-                string strBatchNo = DBSQLBatchDetails.GetBatchNo(MyDeclaration.SQLConnectionString, lngKillNumber_GT);
+                string strBatchNo = DBSQLBatchDetails.GetBatchNo(MyDeclaration.SQLConnectionString, lngInternalKillNumber);
                 if (strBatchNo != null)
                 {
                     if (Converters.ConvertToLong(strBatchNo) != SelectedBatch.BatchNo)
                     {
-                        throw new AlertException("Kill Number (" + lngKillNumber_GT.ToString() + ") is already associated with Batch No " + strBatchNo + "!");
+                        throw new AlertException("Kill Number (" + lngInternalKillNumber.ToString() + ") is already associated with Batch No " + strBatchNo + "!");
                     }
                 }
 
                 if (!DBSQLKill.CheckKillDone(MyDeclaration.SQLConnectionString, strKillNo, intPigID, dteProductionDate))
                 {
-                    await SaveDataAsync(strKillNo, lngKillNumber_GT, intPigID, intSide, decWgt, SelectedSize, dteProductionDate, "", "");
+                    await SaveDataAsync(strKillNo, lngInternalKillNumber, intPigID, intSide, decWgt, SelectedSize, dteProductionDate, "", "");
                 }
                 else
                 {
