@@ -241,11 +241,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 throw new AlertException("Carton Count Mode invalid format!");
             }
 
-            int intCount2 = DBSQLSMSOrder.UpdateCartonCounts(MyDeclaration.SQLSMSConnectionString, clnOrder);
+            int intRowsUpdated = DBSQLSMSOrder.UpdateCartonCounts(MyDeclaration.SQLSMSConnectionString, clnOrder);
 
             // A result below 1 means no order row was updated, which is reported to the user
             // instead of moving on to the next mode.
-            if (intCount2 < 1)
+            if (intRowsUpdated < 1)
             {
                 throw new AlertException("Unable to update carton counts!");
             }

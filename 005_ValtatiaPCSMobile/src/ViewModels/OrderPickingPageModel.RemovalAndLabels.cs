@@ -103,12 +103,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
 							}
 						}
 
-						int intTemp = 0;
+						int intScanLogReceived = 0;
 						// Scan logs are written as already received only at the HOBART site; every
 						// other site writes 0.
 						if (AppSettings.Instance.DefaultSite.ToUpper() == "HOBART")
 						{
-							intTemp = 1;
+							intScanLogReceived = 1;
 						}
 
 
@@ -129,7 +129,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 							drScanLog["ScanLogExpDate"] = DateTime.Now;
 							drScanLog["OrderID"] = SelectedOrder.OrderID;
 							drScanLog["fldTransactionID"] = -99;
-							drScanLog["ScanLogReceived"] = intTemp;
+							drScanLog["ScanLogReceived"] = intScanLogReceived;
 							drScanLog["ScanLogDispatched"] = 0;
 							drScanLog["ScanLogValidated"] = 0;
 							m_dtScanLogs.Rows.Add(drScanLog);

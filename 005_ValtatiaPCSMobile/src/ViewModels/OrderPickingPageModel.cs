@@ -1267,7 +1267,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         tempOrder.OrderNote = RemoveNoteByValue(tempOrder.OrderNote, "FRESH", tempOrder.OrderFreshCount.ToString());
                         // Keeps the carton count from before the subtraction, because the existing
                         // CARTONS tag in the note still holds the old number and is located by it.
-                        int ordCC1 = tempOrder.OrderCartonCount;
+                        int intCartonCountBeforeFresh = tempOrder.OrderCartonCount;
                         // Fresh cartons are part of the order carton total. For example, a total
                         // of 10 with 4 fresh leaves 6, and the CARTONS tag changes from 10 to 6.
                         tempOrder.OrderCartonCount -= tempOrder.OrderFreshCount;
@@ -1276,11 +1276,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         // count exceeded the total.
                         if (tempOrder.OrderCartonCount < 1)
                         {
-                            tempOrder.OrderNote = RemoveNoteByValue(tempOrder.OrderNote, "CARTONS", ordCC1.ToString());
+                            tempOrder.OrderNote = RemoveNoteByValue(tempOrder.OrderNote, "CARTONS", intCartonCountBeforeFresh.ToString());
                         }
                         else
                         {
-                            tempOrder.OrderNote = AlterNoteByKey("CARTONS", tempOrder.OrderNote, tempOrder.OrderCartonCount.ToString(), ordCC1.ToString());
+                            tempOrder.OrderNote = AlterNoteByKey("CARTONS", tempOrder.OrderNote, tempOrder.OrderCartonCount.ToString(), intCartonCountBeforeFresh.ToString());
                         }
                         // Zeroed only after the subtraction above has used the old fresh count.
                         tempOrder.OrderFreshCount = 0;
@@ -1289,17 +1289,17 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         tempOrder.OrderNote = RemoveNoteByValue(tempOrder.OrderNote, "FROZEN", tempOrder.OrderFrozenCount.ToString());
                         // Same sequence as FRESH. The old total is captured so the CARTONS tag can
                         // be found by its current value.
-                        int ordCC2 = tempOrder.OrderCartonCount;
+                        int intCartonCountBeforeFrozen = tempOrder.OrderCartonCount;
                         // For example, a total of 6 with 2 frozen leaves 4, and the CARTONS tag
                         // changes from 6 to 4.
                         tempOrder.OrderCartonCount -= tempOrder.OrderFrozenCount;
                         if (tempOrder.OrderCartonCount < 1)
                         {
-                            tempOrder.OrderNote = RemoveNoteByValue(tempOrder.OrderNote, "CARTONS", ordCC2.ToString());
+                            tempOrder.OrderNote = RemoveNoteByValue(tempOrder.OrderNote, "CARTONS", intCartonCountBeforeFrozen.ToString());
                         }
                         else
                         {
-                            tempOrder.OrderNote = AlterNoteByKey("CARTONS", tempOrder.OrderNote, tempOrder.OrderCartonCount.ToString(), ordCC2.ToString());
+                            tempOrder.OrderNote = AlterNoteByKey("CARTONS", tempOrder.OrderNote, tempOrder.OrderCartonCount.ToString(), intCartonCountBeforeFrozen.ToString());
                         }
                         tempOrder.OrderFrozenCount = 0;
                         break;

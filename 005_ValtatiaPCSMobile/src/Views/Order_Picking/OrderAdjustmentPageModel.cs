@@ -769,18 +769,18 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             try
             {
                 await ScreenLoading("Loading...");
-                int rV = 0;
+                int intRowsDeleted = 0;
                 if (IsCredit)
                 {
-                    rV = DBSQLSMSOrderDetail.Delete(AppSettings.Instance.SQLSMSConnectionString, SelectedCreditDetail);
-                    if (rV > 0) CreditDetailList.Remove(SelectedCreditDetail);
+                    intRowsDeleted = DBSQLSMSOrderDetail.Delete(AppSettings.Instance.SQLSMSConnectionString, SelectedCreditDetail);
+                    if (intRowsDeleted > 0) CreditDetailList.Remove(SelectedCreditDetail);
                 }
                 else
                 {
-                    rV = DBSQLSMSOrderDetail.Delete(AppSettings.Instance.SQLSMSConnectionString, SelectedOrderDetail);
-                    if (rV > 0) OrderDetailList.Remove(SelectedOrderDetail);
+                    intRowsDeleted = DBSQLSMSOrderDetail.Delete(AppSettings.Instance.SQLSMSConnectionString, SelectedOrderDetail);
+                    if (intRowsDeleted > 0) OrderDetailList.Remove(SelectedOrderDetail);
                 }
-                if (rV < 1) throw new AlertException("Unable to remove the line item!");
+                if (intRowsDeleted < 1) throw new AlertException("Unable to remove the line item!");
             }
             catch (Exception eExcpetion)
             {

@@ -167,9 +167,9 @@ namespace Valtatia.PCS.Mobile.Views.System
                     // The central database is written first, and the local copy is changed only
                     // when at least one row was affected. If no row changed, nothing is shown and
                     // the popup still closes because blnIsError stays false.
-                    int x = DBSQLProduct.UpdateProductEAN(MyDeclaration.SQLConnectionString, SelectedProduct.ProductCode, ProductEANBarcode);
+                    int intRowsUpdated = DBSQLProduct.UpdateProductEAN(MyDeclaration.SQLConnectionString, SelectedProduct.ProductCode, ProductEANBarcode);
 
-                    if (x > 0)
+                    if (intRowsUpdated > 0)
                     {
                         SelectedProduct.ProductEANBarcode = ProductEANBarcode;
                         await App.Database.UpdateProduct(SelectedProduct);
