@@ -721,18 +721,18 @@ namespace Valtatia.PCS.Mobile.ViewModels
             string strSerialNotes = strNote.Trim();
             // The search looks for the key with a colon first. Callers pass "SERIAL NO" without
             // the colon, so this matches the "SERIAL NO:" text that AppendNoteByKey writes.
-            int intSerialStart = strSerialNotes.IndexOf(strKey + ":");
+            int intKeyStart = strSerialNotes.IndexOf(strKey + ":");
 
             //Just incase the serial no key isnt ending with a semicolon, 
             //example: Serial Nos: 120987,120988...
-            if (intSerialStart < 0)
+            if (intKeyStart < 0)
             {
                 // A second try matches the plural form, for example "SERIAL NOS:", so notes
                 // written in that style are still parsed.
-                intSerialStart = strSerialNotes.IndexOf(strKey + "S:");
+                intKeyStart = strSerialNotes.IndexOf(strKey + "S:");
             }
 
-            if (intSerialStart < 0)
+            if (intKeyStart < 0)
                 return lstSerialNo;
 
             // A note can hold both sections, for example "SERIAL NO: 5, 6 PALLET NO: 12". Text
@@ -740,27 +740,27 @@ namespace Valtatia.PCS.Mobile.ViewModels
             // the cut, the other section's numbers would be read as values of this key.
             if (strKey == "SERIAL NO")
             {
-                int intPalleltStart = strSerialNotes.IndexOf("PALLET NO");
-                if (intPalleltStart > intSerialStart)
+                int intPalletStart = strSerialNotes.IndexOf("PALLET NO");
+                if (intPalletStart > intKeyStart)
                 {
-                    // Remove(index) keeps only the text before the other key. intSerialStart comes
+                    // Remove(index) keeps only the text before the other key. intKeyStart comes
                     // before it, so the Substring that follows still works.
-                    strSerialNotes = strSerialNotes.Remove(intPalleltStart);
+                    strSerialNotes = strSerialNotes.Remove(intPalletStart);
                 }
             }
             else
             {
-                int intSerialStar = strSerialNotes.IndexOf("SERIAL NO");
-                if (intSerialStar > intSerialStart)
+                int intSerialStart = strSerialNotes.IndexOf("SERIAL NO");
+                if (intSerialStart > intKeyStart)
                 {
-                    strSerialNotes = strSerialNotes.Remove(intSerialStar);
+                    strSerialNotes = strSerialNotes.Remove(intSerialStart);
                 }
             }
 
             // The text is trimmed to start at the key. The key, every "S" and every colon are then
             // removed, which strips "SERIAL NO:" or "SERIAL NOS:" down to the comma list. Example:
             // "SERIAL NOS: 120987,120988" gives "120987,120988".
-            strSerialNotes = strSerialNotes.Substring(intSerialStart);
+            strSerialNotes = strSerialNotes.Substring(intKeyStart);
             strSerialNotes = strSerialNotes.Trim().Replace(strKey, "");
             // This removes every capital S in the rest of the note, not just the plural suffix.
             // Any letter S left among the values is gone before the split.
@@ -1231,9 +1231,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
             if (lstSerialNos.Count > 0)
             {
-                foreach (string intItem in lstSerialNos)
+                foreach (string strSerialNo in lstSerialNos)
                 {
-                    this.m_lstScannedSerialList.Remove(intItem);
+                    this.m_lstScannedSerialList.Remove(strSerialNo);
                     // Each serial listed in the note takes one carton off the count. Cartons added
                     // by pallet scans are not listed as serials here, so deleting a pallet line
                     // does not take them back off m_intCartonCount.
