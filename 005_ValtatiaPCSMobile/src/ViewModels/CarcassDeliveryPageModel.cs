@@ -62,7 +62,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         private ObservableRangeCollection<Delivery> m_lstCarcassDeliveryList = new ObservableRangeCollection<Delivery>();
         private ObservableRangeCollection<DeliveryItems> m_lstCarcassDeliveryItemList = new ObservableRangeCollection<DeliveryItems>();
         private List<string> m_lstSizeList = new List<string>();
-        private string m_objSelectedSize = null;
+        private string m_strSelectedSize = null;
         private string m_strDeliveryID = "";
         private string m_strUpdateDeliveryID = "";
         private DateTime m_dteSearchDeliveryDate = DateTime.Now;
@@ -313,12 +313,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
         {
             set
             {
-                m_objSelectedSize = value;
+                m_strSelectedSize = value;
                 RaisePropertyChanged("SelectedSize");
             }
             get
             {
-                return m_objSelectedSize;
+                return m_strSelectedSize;
             }
         }
 
@@ -1002,7 +1002,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         /// FormCheck plus a kill number check, used for manual and scale adds. ConvertToLong giving
         /// a value below 0 is treated as empty or not numeric.
         /// </summary>
-        public String FormCheck_2()
+        public String FormCheckWithKillNumber()
         {
             String strAlert = "";
             if (String.IsNullOrWhiteSpace(DeliveryID))
@@ -1427,7 +1427,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 scConnection.Open();
                  try
                 {
-                    string strMessage = FormCheck_2();
+                    string strMessage = FormCheckWithKillNumber();
 
                     if (strMessage == "")
                     {

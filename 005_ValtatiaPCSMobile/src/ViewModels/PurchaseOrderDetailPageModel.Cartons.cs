@@ -444,15 +444,15 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                             if (this.IsTransactionAdditional)
                             {
-                                var myRow2 = m_dtTransactionAdditional.NewRow();
-                                myRow2["fldTransactionID"] = lngTransactionID;
-                                myRow2["fldPalletLocationID"] = lngLocationID;
-                                myRow2["CreatedDateTime"] = DateTime.Now;
-                                myRow2["ModifiedDateTime"] = DateTime.Now;
-                                myRow2["fldPreviousLocationID"] = lngLocationID;
-                                myRow2["fldOperatorCode"] = AppSettings.Instance.Operator.OperatorCode;
-                                myRow2["TransactionAdditionalStatus"] = "Created";
-                                m_dtTransactionAdditional.Rows.Add(myRow2);
+                                var drTransactionAdditional = m_dtTransactionAdditional.NewRow();
+                                drTransactionAdditional["fldTransactionID"] = lngTransactionID;
+                                drTransactionAdditional["fldPalletLocationID"] = lngLocationID;
+                                drTransactionAdditional["CreatedDateTime"] = DateTime.Now;
+                                drTransactionAdditional["ModifiedDateTime"] = DateTime.Now;
+                                drTransactionAdditional["fldPreviousLocationID"] = lngLocationID;
+                                drTransactionAdditional["fldOperatorCode"] = AppSettings.Instance.Operator.OperatorCode;
+                                drTransactionAdditional["TransactionAdditionalStatus"] = "Created";
+                                m_dtTransactionAdditional.Rows.Add(drTransactionAdditional);
                             }
 
                             var myRow = m_dtXStock.NewRow();

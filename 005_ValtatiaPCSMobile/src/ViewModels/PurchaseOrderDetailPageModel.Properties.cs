@@ -222,15 +222,15 @@ namespace Valtatia.PCS.Mobile.ViewModels
 					throw new PurchaseOrderException("Please enter a Batch Number! Do you wish to enter a batch number?");
                 }
 
-                var blProduct = App.Database.GetProduct(OrderDetailList[intIndex].ProductCode, true);
-                if (blProduct == null)
+                var objProduct = App.Database.GetProduct(OrderDetailList[intIndex].ProductCode, true);
+                if (objProduct == null)
                     throw new AlertException("Product " + OrderDetailList[intIndex].ProductCode + " could not found!");
 
-                int intPieces = blProduct.ProductPieces;
+                int intPieces = objProduct.ProductPieces;
 
 				// Traceable products need a scanned serial per carton, so a blank receival books
 				// nothing for them and leaves the line unchanged.
-				if(blProduct.ProductTraceble)
+				if(objProduct.ProductTraceble)
 				{
 					return;
 				}
@@ -255,10 +255,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
 					if(OrderDetailList[intIndex].OrderDetailQtyWeightReceived>0)
 						productWeight = productWeight - OrderDetailList[intIndex].OrderDetailQtyWeightReceived;
 
-					if(blProduct.ProductFixWeight!=null)
+					if(objProduct.ProductFixWeight!=null)
 					{
-						if(blProduct.ProductFixWeight.Value >0)
-							decProductQty = productWeight / blProduct.ProductFixWeight.Value;
+						if(objProduct.ProductFixWeight.Value >0)
+							decProductQty = productWeight / objProduct.ProductFixWeight.Value;
 						else
 							decProductQty = 1;
 					}
@@ -279,10 +279,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
 					if(OrderDetailList[intIndex].OrderDetailQtyReceived>0)
 						decProductQty = decProductQty - OrderDetailList[intIndex].OrderDetailQtyReceived;
 
-					if(blProduct.ProductFixWeight!=null)
+					if(objProduct.ProductFixWeight!=null)
 					{
-						if(blProduct.ProductFixWeight.Value >0)
-							productWeight =  blProduct.ProductFixWeight.Value * decProductQty;
+						if(objProduct.ProductFixWeight.Value >0)
+							productWeight =  objProduct.ProductFixWeight.Value * decProductQty;
 						else
 							productWeight = 0;
 					}
@@ -319,11 +319,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     DBSQLOrder.UpdateRecievedDate(scConnection, SelectedPurchaseOrder.OrderID, DateTime.Now);
                 }
 
-                int intTraceable = blProduct.ProductTraceble ? 1 : 0;
-                int intPiecesDependant = blProduct.ProductPiecesDependent ? 1 : 0;
+                int intTraceable = objProduct.ProductTraceble ? 1 : 0;
+                int intPiecesDependant = objProduct.ProductPiecesDependent ? 1 : 0;
                 var decPrice = GetPrice(OrderDetailList[intIndex].ProductCode, null);
                 if (intPieces < 1)
-                    intPieces = blProduct.ProductPieces;
+                    intPieces = objProduct.ProductPieces;
 
                 // A positive offset from GetOffset replaces the entered expiry with transaction
                 // date plus offset. The offset is then recomputed from the dates either way, so

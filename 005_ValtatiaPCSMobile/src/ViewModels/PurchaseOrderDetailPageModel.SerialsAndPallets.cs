@@ -102,7 +102,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             throw new AlertException("The Product (" + barcode.ProductCode + ") could not be found in the Purchase Order!");
                         }
 
-                        var datTemp = DateTime.Now;
+                        var dteNow = DateTime.Now;
                         if (barcode.PackedDate != null)
                         {
                             // Only the date part comes from the barcode; the time is filled in
@@ -110,17 +110,17 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             // ProductionDate, and the ProdDate field is used only when neither is
                             // present.
                             dtProductionDate = new DateTime(barcode.PackedDate.Value.Year, barcode.PackedDate.Value.Month,
-                                barcode.PackedDate.Value.Day, datTemp.Hour, datTemp.Minute, datTemp.Second);
+                                barcode.PackedDate.Value.Day, dteNow.Hour, dteNow.Minute, dteNow.Second);
                         }
                         else if (barcode.ProductionDate != null)
                         {
                             dtProductionDate = new DateTime(barcode.ProductionDate.Value.Year, barcode.ProductionDate.Value.Month,
-                                barcode.ProductionDate.Value.Day, datTemp.Hour, datTemp.Minute, datTemp.Second);
+                                barcode.ProductionDate.Value.Day, dteNow.Hour, dteNow.Minute, dteNow.Second);
                         }
                         else
                         {
                             dtProductionDate = new DateTime(ProdDate.Year, ProdDate.Month,
-                                ProdDate.Day, datTemp.Hour, datTemp.Minute, datTemp.Second);
+                                ProdDate.Day, dteNow.Hour, dteNow.Minute, dteNow.Second);
                         }
 
                         if (barcode.UseBy != null)
@@ -601,21 +601,21 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             throw new AlertException("The Product (" + barcode.ProductCode + ") could not be found in the Purchase Order!");
                         }
 
-                        var datTemp = DateTime.Now;
+                        var dteNow = DateTime.Now;
                         if (barcode.PackedDate != null)
                         {
                             dtProductionDate = new DateTime(barcode.PackedDate.Value.Year, barcode.PackedDate.Value.Month,
-                                barcode.PackedDate.Value.Day, datTemp.Hour, datTemp.Minute, datTemp.Second);
+                                barcode.PackedDate.Value.Day, dteNow.Hour, dteNow.Minute, dteNow.Second);
                         }
                         else if (barcode.ProductionDate != null)
                         {
                             dtProductionDate = new DateTime(barcode.ProductionDate.Value.Year, barcode.ProductionDate.Value.Month,
-                                barcode.ProductionDate.Value.Day, datTemp.Hour, datTemp.Minute, datTemp.Second);
+                                barcode.ProductionDate.Value.Day, dteNow.Hour, dteNow.Minute, dteNow.Second);
                         }
                         else
                         {
                             dtProductionDate = new DateTime(ProdDate.Year, ProdDate.Month,
-                                ProdDate.Day, datTemp.Hour, datTemp.Minute, datTemp.Second);
+                                ProdDate.Day, dteNow.Hour, dteNow.Minute, dteNow.Second);
                         }
 
                         if (barcode.UseBy != null)

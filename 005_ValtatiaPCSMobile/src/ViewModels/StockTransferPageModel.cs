@@ -2593,7 +2593,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         await ScreenLoading("Please wait");
 
                         string strProductCode = barcodeEntity.ProductCode;
-                        string strSerialNo = barcodeEntity.FullBarcode;
+                        string strFullBarcode = barcodeEntity.FullBarcode;
                         long lngSerialNo = Converters.ConvertToLong(barcodeEntity.ProductSerialNo);
                         decimal decProductWeight = barcodeEntity.ProductWeight;
                         decimal decProductQty = barcodeEntity.Pieces;
@@ -2691,15 +2691,15 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             objOrderInfo.OrderCartonCount = objOrderInfo.OrderCartonCount + 1;
                         }
 
-                        string strSerialNo2 = barcodeEntity.ProductSerialNo;
+                        string strSerialNo = barcodeEntity.ProductSerialNo;
 
                         // Serials of replacement products are prefixed with "S".
                         if (objOrderDetail.ProductReplacementCodes.Contains(strProductCode) == true)
                         {
-                            strSerialNo2 = "S" + strSerialNo2;
+                            strSerialNo = "S" + strSerialNo;
                         }
 
-                        objOrderDetail.OrderItemNote = AppendSerialNoteByKey("SERIAL NO:", objOrderDetail.OrderItemNote, strSerialNo2);
+                        objOrderDetail.OrderItemNote = AppendSerialNoteByKey("SERIAL NO:", objOrderDetail.OrderItemNote, strSerialNo);
 
                         objOrderDetail.Changed();
                         objOrderDetail.SetDescription();
@@ -3375,9 +3375,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                 dteProductionDate = barcode.PackedDate;
                             }
 
-                            DateTime? objBarcodeUseBy = barcode.UseBy;
+                            DateTime? dteBarcodeUseBy = barcode.UseBy;
 
-                            if (dteProductionDate != null && objBarcodeUseBy != null)
+                            if (dteProductionDate != null && dteBarcodeUseBy != null)
                             {
                                 barcode.ProductionDate = dteProductionDate.GetValueOrDefault();
                             }
@@ -3386,15 +3386,15 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             // the expiry offset. For example, production on 1 May with an offset
                             // of 10 gives a use-by of 11 May. With both dates or neither, the
                             // dates stored on the transaction are used.
-                            if (dteProductionDate != null && objBarcodeUseBy == null)
+                            if (dteProductionDate != null && dteBarcodeUseBy == null)
                             {
                                 barcode.ProductionDate = dteProductionDate.GetValueOrDefault();
                                 barcode.UseBy = dteProductionDate.GetValueOrDefault().AddDays(objTransaction.TransactionExpiryOffset);
                             }
-                            else if (dteProductionDate == null && objBarcodeUseBy != null)
+                            else if (dteProductionDate == null && dteBarcodeUseBy != null)
                             {
-                                barcode.UseBy = objBarcodeUseBy.GetValueOrDefault();
-                                barcode.ProductionDate = objBarcodeUseBy.GetValueOrDefault().AddDays(-objTransaction.TransactionExpiryOffset);
+                                barcode.UseBy = dteBarcodeUseBy.GetValueOrDefault();
+                                barcode.ProductionDate = dteBarcodeUseBy.GetValueOrDefault().AddDays(-objTransaction.TransactionExpiryOffset);
                             }
                             else
                             {
@@ -3403,7 +3403,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             }
 
                             dteProductionDate = null;
-                            objBarcodeUseBy = null;
+                            dteBarcodeUseBy = null;
                         }
 
                         await ProcessBarcodeAsync(scConnection, barcode);
@@ -3466,14 +3466,14 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         }
                         else
                         {
-                            long lngSerailNo = Converters.ConvertToLong(strSerialNo);
+                            long lngSerialNo = Converters.ConvertToLong(strSerialNo);
 
-                            if (lngSerailNo < 0)
+                            if (lngSerialNo < 0)
                             {
                                 throw new AlertException("Serial No is invalid!");
                             }
 
-                            Transaction objTransaction = DBSQLTransaction.GetTransactionByID(scConnection, lngSerailNo);
+                            Transaction objTransaction = DBSQLTransaction.GetTransactionByID(scConnection, lngSerialNo);
 
                             if (objTransaction == null)
                             {

@@ -1765,16 +1765,16 @@ namespace Valtatia.PCS.Mobile.ViewModels
             {
                 lstDetail = new List<StocktakeDetail>();
                 bool blnError = false;
-                bool b_upload;
+                bool blnUpload;
 
-                b_upload = await Alert("Confirmation", "Are you sure you want to finish and upload this stocktake", "YES", "NO");
-                if (b_upload == true)
+                blnUpload = await Alert("Confirmation", "Are you sure you want to finish and upload this stocktake", "YES", "NO");
+                if (blnUpload == true)
                 {
                     await ShowUpload();
 
                     for (int i = 0, loopTo = this.StocktakeDetailList.Count; i < loopTo; i++)
                     {
-                        var de = this.StocktakeDetailList[i];
+                        var sdDetail = this.StocktakeDetailList[i];
 
                         bool blnProductTraceable = true;
                         bool blnPiecesDependent = false;
@@ -1782,7 +1782,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         // When the product is missing from the local database, the defaults treat
                         // it as traceable and not pieces-dependent. Whether it is split then
                         // depends only on the accumulative setting.
-                        Product objProduct = App.Database.GetProduct(de.ProductCode, true);
+                        Product objProduct = App.Database.GetProduct(sdDetail.ProductCode, true);
                         if (objProduct != null)
                         {
                             blnProductTraceable = objProduct.ProductTraceble;
@@ -1794,11 +1794,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
                         // This changes the local detail object itself, which keeps the per-record
                         // split below working on whole units. The rounded value is never written
                         // back to the local database.
-                        de.Qty = Math.Ceiling(de.Qty);
+                        sdDetail.Qty = Math.Ceiling(sdDetail.Qty);
 
                         if (blnProductTraceable == false)
                         {
-                            UploadPerRecord(lstDetail, de);
+                            UploadPerRecord(lstDetail, sdDetail);
                         }
                         else
                         {
@@ -1808,11 +1808,11 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             // are always split.
                             if ((m_blnStocktakeAccumulativeQuantities == true) && (blnPiecesDependent == false))
                             {
-                                UploadPerRecord(lstDetail, de);
+                                UploadPerRecord(lstDetail, sdDetail);
                             }
                             else
                             {
-                                UploadOneRecord(lstDetail, de);
+                                UploadOneRecord(lstDetail, sdDetail);
                             }
                         }
                     }

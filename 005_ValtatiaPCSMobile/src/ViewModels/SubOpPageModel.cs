@@ -1319,10 +1319,10 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     try
                     {
                         List<long> lstSerials = new List<long>();
-                        foreach (DataRow dtRow in dtPalletDetails.Rows)
+                        foreach (DataRow drPalletDetail in dtPalletDetails.Rows)
                         {
                             // An unboxing cast. It throws if the column is not stored as long.
-                            lstSerials.Add((long)dtRow["fldTransactionID"]);
+                            lstSerials.Add((long)drPalletDetail["fldTransactionID"]);
                         }
 
                         DataTable dtExistingSubOp = await DBSQLSubOperation.CheckSerialNosAreSubOpAsync(lstSerials);
@@ -1348,17 +1348,17 @@ namespace Valtatia.PCS.Mobile.ViewModels
                             // fails.
                             stTransaction = scConnection.BeginTransaction("SubOpTransaction");
 
-                            foreach (DataRow dtRow in dtPalletDetails.Rows)
+                            foreach (DataRow drPalletDetail in dtPalletDetails.Rows)
                             {
                                 long lngSubOpID = -1;
 
-                                ProductDesc = dtRow["fldProductDescription"].ToString();
-                                ProductCode = dtRow["fldProductCode"].ToString();
-                                ProductBarcode = dtRow["fldProductEAN"].ToString();
-                                ProductWeight = Converters.ConvertToDecimal(dtRow["fldTransactionNetWeight"].ToString());
-                                ProductSerialNo = dtRow["fldTransactionID"].ToString();
+                                ProductDesc = drPalletDetail["fldProductDescription"].ToString();
+                                ProductCode = drPalletDetail["fldProductCode"].ToString();
+                                ProductBarcode = drPalletDetail["fldProductEAN"].ToString();
+                                ProductWeight = Converters.ConvertToDecimal(drPalletDetail["fldTransactionNetWeight"].ToString());
+                                ProductSerialNo = drPalletDetail["fldTransactionID"].ToString();
 
-                                long lngSerialNo = Converters.ConvertToLong(dtRow["fldTransactionID"].ToString());
+                                long lngSerialNo = Converters.ConvertToLong(drPalletDetail["fldTransactionID"].ToString());
                                 // Breaking a pallet removes each carton from the pallet and adds a
                                 // note to it giving the pallet and date. These cartons get no
                                 // sub-op row in the database and are added to the summary list
