@@ -230,13 +230,13 @@ namespace Valtatia.PCS.Mobile.Views.Production
             }
         }
 
-        private Int64 m_bNewBatchID = -1;
+        private Int64 m_lngNewBatchID = -1;
         public Int64 NewBatchID
         {
-            get { return m_bNewBatchID; }
+            get { return m_lngNewBatchID; }
             set
             {
-                m_bNewBatchID = value;
+                m_lngNewBatchID = value;
                 RaisePropertyChanged("NewBatchID");
             }
         }

@@ -156,19 +156,19 @@ namespace Valtatia.PCS.Mobile.Views.Production
 
                 // The stock insert and the log insert share this connection. The stock row is
                 // written first.
-                using (SqlConnection pSqlConnecton = new SqlConnection(AppSettings.Instance.SQLConnectionString))
+                using (SqlConnection scConnection = new SqlConnection(AppSettings.Instance.SQLConnectionString))
                 {
-                    await pSqlConnecton.OpenAsync();
+                    await scConnection.OpenAsync();
 
-                    await xStock.InsertAsync(pSqlConnecton, ExpDate, DateTime.Now, 
+                    await xStock.InsertAsync(scConnection, ExpDate, DateTime.Now, 
                         "Manual Entry", BatchNo, SelectedProduct.ProductCode, Quantity, Weight, 0.00m, 0.00m, SelectedProduct.ProductEANBarcode);
 
                     string strLogText = $"batch:{BatchNo} prod:{SelectedProduct.ProductCode} recqty:{Quantity} recwgt:{Weight}";
 
-                    await PCSLog.InsertAsync(pSqlConnecton, DateTime.Now, AppSettings.Instance.Operator.OperatorCode,
+                    await PCSLog.InsertAsync(scConnection, DateTime.Now, AppSettings.Instance.Operator.OperatorCode,
                         strLogText, m_lngLogTypeBatchUpdate);
 
-                    pSqlConnecton.Close();
+                    scConnection.Close();
                 }
 
                 // Passes the product back to the screen being returned to.
