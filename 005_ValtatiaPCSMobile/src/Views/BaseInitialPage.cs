@@ -73,15 +73,15 @@ namespace Valtatia.PCS.Mobile.Views
 
             ToolbarItems.Add(Logs);
 
-            var Logs2 = new ToolbarItem
+            var SqliteLogs = new ToolbarItem
             {
                 Text = "Sqlite Logs",
                 Order = ToolbarItemOrder.Secondary
             };
 
-            Logs2.SetBinding(MenuItem.CommandProperty, "SqliteLogsCommand");
+            SqliteLogs.SetBinding(MenuItem.CommandProperty, "SqliteLogsCommand");
 
-            ToolbarItems.Add(Logs2);
+            ToolbarItems.Add(SqliteLogs);
 
             var license = new ToolbarItem
             {

@@ -17,8 +17,8 @@ namespace Valtatia.PCS.Mobile.Views
                 grid.ColumnDefinitions.Add(new ColumnDefinition { Width = (GridLength)new GridLengthTypeConverter().ConvertFromInvariantString("*") });
                 grid.ColumnDefinitions.Add(new ColumnDefinition { Width = (GridLength)new GridLengthTypeConverter().ConvertFromInvariantString("*") });
 
-                Label label1 = new Label { Text = "Dispatch Time", Style = (Style)Application.Current.Resources["LabelBoldStyle"], VerticalTextAlignment = (TextAlignment)new TextAlignmentConverter().ConvertFromInvariantString("Center") };
-                grid.Children.Add(label1, 0, 0);
+                Label labelDispatchTime = new Label { Text = "Dispatch Time", Style = (Style)Application.Current.Resources["LabelBoldStyle"], VerticalTextAlignment = (TextAlignment)new TextAlignmentConverter().ConvertFromInvariantString("Center") };
+                grid.Children.Add(labelDispatchTime, 0, 0);
                 Label labelNote = new Label { Text = "Note", Style = (Style)Application.Current.Resources["LabelBoldStyle"], VerticalTextAlignment = (TextAlignment)new TextAlignmentConverter().ConvertFromInvariantString("Center") };
                 // The Note header hides through the bound "IsCyreBex" flag, so it must match the
                 // item template's Note column; the header cell binds against whatever binding
@@ -40,11 +40,11 @@ namespace Valtatia.PCS.Mobile.Views
                 grid.ColumnDefinitions.Add(new ColumnDefinition { Width = (GridLength)new GridLengthTypeConverter().ConvertFromInvariantString("*") });
                 grid.ColumnDefinitions.Add(new ColumnDefinition { Width = (GridLength)new GridLengthTypeConverter().ConvertFromInvariantString("*") });
 
-                Label label1 = new Label { VerticalTextAlignment = (TextAlignment)new TextAlignmentConverter().ConvertFromInvariantString("Center") };
+                Label labelDispatchTime = new Label { VerticalTextAlignment = (TextAlignment)new TextAlignmentConverter().ConvertFromInvariantString("Center") };
                 // The format string gives day/month/two-digit year and 24-hour time, e.g. 5 March
                 // 2024 14:07 shows as "05/03/24 14:07"; the separators follow the current culture.
-                label1.SetBinding(Label.TextProperty, new Binding("StockTransferDate", BindingMode.Default, null, null, "{0:dd/MM/yy HH:mm}"));
-                grid.Children.Add(label1, 0, 0);
+                labelDispatchTime.SetBinding(Label.TextProperty, new Binding("StockTransferDate", BindingMode.Default, null, null, "{0:dd/MM/yy HH:mm}"));
+                grid.Children.Add(labelDispatchTime, 0, 0);
                 Label labelNote = new Label { VerticalTextAlignment = (TextAlignment)new TextAlignmentConverter().ConvertFromInvariantString("Center") };
                 labelNote.SetBinding(Label.TextProperty, "StockTransferBatchNote");
                 // Hiding the label leaves its star column in place, so with the note hidden the

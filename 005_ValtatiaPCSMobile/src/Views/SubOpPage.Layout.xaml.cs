@@ -280,7 +280,7 @@ namespace Valtatia.PCS.Mobile.Views
 
 			lvItems.ItemTemplate = new DataTemplate(() =>
 			{
-				var cachedImage1 = new global::Xamarin.Forms.Image()
+				var receiveImage = new global::Xamarin.Forms.Image()
 				{
 					Source = "done.png",
 					WidthRequest = new GridLength(16).Value,
@@ -288,9 +288,9 @@ namespace Valtatia.PCS.Mobile.Views
 					VerticalOptions = LayoutOptions.Center,
 					HorizontalOptions = LayoutOptions.Center
 				};
-				cachedImage1.SetBinding(global::Xamarin.Forms.Image.SourceProperty, "ReceiveImageSource");
+				receiveImage.SetBinding(global::Xamarin.Forms.Image.SourceProperty, "ReceiveImageSource");
 
-				var cachedImage2 = new global::Xamarin.Forms.Image()
+				var quantityImage = new global::Xamarin.Forms.Image()
 				{
 					Source = "minus.png",
 					WidthRequest = new GridLength(16).Value,
@@ -300,7 +300,7 @@ namespace Valtatia.PCS.Mobile.Views
 				};
 
 
-				cachedImage2.SetBinding(global::Xamarin.Forms.Image.SourceProperty, "QuantityImageSource");
+				quantityImage.SetBinding(global::Xamarin.Forms.Image.SourceProperty, "QuantityImageSource");
 
 				var lblProductCode = new global::Xamarin.Forms.Label()
 				{
@@ -334,7 +334,7 @@ namespace Valtatia.PCS.Mobile.Views
 				grdQuantity.RowDefinitions.Add(new RowDefinition() { Height = new GridLength(1, GridUnitType.Star) });
 
 				grdQuantity.Children.Add(lblQuantity, 0, 0);
-				grdQuantity.Children.Add(cachedImage2, 0, 1);
+				grdQuantity.Children.Add(quantityImage, 0, 1);
 
 				var barcodeLabel = new global::Xamarin.Forms.Label()
 				{
@@ -378,7 +378,7 @@ namespace Valtatia.PCS.Mobile.Views
 				grdDetails.ColumnDefinitions.Add(new ColumnDefinition(new GridLength(100)));
 				grdDetails.ColumnDefinitions.Add(new ColumnDefinition(new GridLength(100)));
 
-				grdDetails.Children.Add(cachedImage1, 0, 0);
+				grdDetails.Children.Add(receiveImage, 0, 0);
 				grdDetails.Children.Add(lblProductCode, 1, 0);
 				grdDetails.Children.Add(lblProductName, 2, 0);
 				grdDetails.Children.Add(grdQuantity, 3, 0);

@@ -78,66 +78,66 @@ namespace Valtatia.PCS.Mobile.Views.Production {
 			layout.Children.Add(grid);
 
 			// Filter selection buttons
-			var grid1 = new Grid();
-			grid1.RowDefinitions.Add(new RowDefinition { Height = new GridLength(50) });
-			grid1.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-			grid1.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-			grid1.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-			grid1.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+			var filterButtonsGrid = new Grid();
+			filterButtonsGrid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(50) });
+			filterButtonsGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+			filterButtonsGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+			filterButtonsGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+			filterButtonsGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
 
 			var speciesButton = new Button { Text = "SPECIES", Style = GetStyle("MicroButton") };
 			speciesButton.SetBinding(Button.CommandProperty, "SelectSpeciesCommand");
 			Grid.SetColumn(speciesButton, 0);
-			grid1.Children.Add(speciesButton);
+			filterButtonsGrid.Children.Add(speciesButton);
 
 			var typeButton = new Button { Text = "TYPE", Style = GetStyle("MicroButton") };
 			typeButton.SetBinding(Button.CommandProperty, "SelectTypeCommand");
 			Grid.SetColumn(typeButton, 1);
-			grid1.Children.Add(typeButton);
+			filterButtonsGrid.Children.Add(typeButton);
 
 			var categoryButton = new Button { Text = "CATEGORY", Style = GetStyle("MicroButton") };
 			categoryButton.SetBinding(Button.CommandProperty, "SelectCategoryCommand");
 			Grid.SetColumn(categoryButton, 2);
-			grid1.Children.Add(categoryButton);
+			filterButtonsGrid.Children.Add(categoryButton);
 
 			var deselectAllButton = new Button();
 			deselectAllButton.SetBinding(Button.TextProperty, "DeselectAllLabel");
 			deselectAllButton.Style = GetStyle("MicroButton");
 			deselectAllButton.SetBinding(Button.CommandProperty, "DeselectAllCommand");
 			Grid.SetColumn(deselectAllButton, 3);
-			grid1.Children.Add(deselectAllButton);
+			filterButtonsGrid.Children.Add(deselectAllButton);
 
-			layout.Children.Add(grid1);
+			layout.Children.Add(filterButtonsGrid);
 
 			// Date range
-			var grid2 = new Grid();
-			grid2.RowDefinitions.Add(new RowDefinition { Height = new GridLength(40) });
-			grid2.ColumnDefinitions.Add(new ColumnDefinition { Width = GridLength.Auto });
-			grid2.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-			grid2.ColumnDefinitions.Add(new ColumnDefinition { Width = GridLength.Auto });
-			grid2.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+			var dateRangeGrid = new Grid();
+			dateRangeGrid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(40) });
+			dateRangeGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = GridLength.Auto });
+			dateRangeGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+			dateRangeGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = GridLength.Auto });
+			dateRangeGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
 
-			var label1 = new Label { Text = "START:", Style = GetStyle("LabelSmallBoldStyle"), VerticalOptions = LayoutOptions.Center };
-			Grid.SetColumn(label1, 0);
-			grid2.Children.Add(label1);
+			var startLabel = new Label { Text = "START:", Style = GetStyle("LabelSmallBoldStyle"), VerticalOptions = LayoutOptions.Center };
+			Grid.SetColumn(startLabel, 0);
+			dateRangeGrid.Children.Add(startLabel);
 
 			var datePickerStart = new DatePicker();
 			datePickerStart.SetBinding(DatePicker.DateProperty, "StartDate");
 			datePickerStart.FontSize = Device.GetNamedSize(NamedSize.Small, typeof(DatePicker));
 			Grid.SetColumn(datePickerStart, 1);
-			grid2.Children.Add(datePickerStart);
+			dateRangeGrid.Children.Add(datePickerStart);
 
-			var label2 = new Label { Text = "END:", Style = GetStyle("LabelSmallBoldStyle"), VerticalOptions = LayoutOptions.Center };
-			Grid.SetColumn(label2, 2);
-			grid2.Children.Add(label2);
+			var endLabel = new Label { Text = "END:", Style = GetStyle("LabelSmallBoldStyle"), VerticalOptions = LayoutOptions.Center };
+			Grid.SetColumn(endLabel, 2);
+			dateRangeGrid.Children.Add(endLabel);
 
 			var datePickerEnd = new DatePicker();
 			datePickerEnd.SetBinding(DatePicker.DateProperty, "EndDate");
 			datePickerEnd.FontSize = Device.GetNamedSize(NamedSize.Small, typeof(DatePicker));
 			Grid.SetColumn(datePickerEnd, 3);
-			grid2.Children.Add(datePickerEnd);
+			dateRangeGrid.Children.Add(datePickerEnd);
 
-			layout.Children.Add(grid2);
+			layout.Children.Add(dateRangeGrid);
 
 			// Record count and list
 			var listLayout = new StackLayout();
@@ -166,28 +166,28 @@ namespace Valtatia.PCS.Mobile.Views.Production {
 			layout.Children.Add(listLayout);
 
 			// Navigation buttons
-			var grid3 = new Grid();
-			grid3.RowDefinitions.Add(new RowDefinition { Height = new GridLength(50) });
-			grid3.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-			grid3.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-			grid3.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+			var navigationButtonsGrid = new Grid();
+			navigationButtonsGrid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(50) });
+			navigationButtonsGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+			navigationButtonsGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+			navigationButtonsGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
 
 			var pickingButton = new Button { Text = "PICKING", Style = GetStyle("MicroButton") };
 			pickingButton.SetBinding(Button.CommandProperty, "PickingCommand");
 			Grid.SetColumn(pickingButton, 0);
-			grid3.Children.Add(pickingButton);
+			navigationButtonsGrid.Children.Add(pickingButton);
 
 			var productionSummaryButton = new Button { Text = "PRODUCTION SUMMARY", Style = GetStyle("MicroButton") };
 			productionSummaryButton.SetBinding(Button.CommandProperty, "ProductionSummaryCommand");
 			Grid.SetColumn(productionSummaryButton, 1);
-			grid3.Children.Add(productionSummaryButton);
+			navigationButtonsGrid.Children.Add(productionSummaryButton);
 
 			var productionButton = new Button { Text = "PRODUCTION", Style = GetStyle("MicroButton") };
 			productionButton.SetBinding(Button.CommandProperty, "ProductionCommand");
 			Grid.SetColumn(productionButton, 2);
-			grid3.Children.Add(productionButton);
+			navigationButtonsGrid.Children.Add(productionButton);
 
-			layout.Children.Add(grid3);
+			layout.Children.Add(navigationButtonsGrid);
 
 			rootGrid.Children.Add(layout);
 			rootGrid.Children.Add(loading);
