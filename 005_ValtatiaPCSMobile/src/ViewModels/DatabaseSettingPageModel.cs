@@ -237,7 +237,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
         }
 
         #region PCS
-        string m_strPCSReducePacketSizeValue = "1000";
+        string m_strPCSReducePacketSizeValue = MyDeclaration.ReducedPacketSizeValue.ToString();
         public string PCSReducePacketSizeValue
         {
             get
@@ -255,7 +255,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         #region SMS
 
-        string m_strSMSReducePacketSizeValue = "1000";
+        string m_strSMSReducePacketSizeValue = MyDeclaration.ReducedPacketSizeValue.ToString();
         public string SMSReducePacketSizeValue
         {
             get
@@ -272,7 +272,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
         #region MP
 
-        string m_strMPReducePacketSizeValue = "1000";
+        string m_strMPReducePacketSizeValue = MyDeclaration.ReducedPacketSizeValue.ToString();
         public string MPReducePacketSizeValue
         {
             get
