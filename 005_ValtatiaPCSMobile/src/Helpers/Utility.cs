@@ -84,8 +84,8 @@ namespace Valtatia.PCS.Mobile.Helpers
 			// Rounds half away from zero on the absolute value, then puts the sign back. For
 			// example, val -2.345 with 2 digits gives floor(234.5 + 0.5) = 235, so the result is
 			// -2.35. Math.Pow goes through double, so large digits lose exactness.
-			decimal temp = Math.Floor(Math.Abs(val) * fraction + (decimal)0.5);
-			return (sign * temp) / (decimal)fraction;
+			decimal rounded = Math.Floor(Math.Abs(val) * fraction + (decimal)0.5);
+			return (sign * rounded) / fraction;
 		}
 
 		/// <summary>
@@ -138,11 +138,11 @@ namespace Valtatia.PCS.Mobile.Helpers
 					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + ": ", "").Trim();
 					var SerialsArr = toRemoveSerialsWithCommas.Split(',').ToList();
 
-					var valueInArr = SerialsArr.Find(i => Converters.ConvertToLong(i) == Converters.ConvertToLong(strValue));
+					var valueToRemove = SerialsArr.Find(i => Converters.ConvertToLong(i) == Converters.ConvertToLong(strValue));
 
-					if (valueInArr != null)
+					if (valueToRemove != null)
 					{
-						SerialsArr.Remove(valueInArr);
+						SerialsArr.Remove(valueToRemove);
 					}
 
 					var serialsNew = string.Join(",", SerialsArr).Trim();
@@ -173,28 +173,28 @@ namespace Valtatia.PCS.Mobile.Helpers
 
 				if (keyPOS > -1)
 				{
-					var toRemoveSerialsWithCommas = strNote.Substring(keyPOS);
+					var toRemovePalletsWithCommas = strNote.Substring(keyPOS);
 
 					if (serialPOS > keyPOS)
 					{
-						toRemoveSerialsWithCommas = strNote.Substring(keyPOS, serialPOS - keyPOS);
+						toRemovePalletsWithCommas = strNote.Substring(keyPOS, serialPOS - keyPOS);
 					}
 
-					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + "S:", "").Trim();
-					toRemoveSerialsWithCommas = toRemoveSerialsWithCommas.Replace(strKey + ":", "").Trim();
-					var SerialsArr = toRemoveSerialsWithCommas.Split(',').ToList();
+					toRemovePalletsWithCommas = toRemovePalletsWithCommas.Replace(strKey + "S:", "").Trim();
+					toRemovePalletsWithCommas = toRemovePalletsWithCommas.Replace(strKey + ":", "").Trim();
+					var PalletsArr = toRemovePalletsWithCommas.Split(',').ToList();
 
-					var valueToRemove = SerialsArr.Find(i => Converters.ConvertToLong(i) == Converters.ConvertToLong(strValue));
+					var valueToRemove = PalletsArr.Find(i => Converters.ConvertToLong(i) == Converters.ConvertToLong(strValue));
 
 					if (valueToRemove != null)
 					{
-						SerialsArr.Remove(valueToRemove);
+						PalletsArr.Remove(valueToRemove);
 					}
 
-					var serialsNew = string.Join(",", SerialsArr).Trim();
+					var palletsNew = string.Join(",", PalletsArr).Trim();
 
-					var sectionPOS = strNote.IndexOf(toRemoveSerialsWithCommas, keyPOS);
-					strNote = strNote.Remove(sectionPOS, toRemoveSerialsWithCommas.Length).Insert(sectionPOS, serialsNew);
+					var sectionPOS = strNote.IndexOf(toRemovePalletsWithCommas, keyPOS);
+					strNote = strNote.Remove(sectionPOS, toRemovePalletsWithCommas.Length).Insert(sectionPOS, palletsNew);
 				}
 
 			}
@@ -225,35 +225,35 @@ namespace Valtatia.PCS.Mobile.Helpers
 
 			//find key in note
 			var sbNote = new StringBuilder(strNote.Trim());
-			var posanujann = sbNote.ToString().IndexOf(strKey + ":");
-			if (posanujann < 0)
+			var keyPOS = sbNote.ToString().IndexOf(strKey + ":");
+			if (keyPOS < 0)
 			{
-				posanujann = sbNote.ToString().IndexOf(strKey + "S:");
+				keyPOS = sbNote.ToString().IndexOf(strKey + "S:");
 			}
 
-			if (posanujann < 0)
+			if (keyPOS < 0)
 			{
 				return serialsArr;
 			}
 
 			if (strKey == "SERIAL NO")
 			{
-				var pallet = sbNote.ToString().IndexOf("PALLET NO");
-				if (pallet > posanujann)
+				var palletPOS = sbNote.ToString().IndexOf("PALLET NO");
+				if (palletPOS > keyPOS)
 				{
-					sbNote.Remove(pallet, sbNote.Length - pallet);
+					sbNote.Remove(palletPOS, sbNote.Length - palletPOS);
 				}
 			}
 			else
 			{
-				var serialpos = sbNote.ToString().IndexOf("SERIAL NO");
-				if (serialpos > posanujann)
+				var serialPOS = sbNote.ToString().IndexOf("SERIAL NO");
+				if (serialPOS > keyPOS)
 				{
-					sbNote.Remove(serialpos, sbNote.Length - serialpos);
+					sbNote.Remove(serialPOS, sbNote.Length - serialPOS);
 				}
 			}
 
-			sbNote.Remove(0, posanujann);
+			sbNote.Remove(0, keyPOS);
 			sbNote.Replace(strKey, "");
 			// Strips every S and E, and not just the plural suffix, so letters in the values are
 			// lost too.
@@ -263,19 +263,19 @@ namespace Valtatia.PCS.Mobile.Helpers
 			var serialString = serialsWithPallet.Trim();
 			var serialStringArr = serialString.Split(',');
 
-			foreach (var arr in serialStringArr)
+			foreach (var entry in serialStringArr)
 			{
-				var serialValue = Converters.ConvertToLong(arr.Trim());
+				var serialValue = Converters.ConvertToLong(entry.Trim());
 
 				//if cannot convert to long means there should be also size besides serialno
 				if (serialValue < 0)
 				{
-					var twoStrings = arr.Trim().Split(' ');
+					var entryWords = entry.Trim().Split(' ');
 
-					if (twoStrings.Length > 0)
+					if (entryWords.Length > 0)
 					{
 						//get serial no from array
-						serialValue = Converters.ConvertToLong(twoStrings[0]);
+						serialValue = Converters.ConvertToLong(entryWords[0]);
 
 						if (serialValue > -1)
 						{
@@ -323,28 +323,28 @@ namespace Valtatia.PCS.Mobile.Helpers
 
 			POS += lenOfKey;
 
-			var toDecrease = new StringBuilder("");
+			var sbDigits = new StringBuilder("");
 
 			for (int i = POS; i < sbNote.Length; i++)
 			{
 				if (Char.IsNumber(sbNote[i]) && !Char.IsWhiteSpace(sbNote[i]))
 				{
-					toDecrease.Append(sbNote[i]);
+					sbDigits.Append(sbNote[i]);
 				}
 
-				var toIsertNow = toDecrease.ToString();
+				var strDigits = sbDigits.ToString();
 
-				if (toIsertNow.Equals(strOldValue))
+				if (strDigits.Equals(strOldValue))
 				{
 					// Only the first matching run is prefixed, so a later list of the note (such as
 					// PALLET NO) keeps its numbers.
-					sbNote.Insert(i - (toIsertNow.Length - 1), strNewValue);
+					sbNote.Insert(i - (strDigits.Length - 1), strNewValue);
 					break;
 				}
 
 				if (Char.IsWhiteSpace(sbNote[i]))
 				{
-					toDecrease.Clear();
+					sbDigits.Clear();
 				}
 			}
 
