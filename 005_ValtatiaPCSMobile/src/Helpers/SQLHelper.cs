@@ -39,9 +39,9 @@ namespace Valtatia.PCS.Mobile.Helpers
 
                 intIndex = -1;
                 strProductCode = string.Empty;
-                decimal decItemWeight = 0, decItemPieces = 0, decItemQty = 0;
+                decimal decItemCount = 0, decItemPieces = 0, decItemWeight = 0;
                 long lngTransactionID = -1;
-                string serialN = lngPalletID.ToString();
+                string strPalletNo = lngPalletID.ToString();
 
                 List<SMSOrderDetail> lstToUpdate = new List<SMSOrderDetail>();
 
@@ -87,9 +87,9 @@ namespace Valtatia.PCS.Mobile.Helpers
                 // @ProductCode1, ...), so scanned codes never enter the SQL text. With no order
                 // lines the IN list falls back to '' so the statement stays valid and should
                 // return no rows. Only cartons on this pallet not yet marked sold are returned.
-                string strSql1 = "SELECT t.[fldTransactionID], t.[fldProductCode], t.[fldTransactionPieces], t.[fldTransactionNetWeight] FROM [PalletDetails] pd INNER JOIN [TRANSACTION] t ON t.[fldTransactionID] = pd.[fldTransactionID] WHERE pd.[fldPalletID] = @PalletID AND pd.[fldPalletCartonSold] = 0 AND t.[fldProductCode] IN (" + (lstCodeParams.Count > 0 ? string.Join(",", lstCodeParams) : "''") + ");";
+                string strSql = "SELECT t.[fldTransactionID], t.[fldProductCode], t.[fldTransactionPieces], t.[fldTransactionNetWeight] FROM [PalletDetails] pd INNER JOIN [TRANSACTION] t ON t.[fldTransactionID] = pd.[fldTransactionID] WHERE pd.[fldPalletID] = @PalletID AND pd.[fldPalletCartonSold] = 0 AND t.[fldProductCode] IN (" + (lstCodeParams.Count > 0 ? string.Join(",", lstCodeParams) : "''") + ");";
 
-                DataTable dtCartons = GetDataTable(scConnectionPCS, strSql1, lstParams.ToArray());
+                DataTable dtCartons = GetDataTable(scConnectionPCS, strSql, lstParams.ToArray());
 
                 // No matching unsold cartons means nothing is picked; the method returns false
                 // before any order, note or database change.
@@ -101,13 +101,13 @@ namespace Valtatia.PCS.Mobile.Helpers
                 foreach (DataRow dr in dtCartons.Rows)
                 {
                     strProductCode = dr["fldProductCode"].ToString();
-                    // decItemWeight is used as a carton/unit count here, not a weight: it starts
-                    // at 1 per carton and becomes the piece count for lines typed PCS.
-                    decItemWeight = 1;
+                    // decItemCount starts at 1 per carton and becomes the piece count for lines
+                    // typed PCS.
+                    decItemCount = 1;
                     decItemPieces = Converters.ConvertToDecimal(dr["fldTransactionPieces"].ToString());
-                    // The carton's net weight goes into decItemQty, which is later added to
-                    // OrderItemWeight, so the two names are swapped relative to their targets.
-                    decItemQty = Converters.ConvertToDecimal(dr["fldTransactionNetWeight"].ToString());
+                    // The carton's net weight goes into decItemWeight, which is later added to
+                    // OrderItemWeight.
+                    decItemWeight = Converters.ConvertToDecimal(dr["fldTransactionNetWeight"].ToString());
                     lngTransactionID = Converters.ConvertToLong(dr["fldTransactionID"].ToString());
                     // A carton matches the first order line whose own code or replacement codes
                     // contain its product code. Cartons with no matching line are skipped and stay
@@ -118,17 +118,17 @@ namespace Valtatia.PCS.Mobile.Helpers
                     {
                         // The pallet number is noted on the line only once, however many cartons
                         // of the pallet match it.
-                        if (!(CheckExistsInNote("PALLET NO", ocOrderDetails[intIndex].OrderItemNote, serialN)))
+                        if (!(CheckExistsInNote("PALLET NO", ocOrderDetails[intIndex].OrderItemNote, strPalletNo)))
                         {
-                            string first = serialN;
+                            string strNotePalletNo = strPalletNo;
                             // A carton matched through a replacement code is noted with an "S"
                             // prefix, e.g. pallet 1234 becomes S1234. When the note is read back
                             // the S is stripped, so both forms count as the same pallet.
                             if (ocOrderDetails[intIndex].ProductReplacementCodes.Contains(strProductCode))
                             {
-                                first = "S" + serialN;
+                                strNotePalletNo = "S" + strPalletNo;
                             }
-                            ocOrderDetails[intIndex].OrderItemNote = AppendNote("PALLET NO:", ocOrderDetails[intIndex].OrderItemNote, first);
+                            ocOrderDetails[intIndex].OrderItemNote = AppendNote("PALLET NO:", ocOrderDetails[intIndex].OrderItemNote, strNotePalletNo);
                             ocOrderDetails[intIndex].Changed();
                             ocOrderDetails[intIndex].SetDescription();
                         }
@@ -138,18 +138,18 @@ namespace Valtatia.PCS.Mobile.Helpers
                         // carton adds 1. A piece count of zero or less falls back to 1.
                         if ((ReturnItemType(ocOrderDetails[intIndex], lstAbbreviatedTypes) == "PCS") && (decItemPieces > 0))
                         {
-                            decItemWeight = decItemWeight * decItemPieces;
+                            decItemCount = decItemCount * decItemPieces;
                         }
 
-                        ocOrderDetails[intIndex].OrderItemQuantity += decItemWeight;
-                        ocOrderDetails[intIndex].OrderItemWeight += decItemQty;
+                        ocOrderDetails[intIndex].OrderItemQuantity += decItemCount;
+                        ocOrderDetails[intIndex].OrderItemWeight += decItemWeight;
                         // The decimal count is truncated to int for the carton counters, so
                         // fractional piece counts lose their fraction here but not in
                         // OrderItemQuantity.
-                        ocOrderDetails[intIndex].OrdersDetailCartonCount += (int)decItemWeight;
-                        ocOrderDetails[intIndex].OrdersDetailCartonPicked += (int)decItemWeight;
+                        ocOrderDetails[intIndex].OrdersDetailCartonCount += (int)decItemCount;
+                        ocOrderDetails[intIndex].OrdersDetailCartonPicked += (int)decItemCount;
 
-                        soOrder.OrderCartonCount += (int)decItemWeight;
+                        soOrder.OrderCartonCount += (int)decItemCount;
 
                         DataRow xdrTransaction = dtTransactionsToUpdate.NewRow();
 
@@ -346,7 +346,7 @@ namespace Valtatia.PCS.Mobile.Helpers
         /// </summary>
         private static List<long> ReturnSerialNumbers(string strKey, string strNote)
         {
-            List<long> Sera = new List<long>();
+            List<long> lstNumbers = new List<long>();
             string str = strNote.Trim();
             int index = str.IndexOf(strKey + ":");
 
@@ -354,24 +354,24 @@ namespace Valtatia.PCS.Mobile.Helpers
                 index = str.IndexOf(strKey + "S:");
 
             if (index < 0)
-                return Sera;
+                return lstNumbers;
 
             if (strKey == "SERIAL NO")
             {
-                int indexBarcode = str.IndexOf("PALLET NO");
+                int indexOtherKey = str.IndexOf("PALLET NO");
 
-                if (indexBarcode > index)
+                if (indexOtherKey > index)
                 {
-                    str = str.Remove(indexBarcode);
+                    str = str.Remove(indexOtherKey);
                 }
             }
             else
             {
-                int indexBarcode = str.IndexOf("SERIAL NO");
+                int indexOtherKey = str.IndexOf("SERIAL NO");
 
-                if (indexBarcode > index)
+                if (indexOtherKey > index)
                 {
-                    str = str.Remove(indexBarcode);
+                    str = str.Remove(indexOtherKey);
                 }
             }
 
@@ -386,31 +386,31 @@ namespace Valtatia.PCS.Mobile.Helpers
 
             foreach (string s in str.Split(','))
             {
-                long l = Converters.ConvertToLong(s.Trim());
+                long lngNumber = Converters.ConvertToLong(s.Trim());
 
                 // An entry that is not a plain number falls back to its first space-separated
                 // word, e.g. "56 extra" gives 56. Entries that still fail to parse are dropped.
-                if (l < 0)
+                if (lngNumber < 0)
                 {
-                    string[] newSplited = s.Trim().Split(' ');
+                    string[] words = s.Trim().Split(' ');
 
-                    if (newSplited.Length > 0)
+                    if (words.Length > 0)
                     {
-                        l = Converters.ConvertToLong(newSplited[0]);
+                        lngNumber = Converters.ConvertToLong(words[0]);
 
-                        if (l > -1)
+                        if (lngNumber > -1)
                         {
-                            Sera.Add(l);
+                            lstNumbers.Add(lngNumber);
                         }
                     }
                 }
                 else
                 {
-                    Sera.Add(l);
+                    lstNumbers.Add(lngNumber);
                 }
             }
 
-            return Sera;
+            return lstNumbers;
         }
 
         private static bool CheckExistsInNote(string strKey, string strNote, string strSerialNo)
