@@ -268,25 +268,25 @@ namespace Valtatia.PCS.Mobile.Helpers
             strValue = strValue.Trim().Replace(":", "");
             strValue = strValue.Trim();
 
-            string[] strPLTs = strValue.Split(',');
+            string[] strEntries = strValue.Split(',');
 
-            foreach (string strStack in strPLTs)
+            foreach (string strEntry in strEntries)
             {
-                long lngStack = ConvertToLong(strStack.Trim());
+                long lngNumber = ConvertToLong(strEntry.Trim());
 
                 // For an item such as "123 (x)", only the first token is used; items that do not
                 // parse are skipped.
-                if (lngStack < 0)
+                if (lngNumber < 0)
                 {
-                    string[] strStacks = strStack.Trim().Split(' ');
+                    string[] strWords = strEntry.Trim().Split(' ');
 
-                    if (strStacks.Length > 0)
+                    if (strWords.Length > 0)
                     {
-                        lngStack = ConvertToLong(strStacks[0]);
+                        lngNumber = ConvertToLong(strWords[0]);
 
-                        if (lngStack > -1)
+                        if (lngNumber > -1)
                         {
-                            lstNumber.Add(lngStack);
+                            lstNumber.Add(lngNumber);
                         }
                     }
                     else
@@ -296,7 +296,7 @@ namespace Valtatia.PCS.Mobile.Helpers
                 }
                 else
                 {
-                    lstNumber.Add(lngStack);
+                    lstNumber.Add(lngNumber);
                 }
             }
 
@@ -324,11 +324,11 @@ namespace Valtatia.PCS.Mobile.Helpers
                     List<string> lstRowData = new List<string>();
                     foreach (var property in properties)
                     {
-                        var pr = property.GetValue(row);
+                        var objValue = property.GetValue(row);
 
-                        if (pr is not null)
+                        if (objValue is not null)
                         {
-                            lstRowData.Add(pr.ToString());
+                            lstRowData.Add(objValue.ToString());
                         }
                         else
                         {
