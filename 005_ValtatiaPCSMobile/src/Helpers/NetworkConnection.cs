@@ -23,22 +23,22 @@ namespace Valtatia.PCS.Mobile.Helpers
         /// </summary>
         public static Boolean CheckNetwork()
         {
-            Boolean btRes = global::Xamarin.Essentials.Connectivity.NetworkAccess == global::Xamarin.Essentials.NetworkAccess.Internet;
+            Boolean blnResult = global::Xamarin.Essentials.Connectivity.NetworkAccess == global::Xamarin.Essentials.NetworkAccess.Internet;
 
             // The server test is skipped without network access, so an offline device fails fast.
-            if(btRes)
-                btRes = DBSQLGeneral.TestConnection(AppSettings.Instance.SQLConnectionString + "; Connection Timeout = 10", false);
+            if(blnResult)
+                blnResult = DBSQLGeneral.TestConnection(AppSettings.Instance.SQLConnectionString + "; Connection Timeout = 10", false);
 
-            return btRes;
+            return blnResult;
         }
         public static async Task<Boolean> CheckNetworkAsync()
         {
-            Boolean btRes = global::Xamarin.Essentials.Connectivity.NetworkAccess == global::Xamarin.Essentials.NetworkAccess.Internet;
+            Boolean blnResult = global::Xamarin.Essentials.Connectivity.NetworkAccess == global::Xamarin.Essentials.NetworkAccess.Internet;
 
-            if(btRes)
-                btRes = await DBSQLGeneral.TestConnectionAsync(AppSettings.Instance.SQLConnectionString + "; Connection Timeout = 10", false);
+            if(blnResult)
+                blnResult = await DBSQLGeneral.TestConnectionAsync(AppSettings.Instance.SQLConnectionString + "; Connection Timeout = 10", false);
 
-            return btRes;
+            return blnResult;
         }
         /// <summary>
         /// Despite the name, this reports internet access over any connection type, not Wi-Fi
@@ -87,14 +87,14 @@ namespace Valtatia.PCS.Mobile.Helpers
         public static NetworkResult TestPingHost(String nameOrAddress)
         {
             DateTime dStartTime = DateTime.Now;
-            Ping pping = null;
+            Ping pPing = null;
 
             NetworkResult nrResult = new NetworkResult();
 
             try
             {
-                pping = new Ping();
-                pping.Send(nameOrAddress);
+                pPing = new Ping();
+                pPing.Send(nameOrAddress);
                 nrResult.PingSeconds = (DateTime.Now - dStartTime).TotalMilliseconds;
             }
             catch (Exception ex)
@@ -104,7 +104,7 @@ namespace Valtatia.PCS.Mobile.Helpers
             }
             finally
             {
-                pping?.Dispose();
+                pPing?.Dispose();
             }
 
             return nrResult;
