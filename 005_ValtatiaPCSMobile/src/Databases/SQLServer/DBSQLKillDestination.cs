@@ -147,7 +147,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 		/// </summary>
 		public static int Insert(string strConnection, string strfldKillDestinationCode, string strfldKillDestinationName, string strfldKillDestinationAddress, string strfldKillDestinationCity, string strfldKillDestinationState, string strfldKillDestinationPostcode, string strfldKillDestinationTel, bool blnfldKillDestinationActive, string strfldKillDestinationFax, string strfldKillDestinationEmail, string strfldKillDestinationWeb, string strfldKillDestinationABN, string strfldKillDestinationContact1, string strfldKillDestinationContact2)
 		{
-			int intReult;
+			int intResult;
 			try
 			{
 				string spSql = "INSERT INTO [KillDestination] ([fldKillDestinationCode], [fldKillDestinationName], [fldKillDestinationAddress], [fldKillDestinationCity], [fldKillDestinationState], [fldKillDestinationPostcode], [fldKillDestinationTel], [fldKillDestinationActive], [fldKillDestinationFax], [fldKillDestinationEmail], [fldKillDestinationWeb], [fldKillDestinationABN], [fldKillDestinationContact1], [fldKillDestinationContact2]) VALUES (@fldKillDestinationCode, @fldKillDestinationName, @fldKillDestinationAddress, @fldKillDestinationCity, @fldKillDestinationState, @fldKillDestinationPostcode, @fldKillDestinationTel, @fldKillDestinationActive, @fldKillDestinationFax, @fldKillDestinationEmail, @fldKillDestinationWeb, @fldKillDestinationABN, @fldKillDestinationContact1, @fldKillDestinationContact2); SELECT SCOPE_IDENTITY();";
@@ -175,7 +175,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 							
 						// SCOPE_IDENTITY returns numeric, so it is turned into text and converted;
 						// a null result would throw here.
-						intReult = Converters.ConvertToInteger(scCommand.ExecuteScalar().ToString());
+						intResult = Converters.ConvertToInteger(scCommand.ExecuteScalar().ToString());
 					}
 					scConnection.Close();
 				}
@@ -185,7 +185,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 				throw ex;
 			}
 
-			return intReult;
+			return intResult;
 		}
 
 		
@@ -194,7 +194,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 		/// </summary>
 		public static async Task<int> InsertAsync(SqlConnection scConnection, string strfldKillDestinationCode, string strfldKillDestinationName, string strfldKillDestinationAddress, string strfldKillDestinationCity, string strfldKillDestinationState, string strfldKillDestinationPostcode, string strfldKillDestinationTel, bool blnfldKillDestinationActive, string strfldKillDestinationFax, string strfldKillDestinationEmail, string strfldKillDestinationWeb, string strfldKillDestinationABN, string strfldKillDestinationContact1, string strfldKillDestinationContact2)
 		{
-			int intReult;
+			int intResult;
 			string spSql = "INSERT INTO [KillDestination] ([fldKillDestinationCode], [fldKillDestinationName], [fldKillDestinationAddress], [fldKillDestinationCity], [fldKillDestinationState], [fldKillDestinationPostcode], [fldKillDestinationTel], [fldKillDestinationActive], [fldKillDestinationFax], [fldKillDestinationEmail], [fldKillDestinationWeb], [fldKillDestinationABN], [fldKillDestinationContact1], [fldKillDestinationContact2]) VALUES (@fldKillDestinationCode, @fldKillDestinationName, @fldKillDestinationAddress, @fldKillDestinationCity, @fldKillDestinationState, @fldKillDestinationPostcode, @fldKillDestinationTel, @fldKillDestinationActive, @fldKillDestinationFax, @fldKillDestinationEmail, @fldKillDestinationWeb, @fldKillDestinationABN, @fldKillDestinationContact1, @fldKillDestinationContact2); SELECT SCOPE_IDENTITY();";
 
 			using (SqlCommand scCommand = new SqlCommand(spSql, scConnection))
@@ -216,9 +216,9 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 				scCommand.Parameters.Add("@fldKillDestinationContact2", SqlDbType.NVarChar).Value = strfldKillDestinationContact2;
 
 				// The awaited result is converted the same way as in Insert; a null scalar throws.
-				intReult = Converters.ConvertToInteger((await scCommand.ExecuteScalarAsync()).ToString());
+				intResult = Converters.ConvertToInteger((await scCommand.ExecuteScalarAsync()).ToString());
 			}
-			return intReult;
+			return intResult;
 		}
     }
 }

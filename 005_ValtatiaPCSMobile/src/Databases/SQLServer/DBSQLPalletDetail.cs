@@ -476,7 +476,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
         }
 
         public static int MarkPalletAsSold(int intPalletID, List<long> lstTransactionIDs) {
-            int Restult = 0;
+            int intRowsAffected = 0;
             // Each parameter name is taken from its list position, so strParam[i] always matches
             // lstTransactionIDs[i] in the loop below.
             string[] strParam = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
@@ -495,7 +495,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                             scCommand.Parameters.Add(strParam[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
                         }
 
-                        Restult = scCommand.ExecuteNonQuery();
+                        intRowsAffected = scCommand.ExecuteNonQuery();
                     }
 
                     scConnection.Close();
@@ -504,7 +504,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                 throw ex;
             }
 
-            return Restult;
+            return intRowsAffected;
         }
 
         /// <summary>
@@ -513,7 +513,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
         /// MarkPalletAsSold.
         /// </summary>
         public static int MarkPalletAsUnSold(SqlConnection scConnection, SqlTransaction stTransaction, int intPalletID, List<long> lstTransactionIDs) {
-            int Restult = 0;
+            int intRowsAffected = 0;
             string[] strParam = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
 
             try {
@@ -524,20 +524,20 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                         scCommand.Parameters.Add(strParam[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
                     }
 
-                    Restult = scCommand.ExecuteNonQuery();
+                    intRowsAffected = scCommand.ExecuteNonQuery();
                 }
             } catch (Exception ex) {
                 throw ex;
             }
 
-            return Restult;
+            return intRowsAffected;
         }
 
         /// <summary>
         /// Async form of MarkPalletAsUnSold. Cartons not on intPalletID are left as they are.
         /// </summary>
         public static async Task<int> MarkPalletAsUnSoldAsync(SqlConnection scConnection, SqlTransaction stTransaction, int intPalletID, List<long> lstTransactionIDs) {
-            int Restult = 0;
+            int intRowsAffected = 0;
             string[] strParam = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
 
             try {
@@ -550,20 +550,20 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                         scCommand.Parameters.Add(strParam[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
                     }
 
-                    Restult = await scCommand.ExecuteNonQueryAsync();
+                    intRowsAffected = await scCommand.ExecuteNonQueryAsync();
                 }
             } catch (Exception ex) {
                 throw ex;
             }
 
-            return Restult;
+            return intRowsAffected;
         }
 
         /// <summary>
         /// Transactional form of the list-based MarkPalletAsSold.
         /// </summary>
         public static int MarkPalletAsSold(SqlConnection scConnection, SqlTransaction stTransaction, int intPalletID, List<long> lstTransactionIDs) {
-            int Restult = 0;
+            int intRowsAffected = 0;
             string[] strParam = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
 
             try {
@@ -574,20 +574,20 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                         scCommand.Parameters.Add(strParam[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
                     }
 
-                    Restult = scCommand.ExecuteNonQuery();
+                    intRowsAffected = scCommand.ExecuteNonQuery();
                 }
             } catch (Exception ex) {
                 throw ex;
             }
 
-            return Restult;
+            return intRowsAffected;
         }
 
         /// <summary>
         /// Async transactional form. The result counts only rows that were on intPalletID.
         /// </summary>
         public static async Task<int> MarkPalletAsSoldAsync(SqlConnection scConnection, SqlTransaction stTransaction, int intPalletID, List<long> lstTransactionIDs) {
-            int Restult = 0;
+            int intRowsAffected = 0;
             string[] strParam = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
 
             try {
@@ -600,13 +600,13 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                         scCommand.Parameters.Add(strParam[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
                     }
 
-                    Restult = await scCommand.ExecuteNonQueryAsync();
+                    intRowsAffected = await scCommand.ExecuteNonQueryAsync();
                 }
             } catch (Exception ex) {
                 throw ex;
             }
 
-            return Restult;
+            return intRowsAffected;
         }
 
         /// <summary>

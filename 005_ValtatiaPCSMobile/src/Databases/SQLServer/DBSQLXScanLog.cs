@@ -240,19 +240,19 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                 // Looks for an existing group by exact, case-sensitive
                                 // description; IndexOf(null) gives -1 when there is none, which
                                 // starts a new group.
-                                var frightOrder = lstOrders.IndexOf(lstOrders.FirstOrDefault(o => o.FreightCompanyDescription == sdrReader["FreightCompanyDescription"].ToString()));
-                                if (frightOrder > -1)
+                                var intGroupIndex = lstOrders.IndexOf(lstOrders.FirstOrDefault(o => o.FreightCompanyDescription == sdrReader["FreightCompanyDescription"].ToString()));
+                                if (intGroupIndex > -1)
                                 {
                                     // Adds the order to the group already created for this
                                     // company.
-                                    lstOrders[frightOrder].Orders.Add(Helpers.Converters.ConvertToLong(sdrReader["OrderID"].ToString()));
+                                    lstOrders[intGroupIndex].Orders.Add(Helpers.Converters.ConvertToLong(sdrReader["OrderID"].ToString()));
                                 }
                                 else {
-                                    var frighOrder = new FrieghtOrders();
-                                    frighOrder.FreightCompanyDescription = sdrReader["FreightCompanyDescription"].ToString();
-                                    frighOrder.Orders.Add(Helpers.Converters.ConvertToLong(sdrReader["OrderID"].ToString()));
+                                    var foFreightOrders = new FrieghtOrders();
+                                    foFreightOrders.FreightCompanyDescription = sdrReader["FreightCompanyDescription"].ToString();
+                                    foFreightOrders.Orders.Add(Helpers.Converters.ConvertToLong(sdrReader["OrderID"].ToString()));
 
-                                    lstOrders.Add(frighOrder);
+                                    lstOrders.Add(foFreightOrders);
                                 }
                             }
                         }

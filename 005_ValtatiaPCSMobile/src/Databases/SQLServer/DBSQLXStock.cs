@@ -109,7 +109,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         /// </summary>
         public static List<string> GetXStock(string strConnection, string strPurchaseOrderNumber, string strProductCode)
         {
-            List<string> strSerialNo = new List<string>();
+            List<string> lstSerialNos = new List<string>();
             try
             {
                 using (SqlConnection sqlCon = new SqlConnection(strConnection))
@@ -134,10 +134,10 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                 {
                                     while (sqlReader.Read())
                                     {
-                                        string strSsrialCode = BarcodeHelper.GetSerialNo(sqlReader["StockScannedCode"].ToString().Trim());
-                                        if (!string.IsNullOrWhiteSpace(strSsrialCode))
+                                        string strSerialNo = BarcodeHelper.GetSerialNo(sqlReader["StockScannedCode"].ToString().Trim());
+                                        if (!string.IsNullOrWhiteSpace(strSerialNo))
                                         {
-                                            strSerialNo.Add(strSsrialCode);
+                                            lstSerialNos.Add(strSerialNo);
                                         }
                                     }
                                 }
@@ -152,7 +152,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             {
                 throw ex;
             }
-            return strSerialNo;
+            return lstSerialNos;
         }
         /// <summary>
         /// Returns the full trimmed codes stored for this product and purchase order, skipping
