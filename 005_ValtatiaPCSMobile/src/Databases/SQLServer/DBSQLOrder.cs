@@ -1682,12 +1682,12 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             // Only rows whose price differs from the detail unit price are touched, so the return
             // counts changed transactions only. Transactions link to receipts through
             // ReceiveOrderSerial, matched on product code.
-            string scResourceString = "update t set t.fldTransactionPrice = od.OrderDetailsUnitPrice " + 
+            string strUpdate = "update t set t.fldTransactionPrice = od.OrderDetailsUnitPrice " + 
             "from ReceiveOrder ro " + 
             "inner join [TRANSACTION] t on t.fldTransactionID = ro.ReceiveOrderSerial and t.fldProductCode = ro.ProductCode " + 
             "inner join [OrderDetail] od on od.OrderID = ro.OrderID and ro.ProductCode = od.ProductCode " + 
             "where ro.OrderID = @OrderID and t.fldTransactionPrice <> od.OrderDetailsUnitPrice;";
-            using (SqlCommand scCommand = new SqlCommand(scResourceString, scConnection, stTransaction))
+            using (SqlCommand scCommand = new SqlCommand(strUpdate, scConnection, stTransaction))
             {
                 // The type is inferred from the Guid value. stTransaction may be null, in which
                 // case no transaction is used.

@@ -121,13 +121,13 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                     // The ID is read as text and converted through
                                     // Converters.ConvertToLong. What happens with an unconvertible
                                     // value depends on that helper.
-                                    PCSSize Sizes = new PCSSize
+                                    PCSSize psSize = new PCSSize
                                     {
                                         SizeID = Converters.ConvertToLong(sdrReader["fldSizeID"].ToString()),
                                         SizeDescription = sdrReader["fldSizeDescription"].ToString()
                                     };
 
-                                    lstSizes.Add(Sizes);
+                                    lstSizes.Add(psSize);
                                 }
                             }
 

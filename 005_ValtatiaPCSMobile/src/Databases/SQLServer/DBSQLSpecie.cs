@@ -15,7 +15,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         /// </summary>
         public static List<Specie> GetSpecies(string strConnection)
         {
-            List<Specie> Species = new List<Specie>();
+            List<Specie> lstSpecies = new List<Specie>();
 
             try
             {
@@ -41,7 +41,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                             fldSpecieCode = Converters.ConvertToInteger(sqlReader["fldSpecieCode"].ToString()),
                                             fldSpecieDescription = sqlReader["fldSpecieDescription"].ToString()
                                         };
-                                        Species.Add(specie);
+                                        lstSpecies.Add(specie);
                                     }
                                 }
                             }
@@ -61,7 +61,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                 throw ex;
             }
             
-            return Species;
+            return lstSpecies;
         }
     }
 }

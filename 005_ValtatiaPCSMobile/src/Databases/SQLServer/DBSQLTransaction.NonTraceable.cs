@@ -299,14 +299,14 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 
             // Only the first matching location row is read, so an item with several
             // TransactionAdditional rows yields just one description.
-            string GetRecords = @"SELECT TOP(1) pl.fldPalletLocationDescription " +
+            string strSelect = @"SELECT TOP(1) pl.fldPalletLocationDescription " +
                                     "FROM TransactionAdditional ta " +
                                                 "INNER JOIN [PalletLocation] pl ON pl.fldPalletLocationID = ta.fldPalletLocationID " +
                                     "WHERE ta.fldTransactionID = @fldTransactionID;";
 
             // Runs outside any transaction, so it reads whatever location is committed or visible
             // on this connection.
-            using (SqlCommand scCommand = new SqlCommand(GetRecords, scConnection, null))
+            using (SqlCommand scCommand = new SqlCommand(strSelect, scConnection, null))
             {
                 scCommand.Parameters.Add("@fldTransactionID", SqlDbType.BigInt).Value = lngTransactionID;
 
@@ -324,25 +324,25 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         }
 		public static async Task<int> DeleteAsync(SqlConnection scConnection, long lngTransactionID)
 		{
-			string DeleteRecords;
-			int scResult = 0;
+			string strDelete;
+			int intRowsAffected = 0;
 
-			DeleteRecords = "DELETE FROM [TRANSACTION] " +
+			strDelete = "DELETE FROM [TRANSACTION] " +
 							"WHERE fldTransactionID = @fldTransactionID;";
 
 
 
 			// Runs outside any transaction, so the delete takes effect on its own.
-			using (SqlCommand scCommand = new SqlCommand(DeleteRecords, scConnection, null))
+			using (SqlCommand scCommand = new SqlCommand(strDelete, scConnection, null))
 			{
 				scCommand.Parameters.Add("@fldTransactionID", SqlDbType.BigInt).Value = lngTransactionID;
 
 				// Returns the number of rows deleted, 0 when no item has that ID. Only the
 				// TRANSACTION row is deleted by this statement.
-				scResult = await scCommand.ExecuteNonQueryAsync();
+				intRowsAffected = await scCommand.ExecuteNonQueryAsync();
 			}
 
-			return scResult;
+			return intRowsAffected;
 		}
 	}
 }
