@@ -234,10 +234,10 @@ namespace Valtatia.PCS.Mobile.Models
 
             // Both values are rounded to 2 decimal places before comparing. For example, 1.004 and
             // 1.00 compare as equal.
-            decimal d1 = Math.Round(decBarcodePrice, 2);
+            decimal decRoundedBarcodePrice = Math.Round(decBarcodePrice, 2);
             decCompanyPrice = Math.Round(cpCompanyPrice.Price, 2);
 
-            return d1 == decCompanyPrice;
+            return decRoundedBarcodePrice == decCompanyPrice;
         }
     }
 }

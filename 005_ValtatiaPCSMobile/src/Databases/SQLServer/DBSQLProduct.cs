@@ -1324,20 +1324,20 @@ WHERE p.[fldProductCode] = @fldProductCode;";
                         {
                             #region WhileRead
 
-                            string key;
-                            decimal blc1;
-                            decimal blc2;
+                            string strProductCode;
+                            decimal decLevel;
+                            decimal decLevelWeight;
                             while (drdReader.Read())
                             {
-                                key = drdReader["fldProductCode"].ToString();
-                                blc1 = Converters.ConvertToDecimal(drdReader["fldProductLevel"].ToString());
-                                blc2 = Converters.ConvertToDecimal(drdReader["fldProductLevelWeight"].ToString());
+                                strProductCode = drdReader["fldProductCode"].ToString();
+                                decLevel = Converters.ConvertToDecimal(drdReader["fldProductLevel"].ToString());
+                                decLevelWeight = Converters.ConvertToDecimal(drdReader["fldProductLevelWeight"].ToString());
                                 // If a code appears more than once, the first row read is kept.
-                                if (!dicLevels.ContainsKey(key))
+                                if (!dicLevels.ContainsKey(strProductCode))
                                 {
                                     // The level is truncated to an int, so 12.7 becomes 12. The
                                     // weight keeps its decimals.
-                                    dicLevels.Add(key, new Tuple<int, decimal>((int)blc1, blc2));
+                                    dicLevels.Add(strProductCode, new Tuple<int, decimal>((int)decLevel, decLevelWeight));
                                 }
                             }
                             #endregion  WhileRead

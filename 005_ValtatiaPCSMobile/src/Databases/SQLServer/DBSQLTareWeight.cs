@@ -19,7 +19,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         /// </summary>
         public static List<TareWeight> GetTareWeight(string strConnection, string strCurrentTareForm)
         {
-            string selstr;
+            string strSelect;
             List<TareWeight> lstTareWeight = new List<TareWeight>();
 
             try
@@ -32,7 +32,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                         case "BoningRoom":
                             // Keys starting with the room prefix are tares, apart from the Format,
                             // Bizerba and Espera entries, which are excluded here.
-                            selstr = "SELECT TOP 100 PERCENT fldConfigKey AS Tare, fldConfigValue AS Weight " +
+                            strSelect = "SELECT TOP 100 PERCENT fldConfigKey AS Tare, fldConfigValue AS Weight " +
                                     "FROM dbo.CONFIG " +
                                     "WHERE dbo.CONFIG.fldConfigKey Like 'BoningRoomTare%' " +
                                     "AND dbo.CONFIG.fldConfigKey NOT LIKE 'BoningRoomTareFormat' " +
@@ -41,7 +41,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                     "ORDER BY fldConfigKey";
                             break;
                         case "KillRoom":
-                            selstr = "SELECT TOP 100 PERCENT fldConfigKey AS Tare, fldConfigValue AS Weight " +
+                            strSelect = "SELECT TOP 100 PERCENT fldConfigKey AS Tare, fldConfigValue AS Weight " +
                                     "FROM dbo.CONFIG " +
                                     "WHERE dbo.CONFIG.fldConfigKey Like 'KillRoomTare%' " +
                                     "AND dbo.CONFIG.fldConfigKey NOT LIKE 'KillRoomTareFormat' " +
@@ -51,7 +51,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                             break;
                         // Unknown room names fall back to the boning-room query.
                         default:
-                            selstr = "SELECT TOP 100 PERCENT fldConfigKey AS Tare, fldConfigValue AS Weight " +
+                            strSelect = "SELECT TOP 100 PERCENT fldConfigKey AS Tare, fldConfigValue AS Weight " +
                                     "FROM dbo.CONFIG " +
                                     "WHERE dbo.CONFIG.fldConfigKey Like 'BoningRoomTare%' " +
                                     "AND dbo.CONFIG.fldConfigKey NOT LIKE 'BoningRoomTareFormat' " +
@@ -60,46 +60,46 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                     "ORDER BY fldConfigKey";
                             break;
                     }
-                    using (mpe.SqlCommand cmd = new mpe.SqlCommand(selstr, cnn))
+                    using (mpe.SqlCommand cmd = new mpe.SqlCommand(strSelect, cnn))
                     {
-                        using (mpe.SqlDataReader daAdapter = cmd.ExecuteReader())
+                        using (mpe.SqlDataReader sdrReader = cmd.ExecuteReader())
                         {
                             try
                             {
-                                if (daAdapter.HasRows)
+                                if (sdrReader.HasRows)
                                 {
-                                    while (daAdapter.Read())
+                                    while (sdrReader.Read())
                                     {
-                                        TareWeight lstTW = new TareWeight();
+                                        TareWeight twTareWeight = new TareWeight();
                                         switch (strCurrentTareForm)
                                         {
                                             case "BoningRoom":
                                                 // Strips the 14-character "BoningRoomTare" prefix,
                                                 // e.g. "BoningRoomTareCrate" becomes "Crate".
-                                                lstTW.Tare = daAdapter["Tare"].ToString().Substring(14);
+                                                twTareWeight.Tare = sdrReader["Tare"].ToString().Substring(14);
                                                 break;
                                             case "KillRoom":
                                                 // Strips the 12-character "KillRoomTare" prefix; the
                                                 // cut must match the prefix in the query.
-                                                lstTW.Tare = daAdapter["Tare"].ToString().Substring(12);
+                                                twTareWeight.Tare = sdrReader["Tare"].ToString().Substring(12);
                                                 break;
                                             default:
-                                                lstTW.Tare = daAdapter["Tare"].ToString().Substring(14);
+                                                twTareWeight.Tare = sdrReader["Tare"].ToString().Substring(14);
                                                 break;
                                         }
                                         // The weight is stored as text in fldConfigValue and
                                         // converted to decimal here.
-                                        lstTW.Weight = Converters.ConvertToDecimal(daAdapter["Weight"].ToString());
+                                        twTareWeight.Weight = Converters.ConvertToDecimal(sdrReader["Weight"].ToString());
                                         // Display text such as "Crate (1.5)", built from the
                                         // converted weight.
-                                        lstTW.TareDesc = lstTW.Tare + " (" + lstTW.Weight.ToString() + ")";
-                                        lstTareWeight.Add(lstTW);
+                                        twTareWeight.TareDesc = twTareWeight.Tare + " (" + twTareWeight.Weight.ToString() + ")";
+                                        lstTareWeight.Add(twTareWeight);
                                     }
                                 }
                             }
                             finally
                             {
-                                daAdapter.Close();
+                                sdrReader.Close();
                             }
                         }
                     }
