@@ -80,8 +80,8 @@ namespace Valtatia.PCS.Mobile.Databases
                 loFields.Add(GetFieldCreateFromDataColumn(dc));
             }
 
-            string sqlsc = "CREATE TABLE " + QuoteIdentifier(strTableName) + " (" + string.Join(", ", loFields.ToArray()) + ")";
-            using (SqlCommand scCommand = new SqlCommand(sqlsc, scConnection))
+            string strCreateTable = "CREATE TABLE " + QuoteIdentifier(strTableName) + " (" + string.Join(", ", loFields.ToArray()) + ")";
+            using (SqlCommand scCommand = new SqlCommand(strCreateTable, scConnection))
             {
                 scCommand.ExecuteNonQuery();
             }

@@ -2374,11 +2374,11 @@ namespace Valtatia.PCS.Mobile.Helpers
             // full weight. Returns the rows that were sold.
             int intTransactionUpdated = 0;
 
-            List<Transaction> lstAvaiableTransactions = AllAvailableTransactions(scConnection, strProductCode, lngLocationID, stTransaction);
+            List<Transaction> lstAvailableTransactions = AllAvailableTransactions(scConnection, strProductCode, lngLocationID, stTransaction);
             decimal decDecreaseOver = 0;
             decimal decStockToRemove = 0;
             List<Transaction> lstfldTransactionsToUpdate = new List<Transaction>();
-            foreach (Transaction transaction in lstAvaiableTransactions)
+            foreach (Transaction transaction in lstAvailableTransactions)
             {
                 decStockToRemove += transaction.TransactionWeight;
                 lstfldTransactionsToUpdate.Add(transaction);

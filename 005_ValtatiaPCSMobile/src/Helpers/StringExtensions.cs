@@ -33,13 +33,13 @@ namespace Valtatia.PCS.Mobile.Helpers
         /// </summary>
         public static string ToSqlCommaSeperated(this string strCommaSeperated)
         {
-            List<string> lstSeperated = new List<string>();
+            List<string> lstSeparated = new List<string>();
             foreach (string str in strCommaSeperated.Split(','))
             {
-                lstSeperated.Add("'" + str.Trim().Replace("'", "''") + "'");
+                lstSeparated.Add("'" + str.Trim().Replace("'", "''") + "'");
             }
 
-            return string.Join(",", lstSeperated);
+            return string.Join(",", lstSeparated);
         }
     }
 }

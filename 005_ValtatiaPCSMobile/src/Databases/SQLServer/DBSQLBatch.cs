@@ -1353,7 +1353,7 @@ decimal? decfldBatchOverheads = null)   // Batch Overheads
         /// </summary>
         public static int UpdateSpeciesCode(string strConnection, long lngBatchID, int intSpeciesCode)
         {
-            int intRESULT = 0;                                                    //Returns an integer no of rows updated
+            int intResult = 0;                                                    //Returns an integer no of rows updated
             try
             {
                 string strSQL = "UPDATE [Batch] SET [fldSpecieCode] = @fldSpecieCode WHERE [fldBatchID] = @fldBatchID;";
@@ -1367,7 +1367,7 @@ decimal? decfldBatchOverheads = null)   // Batch Overheads
                         // Sent as SmallInt, so an int above 32767 fails on conversion instead of
                         // being truncated.
                         scCommand.Parameters.Add("@fldSpecieCode", System.Data.SqlDbType.SmallInt).Value = intSpeciesCode;
-                        intRESULT = scCommand.ExecuteNonQuery();
+                        intResult = scCommand.ExecuteNonQuery();
                     }
                 }
             }
@@ -1376,12 +1376,12 @@ decimal? decfldBatchOverheads = null)   // Batch Overheads
                 throw ex;
             }
 
-            return intRESULT;
+            return intResult;
         }
 
         public static int UpdateSpeciesCode(SqlConnection scConnection, long lngBatchID, int intSpeciesCode)
         {
-            int intRESULT = 0;                                                    //Returns an integer no of rows updated
+            int intResult = 0;                                                    //Returns an integer no of rows updated
             try
             {
                 using (SqlCommand scCommand = new SqlCommand("UPDATE [Batch] SET [fldSpecieCode] = @fldSpecieCode WHERE [fldBatchID] = @fldBatchID;", scConnection))                       //Setup the connection and query
@@ -1389,7 +1389,7 @@ decimal? decfldBatchOverheads = null)   // Batch Overheads
                     scCommand.CommandTimeout = 30;
                     scCommand.Parameters.Add("@fldBatchID", System.Data.SqlDbType.BigInt).Value = lngBatchID;
                     scCommand.Parameters.Add("@fldSpecieCode", System.Data.SqlDbType.SmallInt).Value = intSpeciesCode;
-                    intRESULT = scCommand.ExecuteNonQuery();
+                    intResult = scCommand.ExecuteNonQuery();
                 }
             }
             catch (Exception ex)
@@ -1397,7 +1397,7 @@ decimal? decfldBatchOverheads = null)   // Batch Overheads
                 throw ex;
             }
 
-            return intRESULT;
+            return intResult;
         }
 
         #endregion

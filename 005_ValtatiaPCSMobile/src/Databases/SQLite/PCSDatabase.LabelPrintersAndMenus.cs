@@ -602,10 +602,10 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
         {
             long lngProductCategoryID = 0;
 
-            ProductCategory prodprodProductCategoryItem = m_lProductCategoryByDesc[strProductCategoryDesc.ToUpper()].FirstOrDefault();
-            if (prodprodProductCategoryItem != null)
+            ProductCategory pcProductCategory = m_lProductCategoryByDesc[strProductCategoryDesc.ToUpper()].FirstOrDefault();
+            if (pcProductCategory != null)
             {
-                lngProductCategoryID = prodprodProductCategoryItem.fldProductCategoryID;
+                lngProductCategoryID = pcProductCategory.fldProductCategoryID;
             }
 
             return lngProductCategoryID;

@@ -15,7 +15,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
             Result = false;
 
             int intDataLength = strData.Trim().Length;
-            decimal bacodeWeightLostPercentage = Converters.ConvertToDecimal(strBatchSastekBarcodeWeightLoss);
+            decimal barcodeWeightLostPercentage = Converters.ConvertToDecimal(strBatchSastekBarcodeWeightLoss);
 
             //41,42,44,46,54
             //0320281811020001603735881------04593----0
@@ -34,7 +34,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                 {
                     // Four digits in tenths of a kg, less the loss percentage. For example "0250"
                     // gives 25.0 × 97.3 / 100 = 24.325, rounded to 24.3.
-                    Weight = Converters.ConvertToDecimal(((Converters.ConvertToDecimal(strData.Trim().Substring(12, 4)) / 10) * (100 - bacodeWeightLostPercentage) / 100).ToString("0.0"));
+                    Weight = Converters.ConvertToDecimal(((Converters.ConvertToDecimal(strData.Trim().Substring(12, 4)) / 10) * (100 - barcodeWeightLostPercentage) / 100).ToString("0.0"));
                 }
                 else
                 {
@@ -49,7 +49,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                 // loss is always applied to them.
                 KillNumber = strData.Trim().Substring(28, 6) + strData.Trim().Substring(36);
                 //Next 6 digits weight
-                Weight = Converters.ConvertToDecimal(((Converters.ConvertToDecimal(strData.Trim().Substring(20, 6)) / 10) * (100 - bacodeWeightLostPercentage) / 100).ToString("0.0"));
+                Weight = Converters.ConvertToDecimal(((Converters.ConvertToDecimal(strData.Trim().Substring(20, 6)) / 10) * (100 - barcodeWeightLostPercentage) / 100).ToString("0.0"));
                 Result = true;
                 return;
             }
