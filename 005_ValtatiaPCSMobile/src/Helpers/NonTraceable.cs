@@ -2139,7 +2139,7 @@ namespace Valtatia.PCS.Mobile.Helpers
                 int intProductOffset                = GetProductExpiryOffset(scConnection, strProductCode, strfldProductPackage, blnfldProductFresh, stTransaction);
                 // This is the expiry date: now plus the offset, so an offset of 5 dates it five
                 // days ahead.
-                DateTime dtDateTime                 = DateTime.Now.AddDays(intProductOffset);
+                DateTime dtExpiryDate               = DateTime.Now.AddDays(intProductOffset);
                 float sngPrice                      = Convert.ToSingle(drProduct["fldProductValue"]);
                 // Creates the stock state on first use.
                 long lngTransactionStateID          = GetTransactionStateID(scConnection, "stock", stTransaction);
@@ -2147,7 +2147,7 @@ namespace Valtatia.PCS.Mobile.Helpers
 
                 for (int i = 0; i < intQty; i++)
                 {
-                    long lngTransactionID = InsertTransaction(scConnection, strProductCode, strfldProductGrade, blnfldProductFresh, strfldProductPackage, DateTime.Now, intProductOffset, dtDateTime, 1, decFixWeight, false, (short)intOperator, true, lngfldProductEAN, lngTransactionStateID, false, strMachine, 0, false, "", "", (decimal?)0, (decimal)sngPrice, "", "", stTransaction);
+                    long lngTransactionID = InsertTransaction(scConnection, strProductCode, strfldProductGrade, blnfldProductFresh, strfldProductPackage, DateTime.Now, intProductOffset, dtExpiryDate, 1, decFixWeight, false, (short)intOperator, true, lngfldProductEAN, lngTransactionStateID, false, strMachine, 0, false, "", "", 0, (decimal)sngPrice, "", "", stTransaction);
                     InsertTransactionAdditional(scConnection, Guid.NewGuid(), lngTransactionID, lngLocationID, DateTime.Now, DateTime.Now, stTransaction);
                     lstTransactions.Add(new Transaction(lngTransactionID, decFixWeight));
                 }
@@ -2282,11 +2282,11 @@ namespace Valtatia.PCS.Mobile.Helpers
                 bool blnfldProductFresh = !Convert.ToBoolean(drProduct["fldProductFrozen"]);
                 string strfldProductPackage = drProduct["fldProductPackage"].ToString();
                 int intProductOffset = GetProductExpiryOffset(scConnection, strProductCode, strfldProductPackage, blnfldProductFresh, stTransaction);
-                DateTime dtDateTime = DateTime.Now.AddDays(intProductOffset);
+                DateTime dtExpiryDate = DateTime.Now.AddDays(intProductOffset);
                 float sngPrice = Convert.ToSingle(drProduct["fldProductValue"]);
                 long lngTransactionStateID = GetTransactionStateID(scConnection, "stock", stTransaction);
 
-                lngTransactionID = InsertTransaction(scConnection, strProductCode, strfldProductGrade, blnfldProductFresh, strfldProductPackage, DateTime.Now, intProductOffset, dtDateTime, 1, decWeight, false, (short)intOperator, true, lngfldProductEAN, lngTransactionStateID, false, strMachine, 0, false, "", "", (decimal?)0, (decimal)sngPrice, "", "", stTransaction);
+                lngTransactionID = InsertTransaction(scConnection, strProductCode, strfldProductGrade, blnfldProductFresh, strfldProductPackage, DateTime.Now, intProductOffset, dtExpiryDate, 1, decWeight, false, (short)intOperator, true, lngfldProductEAN, lngTransactionStateID, false, strMachine, 0, false, "", "", 0, (decimal)sngPrice, "", "", stTransaction);
                 InsertTransactionAdditional(scConnection, Guid.NewGuid(), lngTransactionID, lngPalletLocationID, DateTime.Now, DateTime.Now, stTransaction);
             }
 

@@ -77,7 +77,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 
             try
             {
-                using (SqlCommand scCommand = new SqlCommand(strSQL, cnn as SqlConnection))
+                using (SqlCommand scCommand = new SqlCommand(strSQL, cnn))
                 {
                     scCommand.Parameters.Add("@LocalConfigMachine", SqlDbType.NVarChar).Value = strLocalConfigMachine;
                     scCommand.Parameters.Add("@LocalConfigGroup", SqlDbType.NVarChar).Value = strLocalConfigGroup;
@@ -209,7 +209,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             string strReturn = null;
             string strSQL = "SELECT [LocalConfigValue] FROM [xLocalConfig] WHERE [LocalConfigKey] = @LocalConfigKey AND [LocalConfigMachine] = @LocalConfigMachine;";
 
-            using (SqlCommand scCommand = new SqlCommand(strSQL, cnn as SqlConnection))
+            using (SqlCommand scCommand = new SqlCommand(strSQL, cnn))
             {
                 scCommand.Parameters.Add("@LocalConfigKey", SqlDbType.NVarChar).Value = strLocalConfigKey;
                 scCommand.Parameters.Add("@LocalConfigMachine", SqlDbType.NVarChar).Value = strMachine;
@@ -242,7 +242,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             // The selected column is never read. Only whether any row comes back matters.
             string strSQL = "SELECT [LocalConfigValue] FROM [xLocalConfig] WHERE [LocalConfigKey] = @LocalConfigKey AND [LocalConfigMachine] = @LocalConfigMachine;";
 
-            using (SqlCommand scCommand = new SqlCommand(strSQL, cnn as SqlConnection))
+            using (SqlCommand scCommand = new SqlCommand(strSQL, cnn))
             {
                 scCommand.Parameters.Add("@LocalConfigKey", SqlDbType.NVarChar).Value = strLocalConfigKey;
                 scCommand.Parameters.Add("@LocalConfigMachine", SqlDbType.NVarChar).Value = strMachine;
