@@ -125,22 +125,21 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
 				}
 				if (objProduct == null)
 				{
-					string strBarcode2 = strBarcode.Substring(1, strBarcode.Length - 1);
-					objProduct = App.Database.GetProduct(strBarcode2, true);
+					objProduct = App.Database.GetProduct(strBarcode.Substring(1, strBarcode.Length - 1), true);
 				}
 				if (objProduct != null && objProduct.ProductDescription.Trim().Length > 0)
 				{
 					oModel = new ProductBarcodeEntity();
 					oModel.FullBarcode = strBarcode;
 					// A product with no price is read as 0, so no weight is derived from it.
-					decimal ProductPrice = objProduct.ProductPrice ?? 0M;
+					decimal decProductPrice = objProduct.ProductPrice ?? 0M;
 					decimal decCalculatedWeight;
 					decCalculatedWeight = 0M;
 					// Weight is only derived when both prices are positive, which keeps a zero
 					// price from dividing; e.g. 12.50 embedded / 5.00 per unit gives 2.5.
-					if (oModelParser.ProductPrice > 0 && ProductPrice > 0)
+					if (oModelParser.ProductPrice > 0 && decProductPrice > 0)
 					{
-						decCalculatedWeight = oModelParser.ProductPrice / ProductPrice;
+						decCalculatedWeight = oModelParser.ProductPrice / decProductPrice;
 					}
 					oModel.ProductCode = objProduct.ProductCode;
 					oModel.ProductEANBarcode = objProduct.ProductEANBarcode;
@@ -242,8 +241,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
 					// Drops the last character, then the pallet number is the last intLength
 					// characters, e.g. 9 by default.
 					str = str.Substring(0, str.Length - 1);
-					int intPalletNo = GeneralMethods.ParseInteger(str.Substring(str.Length - intLength));
-					oModel.PalletNo = intPalletNo;
+					oModel.PalletNo = GeneralMethods.ParseInteger(str.Substring(str.Length - intLength));
 					oModel.ProductCode = "";
 					oModel.ProductEANBarcode = "";
 					oModel.ProductQty = 1;
@@ -598,26 +596,26 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
 			// Clears any AI length override left by an earlier parse before this one starts.
 			GS1ApplicationIdentifier.ResetAICodes();
 			ProductBarcodeEntity oModel;
-			string strBR = strBarcode.Trim();
-			oModel = ParseProductCode(strBR);
+			string strTrimmedBarcode = strBarcode.Trim();
+			oModel = ParseProductCode(strTrimmedBarcode);
 			if (oModel != null) return oModel;
 
-			oModel = ParseShortBarcode(strBR, strSymbolName);
+			oModel = ParseShortBarcode(strTrimmedBarcode, strSymbolName);
 			if (oModel != null) return oModel;
 
-			oModel = ParsePalletBarcode(strBR);
+			oModel = ParsePalletBarcode(strTrimmedBarcode);
 			if (oModel != null) return oModel;
 
-			oModel = ParseSSCC(strBR);
+			oModel = ParseSSCC(strTrimmedBarcode);
 			if (oModel != null) return oModel;
 
-			oModel = ParseGS1128Code(strBR);
+			oModel = ParseGS1128Code(strTrimmedBarcode);
 			if (oModel != null) return oModel;
 
-			oModel = ParseCustomCode(strBR);
+			oModel = ParseCustomCode(strTrimmedBarcode);
 			if (oModel != null) return oModel;
 
-			oModel = ParseCustomCode2(strBR);
+			oModel = ParseCustomCode2(strTrimmedBarcode);
 			if (oModel != null) return oModel;
 
 			// Every attempt failed, so this always throws: a price-embedded scan cannot be
