@@ -231,7 +231,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
             // 0 = Incomplete datablock
             // -1 = Variable length datablock
 
-            string strPos;
+            string strAIPrefix;
 
             // Insufficient information to reliably decode - return 0!
             if (strData.Length - intIndex <= 2)
@@ -239,9 +239,9 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                 return 0;
             }
 
-            strPos = strData.Substring(intIndex, 2);
+            strAIPrefix = strData.Substring(intIndex, 2);
 
-            switch (strPos)
+            switch (strAIPrefix)
             {
                 case "00":
                     return 20;
@@ -307,9 +307,9 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                 case "42":
                     if (strData.Length - intIndex > 3)
                     {
-                        string strFull = strData.Substring(intIndex, 3);
+                        string strAI = strData.Substring(intIndex, 3);
                         // And this is why everybody should use Australian Bar Codes
-                        if (strFull == "422" | strFull == "423" | strFull == "425" | strFull == "426")
+                        if (strAI == "422" | strAI == "423" | strAI == "425" | strAI == "426")
                         {
                             return 6;
                         }
@@ -326,8 +326,8 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                 case "70":
                     if (strData.Length - intIndex > 4)
                     {
-                        string strFull = strData.Substring(intIndex, 4);
-                        switch (strFull)
+                        string strAI = strData.Substring(intIndex, 4);
+                        switch (strAI)
                         {
                             case "7001":
                                 return 17;
@@ -347,8 +347,8 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                 case "80":
                     if (strData.Length - intIndex > 4)
                     {
-                        string strFull = strData.Substring(intIndex, 4);
-                        switch (strFull)
+                        string strAI = strData.Substring(intIndex, 4);
+                        switch (strAI)
                         {
                             case "8001":
                                 return 18;
@@ -371,8 +371,8 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                     // And the API Code along with the fun 81 set.
                     if (strData.Length - intIndex > 4)
                     {
-                        string strFull = strData.Substring(intIndex, 4);
-                        switch (strFull)
+                        string strAI = strData.Substring(intIndex, 4);
+                        switch (strAI)
                         {
                             case "8100":
                                 return 10;
