@@ -94,13 +94,13 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                     {
                         case "2CCCCCVPPPP":
                             m_strProductCode = strData.Substring(1, 5);
-                            Int64 intTempProductCode = Converters.ConvertToLong(m_strProductCode);
+                            Int64 lngProductCode = Converters.ConvertToLong(m_strProductCode);
                             // A numeric code is stored without leading zeros, so "00123" becomes
                             // "123". The string form is kept when ConvertToLong returns a value
                             // below zero.
-                            if (intTempProductCode > -1)
+                            if (lngProductCode > -1)
                             {
-                                m_strProductCode = intTempProductCode.ToString();
+                                m_strProductCode = lngProductCode.ToString();
                             }
                             m_decPrice = Converters.ConvertToDecimal(strData.Substring(7, 4)) / 100;
                             break;
