@@ -48,21 +48,21 @@ namespace Valtatia.PCS.Mobile.Models
         /// </summary>
         private static decimal GetRetailPrice(SqlConnection scConnection, long lngCompanyID, string strProduct)
         {
-            var MinPrice = decimal.Zero;
+            var decMinPrice = decimal.Zero;
 
 
             try
             {
                 DataTable dt;
 
-                using (var ds = new SqlCommand("SELECT fldProductCode, fldProductRetailSpecialCompanyID, fldProductRetailSpecialStartDate, fldProductRetailSpecialEndDate, fldProductRetailSpecialPrice, fldProductRetailSpecialDateDependent, fldProductRetailSpecialActive, fldProductRetailSpecialCost, ProductRetailNormalPrice, ProductRetailNormalCost, ProductRetailSpecialPrice, ProductRetailSpecialCost, ProductRetailSpecialModified, ProductRetailSpecialID FROM ProductRetailSpecial WHERE (fldProductCode = @fldProductCode) And (fldProductRetailSpecialCompanyID = @fldProductRetailSpecialCompanyID) And (fldProductRetailSpecialActive = @fldProductRetailSpecialActive) And (fldProductRetailSpecialDateDependent = @fldProductRetailSpecialDateDependent)", scConnection))
+                using (var scCommand = new SqlCommand("SELECT fldProductCode, fldProductRetailSpecialCompanyID, fldProductRetailSpecialStartDate, fldProductRetailSpecialEndDate, fldProductRetailSpecialPrice, fldProductRetailSpecialDateDependent, fldProductRetailSpecialActive, fldProductRetailSpecialCost, ProductRetailNormalPrice, ProductRetailNormalCost, ProductRetailSpecialPrice, ProductRetailSpecialCost, ProductRetailSpecialModified, ProductRetailSpecialID FROM ProductRetailSpecial WHERE (fldProductCode = @fldProductCode) And (fldProductRetailSpecialCompanyID = @fldProductRetailSpecialCompanyID) And (fldProductRetailSpecialActive = @fldProductRetailSpecialActive) And (fldProductRetailSpecialDateDependent = @fldProductRetailSpecialDateDependent)", scConnection))
                 {
-                    ds.Parameters.AddWithValue("@fldProductCode", strProduct);
-                    ds.Parameters.AddWithValue("@fldProductRetailSpecialCompanyID", lngCompanyID);
-                    ds.Parameters.AddWithValue("@fldProductRetailSpecialActive", true);
-                    ds.Parameters.AddWithValue("@fldProductRetailSpecialDateDependent", false);
+                    scCommand.Parameters.AddWithValue("@fldProductCode", strProduct);
+                    scCommand.Parameters.AddWithValue("@fldProductRetailSpecialCompanyID", lngCompanyID);
+                    scCommand.Parameters.AddWithValue("@fldProductRetailSpecialActive", true);
+                    scCommand.Parameters.AddWithValue("@fldProductRetailSpecialDateDependent", false);
 
-                    var sqlDa = new SqlDataAdapter(ds);
+                    var sqlDa = new SqlDataAdapter(scCommand);
 
                     dt = new DataTable();
                     sqlDa.Fill(dt);
@@ -72,31 +72,31 @@ namespace Valtatia.PCS.Mobile.Models
                 {
                     decimal curPrice = Convert.ToDecimal(dr["fldProductRetailSpecialPrice"]);
 
-                    // A MinPrice of 0 means "no price yet", so the first price always wins.
+                    // A decMinPrice of 0 means "no price yet", so the first price always wins.
                     // Because of this, a special priced at 0 never holds as the minimum.
-                    if ((MinPrice > curPrice) || (MinPrice == 0))
+                    if ((decMinPrice > curPrice) || (decMinPrice == 0))
                     {
-                        MinPrice = curPrice;
+                        decMinPrice = curPrice;
                     }
                 }
 
                 dt.Dispose();
 
-                using (var ds = new SqlCommand("SELECT fldProductCode, fldProductRetailSpecialCompanyID, fldProductRetailSpecialStartDate, fldProductRetailSpecialEndDate, fldProductRetailSpecialPrice, fldProductRetailSpecialDateDependent, fldProductRetailSpecialActive, fldProductRetailSpecialCost, ProductRetailNormalPrice, ProductRetailNormalCost, ProductRetailSpecialPrice, ProductRetailSpecialCost, ProductRetailSpecialModified, ProductRetailSpecialID FROM ProductRetailSpecial WHERE (fldProductCode = @fldProductCode) And (fldProductRetailSpecialCompanyID = @fldProductRetailSpecialCompanyID) And (fldProductRetailSpecialActive = @fldProductRetailSpecialActive) And (fldProductRetailSpecialDateDependent = @fldProductRetailSpecialDateDependent)", scConnection))
+                using (var scCommand = new SqlCommand("SELECT fldProductCode, fldProductRetailSpecialCompanyID, fldProductRetailSpecialStartDate, fldProductRetailSpecialEndDate, fldProductRetailSpecialPrice, fldProductRetailSpecialDateDependent, fldProductRetailSpecialActive, fldProductRetailSpecialCost, ProductRetailNormalPrice, ProductRetailNormalCost, ProductRetailSpecialPrice, ProductRetailSpecialCost, ProductRetailSpecialModified, ProductRetailSpecialID FROM ProductRetailSpecial WHERE (fldProductCode = @fldProductCode) And (fldProductRetailSpecialCompanyID = @fldProductRetailSpecialCompanyID) And (fldProductRetailSpecialActive = @fldProductRetailSpecialActive) And (fldProductRetailSpecialDateDependent = @fldProductRetailSpecialDateDependent)", scConnection))
                 {
-                    ds.Parameters.AddWithValue("@fldProductCode", strProduct);
-                    ds.Parameters.AddWithValue("@fldProductRetailSpecialCompanyID", lngCompanyID);
-                    ds.Parameters.AddWithValue("@fldProductRetailSpecialActive", true);
-                    ds.Parameters.AddWithValue("@fldProductRetailSpecialDateDependent", true);
+                    scCommand.Parameters.AddWithValue("@fldProductCode", strProduct);
+                    scCommand.Parameters.AddWithValue("@fldProductRetailSpecialCompanyID", lngCompanyID);
+                    scCommand.Parameters.AddWithValue("@fldProductRetailSpecialActive", true);
+                    scCommand.Parameters.AddWithValue("@fldProductRetailSpecialDateDependent", true);
 
-                    var sqlDa = new SqlDataAdapter(ds);
+                    var sqlDa = new SqlDataAdapter(scCommand);
 
                     dt = new DataTable();
                     sqlDa.Fill(dt);
                 }
 
                 // The second pass only counts date-dependent specials that are in date right now.
-                DateTime StartDate, EndDate;
+                DateTime dtStartDate, dtEndDate;
 
                 foreach (DataRow dr in dt.Rows)
                 {
@@ -104,18 +104,18 @@ namespace Valtatia.PCS.Mobile.Models
                     // The start is moved to midnight and the end to 23:59:59, so both whole days
                     // are included. For example, a special from the 3rd to the 5th applies from
                     // 00:00:00 on the 3rd until 23:59:59 on the 5th.
-                    StartDate = new DateTime(dtStart.Year, dtStart.Month, dtStart.Day, 0, 0, 0);
+                    dtStartDate = new DateTime(dtStart.Year, dtStart.Month, dtStart.Day, 0, 0, 0);
 
                     DateTime dtEnd = Convert.ToDateTime(dr["fldProductRetailSpecialEndDate"]);
-                    EndDate = new DateTime(dtEnd.Year, dtEnd.Month, dtEnd.Day, 23, 59, 59);
+                    dtEndDate = new DateTime(dtEnd.Year, dtEnd.Month, dtEnd.Day, 23, 59, 59);
 
-                    if ((StartDate <= DateTime.Now) && (EndDate > DateTime.Now))
+                    if ((dtStartDate <= DateTime.Now) && (dtEndDate > DateTime.Now))
                     {
                         decimal curPrice = Convert.ToDecimal(dr["fldProductRetailSpecialPrice"]);
 
-                        if ((MinPrice > curPrice) || (MinPrice == 0))
+                        if ((decMinPrice > curPrice) || (decMinPrice == 0))
                         {
-                            MinPrice = curPrice;
+                            decMinPrice = curPrice;
                         }
                     }
                 }
@@ -126,7 +126,7 @@ namespace Valtatia.PCS.Mobile.Models
 
             }
 
-            return MinPrice;
+            return decMinPrice;
         }
 
         /// <summary>
