@@ -47,12 +47,12 @@ namespace Valtatia.PCS.Mobile.Helpers
             {
                 get
                 {
-                    Int32 lNum;
-                    bool isNumber = Int32.TryParse(Text, out lNum);
+                    Int32 intNumber;
+                    bool isNumber = Int32.TryParse(Text, out intNumber);
 
                     if (isNumber)
                     {
-                        return lNum;
+                        return intNumber;
                     }
                     else
                     {
@@ -65,14 +65,14 @@ namespace Valtatia.PCS.Mobile.Helpers
             {
                 get
                 {
-                    double lNum;
+                    double dblNumber;
                     // Parsing uses the current culture, so "1,5" and "1.5" can give different
                     // results depending on the device settings.
-                    bool isNumber = double.TryParse(Text, out lNum);
+                    bool isNumber = double.TryParse(Text, out dblNumber);
 
                     if (isNumber)
                     {
-                        return lNum;
+                        return dblNumber;
                     }
                     else
                     {
@@ -85,12 +85,12 @@ namespace Valtatia.PCS.Mobile.Helpers
             {
                 get
                 {
-                    long lNum;
-                    bool isNumber = long.TryParse(Text, out lNum);
+                    long lngNumber;
+                    bool isNumber = long.TryParse(Text, out lngNumber);
 
                     if (isNumber)
                     {
-                        return lNum;
+                        return lngNumber;
                     }
                     else
                     {
@@ -103,12 +103,12 @@ namespace Valtatia.PCS.Mobile.Helpers
             {
                 get
                 {
-                    decimal lNum;
-                    bool isNumber = decimal.TryParse(Text, out lNum);
+                    decimal decNumber;
+                    bool isNumber = decimal.TryParse(Text, out decNumber);
 
                     if (isNumber)
                     {
-                        return lNum;
+                        return decNumber;
                     }
                     else
                     {
