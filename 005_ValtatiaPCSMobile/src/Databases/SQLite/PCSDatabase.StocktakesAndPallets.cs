@@ -81,14 +81,14 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
 
             // The rows are loaded first so each stocktake's ID is still known when its detail
             // lines are removed in the loop below.
-            List<Stocktake> tempStocktake = await m_dbSQLite.Table<Stocktake>().Where(c => c.DateEntered <= dte90DaysAgo).ToListAsync();
-            foreach (Stocktake stock in tempStocktake)
+            List<Stocktake> lstOldStocktakes = await m_dbSQLite.Table<Stocktake>().Where(c => c.DateEntered <= dte90DaysAgo).ToListAsync();
+            foreach (Stocktake objStocktake in lstOldStocktakes)
             {
                 //Stocktake
-                await m_dbSQLite.DeleteAsync(stock);
+                await m_dbSQLite.DeleteAsync(objStocktake);
 
                 //Stocktake Details
-                await m_dbSQLite.QueryAsync<StocktakeDetail>("DELETE FROM StocktakeDetail WHERE StocktakeID =?", stock.ID);
+                await m_dbSQLite.QueryAsync<StocktakeDetail>("DELETE FROM StocktakeDetail WHERE StocktakeID =?", objStocktake.ID);
             }
         }
 
@@ -200,10 +200,10 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
             }
 
             //Now we match up the PalletlocationID
-            var tempLocation = GetPalletLocation(strDefaultLocation.ToUpper());
-            if (tempLocation != null)
+            var objLocation = GetPalletLocation(strDefaultLocation.ToUpper());
+            if (objLocation != null)
             {
-                lngLocationID = tempLocation.PalletLocationID;
+                lngLocationID = objLocation.PalletLocationID;
             }
 
             return lngLocationID;
@@ -294,14 +294,14 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
             var intRowsAffected = 0;
 
             // When no pallet has this ID, nothing is deleted and 0 is returned.
-            var tempPallet = await m_dbSQLite.FindAsync<Pallet>(c => c.PalletID == lngID);
-            if (tempPallet != null)
+            var objPallet = await m_dbSQLite.FindAsync<Pallet>(c => c.PalletID == lngID);
+            if (objPallet != null)
             {
                 //Main Pallet
-                intRowsAffected = await m_dbSQLite.DeleteAsync(tempPallet);
+                intRowsAffected = await m_dbSQLite.DeleteAsync(objPallet);
 
                 //Pallet Details
-                await DeleteCachePalletDetailsByPalletID(tempPallet.PalletID);
+                await DeleteCachePalletDetailsByPalletID(objPallet.PalletID);
             }
 
             return intRowsAffected;
@@ -354,10 +354,10 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
 
         public string GetConfigValue(string strKey, string strDefaultValue)
         {
-            var tempConfig = m_lConfigByKey[strKey.ToUpper()].FirstOrDefault();
-            if (tempConfig != null)
+            var objConfig = m_lConfigByKey[strKey.ToUpper()].FirstOrDefault();
+            if (objConfig != null)
             {
-                return tempConfig.ConfigValue;
+                return objConfig.ConfigValue;
             }
 
             return strDefaultValue;
@@ -371,10 +371,10 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
         {
             bool blnReturnValue = false;
 
-            var tempConfig = m_lConfigByKey[strKey.ToUpper()].FirstOrDefault();
-            if (tempConfig != null)
+            var objConfig = m_lConfigByKey[strKey.ToUpper()].FirstOrDefault();
+            if (objConfig != null)
             {
-                blnReturnValue = Converters.ConvertToBoolean(tempConfig.ConfigValue);
+                blnReturnValue = Converters.ConvertToBoolean(objConfig.ConfigValue);
             }
             else
             {
@@ -435,10 +435,10 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
 
         public string GetSMSConfigValue(string strKey, string strDefaultValue)
         {
-            var tempConfig = m_lSMSConfigByKey[strKey.ToUpper()].FirstOrDefault();
-            if (tempConfig != null)
+            var objConfig = m_lSMSConfigByKey[strKey.ToUpper()].FirstOrDefault();
+            if (objConfig != null)
             {
-                return tempConfig.ConfigValue;
+                return objConfig.ConfigValue;
             }
 
             return strDefaultValue;

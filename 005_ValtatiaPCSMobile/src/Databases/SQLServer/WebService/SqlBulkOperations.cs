@@ -277,11 +277,11 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer.WebService
 			else
 			{
 				List<string> lstOnlyColumns = new List<string>();
-				foreach (string astrOnlyField in astrOnlyFields)
+				foreach (string strOnlyField in astrOnlyFields)
 				{
-					if (dtSource.Columns.Contains(astrOnlyField))
+					if (dtSource.Columns.Contains(strOnlyField))
 					{
-						lstOnlyColumns.Add(astrOnlyField);
+						lstOnlyColumns.Add(strOnlyField);
 					}
 				}
 				foreach (DataColumn dcCol in dtSource.Columns)
