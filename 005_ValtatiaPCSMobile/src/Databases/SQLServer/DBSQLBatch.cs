@@ -17,7 +17,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         /// </summary>
         public static System.Data.DataTable GetBatchTable(string strConnection)
         {
-            System.Data.DataTable tmpbl = new System.Data.DataTable("Batch");
+            System.Data.DataTable dtBatch = new System.Data.DataTable("Batch");
             string strSQL = "SELECT [fldBatchID], [fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchComment] FROM [Batch]";
             try
             {
@@ -28,7 +28,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     {
                         using (SqlDataAdapter sdAdapter = new SqlDataAdapter(scCommand))
                         {
-                            sdAdapter.Fill(tmpbl);
+                            sdAdapter.Fill(dtBatch);
                         }
                     }
                     scConnection.Close();
@@ -38,7 +38,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             {
                 throw ex;
             }
-            return tmpbl;
+            return dtBatch;
         }
 
         /// <summary>
@@ -47,7 +47,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         /// </summary>
         public static System.Data.DataTable GetBatchTable(SqlConnection cnn)
         {
-            System.Data.DataTable tmpbl = new System.Data.DataTable("Batch");
+            System.Data.DataTable dtBatch = new System.Data.DataTable("Batch");
             string strSQL = "SELECT [fldBatchID], [fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchComment] FROM [Batch]";
             try
             {
@@ -55,7 +55,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                 {
                     using (SqlDataAdapter sdAdapter = new SqlDataAdapter(scCommand))
                     {
-                        sdAdapter.Fill(tmpbl);
+                        sdAdapter.Fill(dtBatch);
                     }
                 }
             }
@@ -63,7 +63,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             {
                 throw ex;
             }
-            return tmpbl;
+            return dtBatch;
         }
 
         #endregion

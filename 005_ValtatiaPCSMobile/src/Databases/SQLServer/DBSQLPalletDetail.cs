@@ -1243,7 +1243,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                             try {
                                 if (sdDataReader.HasRows) {
                                     while (sdDataReader.Read()) {
-                                        Transaction betTransaction = new Transaction() {
+                                        Transaction objTransaction = new Transaction() {
                                             TransactionID = Converters.ConvertToLong(sdDataReader["fldTransactionID"].ToString()),
                                             ProductCode = sdDataReader["fldProductCode"].ToString(),
                                             TransactionNetWeight = Converters.ConvertToDecimal(sdDataReader["fldTransactionNetWeight"].ToString()),
@@ -1252,7 +1252,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                                             TransactionSupplier = sdDataReader["fldTransactionSupplier"].ToString()
                                         };
 
-                                        lstTransaction.Add(betTransaction);
+                                        lstTransaction.Add(objTransaction);
                                     }
                                 }
                             }
@@ -1285,7 +1285,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                     try {
                         if (sdDataReader.HasRows) {
                             while (sdDataReader.Read()) {
-                                Transaction betTransaction = new Transaction() {
+                                Transaction objTransaction = new Transaction() {
                                     TransactionID = Converters.ConvertToLong(sdDataReader["fldTransactionID"].ToString()),
                                     ProductCode = sdDataReader["fldProductCode"].ToString(),
                                     TransactionNetWeight = Converters.ConvertToDecimal(sdDataReader["fldTransactionNetWeight"].ToString()),
@@ -1294,7 +1294,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                                     TransactionSupplier = sdDataReader["fldTransactionSupplier"].ToString()
                                 };
 
-                                lstTransaction.Add(betTransaction);
+                                lstTransaction.Add(objTransaction);
                             }
                         }
                     }

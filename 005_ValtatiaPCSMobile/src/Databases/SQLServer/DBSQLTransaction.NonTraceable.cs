@@ -25,7 +25,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             DataRow drRow;
             // Whether the table exists is checked once, up front, and decides whether any location
             // rows are written at all; without that table the items are stored with no location.
-            bool   blnaddtable = DBSQLGeneral.TableExists(scConnection, stTransaction, "TransactionAdditional");
+            bool   blnAdditionalTableExists = DBSQLGeneral.TableExists(scConnection, stTransaction, "TransactionAdditional");
             DataTable dtTransactions  = DBSQLGeneral.GetTableSchema(scConnection, stTransaction, "TRANSACTION");
             DataTable dtTransactionsAdditionals  = DBSQLGeneral.GetTableSchema(scConnection, stTransaction, "TransactionAdditional");
             // The product is read from the local database, while the expiry offset and batch come
@@ -110,7 +110,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             // does not exist the caller gets an empty list even though intQty rows were inserted.
             lstTransactionIDs = new List<long>();
             //Insert TransactionAdditional
-            if (blnaddtable)
+            if (blnAdditionalTableExists)
             {
                 foreach (DataRow dr in dtinserted.Rows)
                 {
@@ -157,7 +157,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         public static void InsertNonTraceable(SqlConnection scConnection, SqlTransaction stTransaction,  string strProductCode, long lngLocationID, int intQty)
         {
             DataRow drRow;
-            bool   blnaddtable = DBSQLGeneral.TableExists(scConnection, stTransaction, "TransactionAdditional");
+            bool   blnAdditionalTableExists = DBSQLGeneral.TableExists(scConnection, stTransaction, "TransactionAdditional");
             DataTable dtTransactions  = DBSQLGeneral.GetTableSchema(scConnection, stTransaction, "TRANSACTION");
             DataTable dtTransactionsAdditionals  = DBSQLGeneral.GetTableSchema(scConnection, stTransaction, "TransactionAdditional");
             Product prProduct = App.Database.GetProduct(strProductCode,true);
@@ -224,7 +224,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                     dtTransactions, false);
 
             //Insert TransactionAdditional
-            if (blnaddtable)
+            if (blnAdditionalTableExists)
             {
                 foreach (DataRow dr in dtinserted.Rows)
                 {

@@ -20,15 +20,15 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
         /// </summary>
         public async Task LogTransactionInsert(object oObject)
         {
-            PCSLogType mltLogType = GetLogType("Transaction Insert");
+            PCSLogType pltLogType = GetLogType("Transaction Insert");
 
-            if (mltLogType != null) {
+            if (pltLogType != null) {
 
                 await m_dbSQLite.InsertOrReplaceAsync(new PCSLog {
                     fldLogDateTime = DateTime.Now,
                     fldLogDescription = $"TRANSACTION INSERT - {Utility.GetSummaryOfObject(oObject)} Created By : {AppSettings.Instance.Operator.OperatorName}",
                     fldOperatorCode = AppSettings.Instance.Operator.OperatorCode,
-                    fldLogTypeID = mltLogType.fldLogTypeID
+                    fldLogTypeID = pltLogType.fldLogTypeID
                 });
             }
         }
@@ -39,9 +39,9 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
         /// </summary>
         public async Task LogTransactionUpdate(object oObject)
         {
-            PCSLogType mltLogType = GetLogType("Transaction Update");
+            PCSLogType pltLogType = GetLogType("Transaction Update");
 
-            if (mltLogType != null)
+            if (pltLogType != null)
             {
 
                 await m_dbSQLite.InsertOrReplaceAsync(new PCSLog
@@ -49,7 +49,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
                     fldLogDateTime = DateTime.Now,
                     fldLogDescription = $"TRANSACTION UPDATE - {Utility.GetSummaryOfObject(oObject)} Updated By : {AppSettings.Instance.Operator.OperatorName}",
                     fldOperatorCode = AppSettings.Instance.Operator.OperatorCode,
-                    fldLogTypeID = mltLogType.fldLogTypeID
+                    fldLogTypeID = pltLogType.fldLogTypeID
                 });
             }
         }

@@ -288,16 +288,16 @@ namespace Valtatia.PCS.Mobile.Databases.SQLite
         }
         #endregion
         #region ProductExpiry
-        public Dictionary<Tuple<string, bool, string>, ProductExpiry> GetProductExpiriyDictionary()
+        public Dictionary<Tuple<string, bool, string>, ProductExpiry> GetProductExpiryDictionary()
         {
-            Dictionary<Tuple<string, bool, string>, ProductExpiry> dictProd = new Dictionary<Tuple<string, bool, string>, ProductExpiry>();
+            Dictionary<Tuple<string, bool, string>, ProductExpiry> dictExpiry = new Dictionary<Tuple<string, bool, string>, ProductExpiry>();
             foreach (ProductExpiry p in m_lstProductExpiryList)
             {
                 // Dictionary.Add throws if two expiry rows share the same code, fresh flag and
                 // package; this key mirrors the lookup key used by GetProductExpiry.
-                dictProd.Add(Tuple.Create<string, bool, string>(p.fldProductCode, p.fldProductFresh, p.fldPackageCode), p);
+                dictExpiry.Add(Tuple.Create<string, bool, string>(p.fldProductCode, p.fldProductFresh, p.fldPackageCode), p);
             }
-            return dictProd;
+            return dictExpiry;
         }
         public List<ProductExpiry> GetProductExpiries()
         {
