@@ -20,7 +20,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 using (SqlConnection connection = new SqlConnection(strConnection))
                 {
@@ -72,7 +72,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         if (reader["SalesOrderNumber"] != DBNull.Value)
                                             stockTransfer.SalesOrderNo = reader["SalesOrderNumber"].ToString();
 
-                                        stocktransferArray.Add(stockTransfer);
+                                        lstStockTransfers.Add(stockTransfer);
                                     }
 
                                 }
@@ -87,7 +87,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     connection.Close();
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -104,7 +104,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 using (SqlConnection connection = new SqlConnection(strConnection))
                 {
@@ -135,7 +135,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                     while (reader.Read())
                                     {
                                         StockTransfer stockTransfer = new StockTransfer() { StockTransferID = new Guid(reader["StockTransferID"].ToString()), StocktakeLocation = reader["fldStockTakeLocationDescription"].ToString(), PalletID = Converters.ConvertToDecimal(reader["PalletID"].ToString()), TransactionID = Converters.ConvertToDecimal(reader["fldTransactionID"].ToString()), StockTransferDate = Convert.ToDateTime(reader["StockTransferDate"]), ProductCode = reader["fldProductCode"].ToString(), ProductDescription = reader["fldProductDescription"].ToString(), StockTransferQuantity = Converters.ConvertToInteger(reader["Qty"].ToString()), StockTransferWeight = Converters.ConvertToDecimal(reader["Weight"].ToString()), GroupingID = new Guid(reader["GroupingID"].ToString()) };
-                                        stocktransferArray.Add(stockTransfer);
+                                        lstStockTransfers.Add(stockTransfer);
                                     }
 
                                 }
@@ -150,14 +150,14 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     connection.Close();
                 }
 
-                foreach (StockTransfer stTransfer in stocktransferArray)
+                foreach (StockTransfer stTransfer in lstStockTransfers)
                 {
                     intQty += stTransfer.StockTransferQuantity;
                     decWgt += stTransfer.StockTransferWeight;
                 }
 
-                intCarton = stocktransferArray.Count;
-                return stocktransferArray;
+                intCarton = lstStockTransfers.Count;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -175,7 +175,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 // Unlike the other list queries, the non-traceable Weight here falls back to
                 // transaction pieces when StockQty is null. Example: fixed weight 2.5, StockQty
@@ -224,7 +224,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                     if (reader["TransferID"] != DBNull.Value)
                                         stockTransfer.TransferID = new Guid(reader["TransferID"].ToString());
 
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -237,14 +237,14 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
 
                 // The totals accumulate into the caller's running values. Calling this for several
                 // batches in a row adds them all together.
-                foreach (StockTransfer stTransfer in stocktransferArray)
+                foreach (StockTransfer stTransfer in lstStockTransfers)
                 {
                     intQty += stTransfer.StockTransferQuantity;
                     decWgt += stTransfer.StockTransferWeight;
                 }
 
-                intCarton = stocktransferArray.Count;
-                return stocktransferArray;
+                intCarton = lstStockTransfers.Count;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -257,7 +257,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 // Qty and Weight always come from the transaction's pieces and net weight, whether
                 // or not the product is traceable. Totals from this method can therefore differ
@@ -307,7 +307,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                     if (reader["TransferID"] != DBNull.Value)
                                         stockTransfer.TransferID = new Guid(reader["TransferID"].ToString());
 
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -318,14 +318,14 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                foreach (StockTransfer stTransfer in stocktransferArray)
+                foreach (StockTransfer stTransfer in lstStockTransfers)
                 {
                     intQty += stTransfer.StockTransferQuantity;
                     decWgt += stTransfer.StockTransferWeight;
                 }
 
-                intCarton = stocktransferArray.Count;
-                return stocktransferArray;
+                intCarton = lstStockTransfers.Count;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -338,7 +338,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 // Only rows with StockTransferComplete = 0 are listed. A row whose flag is NULL
                 // fails this test and is not listed.
@@ -379,7 +379,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         StockTransferWeight = Converters.ConvertToDecimal(reader["Weight"].ToString()),
                                         GroupingID = new Guid(reader["GroupingID"].ToString())
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -390,14 +390,14 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                foreach (StockTransfer stTransfer in stocktransferArray)
+                foreach (StockTransfer stTransfer in lstStockTransfers)
                 {
                     intQty += stTransfer.StockTransferQuantity;
                     decWgt += stTransfer.StockTransferWeight;
                 }
 
-                intCarton = stocktransferArray.Count;
-                return stocktransferArray;
+                intCarton = lstStockTransfers.Count;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -692,7 +692,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 using (SqlConnection connection = new SqlConnection(strConnection))
                 {
@@ -731,7 +731,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                             StockTransferDate = Convert.ToDateTime(reader["Dispatch"]),
                                             GroupingID = new Guid(reader["GroupingID"].ToString())
                                         };
-                                        stocktransferArray.Add(stockTransfer);
+                                        lstStockTransfers.Add(stockTransfer);
                                     }
                                 }
                             }
@@ -745,7 +745,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     connection.Close();
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -758,7 +758,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 String strSql = "SELECT MAX(StockTransferDate) AS Dispatch, ISNULL(GroupingID, cast(cast(0 as binary) as uniqueidentifier)) AS GroupingID" +
                                  " FROM StockTransfer" +
@@ -789,7 +789,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         StockTransferDate = Convert.ToDateTime(reader["Dispatch"]),
                                         GroupingID = new Guid(reader["GroupingID"].ToString())
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -800,7 +800,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -817,7 +817,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 String strSql = "SELECT MAX(StockTransferDate) AS Dispatch, ISNULL(GroupingID, cast(cast(0 as binary) as uniqueidentifier)) AS GroupingID" +
                                  " FROM StockTransfer" +
@@ -848,7 +848,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         StockTransferDate = Convert.ToDateTime(reader["Dispatch"]),
                                         GroupingID = new Guid(reader["GroupingID"].ToString())
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -859,7 +859,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -872,7 +872,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 // Grouping also by StockTransferComplete and StockTransferBatchNote means one
                 // batch can come back more than once. This happens when its rows differ in note or
@@ -907,7 +907,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         GroupingID = new Guid(reader["GroupingID"].ToString()),
                                         StockTransferBatchNote = reader["StockTransferBatchNote"].ToString()
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -918,7 +918,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -931,7 +931,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 String strSql = "SELECT MAX(StockTransferDate) AS Dispatch, ISNULL(GroupingID, cast(cast(0 as binary) as uniqueidentifier)) AS GroupingID, StockTransferBatchNote" +
                                  " FROM StockTransfer" +
@@ -963,7 +963,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         GroupingID = new Guid(reader["GroupingID"].ToString()),
                                         StockTransferBatchNote = reader["StockTransferBatchNote"].ToString()
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -974,7 +974,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -987,7 +987,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 // Location IDs are written straight into the IN list. An empty lstLocations
                 // produces "IN ()", which SQL Server rejects.
@@ -1021,7 +1021,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         GroupingID = new Guid(reader["GroupingID"].ToString()),
                                         StockTransferBatchNote = reader["StockTransferBatchNote"].ToString()
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -1032,7 +1032,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -1045,7 +1045,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 String strSql = "SELECT MAX(StockTransferDate) AS Dispatch, ISNULL(GroupingID, cast(cast(0 as binary) as uniqueidentifier)) AS GroupingID, StockTransferBatchNote" +
                                  " FROM StockTransfer" +
@@ -1077,7 +1077,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         GroupingID = new Guid(reader["GroupingID"].ToString()),
                                         StockTransferBatchNote = reader["StockTransferBatchNote"].ToString()
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -1088,7 +1088,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -1101,7 +1101,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 // No completion filter is applied, so complete and incomplete parts of the same
                 // batch come back as separate rows.
@@ -1135,7 +1135,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         GroupingID = new Guid(reader["GroupingID"].ToString()),
                                         StockTransferBatchNote = reader["StockTransferBatchNote"].ToString()
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -1146,7 +1146,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -1159,7 +1159,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 // There is no date limit, so every matching batch of the given type is returned,
                 // oldest latest-scan first.
@@ -1197,7 +1197,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         GroupingID = new Guid(reader["GroupingID"].ToString()),
                                         StockTransferBatchNote = reader["StockTransferBatchNote"].ToString()
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -1208,7 +1208,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -1221,7 +1221,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 String strSql = "SELECT MAX(StockTransferDate) AS Dispatch, ISNULL(GroupingID, cast(cast(0 as binary) as uniqueidentifier)) AS GroupingID, StockTransferBatchNote" +
                                  " FROM StockTransfer" +
@@ -1255,7 +1255,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         GroupingID = new Guid(reader["GroupingID"].ToString()),
                                         StockTransferBatchNote = reader["StockTransferBatchNote"].ToString()
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -1266,7 +1266,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -1279,7 +1279,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 String strSql = "SELECT MAX(StockTransferDate) AS Dispatch, ISNULL(GroupingID, cast(cast(0 as binary) as uniqueidentifier)) AS GroupingID, StockTransferBatchNote" +
                                  " FROM StockTransfer" +
@@ -1313,7 +1313,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         GroupingID = new Guid(reader["GroupingID"].ToString()),
                                         StockTransferBatchNote = reader["StockTransferBatchNote"].ToString()
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -1324,7 +1324,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
@@ -1337,7 +1337,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             try
             {
-                List<StockTransfer> stocktransferArray = new List<StockTransfer>();
+                List<StockTransfer> lstStockTransfers = new List<StockTransfer>();
 
                 String strSql = "SELECT MAX(StockTransferDate) AS Dispatch, ISNULL(GroupingID, cast(cast(0 as binary) as uniqueidentifier)) AS GroupingID, StockTransferBatchNote" +
                                  " FROM StockTransfer" +
@@ -1371,7 +1371,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         GroupingID = new Guid(reader["GroupingID"].ToString()),
                                         StockTransferBatchNote = reader["StockTransferBatchNote"].ToString()
                                     };
-                                    stocktransferArray.Add(stockTransfer);
+                                    lstStockTransfers.Add(stockTransfer);
                                 }
                             }
                         }
@@ -1382,7 +1382,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     }
                 }
 
-                return stocktransferArray;
+                return lstStockTransfers;
             }
             catch (Exception error)
             {
