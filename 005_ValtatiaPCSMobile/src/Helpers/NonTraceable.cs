@@ -1497,7 +1497,7 @@ namespace Valtatia.PCS.Mobile.Helpers
             // were removed are returned. Example: clearing 5 over carton A with an entry of 3 and
             // carton B with an entry of 4 empties A's entry (2 still to clear) and lowers B's
             // entry to 2. The result holds A's sub-op ID.
-            List<long> lngResult = new List<long>();
+            List<long> lstRemovedSubOpIDs = new List<long>();
             List<CartonNote.SubOperation> lstSubOpToRemove                  = new List<CartonNote.SubOperation>();
             List<Carton>                  lstCartons 		                  = new List<Carton>();
             List<Carton>                  lstCartonsToUpdate                = new List<Carton>();
@@ -1539,7 +1539,7 @@ namespace Valtatia.PCS.Mobile.Helpers
                         if (oSubOp.SubOperationQty <= 0)
                         {
                             lstSubOpToRemove.Add(oSubOp);
-                            lngResult.Add(oSubOp.SubOpID);
+                            lstRemovedSubOpIDs.Add(oSubOp.SubOpID);
                         }
                     }
                     // Any stock back in StockQty clears the sold flag. StockConsumed is clamped so
@@ -1598,7 +1598,7 @@ namespace Valtatia.PCS.Mobile.Helpers
             {
                 throw ex;
             }
-            return lngResult;
+            return lstRemovedSubOpIDs;
         }
 
         #endregion

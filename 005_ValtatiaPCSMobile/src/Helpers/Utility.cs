@@ -359,32 +359,32 @@ namespace Valtatia.PCS.Mobile.Helpers
         /// </summary>
         public static string GetSummaryOfObject(object oObject)
 		{
-			List<string> strList = new List<string>();
+			List<string> lstPairs = new List<string>();
 
 			if (oObject is System.Data.DataRow drRow)
 			{
 				foreach (System.Data.DataColumn dcCol in drRow.Table.Columns)
 				{
-					strList.Add($"{dcCol.ColumnName} = {drRow[dcCol.ColumnName].ToString()}");
+					lstPairs.Add($"{dcCol.ColumnName} = {drRow[dcCol.ColumnName].ToString()}");
 				}
 			}
 			else if (oObject is Databases.SQLServer.WebService.SqlCommand scComm)
 			{
-				strList.Add($"SQL: {scComm.SQL}");
+				lstPairs.Add($"SQL: {scComm.SQL}");
 				foreach (Databases.SQLServer.WebService.SqlParameter sqlParam in scComm.Parameters)
 				{
-					strList.Add($"{sqlParam.ParameterName} = {sqlParam.Value?.ToString()}");
+					lstPairs.Add($"{sqlParam.ParameterName} = {sqlParam.Value?.ToString()}");
 				}
 			}
 			else
 			{
 				foreach (System.Reflection.PropertyInfo piProp in oObject.GetType().GetProperties())
 				{
-					strList.Add($"{piProp.Name} = {piProp.GetValue(oObject)?.ToString()}");
+					lstPairs.Add($"{piProp.Name} = {piProp.GetValue(oObject)?.ToString()}");
 				}
 			}
 
-			return string.Join(",", strList);
+			return string.Join(",", lstPairs);
 		}
 
 		/// <summary>

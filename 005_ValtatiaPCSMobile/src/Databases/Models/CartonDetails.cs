@@ -418,17 +418,17 @@ namespace Valtatia.PCS.Mobile.Databases.Models
             int intResult = 0;
             // One named parameter is made per carton ID, as @t0, @t1 and so on, bound by the loop
             // below. An empty list gives "IN ()", and the command fails.
-            string[] strT = lstCartonIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
+            string[] strPlaceholders = lstCartonIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
             // Only packets tied to the given order are reset. The state becomes the first state
             // whose description contains "stock". If no such state exists, the subquery returns
             // NULL and the state is set to NULL.
-            string strSQL = "UPDATE t SET t.[fldTransactionSold] = 0, t.[fldTransactionCustomer] = '', t.[fldTrasnactionNote] = '', t.[fldTransactionStateID] = (SELECT TOP (1) [fldTransactionStateID] FROM [TRANSACTIONSTATE] WHERE [fldTransactionStateDescription] LIKE '%stock%'), t.[fldTransactionOrderID] = NULL FROM [CartonDetails] cd INNER JOIN [TRANSACTION] t ON t.[fldTransactionID] = cd.[PaketID] WHERE [CartonID] IN (" + string.Join(", ", strT) + ") AND t.[fldTransactionOrderID] = @fldTransactionOrderID;";
+            string strSQL = "UPDATE t SET t.[fldTransactionSold] = 0, t.[fldTransactionCustomer] = '', t.[fldTrasnactionNote] = '', t.[fldTransactionStateID] = (SELECT TOP (1) [fldTransactionStateID] FROM [TRANSACTIONSTATE] WHERE [fldTransactionStateDescription] LIKE '%stock%'), t.[fldTransactionOrderID] = NULL FROM [CartonDetails] cd INNER JOIN [TRANSACTION] t ON t.[fldTransactionID] = cd.[PaketID] WHERE [CartonID] IN (" + string.Join(", ", strPlaceholders) + ") AND t.[fldTransactionOrderID] = @fldTransactionOrderID;";
 
             using (SqlCommand scCommand = new SqlCommand(strSQL, scConnection))
             {
                 for (int i = 0; i < lstCartonIDs.Count; i++)
                 {
-                    scCommand.Parameters.Add(strT[i], SqlDbType.BigInt).Value = lstCartonIDs[i];
+                    scCommand.Parameters.Add(strPlaceholders[i], SqlDbType.BigInt).Value = lstCartonIDs[i];
                 }
                 scCommand.Parameters.Add("@fldTransactionOrderID", intOrderID);
 
@@ -442,16 +442,16 @@ namespace Valtatia.PCS.Mobile.Databases.Models
             int intResult = 0;
             // One named parameter is made per ID, as @t0, @t1 and so on. Three packets give "@t0,
             // @t1, @t2". An empty list gives "IN ()", and the command fails.
-            string[] strT = lstPacketIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
+            string[] strPlaceholders = lstPacketIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
             // This join is on cd.[CartonID], not on PaketID. The rows reset are the carton
             // transactions that hold the listed packets, not the packets themselves.
-            string strSQL = "UPDATE t SET t.[fldTransactionSold] = 0, t.[fldTransactionCustomer] = '', t.[fldTrasnactionNote] = '', t.[fldTransactionStateID] = (SELECT TOP (1) [fldTransactionStateID] FROM [TRANSACTIONSTATE] WHERE [fldTransactionStateDescription] LIKE '%stock%'), t.[fldTransactionOrderID] = NULL FROM [CartonDetails] cd INNER JOIN [TRANSACTION] t ON t.[fldTransactionID] = cd.[CartonID] WHERE [PaketID] IN (" + string.Join(", ", strT) + ");";
+            string strSQL = "UPDATE t SET t.[fldTransactionSold] = 0, t.[fldTransactionCustomer] = '', t.[fldTrasnactionNote] = '', t.[fldTransactionStateID] = (SELECT TOP (1) [fldTransactionStateID] FROM [TRANSACTIONSTATE] WHERE [fldTransactionStateDescription] LIKE '%stock%'), t.[fldTransactionOrderID] = NULL FROM [CartonDetails] cd INNER JOIN [TRANSACTION] t ON t.[fldTransactionID] = cd.[CartonID] WHERE [PaketID] IN (" + string.Join(", ", strPlaceholders) + ");";
 
             using (SqlCommand scCommand = new SqlCommand(strSQL, scConnection))
             {
                 for (int i = 0; i < lstPacketIDs.Count; i++)
                 {
-                    scCommand.Parameters.Add(strT[i], SqlDbType.BigInt).Value = lstPacketIDs[i];
+                    scCommand.Parameters.Add(strPlaceholders[i], SqlDbType.BigInt).Value = lstPacketIDs[i];
                 }
 
                 intResult = scCommand.ExecuteNonQuery();

@@ -477,9 +477,9 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
 
         public static int MarkPalletAsSold(int intPalletID, List<long> lstTransactionIDs) {
             int intRowsAffected = 0;
-            // Each parameter name is taken from its list position, so strParam[i] always matches
+            // Each parameter name is taken from its list position, so strPlaceholders[i] always matches
             // lstTransactionIDs[i] in the loop below.
-            string[] strParam = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
+            string[] strPlaceholders = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
 
             try {
                 using (SqlConnection scConnection = new SqlConnection(MyDeclaration.SQLConnectionString)) {
@@ -488,11 +488,11 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                     // An empty list still produces "IN ()" and fails. SQL Server also limits a
                     // request to 2100 parameters, so the list can hold at most 2099 IDs alongside
                     // @PalletID.
-                    using (SqlCommand scCommand = new SqlCommand("UPDATE [PalletDetails] SET [fldPalletCartonSold] = 1 WHERE [fldPalletID] = @PalletID AND [fldTransactionID] IN (" + string.Join(", ", strParam) + ")", scConnection)) {
+                    using (SqlCommand scCommand = new SqlCommand("UPDATE [PalletDetails] SET [fldPalletCartonSold] = 1 WHERE [fldPalletID] = @PalletID AND [fldTransactionID] IN (" + string.Join(", ", strPlaceholders) + ")", scConnection)) {
                         scCommand.Parameters.Add("@PalletID", SqlDbType.Int).Value = intPalletID;
 
                         for (int i = 0; i < lstTransactionIDs.Count; i++) {
-                            scCommand.Parameters.Add(strParam[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
+                            scCommand.Parameters.Add(strPlaceholders[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
                         }
 
                         intRowsAffected = scCommand.ExecuteNonQuery();
@@ -514,14 +514,14 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
         /// </summary>
         public static int MarkPalletAsUnSold(SqlConnection scConnection, SqlTransaction stTransaction, int intPalletID, List<long> lstTransactionIDs) {
             int intRowsAffected = 0;
-            string[] strParam = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
+            string[] strPlaceholders = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
 
             try {
-                using (SqlCommand scCommand = new SqlCommand("UPDATE [PalletDetails] SET [fldPalletCartonSold] = 0 WHERE [fldPalletID] = @PalletID AND [fldTransactionID] IN (" + string.Join(", ", strParam) + ")", scConnection, stTransaction)) {
+                using (SqlCommand scCommand = new SqlCommand("UPDATE [PalletDetails] SET [fldPalletCartonSold] = 0 WHERE [fldPalletID] = @PalletID AND [fldTransactionID] IN (" + string.Join(", ", strPlaceholders) + ")", scConnection, stTransaction)) {
                     scCommand.Parameters.Add("@PalletID", SqlDbType.Int).Value = intPalletID;
 
                     for (int i = 0; i < lstTransactionIDs.Count; i++) {
-                        scCommand.Parameters.Add(strParam[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
+                        scCommand.Parameters.Add(strPlaceholders[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
                     }
 
                     intRowsAffected = scCommand.ExecuteNonQuery();
@@ -538,16 +538,16 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
         /// </summary>
         public static async Task<int> MarkPalletAsUnSoldAsync(SqlConnection scConnection, SqlTransaction stTransaction, int intPalletID, List<long> lstTransactionIDs) {
             int intRowsAffected = 0;
-            string[] strParam = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
+            string[] strPlaceholders = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
 
             try {
-                string strCommandText = "UPDATE [PalletDetails] SET [fldPalletCartonSold] = 0 WHERE [fldPalletID] = @PalletID AND [fldTransactionID] IN (" + string.Join(", ", strParam) + ")";
+                string strCommandText = "UPDATE [PalletDetails] SET [fldPalletCartonSold] = 0 WHERE [fldPalletID] = @PalletID AND [fldTransactionID] IN (" + string.Join(", ", strPlaceholders) + ")";
 
                 using (SqlCommand scCommand = new SqlCommand(strCommandText, scConnection, stTransaction)) {
                     scCommand.Parameters.Add("@PalletID", SqlDbType.Int).Value = intPalletID;
 
                     for (int i = 0; i < lstTransactionIDs.Count; i++) {
-                        scCommand.Parameters.Add(strParam[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
+                        scCommand.Parameters.Add(strPlaceholders[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
                     }
 
                     intRowsAffected = await scCommand.ExecuteNonQueryAsync();
@@ -564,14 +564,14 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
         /// </summary>
         public static int MarkPalletAsSold(SqlConnection scConnection, SqlTransaction stTransaction, int intPalletID, List<long> lstTransactionIDs) {
             int intRowsAffected = 0;
-            string[] strParam = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
+            string[] strPlaceholders = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
 
             try {
-                using (SqlCommand scCommand = new SqlCommand("UPDATE [PalletDetails] SET [fldPalletCartonSold] = 1 WHERE [fldPalletID] = @PalletID AND [fldTransactionID] IN (" + string.Join(", ", strParam) + ")", scConnection, stTransaction)) {
+                using (SqlCommand scCommand = new SqlCommand("UPDATE [PalletDetails] SET [fldPalletCartonSold] = 1 WHERE [fldPalletID] = @PalletID AND [fldTransactionID] IN (" + string.Join(", ", strPlaceholders) + ")", scConnection, stTransaction)) {
                     scCommand.Parameters.Add("@PalletID", SqlDbType.Int).Value = intPalletID;
 
                     for (int i = 0; i < lstTransactionIDs.Count; i++) {
-                        scCommand.Parameters.Add(strParam[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
+                        scCommand.Parameters.Add(strPlaceholders[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
                     }
 
                     intRowsAffected = scCommand.ExecuteNonQuery();
@@ -588,16 +588,16 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
         /// </summary>
         public static async Task<int> MarkPalletAsSoldAsync(SqlConnection scConnection, SqlTransaction stTransaction, int intPalletID, List<long> lstTransactionIDs) {
             int intRowsAffected = 0;
-            string[] strParam = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
+            string[] strPlaceholders = lstTransactionIDs.Select((s, i) => "@t" + i.ToString()).ToArray();
 
             try {
-                string strCommandText = "UPDATE [PalletDetails] SET [fldPalletCartonSold] = 1 WHERE [fldPalletID] = @PalletID AND [fldTransactionID] IN (" + string.Join(", ", strParam) + ")";
+                string strCommandText = "UPDATE [PalletDetails] SET [fldPalletCartonSold] = 1 WHERE [fldPalletID] = @PalletID AND [fldTransactionID] IN (" + string.Join(", ", strPlaceholders) + ")";
 
                 using (SqlCommand scCommand = new SqlCommand(strCommandText, scConnection, stTransaction)) {
                     scCommand.Parameters.Add("@PalletID", SqlDbType.Int).Value = intPalletID;
 
                     for (int i = 0; i < lstTransactionIDs.Count; i++) {
-                        scCommand.Parameters.Add(strParam[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
+                        scCommand.Parameters.Add(strPlaceholders[i], SqlDbType.BigInt).Value = lstTransactionIDs[i];
                     }
 
                     intRowsAffected = await scCommand.ExecuteNonQueryAsync();

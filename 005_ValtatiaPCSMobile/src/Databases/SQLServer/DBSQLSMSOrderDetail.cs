@@ -1857,7 +1857,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         {
             int intResult = 0;
 
-            System.Collections.Generic.List<string> strParams = new System.Collections.Generic.List<string>();
+            System.Collections.Generic.List<string> lstSetClauses = new System.Collections.Generic.List<string>();
             foreach (SqlParameter spParam in aspParams)
             {
                 // A name without the leading @ would produce a SET clause without a matching
@@ -1867,12 +1867,12 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                     throw new Exceptions.AlertException("Parameter name missing leading '@'. Parameter: " + spParam.ParameterName);
                 }
                 // For "@OrderItemWeight" this produces "[OrderItemWeight] = @OrderItemWeight".
-                strParams.Add($"[{spParam.ParameterName.TrimStart('@')}] = {spParam.ParameterName}");
+                lstSetClauses.Add($"[{spParam.ParameterName.TrimStart('@')}] = {spParam.ParameterName}");
             }
 
             // With no parameters at all the SET list is empty and the statement cannot run. At
             // least one column must be given.
-            string strSql = $"UPDATE [OrdersDetails] SET " + string.Join(", ", strParams.ToArray()) + " WHERE [OrderID] = @OrderID AND [ProductID] = @ProductID";
+            string strSql = $"UPDATE [OrdersDetails] SET " + string.Join(", ", lstSetClauses.ToArray()) + " WHERE [OrderID] = @OrderID AND [ProductID] = @ProductID";
             using (SqlCommand scCommand = new SqlCommand(strSql, scConnection, stTransaction))
             {
                 scCommand.Parameters.Add("@OrderID", SqlDbType.Int).Value = intOrderID;

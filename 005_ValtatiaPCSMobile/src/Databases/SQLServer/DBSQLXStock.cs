@@ -160,7 +160,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         /// </summary>
         public static List<string> GetXStockBarcodes(string strConnection, string strPurchaseOrderNumber, string strProductCode)
         {
-            List<string> strBarcodes = new List<string>();
+            List<string> lstBarcodes = new List<string>();
             try
             {
                 using (SqlConnection sqlCon = new SqlConnection(strConnection))
@@ -186,7 +186,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
                                         string strBarcode = sqlReader["StockScannedCode"].ToString().Trim();
                                         if (!string.IsNullOrWhiteSpace(strBarcode))
                                         {
-                                            strBarcodes.Add(strBarcode);
+                                            lstBarcodes.Add(strBarcode);
                                         }
                                     }
                                 }
@@ -201,7 +201,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
             {
                 throw ex;
             }
-            return strBarcodes;
+            return lstBarcodes;
         }
     }
 }
