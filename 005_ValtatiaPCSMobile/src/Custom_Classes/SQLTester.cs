@@ -43,12 +43,12 @@ namespace Valtatia.PCS.Mobile.Custom_Classes
 
         public static void DelayPropertyChanged(BindableObject bindable, object oldValue, object newValue)
         {
-            SQLTester Control = bindable as SQLTester;
-            if (Control != null)
+            SQLTester sqltTester = bindable as SQLTester;
+            if (sqltTester != null)
             {
                 // This keeps the entry in step when Delay is changed through a binding rather than
                 // the setter.
-                Control.m_eDelay.Text = Control.Delay;
+                sqltTester.m_eDelay.Text = sqltTester.Delay;
             }
         }
 
@@ -216,18 +216,18 @@ namespace Valtatia.PCS.Mobile.Custom_Classes
             #endregion
 
             #region Setup Results View
-            var v = new StackLayout();
+            var stlLayout = new StackLayout();
             
-            v.Children.Add(m_gButtonGrid);
-            v.Children.Add(m_gGrid);
-            v.Children.Add(m_lblTests);
-            v.Children.Add(m_lblSuccessfulResultsHeader);
-            v.Children.Add(new Frame() { Content = m_svSuccessfulResults, BorderColor = Color.Black });
+            stlLayout.Children.Add(m_gButtonGrid);
+            stlLayout.Children.Add(m_gGrid);
+            stlLayout.Children.Add(m_lblTests);
+            stlLayout.Children.Add(m_lblSuccessfulResultsHeader);
+            stlLayout.Children.Add(new Frame() { Content = m_svSuccessfulResults, BorderColor = Color.Black });
 
-            v.Children.Add(m_lblFailedResultsHeader);
-            v.Children.Add(new Frame() { Content = m_svFailedResults, BorderColor = Color.Black });
+            stlLayout.Children.Add(m_lblFailedResultsHeader);
+            stlLayout.Children.Add(new Frame() { Content = m_svFailedResults, BorderColor = Color.Black });
 
-            this.Content = v;
+            this.Content = stlLayout;
             #endregion
         }
 		#endregion
@@ -345,7 +345,7 @@ namespace Valtatia.PCS.Mobile.Custom_Classes
                 #endregion
 
                 #region Attempt Connection
-                var Result = new NetworkResult();
+                var nrResult = new NetworkResult();
 
                 #region Attempt Connection
                 try
@@ -381,10 +381,10 @@ namespace Valtatia.PCS.Mobile.Custom_Classes
 									// measured from the Timestamp set when the NetworkResult was
 									// created, so it covers the open, the query and the reads, but
 									// not the delay.
-									Result.PingSeconds = (DateTime.Now - Result.Timestamp).TotalMilliseconds;
+									nrResult.PingSeconds = (DateTime.Now - nrResult.Timestamp).TotalMilliseconds;
 									// The "hh" format is a 12-hour clock with no AM/PM marker, so
 									// 09:00 and 21:00 look the same in the log.
-									m_strSuccessfulResult = m_strSuccessfulResult + "Reply from database: timestamp="+ Result.Timestamp.ToString("dd/MM/yyyy hh:mm:ss") + " time=" + Result.PingSeconds.ToString() +
+									m_strSuccessfulResult = m_strSuccessfulResult + "Reply from database: timestamp="+ nrResult.Timestamp.ToString("dd/MM/yyyy hh:mm:ss") + " time=" + nrResult.PingSeconds.ToString() +
 										"ms\n";
 
 									// The scroll is queued on the main thread before the label
@@ -396,8 +396,8 @@ namespace Valtatia.PCS.Mobile.Custom_Classes
 								catch (Exception)
 								{
 
-									Result.PingSeconds = (DateTime.Now - Result.Timestamp).TotalMilliseconds;
-									m_strFailedResult = m_strFailedResult + "Request timed out: timestamp=" + Result.Timestamp.ToString("dd/MM/yyyy hh:mm:ss") + " time=" + Result.PingSeconds.ToString() +
+									nrResult.PingSeconds = (DateTime.Now - nrResult.Timestamp).TotalMilliseconds;
+									m_strFailedResult = m_strFailedResult + "Request timed out: timestamp=" + nrResult.Timestamp.ToString("dd/MM/yyyy hh:mm:ss") + " time=" + nrResult.PingSeconds.ToString() +
 										"ms\n";
 
 									ScrollToBottom(m_svFailedResults, m_lblFailedResults);
@@ -414,8 +414,8 @@ namespace Valtatia.PCS.Mobile.Custom_Classes
 				}
 				catch (Exception)
 				{
-                    Result.PingSeconds = (DateTime.Now - Result.Timestamp).TotalMilliseconds;
-                    m_strFailedResult = m_strFailedResult +"Request timed out: timestamp=" + Result.Timestamp.ToString("dd/MM/yyyy hh:mm:ss") + " time=" + Result.PingSeconds.ToString() +
+                    nrResult.PingSeconds = (DateTime.Now - nrResult.Timestamp).TotalMilliseconds;
+                    m_strFailedResult = m_strFailedResult +"Request timed out: timestamp=" + nrResult.Timestamp.ToString("dd/MM/yyyy hh:mm:ss") + " time=" + nrResult.PingSeconds.ToString() +
 						"ms\n";
 
                     ScrollToBottom(m_svFailedResults, m_lblFailedResults);
