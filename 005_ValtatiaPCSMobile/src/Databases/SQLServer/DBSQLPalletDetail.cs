@@ -1161,7 +1161,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                             try {
                                 if (sdDataReader.HasRows) {
                                     while (sdDataReader.Read()) {
-                                        PalletDetails Pallet = new PalletDetails() {
+                                        PalletDetails pdDetail = new PalletDetails() {
                                             PalletID = Converters.ConvertToLong(sdDataReader["fldPalletID"].ToString()),
                                             PalletCartonSold = Converters.ConvertToBoolean(sdDataReader["fldPalletCartonSold"].ToString()),
                                             TransactionID = Converters.ConvertToLong(sdDataReader["fldTransactionID"].ToString()),
@@ -1169,7 +1169,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                                             ProductCode = sdDataReader["fldProductCode"].ToString()
                                         };
 
-                                        lstPalletDetail.Add(Pallet);
+                                        lstPalletDetail.Add(pdDetail);
                                     }
                                 }
                             }
@@ -1203,7 +1203,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                         try {
                             if (sdDataReader.HasRows) {
                                 while (sdDataReader.Read()) {
-                                    PalletDetails Pallet = new PalletDetails() {
+                                    PalletDetails pdDetail = new PalletDetails() {
                                         PalletID = Converters.ConvertToLong(sdDataReader["fldPalletID"].ToString()),
                                         PalletCartonSold = Converters.ConvertToBoolean(sdDataReader["fldPalletCartonSold"].ToString()),
                                         TransactionID = Converters.ConvertToLong(sdDataReader["fldTransactionID"].ToString()),
@@ -1211,7 +1211,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer {
                                         ProductCode = sdDataReader["fldProductCode"].ToString()
                                     };
 
-                                    lstPalletDetail.Add(Pallet);
+                                    lstPalletDetail.Add(pdDetail);
                                 }
                             }
                         }
