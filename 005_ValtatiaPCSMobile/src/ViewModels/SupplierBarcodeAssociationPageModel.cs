@@ -332,7 +332,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
 
                     // Price-embedded retail codes carry a variable price or weight, so they cannot
                     // identify one product and are rejected outright.
-                    if (eAN13Parser.IsVMN13RetailEmbeddedBarcode)
+                    if (eAN13Parser.IsEAN13RetailEmbeddedBarcode)
                     {
                         throw new AlertException("Invalid Barcode, Barcode is a Price Embedded and cannot be associated. Please append the barcodes customer code to the Cust Code field for the intended product and Download Data afterwards!");
                     }

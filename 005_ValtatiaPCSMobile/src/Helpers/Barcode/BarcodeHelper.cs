@@ -83,11 +83,11 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
 				EAN13Parser oModelParser = new EAN13Parser(strBarcode, strBarcodeFormat, strSymbolName);
 				// Written before any lookup, so even a failed attempt leaves the price-embedded
 				// flag for the not-found message.
-				m_blnIsPriceEmbedded = oModelParser.IsVMN13RetailEmbeddedBarcode;
+				m_blnIsPriceEmbedded = oModelParser.IsEAN13RetailEmbeddedBarcode;
 
 				string strCustomerProductCode = oModelParser.ProductCode;
 				Product objProduct = null;
-				if (oModelParser.IsVMN13RetailEmbeddedBarcode)
+				if (oModelParser.IsEAN13RetailEmbeddedBarcode)
 				{
 					string strProductCode = strCustomerProductCode;
 					objProduct = App.Database.GetProductByCustCode(strProductCode);

@@ -14,11 +14,11 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
         private string m_strProductCustCode = "";
         private decimal m_decPrice;
         private decimal m_decWeight;
-        private bool m_blnIsVMN13RetailEmbeddedBarcode;
+        private bool m_blnIsEAN13RetailEmbeddedBarcode;
 
-        public bool IsVMN13RetailEmbeddedBarcode
+        public bool IsEAN13RetailEmbeddedBarcode
         {
-            get { return m_blnIsVMN13RetailEmbeddedBarcode; }
+            get { return m_blnIsEAN13RetailEmbeddedBarcode; }
         }
         public string ProductCode
         {
@@ -76,7 +76,7 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                             m_decPrice = Converters.ConvertToDecimal(strData.Substring(8, 4)) / 100;
                             break;
                         case "CCCCCCCPPPPP":
-                            m_blnIsVMN13RetailEmbeddedBarcode = true;
+                            m_blnIsEAN13RetailEmbeddedBarcode = true;
                             m_strProductCode = strData.Substring(0, 7);
                             m_decPrice = Converters.ConvertToDecimal(strData.Substring(7, 5)) / 100;
                             break;
@@ -105,12 +105,12 @@ namespace Valtatia.PCS.Mobile.Helpers.Barcode
                             m_decPrice = Converters.ConvertToDecimal(strData.Substring(7, 4)) / 100;
                             break;
                         case "CCCCCCCPPPPPP":
-                            m_blnIsVMN13RetailEmbeddedBarcode = true;
+                            m_blnIsEAN13RetailEmbeddedBarcode = true;
                             m_strProductCode = strData.Substring(0, 7);
                             m_decPrice = Converters.ConvertToDecimal(strData.Substring(7, 5)) / 100;
                             break;
                         default:
-                            m_blnIsVMN13RetailEmbeddedBarcode = true;
+                            m_blnIsEAN13RetailEmbeddedBarcode = true;
                             m_strProductCode = strData.Substring(0, 6);
                             m_decPrice = Converters.ConvertToDecimal(strData.Substring(7, 5)) / 100;
                             break;
