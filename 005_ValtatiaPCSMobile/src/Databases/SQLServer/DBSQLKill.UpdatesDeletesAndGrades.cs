@@ -401,67 +401,67 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         /// <returns>The kill number of the inserted record</returns>
         public static async Task<long> InsertKillByID(SqlConnection scConnection, long lngfldKillNumber, string strSerialNo, decimal decWeight, string strfldGradeCode, long lngfldKillDestinationID)
         {
-            string dbstrfldTransKilNumbernote = "";
-            DateTime dbdatfldKillDateTime = DateTime.Now;
+            string dbstrfldKillNLISNo = "";
+            DateTime dbdtfldKillDate = DateTime.Now;
             decimal dbdecfldKillWeight = decWeight;
-            short dbintfldKillTypeCode = 0;
+            short dbshtfldKillFatScore = 0;
             // The operator code is narrowed to short; a code above 32767 wraps to a different
             // number.
-            short dbintfldKillOperatorCode = (short)AppSettings.Instance.Operator.OperatorCode;
-            bool dbblnfldAutomated = false;
+            short dbshtfldOperatorCode = (short)AppSettings.Instance.Operator.OperatorCode;
+            bool dbblnfldKillNLISExported = false;
             string dbstrfldRFID = strSerialNo;
-            // This kill grade code stays empty; the caller's strfldGradeCode is passed as a
-            // separate argument just before it.
-            string dbstrfldKillGradeCode = "";
-            string dbstrfldKillLotNumber = "";
-            // New kills start with MSA grade 1 while every other numeric field starts at 0.
-            int dbintfldMSAGrade = 1;
-            short dbintfldMSABoningGroup = 0;
-            bool dbblnfldKillSaleable = false;
-            short dbintfldKillStatus = 0;
-            string dbstrfldMSASide = "";
-            string dbstrfldMSACarcassP1 = "";
+            // The bruise fields stay empty; the caller's strfldGradeCode is passed as its own
+            // argument just before them.
+            string dbstrfldBruiseRight = "";
+            string dbstrfldBruiseLeft = "";
+            // New kills start with body number 1 while every other numeric field starts at 0.
+            int dbintfldBodyNo = 1;
+            short dbshtfldMSAOSS = 0;
+            bool dbblnfldMSAFatDist = false;
+            short dbshtfldMSAHumpHeight = 0;
+            string dbstrfldMSADNABarcode = "";
+            string dbstrfldMSAMeatColour = "";
+            decimal dbdecfldMSAPHU = (decimal)0.0;
+            decimal dbdecfldMSAAUSMB = (decimal)0.0;
+            int dbintfldMSAMB = 0;
+            int dbintfldKillTrim = 0;
+            int dbintfldKillDentition = 0;
+            string dbstrfldKillNote = "Production Build";
+            decimal dbdecfldPriceAdjust = (decimal)0.0;
+            string dbstrfldMuscleScore = "";
+            long dblngfldLotID = 0;
             decimal dbdecfldKillRightSideWeight = (decimal)0.0;
             decimal dbdecfldKillLeftSideWeight = (decimal)0.0;
-            int dbintfldKillLineNo = 0;
-            int dbintfldCarcassPosition = 0;
-            int dbintfldCarcassPossiblePosition = 0;
-            string dbstrfldKillNCASVersion = "Production Build";
-            decimal dbdecfldKillBlockWeight = (decimal)0.0;
-            string dbstrfldKillBlockNumber = "";
-            long dbintfldFeedlotID = 0;
-            decimal dbdecfldKillNCSide = (decimal)0.0;
-            decimal dbdecfldKillPlantReweighSide = (decimal)0.0;
-            string dbstrfldKillPlantRSSide = "";
-            string dbstrfldKillPlantRFID = "";
-            string dbstrfldKillPlantLotNo = "";
-            string dbstrfldKillPSideSex = "";
-            string dbstrfldProducerCode = "";
-            string dbstrfldvendorcode = "";
-            string dbstrfldHaulierCode = "";
-            string dbstrfldRoundNumber = "";
-            decimal dbdecfldShrunkReweightQty = (decimal)0.0;
-            bool dbblnfldBIJPackelite = false;
-            short dbintfldMSATakeHomePerc1 = 0;
-            short dbintfldMSATakeHomePerc2 = 0;
-            short dbintfldMSATakeHomePerc3 = 0;
-            short dbintfldMPLineNo = 0;
-            short dbintfldMPSideNo = 0;
-            decimal dbdecfldMSAMBL = (decimal)0.0;
-            string dbstrfldKillExtra1 = "";
-            string dbstrfldKillExtra2 = "";
-            int dbintfldMSAWeightMultiplier = 0;
-            int dbintfldMSACorrectedWeightGrade = 0;
-            int dbintfldMPPlant = 0;
-            string dbstrfldMSAPMG = "";
-            int dbintfldMPStore = 0;
-            int dbintfldMPOperator = 0;
-            string dbstrfldMSAPlantNo = "";
-            string dbstrfldbolcode = "";
+            string dbstrfldMSABoningGroup = "";
+            string dbstrfldEarTag = "";
+            string dbstrfldKillNLISUploadNo = "";
+            string dbstrfldKillLeftCondemedReason = "";
+            string dbstrfldKillLeftCondemed = "";
+            string dbstrfldKillRightCondemedReason = "";
+            string dbstrfldKillRightCondemed = "";
+            string dbstrfldKillTailtag = "";
+            decimal dbdecfldKillTareWeight = (decimal)0.0;
+            bool dbblnfldKillDataModified = false;
+            short dbshtfldMSAGradeCode = 0;
+            short dbshtfldMSARib = 0;
+            short dbshtfldMSARibFat = 0;
+            short dbshtfldMSAEMA = 0;
+            short dbshtfldMSAFatColour = 0;
+            decimal dbdecfldMSALoinTemp = (decimal)0.0;
+            string dbstrfldMSAGrader = "";
+            string dbstrfldKillSex = "";
+            int dbintfldMSAChainNo = 0;
+            int dbintfldMSAHidePullerDamage = 0;
+            int dbintfldMSAFailMisc = 0;
+            string dbstrfldMSAButtShape = "";
+            int dbintfldMSAWeightClass = 0;
+            int dbintfldMSAIndex = 0;
+            string dbstrfldMSAFatClass = "";
+            string dbstrfldKillDamageNote = "";
 
             // Arguments are positional, so their order must match InsertWithKeyAsync exactly;
             // decWeight is passed twice, as the kill weight and again near the end.
-            await InsertWithKeyAsync(scConnection, lngfldKillNumber, dbstrfldTransKilNumbernote, dbdatfldKillDateTime, dbdecfldKillWeight, dbintfldKillTypeCode, dbintfldKillOperatorCode, dbblnfldAutomated, dbstrfldRFID, strfldGradeCode, dbstrfldKillGradeCode, dbstrfldKillLotNumber, dbintfldMSAGrade, dbintfldMSABoningGroup, dbblnfldKillSaleable, dbintfldKillStatus, dbstrfldMSASide, dbstrfldMSACarcassP1, dbdecfldKillRightSideWeight, dbdecfldKillLeftSideWeight, dbintfldKillLineNo, dbintfldCarcassPosition, dbintfldCarcassPossiblePosition, dbstrfldKillNCASVersion, dbdecfldKillBlockWeight, dbstrfldKillBlockNumber, dbintfldFeedlotID, dbdecfldKillNCSide, dbdecfldKillPlantReweighSide, dbstrfldKillPlantRSSide, dbstrfldKillPlantRFID, dbstrfldKillPlantLotNo, dbstrfldKillPSideSex, dbstrfldProducerCode, dbstrfldvendorcode, dbstrfldHaulierCode, dbstrfldRoundNumber, dbdecfldShrunkReweightQty, dbblnfldBIJPackelite, dbintfldMSATakeHomePerc1, dbintfldMSATakeHomePerc2, dbintfldMSATakeHomePerc3, dbintfldMPLineNo, dbintfldMPSideNo, dbdecfldMSAMBL, dbstrfldKillExtra1, dbstrfldKillExtra2, dbintfldMSAWeightMultiplier, dbintfldMSACorrectedWeightGrade, dbintfldMPPlant, dbstrfldMSAPMG, dbintfldMPStore, dbintfldMPOperator, dbstrfldMSAPlantNo, dbstrfldbolcode, lngfldKillDestinationID, decWeight, "", "");
+            await InsertWithKeyAsync(scConnection, lngfldKillNumber, dbstrfldKillNLISNo, dbdtfldKillDate, dbdecfldKillWeight, dbshtfldKillFatScore, dbshtfldOperatorCode, dbblnfldKillNLISExported, dbstrfldRFID, strfldGradeCode, dbstrfldBruiseRight, dbstrfldBruiseLeft, dbintfldBodyNo, dbshtfldMSAOSS, dbblnfldMSAFatDist, dbshtfldMSAHumpHeight, dbstrfldMSADNABarcode, dbstrfldMSAMeatColour, dbdecfldMSAPHU, dbdecfldMSAAUSMB, dbintfldMSAMB, dbintfldKillTrim, dbintfldKillDentition, dbstrfldKillNote, dbdecfldPriceAdjust, dbstrfldMuscleScore, dblngfldLotID, dbdecfldKillRightSideWeight, dbdecfldKillLeftSideWeight, dbstrfldMSABoningGroup, dbstrfldEarTag, dbstrfldKillNLISUploadNo, dbstrfldKillLeftCondemedReason, dbstrfldKillLeftCondemed, dbstrfldKillRightCondemedReason, dbstrfldKillRightCondemed, dbstrfldKillTailtag, dbdecfldKillTareWeight, dbblnfldKillDataModified, dbshtfldMSAGradeCode, dbshtfldMSARib, dbshtfldMSARibFat, dbshtfldMSAEMA, dbshtfldMSAFatColour, dbdecfldMSALoinTemp, dbstrfldMSAGrader, dbstrfldKillSex, dbintfldMSAChainNo, dbintfldMSAHidePullerDamage, dbintfldMSAFailMisc, dbstrfldMSAButtShape, dbintfldMSAWeightClass, dbintfldMSAIndex, dbstrfldMSAFatClass, dbstrfldKillDamageNote, lngfldKillDestinationID, decWeight, "", "");
 
             return lngfldKillNumber;
         }
