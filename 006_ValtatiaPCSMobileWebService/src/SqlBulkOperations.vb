@@ -16,14 +16,13 @@ Public MustInherit Class SqlBulkOperations
             lstFields.Add(EscapeName(dcColumn.ColumnName))
         Next
 
-        Dim blnCreated As Boolean = False
+        ' The temporary table lives only as long as this session, so the connection must
+        ' stay open from creation through the insert. A second call on the same connection
+        ' before this one drops it would collide on the name. A failed create leaves nothing
+        ' to drop, so it stands before the Try.
+        Dim strSourceTable = "[#Source]"
+        CreateTable(scConnection, strSourceTable, dtSource)
         Try
-            ' The temporary table lives only as long as this session, so the connection must
-            ' stay open from creation through the insert. A second call on the same connection
-            ' before this one drops it would collide on the name.
-            Dim strSourceTable = "[#Source]"
-            CreateTable(scConnection, strSourceTable, dtSource)
-            blnCreated = True
             BulkCopy(scConnection, strSourceTable, dtSource)
             Using scCommand As SqlCommand = New SqlCommand(GenerateBulkInsertSql(strSourceTable, String.Format("[{0}]", EscapeName(strDestTable)), lstFields.ToArray(), astrReturnFields), scConnection)
                 Using sdaAdapter As SqlDataAdapter = New SqlDataAdapter(scCommand)
@@ -33,9 +32,7 @@ Public MustInherit Class SqlBulkOperations
         Finally
             ' Runs even when a step above throws, so the staging table does not outlive the
             ' call on a pooled or reused connection.
-            If blnCreated Then
-                DropTable(scConnection, "[#Source]")
-            End If
+            DropTable(scConnection, "[#Source]")
         End Try
 
         Return dtTable
@@ -48,11 +45,9 @@ Public MustInherit Class SqlBulkOperations
             lstFields.Add(EscapeName(dcColumn.ColumnName))
         Next
 
-        Dim blnCreated As Boolean = False
+        Dim strSourceTable = "[#Source]"
+        CreateTable(scConnection, strSourceTable, dtSource)
         Try
-            Dim strSourceTable = "[#Source]"
-            CreateTable(scConnection, strSourceTable, dtSource)
-            blnCreated = True
             BulkCopy(scConnection, strSourceTable, dtSource)
             Using scCommand As SqlCommand = New SqlCommand(GenerateBulkUpdateSql(strSourceTable, String.Format("[{0}]", EscapeName(strDestTable)), lstFields.ToArray(), astrJoinFields), scConnection)
                 ' The count covers only destination rows matched on the join fields. Unmatched
@@ -60,9 +55,7 @@ Public MustInherit Class SqlBulkOperations
                 intRecords = scCommand.ExecuteNonQuery()
             End Using
         Finally
-            If blnCreated Then
-                DropTable(scConnection, "[#Source]")
-            End If
+            DropTable(scConnection, "[#Source]")
         End Try
 
         Return intRecords
