@@ -737,8 +737,7 @@ Partial Friend NotInheritable Class clsDbPurchaseOrders
     ' further words fail, so no expression, function call, comment or statement can be added.
     ' Digits are word characters, so a column ordinal such as "2" also passes. Nothing skips the
     ' check.
-    Dim strItem As String = "(?:\[[\w\s\.]+\]|\w+)(?:\.(?:\[[\w\s\.]+\]|\w+))*(?:\s+(?:ASC|DESC))?"
-    If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^\s*" & strItem & "(?:\s*,\s*" & strItem & ")*\s*$", RegexOptions.IgnoreCase) Then
+    If strOrderBy IsNot Nothing AndAlso Not clsMethods.IsColumnSortList(strOrderBy, False) Then
       Throw New ApplicationException("Invalid ORDER BY clause: " & strOrderBy)
     End If
     ' The text is returned exactly as given. This method only validates and never quotes or

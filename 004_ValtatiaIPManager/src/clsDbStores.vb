@@ -4554,8 +4554,7 @@ Partial Friend NotInheritable Class clsDbStores
         ' is accepted while anything holding ';', '(', a quote, '-' or a further word is
         ' rejected. Nothing and "" both pass the check, and the caller then sends "ORDER BY "
         ' with no column after it, which the server rejects when the command runs.
-        Dim strItem As String = "(?:\[[\w\s\.]+\]|\w+)(?:\.(?:\[[\w\s\.]+\]|\w+))*(?:\s+(?:ASC|DESC))?"
-        If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^\s*(?:" & strItem & "(?:\s*,\s*" & strItem & ")*)?\s*$", RegexOptions.IgnoreCase) Then
+        If strOrderBy IsNot Nothing AndAlso Not clsMethods.IsColumnSortList(strOrderBy, True) Then
             Throw New ApplicationException("Invalid ORDER BY clause.")
         End If
         Return strOrderBy

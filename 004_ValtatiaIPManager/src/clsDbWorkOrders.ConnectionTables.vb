@@ -664,8 +664,7 @@ Partial Friend NotInheritable Class clsDbWorkOrders
         ' by at most ASC or DESC.
         ' Example: "[WorkOrderNo] DESC, DateCreated" passes, but any quote, semicolon, hyphen or
         ' parenthesis throws.
-        Dim strItem As String = "(?:\[[\w\s\.]+\]|\w+)(?:\.(?:\[[\w\s\.]+\]|\w+))*(?:\s+(?:ASC|DESC))?"
-        If strOrderBy IsNot Nothing AndAlso Not Regex.IsMatch(strOrderBy, "^\s*(?:" & strItem & "(?:\s*,\s*" & strItem & ")*)?\s*$", RegexOptions.IgnoreCase) Then
+        If strOrderBy IsNot Nothing AndAlso Not clsMethods.IsColumnSortList(strOrderBy, True) Then
             Throw New ApplicationException("Invalid sort clause: " & strOrderBy)
         End If
     End Sub

@@ -231,4 +231,18 @@ Public Class clsMethods
 
     End Function
 
+    ''' <summary>
+    ''' True when strOrderBy is a comma-separated list whose every item is one column name, plain
+    ''' (\w, Unicode included) or in square brackets, optionally dotted, followed by at most ASC or
+    ''' DESC. With blnAllowEmpty an empty or blank list also matches.
+    ''' </summary>
+    Public Shared Function IsColumnSortList(strOrderBy As String, blnAllowEmpty As Boolean) As Boolean
+
+        Dim strItem As String = "(?:\[[\w\s\.]+\]|\w+)(?:\.(?:\[[\w\s\.]+\]|\w+))*(?:\s+(?:ASC|DESC))?"
+        Dim strList As String = strItem & "(?:\s*,\s*" & strItem & ")*"
+        If blnAllowEmpty Then strList = "(?:" & strList & ")?"
+        Return System.Text.RegularExpressions.Regex.IsMatch(strOrderBy, "^\s*" & strList & "\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+
+    End Function
+
 End Class
