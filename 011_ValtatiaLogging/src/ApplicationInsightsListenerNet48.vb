@@ -146,9 +146,11 @@ Public Class ApplicationInsightsListenerNet48
                 Next
                 _traceTelemetry.TrackException(exTelemetry)
             End If
-            ' Traces are sent for every entry only when the listener's minimum level is
-            ' Warning or lower. Per-tag levels are not consulted here.
-            If MinLogLevel = LogLevel.Debug OrElse
+            ' Log has already filtered entries by the listener's levels, so an entry without an
+            ' exception is always sent as a trace. One with an exception is also sent as a trace
+            ' only when the listener's minimum level is Warning or lower.
+            If leLog.Exception Is Nothing OrElse
+               MinLogLevel = LogLevel.Debug OrElse
                MinLogLevel = LogLevel.Info OrElse
                MinLogLevel = LogLevel.Warning Then
                 Dim trcTelemetry = New TraceTelemetry() With {

@@ -189,4 +189,41 @@ Public Class WebListenerTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ApplicationInsightsListenerAtErrorLevelSendsAnErrorWithoutException()
+        Dim tcpProbe As New TcpListener(IPAddress.Loopback, 0)
+        tcpProbe.Start()
+        Dim strUrl = "http://127.0.0.1:" & CType(tcpProbe.LocalEndpoint, IPEndPoint).Port & "/"
+        tcpProbe.Stop()
+        Dim hlServer As New HttpListener()
+        hlServer.Prefixes.Add(strUrl)
+        hlServer.Start()
+        Try
+            Dim tskReceive = Tasks.Task.Run(Function()
+                                                Dim ctx = hlServer.GetContext()
+                                                Dim sBody As Stream = ctx.Request.InputStream
+                                                If ctx.Request.Headers("Content-Encoding") = "gzip" Then sBody = New Compression.GZipStream(sBody, Compression.CompressionMode.Decompress)
+                                                Using sr As New StreamReader(sBody, Encoding.UTF8)
+                                                    Dim strBody = sr.ReadToEnd()
+                                                    ctx.Response.Close()
+                                                    Return strBody
+                                                End Using
+                                            End Function)
+
+            Using ail As New ApplicationInsightsListenerNet48(LogLevel.Error, "InstrumentationKey=" & Guid.NewGuid().ToString() & ";IngestionEndpoint=" & strUrl)
+                Log.AddListener(ail)
+                Try
+                    Log.LogError("disk full")
+                Finally
+                    Log.RemoveListener(ail)
+                End Try
+            End Using
+
+            Assert.True(tskReceive.Wait(TimeSpan.FromSeconds(10)))
+            Assert.Contains("disk full", tskReceive.Result)
+        Finally
+            hlServer.Close()
+        End Try
+    End Sub
+
 End Class
