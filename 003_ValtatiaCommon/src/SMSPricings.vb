@@ -841,7 +841,7 @@ Public Class SMSPricings
                     Dim aDeliveryRow = dtDeliveryTable.Rows(0)
                     ' Without a delivery company name, the recipient's first and last name is
                     ' used.
-                    If String.IsNullOrEmpty(aDeliveryRow("OrderDeliveryCompanyName")) Then
+                    If String.IsNullOrEmpty(aDeliveryRow("OrderDeliveryCompanyName").ToString) Then
                         aDataRow("CompanyName") = (aDeliveryRow("OrderDeliveryFirstName") & " " & aDeliveryRow("OrderDeliveryLastName"))
                     Else
                         aDataRow("CompanyName") = aDeliveryRow("OrderDeliveryCompanyName")
