@@ -573,8 +573,9 @@ Public Class SMSPricings
                                     ' and outside its window, no other row is tried.
                                     Dim aDataRow As DataRow = dtSpecialTable.Rows(0)
                                     Dim blnDateDependent As Boolean = ConversionUtils.ParseBoolean(aDataRow("fldProductRetailSpecialDateDependent"))
-                                    Dim dtStartDate As Date = CDate(aDataRow("fldProductRetailSpecialStartDate"))
-                                    Dim dtEndDate As Date = CDate(aDataRow("fldProductRetailSpecialEndDate"))
+                                    ' An undated special may have no dates.
+                                    Dim dtStartDate As Date = If(blnDateDependent, CDate(aDataRow("fldProductRetailSpecialStartDate")), Nothing)
+                                    Dim dtEndDate As Date = If(blnDateDependent, CDate(aDataRow("fldProductRetailSpecialEndDate")), Nothing)
                                     Dim decSpecialCost As Decimal = CDec(aDataRow("fldProductRetailSpecialCost"))
 
 

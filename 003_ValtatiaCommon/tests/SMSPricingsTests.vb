@@ -24,7 +24,8 @@ Public Class SMSPricingsTests
         m_scPCS.Open()
         m_scSMS = New SqlConnection(m_strSMS)
         m_scSMS.Open()
-        Execute(m_scPCS, File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Schema", "PCS.sql")))
+        ' The code reads ProductRetailSpecialID as a Guid; the script declares an INT key.
+        Execute(m_scPCS, File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Schema", "PCS.sql")).Replace("[ProductRetailSpecialID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY", "[ProductRetailSpecialID] UNIQUEIDENTIFIER NULL"))
         Execute(m_scSMS, File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Schema", "SMS.sql")))
 
         Execute(m_scSMS, "INSERT INTO [Cypher] ([CyhperType]) VALUES (1); INSERT INTO [CompanyType] ([CompanyTypeDesc]) VALUES ('Retail'); INSERT INTO [ProductType] ([ProductType]) VALUES ('Beef'); INSERT INTO [ProductPackaging] ([ProductPackaging]) VALUES ('Carton')")
@@ -46,6 +47,17 @@ Public Class SMSPricingsTests
             Return scCommand.ExecuteScalar()
         End Using
     End Function
+
+    <Fact>
+    Public Sub RetailReadyPrice_TakesTheRetailSpecialThatApplies()
+        Execute(m_scSMS, "INSERT INTO [Config] ([fldConfigKey], [fldConfigValue]) VALUES ('DefaultRetailReadyEnable', 'TRUE'), ('DefaultRetailReadySpecialsOnly', 'TRUE')")
+        Dim smpPricing As New SMSPricings(m_strPCS, m_strSMS)
+        Const SPECIAL_SQL As String = "INSERT INTO [ProductRetailSpecial] ([fldProductCode], [fldProductRetailSpecialCompanyID], [fldProductRetailSpecialStartDate], [fldProductRetailSpecialEndDate], [fldProductRetailSpecialDateDependent], [fldProductRetailSpecialActive], [fldProductRetailSpecialCost]) VALUES ('2001', @c, @s, @e, @d, 1, @p)"
+
+        ' An undated special with no dates.
+        Execute(m_scPCS, SPECIAL_SQL, "@c", m_intCompanyID, "@s", Nothing, "@e", Nothing, "@d", False, "@p", 6D)
+        Assert.Equal(6D, smpPricing.GetCompanyProductPriceLogic("2001", m_intCompanyID, Date.Now))
+    End Sub
 
     <Fact>
     Public Sub Invoice_DeliveryWithoutCompanyName_NamesTheRecipient()
