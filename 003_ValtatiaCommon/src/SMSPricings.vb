@@ -203,10 +203,12 @@ Public Class SMSPricings
         Return decResult
     End Function
     ''' <summary>
-    ''' Returns every active retail special row for this company and product code as a table.
+    ''' Returns the cheapest active retail special for this company and product code that applies
+    ''' on dtDate, as a one-row table, or an empty table when none applies.
     ''' </summary>
     Private Function GetPCSProductRetailSpecial(sqlConn As SqlConnection, lngCompanyID As Long, strPLUCode As String, dtDate As Date) As DataTable
         Dim decSpecial As Decimal = 0
+        Dim aSpecialRow As DataRow = Nothing
         Dim strSQL As String = ""
 
         ' Date-dependent rows sort before undated ones, cheapest cost first within each group. The
@@ -241,6 +243,7 @@ Public Class SMSPricings
                 If dtDate.Date >= dtStartDate And dtDate.Date <= dtEndDate Then
                     If decSpecial = 0 Or decSpecial > aRow("fldProductRetailSpecialCost") Then
                         decSpecial = aRow("fldProductRetailSpecialCost")
+                        aSpecialRow = aRow
                         Dim guidProductSpecialID As System.Guid
                         If aRow("ProductRetailSpecialID") Is DBNull.Value Then
                             guidProductSpecialID = System.Guid.NewGuid
@@ -253,6 +256,7 @@ Public Class SMSPricings
                 If decSpecial = 0 Or decSpecial > aRow("fldProductRetailSpecialCost") Then
 
                     decSpecial = aRow("fldProductRetailSpecialCost")
+                    aSpecialRow = aRow
                     Dim guidProductSpecialID As System.Guid
                     If aRow("ProductRetailSpecialID") Is DBNull.Value Then
                         guidProductSpecialID = System.Guid.NewGuid
@@ -263,7 +267,9 @@ Public Class SMSPricings
             End If
         Next
 
-        Return dtTable
+        Dim dtSpecialTable As DataTable = dtTable.Clone
+        If aSpecialRow IsNot Nothing Then dtSpecialTable.ImportRow(aSpecialRow)
+        Return dtSpecialTable
     End Function
     ''' <summary>
     ''' Returns the company's retail level, 0 when it has no row. With several rows the last one
@@ -569,8 +575,7 @@ Public Class SMSPricings
 
                                 dtSpecialTable = GetPCSProductRetailSpecial(sqlConnPCS, lngCompanyID, strProductCode, dtmCheckoutDate)
                                 If dtSpecialTable.Rows.Count > 0 Then
-                                    ' Only the first row is considered. If it is date-dependent
-                                    ' and outside its window, no other row is tried.
+                                    ' The one row is the special chosen for the checkout date.
                                     Dim aDataRow As DataRow = dtSpecialTable.Rows(0)
                                     Dim blnDateDependent As Boolean = ConversionUtils.ParseBoolean(aDataRow("fldProductRetailSpecialDateDependent"))
                                     ' An undated special may have no dates.

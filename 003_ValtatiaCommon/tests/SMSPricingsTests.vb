@@ -57,6 +57,9 @@ Public Class SMSPricingsTests
         ' An undated special with no dates.
         Execute(m_scPCS, SPECIAL_SQL, "@c", m_intCompanyID, "@s", Nothing, "@e", Nothing, "@d", False, "@p", 6D)
         Assert.Equal(6D, smpPricing.GetCompanyProductPriceLogic("2001", m_intCompanyID, Date.Now))
+        ' A cheaper dated special that has ended sorts first and is passed over.
+        Execute(m_scPCS, SPECIAL_SQL, "@c", m_intCompanyID, "@s", New Date(2020, 1, 1), "@e", New Date(2020, 1, 31), "@d", True, "@p", 3D)
+        Assert.Equal(6D, smpPricing.GetCompanyProductPriceLogic("2001", m_intCompanyID, Date.Now))
     End Sub
 
     <Fact>
