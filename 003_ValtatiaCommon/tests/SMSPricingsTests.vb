@@ -24,8 +24,7 @@ Public Class SMSPricingsTests
         m_scPCS.Open()
         m_scSMS = New SqlConnection(m_strSMS)
         m_scSMS.Open()
-        ' The code reads ProductRetailSpecialID as a Guid; the script declares an INT key.
-        Execute(m_scPCS, File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Schema", "PCS.sql")).Replace("[ProductRetailSpecialID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY", "[ProductRetailSpecialID] UNIQUEIDENTIFIER NULL"))
+        Execute(m_scPCS, File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Schema", "PCS.sql")))
         Execute(m_scSMS, File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Schema", "SMS.sql")))
 
         Execute(m_scSMS, "INSERT INTO [Cypher] ([CyhperType]) VALUES (1); INSERT INTO [CompanyType] ([CompanyTypeDesc]) VALUES ('Retail'); INSERT INTO [ProductType] ([ProductType]) VALUES ('Beef'); INSERT INTO [ProductPackaging] ([ProductPackaging]) VALUES ('Carton')")

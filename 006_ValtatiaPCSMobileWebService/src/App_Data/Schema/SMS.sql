@@ -574,7 +574,7 @@ CREATE TABLE [ProductRetailPricing] (
 );
 
 CREATE TABLE [ProductRetailSpecial] (
-    [ProductRetailSpecialID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    [ProductRetailSpecialID] UNIQUEIDENTIFIER NULL,
     [fldProductCode] NVARCHAR(100) NULL,
     [fldProductRetailSpecialCompanyID] INT NULL,
     [fldProductRetailSpecialStartDate] DATETIME NULL,
