@@ -60,11 +60,18 @@ namespace Valtatia.PCS.Mobile.Tests
 				Click("btnAdd");
 				AppUser.WaitFor(() => bbpBone.BatchDetailList.Any(r => r.KillNumber.ToString() == strKill));
 			}
+			// Fast scans: a partial read adds nothing; a 16-character scale label adds kill 789 + 4123456 at 25.0 kg less 2.7%
+			AppUser.OnMain(() => AppUser.Page.FindByName<Syncfusion.XForms.Buttons.SfCheckBox>("chkFastScan").IsChecked = true);
+			AppUser.Scan("12345678", "CODE128");
+			AppUser.Scan("4123456007890250", "CODE128");
+			AppUser.WaitFor(() => bbpBone.BatchDetailList.Count == 3 && !bbpBone.IsBusy);
+			Assert.Equal("Scan Error: Partial Barcode Scan Occurred, Please Scan again.", Assert.Single(AndroidDevice.AlertsShown));
 			AndroidDevice.AlertAnswers.Enqueue(true);
 			Click("btnUpload");
 			AppUser.WaitFor(() => bbpBone.ProgressFinished, 20);
 
 			Assert.Equal(2L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [BatchDetails] WHERE [fldBatchID] = @ID AND [fldBatchDetailsWeight] = 98.5", ("@ID", lngBatchID))));
+			Assert.Equal(1L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM [BatchDetails] WHERE [fldBatchID] = @ID AND [fldKillNumber] = 7894123456 AND [fldBatchDetailsWeight] = 24.3", ("@ID", lngBatchID))));
 		}
 
 		[Fact]

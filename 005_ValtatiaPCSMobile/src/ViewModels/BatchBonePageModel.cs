@@ -332,9 +332,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                 // decoded differently. Any other length counts as a partial scan.
                                 if (strData.Trim().Length == 16)
                                 {
-                                    // Mid positions are zero-based on the trimmed string. This
-                                    // joins the three characters at index 10 to 12 with the seven
-                                    // characters at index 1 to 7.
+                                    // Mid positions are one-based on the trimmed string. This
+                                    // joins the three characters at positions 10 to 12 with the
+                                    // first seven characters.
                                     KillNumber = Mid(strData, 10, 3) + Mid(strData, 1, 7);
 
                                     string strleadingzeroes = Mid(strData, 1, 2);
@@ -343,18 +343,18 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                     // weight.
                                     if (strleadingzeroes == "41" || strleadingzeroes == "42" || strleadingzeroes == "44" || strleadingzeroes == "46" || strleadingzeroes == "54")
                                     {
-                                        Weight = string.Format("{0:0.0}",Convert.ToDouble(Mid(strData.Trim(), 21, 6)) / 10 * (100 - m_dblBatchSastekBarcodeWeightLoss) / 100);
+                                        Weight = string.Format("{0:0.0}",Convert.ToDouble(Mid(strData.Trim(), 13, 4)) / 10 * (100 - m_dblBatchSastekBarcodeWeightLoss) / 100);
                                     }
                                     else
                                     {
-                                        Weight = string.Format("{0:0.0}",Convert.ToDouble(Mid(strData.Trim(), 21, 6)) / 10);
+                                        Weight = string.Format("{0:0.0}",Convert.ToDouble(Mid(strData.Trim(), 13, 4)) / 10);
                                     }
                                     
                                 }
                                 else if (strData.Trim().Length >= 39)
                                 {
-                                    // The six characters from index 29 are joined with everything
-                                    // from index 37 to the end.
+                                    // The six characters from position 29 are joined with
+                                    // everything from position 37 to the end.
                                     KillNumber = Mid(strData.Trim(), 29, 6) + Mid(strData.Trim(), 37);
                                     // The six digits give the weight in tenths, less the loss
                                     // percentage. For example "001000" gives 100.0, and 100.0 ×
@@ -363,10 +363,9 @@ namespace Valtatia.PCS.Mobile.ViewModels
                                 }
                                 else
                                 {
-                                    // After this message, execution still falls through to Add(),
-                                    // which rejects or accepts whatever values are currently in
-                                    // the fields.
+                                    // Nothing is added after this message.
                                     await Error("Scan Error", "Partial Barcode Scan Occurred, Please Scan again.", "OK");
+                                    return;
                                 }
                             }
                             else
@@ -455,20 +454,20 @@ namespace Valtatia.PCS.Mobile.ViewModels
         }
 
         /// <summary>
-        /// Unlike VB Mid, this trims the input and uses zero-based positions. Substring throws when
+        /// Like VB Mid, positions are one-based, but this trims the input first. Substring throws when
         /// the string is shorter than start plus length.
         /// </summary>
         private string Mid(string strData, int intStart, int intLength)
         {
-            return strData.Trim().Substring(intStart, intLength);
+            return strData.Trim().Substring(intStart - 1, intLength);
         }
 
         /// <summary>
-        /// Returns everything from the zero-based start position to the end of the trimmed string.
+        /// Returns everything from the one-based start position to the end of the trimmed string.
         /// </summary>
         private string Mid(string strData, int intStart)
         {
-            return strData.Trim().Substring(intStart);
+            return strData.Trim().Substring(intStart - 1);
         }
 
         private async void DeleteBatchDetail()
