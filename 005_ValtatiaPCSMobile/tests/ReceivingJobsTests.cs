@@ -201,5 +201,25 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal(1L, Convert.ToInt64(m_rfFixture.Scalar("SELECT COUNT(*) FROM [Order] WHERE [SupplierCode] = 'ACME'")));
 			Assert.Equal(14m, Convert.ToDecimal(m_rfFixture.Scalar("SELECT SUM([OrderDetailsQTY]) FROM [OrderDetail] INNER JOIN [Order] ON [Order].[OrderID] = [OrderDetail].[OrderID] WHERE [SupplierCode] = 'ACME' AND [ProductCode] IN ('BEEF1', 'TPL2')")));
 		}
+
+		[Fact]
+		public void ReceivingLineDetails_PickedBatchExpiryAndLock_SavedOnTheLine()
+		{
+			DataFixture.Sql(m_rfFixture.PcsConnection, "INSERT INTO [Batch] ([fldBatchNo], [fldBatchDate], [fldBatchDescription], [fldBatchActive], [fldBatchCount], [fldBatchWeight]) VALUES (8101, @Date, 'Receiving', 1, 0, 0)", ("@Date", DateTime.Today));
+			OrderLineDetails oldLine = new OrderLineDetails { SelectedBatch = new Batch { BatchNo = 1, BatchDate = DateTime.Today }, ProdDate = DateTime.Today, ExpDate = DateTime.Today.AddDays(10), IsOrderLocked = true };
+			ReceivingLineDetailsPageModel rlpLine = AppUser.Open<ReceivingLineDetailsPageModel>(oldLine);
+			Tap("Batch");
+			AppUser.WaitFor(() => Find<Syncfusion.ListView.XForms.SfListView>(l => true) != null);
+			TapRow(Find<Syncfusion.ListView.XForms.SfListView>(l => true), rlpLine.BatchList.Single(b => b.BatchNo == 8101));
+			Tap("Ok");
+			Tap("LOCK");
+			AppUser.OnMain(() => AppUser.Page.FindByName<DatePicker>("datePickerExpiryDate").Date = DateTime.Today.AddDays(20));
+			Tap("Save");
+			AppUser.WaitFor(() => !(AppUser.Page.BindingContext is ReceivingLineDetailsPageModel));
+
+			Assert.Equal(8101, oldLine.SelectedBatch.BatchNo);
+			Assert.Equal(DateTime.Today.AddDays(20), oldLine.ExpDate);
+			Assert.False(oldLine.IsOrderLocked);
+		}
 	}
 }

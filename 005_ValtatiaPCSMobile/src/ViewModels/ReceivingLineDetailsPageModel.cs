@@ -256,9 +256,12 @@ namespace Valtatia.PCS.Mobile.ViewModels
                 {
                     try
                     {
-                        // The line object is handed back as the returned data for the previous
-                        // page's ReverseInit. The values edited on this page live in its own
-                        // properties.
+                        // The values edited on this page are copied onto the line object, which
+                        // is handed back as the returned data for the previous page's ReverseInit.
+                        SelectedOrderLineDetail.SelectedBatch = SelectedBatch;
+                        SelectedOrderLineDetail.ProdDate = ProdDate;
+                        SelectedOrderLineDetail.ExpDate = ExpDate;
+                        SelectedOrderLineDetail.IsOrderLocked = IsOrderLocked;
                         await CoreMethods.PopPageModel(SelectedOrderLineDetail, false, true);
                     }
                     catch (Exception ex)
