@@ -174,11 +174,13 @@ namespace Valtatia.PCS.Mobile.Tests
 		[Fact]
 		public void MSALot_OpenedFromGrading_ShowsTheScannedKillsLot()
 		{
+			CarcassFixture.Sql(m_cfFixture.PcsConnection, "UPDATE [KILL] SET [fldMSAAUSMB] = 0 WHERE [fldKillNumber] = 1001");
 			MSAGradingPageModel mgpGrading = AppUser.Open<MSAGradingPageModel>();
 			AppUser.WaitFor(() => mgpGrading.MCList.Count > 0 && !mgpGrading.IsBusy);
 
 			AppUser.Scan("1001", "CODE128");
 			AppUser.WaitFor(() => mgpGrading.LotID == 1);
+			Assert.Equal("0", AppUser.Page.FindByName<CustomEntry>("entryAUSMB").Text); // AUS marbling 0 is a grade, not blank
 			Press("btnLot");
 			AppUser.WaitFor(() => AppUser.Page is MSALotPage && ((MSALotPageModel)AppUser.Page.BindingContext).LotNumber == 42);
 

@@ -1463,7 +1463,7 @@ namespace Valtatia.PCS.Mobile.ViewModels
                     throw new AlertException("Kill Number (" + KillNumber + ") cannot be found!");
                 }
 
-                AUSMB = tempKill.AUSMB > -1 ? tempKill.AUSMB.ToString("#") : "";
+                AUSMB = tempKill.AUSMB > -1 ? tempKill.AUSMB.ToString("0") : "";
                 DNA = tempKill.DNABarcode;
                 FC = tempKill.FatColour > -1 ? tempKill.FatColour.ToString() : "";
                 HumpHeight = tempKill.HumpHeight > -1 ? tempKill.HumpHeight.ToString() : "";
