@@ -160,7 +160,11 @@ namespace Valtatia.PCS.Mobile.Tests
 		{
 			long lngID = m_sfFixture.Carton(5201, 10m, true);
 			m_sfFixture.Run("SET IDENTITY_INSERT [PALLET] ON; INSERT INTO [PALLET] ([fldPalletID], [fldPalletQuantity], [fldPalletWeight]) VALUES (401, 1, 10); SET IDENTITY_INSERT [PALLET] OFF; "
-				+ "INSERT INTO [PalletDetails] ([fldPalletID], [fldTransactionID], [fldPalletCartonSold]) VALUES (401, " + lngID + ", 1)");
+				+ "INSERT INTO [PalletDetails] ([fldPalletID], [fldTransactionID], [fldPalletCartonSold]) VALUES (401, " + lngID + ", 1); "
+				+ "UPDATE [TRANSACTION] SET [fldTransactionOrderID] = 1 WHERE [fldTransactionID] = " + lngID);
+			// its order's line lists it after a carton whose number starts with its own
+			m_sfFixture.Run("INSERT INTO [Product] ([ProductPLUCode]) VALUES ('LAMB1'); INSERT INTO [Orders] ([OrderNo]) VALUES ('SO5'); "
+				+ "INSERT INTO [OrdersDetails] ([OrderDetailsID], [OrderID], [ProductID], [OrderItemNote]) VALUES (1, 1, 1, 'SERIAL NO: " + lngID + "0," + lngID + "')", true);
 			AppUser.Open<ProductReturnPageModel>();
 
 			AppUser.Scan(StockFixture.Label(5201, 10m));
@@ -169,6 +173,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.False(Convert.ToBoolean(m_sfFixture.Run("SELECT [fldTransactionSold] FROM [TRANSACTION] WHERE [fldTransactionID] = " + lngID)));
 			Assert.Equal(0, Convert.ToInt32(m_sfFixture.Run("SELECT COUNT(*) FROM [PalletDetails] WHERE [fldPalletID] = 401")));
 			Assert.Equal(0d, Convert.ToDouble(m_sfFixture.Run("SELECT [fldPalletQuantity] FROM [PALLET] WHERE [fldPalletID] = 401")));
+			Assert.Equal("SERIAL NO: " + lngID + "0,R" + lngID, m_sfFixture.Run("SELECT [OrderItemNote] FROM [OrdersDetails] WHERE [OrderID] = 1", true));
 		}
 
 		[Fact]

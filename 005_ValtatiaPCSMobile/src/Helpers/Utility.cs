@@ -295,8 +295,7 @@ namespace Valtatia.PCS.Mobile.Helpers
 
 		/// <summary>
 		/// Inserts strNewValue directly before the first run of digits after the key that equals
-		/// strOldValue. The digit buffer resets only on whitespace, so in "12,13" the commas do not
-		/// separate the numbers.
+		/// strOldValue. Any other character ends a run, so in "12,13" each number is its own run.
 		/// </summary>
 		public static string InsertNoteInfront(string strKey, string strOldValue, string strNewValue, string strNote)
 		{
@@ -334,7 +333,7 @@ namespace Valtatia.PCS.Mobile.Helpers
 
 				var strDigits = sbDigits.ToString();
 
-				if (strDigits.Equals(strOldValue))
+				if (strDigits.Equals(strOldValue) && (i + 1 == sbNote.Length || !Char.IsNumber(sbNote[i + 1])))
 				{
 					// Only the first matching run is prefixed, so a later list of the note (such as
 					// PALLET NO) keeps its numbers.
@@ -342,7 +341,7 @@ namespace Valtatia.PCS.Mobile.Helpers
 					break;
 				}
 
-				if (Char.IsWhiteSpace(sbNote[i]))
+				if (!Char.IsNumber(sbNote[i]))
 				{
 					sbDigits.Clear();
 				}
