@@ -223,6 +223,22 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal("1 of 3", clqQuery.CartonsOutOf);
 		}
 
+		[Fact]
+		public void SignOrder_SubmitTapped_SubmitsOnlyOnceSigned()
+		{
+			AppUser.Open<Views.Order_Picking.SignOrderPageModel>(1);
+			ReceivingJobsTests.Tap("Submit");
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Count > 0);
+			Assert.StartsWith("Error:", Assert.Single(AndroidDevice.AlertsShown));
+
+			var spPad = AppUser.Page.FindByName<Syncfusion.XForms.SignaturePad.SfSignaturePad>("spSignature");
+			var pgrPan = (PanGestureRecognizer)spPad.GestureRecognizers[0];
+			AppUser.OnMain(() => { pgrPan.SendPanStarted(spPad, 1); pgrPan.SendPan(spPad, 40, 10, 1); pgrPan.SendPanCompleted(spPad, 1); });
+			ReceivingJobsTests.Tap("Submit");
+			AppUser.WaitFor(() => AndroidDevice.AlertsShown.Contains("Alert: Submitted!"));
+			Assert.Contains("Alert: Submitted!", AndroidDevice.AlertsShown);
+		}
+
 		/// <summary>
 		/// Scans two cartons of PICK1 onto the open order: each counts on its line, the picked line
 		/// leaves the list (picked lines hidden) and both cartons are sold on the order.

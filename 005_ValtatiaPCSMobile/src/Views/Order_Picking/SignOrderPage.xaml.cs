@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Threading.Tasks;
 using Valtatia.PCS.Mobile.ViewModels;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
@@ -22,7 +23,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
         {
             try
             {
-                ViewModel.GetSignature(spSignature);
+                await ViewModel.GetSignature(spSignature);
                 ViewModel.SubmitCommand.Execute(null);
             }
             catch (Exception ex)
@@ -35,7 +36,7 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
     public class SignOrderPageModel : BasePageModel
     {
         int m_intOrderID = 0;
-        public async void GetSignature(SfSignaturePad spPad)
+        public async Task GetSignature(SfSignaturePad spPad)
         {
             spPad.Save();
             // Save must run first so that ImageSource holds the drawn signature; the cast throws
