@@ -62,10 +62,10 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         }
 
         /// <summary>
-        /// async void returns before the local insert finishes, and its exceptions cannot be
-        /// awaited or caught by the caller.
+        /// Completes once the server insert and the local copy are written; failures reach the
+        /// caller through the returned task.
         /// </summary>
-        public static async void InsertLogType(SqlConnection scConnection,
+        public static async Task InsertLogType(SqlConnection scConnection,
                                  string strfldLogTypeDescription, bool blnfldLogTypeActive)
         {
             PCSLogType plt = new PCSLogType()
@@ -93,7 +93,7 @@ namespace Valtatia.PCS.Mobile.Databases.SQLServer
         /// Same insert as above, but enlisted in the caller's transaction; the local SQLite row is
         /// written before that transaction commits or rolls back.
         /// </summary>
-        public static async void InsertLogType(SqlConnection scConnection, SqlTransaction stTransaction,
+        public static async Task InsertLogType(SqlConnection scConnection, SqlTransaction stTransaction,
                                  string strfldLogTypeDescription, bool blnfldLogTypeActive)
         {
             PCSLogType plt = new PCSLogType()
