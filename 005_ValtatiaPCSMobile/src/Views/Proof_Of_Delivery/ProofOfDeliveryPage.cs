@@ -28,7 +28,7 @@ namespace Valtatia.PCS.Mobile.Views.Proof_Of_Delivery
             {
                 // The signature is pushed into the view model before the command runs, because the
                 // pad is a view control the command cannot reach.
-                ViewModel.GetSignature(spSignature);
+                await ViewModel.GetSignature(spSignature);
                 ViewModel.PODCommand.Execute(null);
             }
             catch (Exception ex)
@@ -43,7 +43,7 @@ namespace Valtatia.PCS.Mobile.Views.Proof_Of_Delivery
             try
             {
                 // Reprinting also captures the signature first.
-                ViewModel.GetSignature(spSignature);
+                await ViewModel.GetSignature(spSignature);
                 ViewModel.PrintInvoiceCommand.Execute(null);
             }
             catch (Exception ex)

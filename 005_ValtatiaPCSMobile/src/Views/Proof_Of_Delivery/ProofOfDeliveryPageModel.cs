@@ -263,7 +263,7 @@ namespace Valtatia.PCS.Mobile.Views.Proof_Of_Delivery
         /// Stores the pad's image as bytes for the delivery event and the emailed invoice. On any
         /// failure the stored signature is cleared rather than left from an earlier capture.
         /// </summary>
-        public async void GetSignature(SfSignaturePad spPad)
+        public async Task GetSignature(SfSignaturePad spPad)
         {
             try
             {
