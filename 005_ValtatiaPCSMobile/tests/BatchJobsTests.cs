@@ -106,6 +106,18 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Equal((9m, 7.5m), (Convert.ToDecimal(DataFixture.Sql(m_sfFixture.PcsConnection, strUsed)), Convert.ToDecimal(DataFixture.Sql(m_sfFixture.PcsConnection, strUsed.Replace("SUM([StockQtyUsed]), ", "")))));
 			Assert.Equal(2, Convert.ToInt32(DataFixture.Sql(m_sfFixture.PcsConnection, "SELECT COUNT(*) FROM [xStockTransactions] WHERE [StockTransactionNewBatch] = '7401' AND [BatchProductTemplateID] = 741")));
 			Assert.Equal(1, Convert.ToInt32(DataFixture.Sql(m_sfFixture.PcsConnection, "SELECT COUNT(*) FROM [BatchBuildProducts] bb INNER JOIN [Batch] b ON b.[fldBatchID] = bb.[fldBatchNo] WHERE b.[fldBatchNo] = 7401")));
+
+			// A master operator disposes the rest of the partly used LOT1 to waste: all of it is used.
+			Helpers.AppSettings.Instance.Operator.OperatorMaster = true;
+			AppUser.OnMain(() => AppUser.Page.ToolbarItems.First(t => t.Text == "Lookup").Command.Execute(null));
+			BatchViewAvailableStockPageModel bvsWaste = null;
+			AppUser.WaitFor(() => (bvsWaste = AppUser.Page.BindingContext as BatchViewAvailableStockPageModel)?.AvailableStock.Count == 1);
+			ReceivingJobsTests.TapRow(PageTests.Descendants(AppUser.Page).OfType<Syncfusion.SfDataGrid.XForms.SfDataGrid>().First(), bvsWaste.AvailableStock[0]);
+			AndroidDevice.AlertAnswers.Enqueue(true);
+			AppUser.OnMain(() => PageTests.Descendants(AppUser.Page).OfType<Button>().First(b => b.Text == "Waste").SendClicked());
+			const string strLot1 = "SELECT COUNT(*) FROM [xStock] WHERE [StockBatch] = 'LOT1' AND [StockQtyUsed] = 10 AND [StockWeightUsed] = 5";
+			AppUser.WaitFor(() => Convert.ToInt32(DataFixture.Sql(m_sfFixture.PcsConnection, strLot1)) == 1);
+			Assert.Equal(1, Convert.ToInt32(DataFixture.Sql(m_sfFixture.PcsConnection, strLot1)));
 		}
 	}
 }

@@ -178,9 +178,12 @@ namespace Valtatia.PCS.Mobile.Views.Production
                     if (await Alert("Dispose batch to waste..", "Are you sure you want to dispose batch " + strStockBatch, "OK", "CANCEL"))
                     {
                         // Only the unused part of the batch is wasted. For example, weight 12.5
-                        // with 4.0 used gives 8.5, and qty 10 with 3 used gives 7.
+                        // with 4.0 used gives 8.5, and qty 10 with 3 used gives 7. The batch is
+                        // then marked as wholly used.
                         decimal decWgt = SelectedStock.StockWeight - SelectedStock.StockWeightUsed;
                         decimal decQty = SelectedStock.StockQty - SelectedStock.StockQtyUsed;
+                        decimal decWgtUsed = SelectedStock.StockWeight;
+                        decimal decQtyUsed = SelectedStock.StockQty;
                         string strProductCode = SelectedStock.ProductCode;
                         Guid gStockID = SelectedStock.StockID;
 
@@ -203,8 +206,8 @@ namespace Valtatia.PCS.Mobile.Views.Production
                             // to ManageExceptions.
                             await Databases.SQLServer.DBSQLSubOperation.InsertAsync(scConnection, decWgt, decQty, intProductTypeID, 0, strProductEAN, strProductCode);
                             await Databases.SQLServer.DBSQLXStock.UpdateAsync(scConnection, gStockID,
-                                                                                                new SqlParameter("@StockWeightUsed", decWgt),
-                                                                                                new SqlParameter("StockQtyUsed", decQty)
+                                                                                                new SqlParameter("@StockWeightUsed", decWgtUsed),
+                                                                                                new SqlParameter("@StockQtyUsed", decQtyUsed)
                                                                                                 );
 
                             await xStockTransactions.InsertAsync(scConnection, Guid.Empty, DateTime.Now, decQty, decWgt, "Waste", null, null, null, null);
