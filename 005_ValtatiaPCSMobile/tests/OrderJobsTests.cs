@@ -206,6 +206,19 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.Contains("Total Qty:-3", StockJobsTests.Texts(AppUser.Page.FindByName<View>("dgCredits")));
 
 			Assert.Equal(new[] { -2, -1 }, oamAdjust.CreditDetailList.Reverse().Select(d => Convert.ToInt32(OrderFixture.Sql(m_ofFixture.SmsConnection, "SELECT [OrderItemQuantity] FROM [OrdersDetails] WHERE [OrderID] = @ID AND [ProductID] = @Product", ("@ID", d.OrderID), ("@Product", d.ProductID)))));
+
+			// The PICK1 credit double-tapped and changed from 2 to 1: one credited unit leaves stock again.
+			Func<int> fnStock = () => Convert.ToInt32(OrderFixture.Sql(m_ofFixture.PcsConnection, "SELECT SUM(ISNULL(t.[StockQty], t.[fldTransactionPieces])) FROM [TRANSACTION] t INNER JOIN [TransactionAdditional] ta ON ta.[fldTransactionID] = t.[fldTransactionID] WHERE t.[fldProductCode] = 'PICK1' AND t.[fldTransactionSold] = 0 AND ta.[fldPalletLocationID] = 0"));
+			int intStock = fnStock();
+			var odPick1 = oamAdjust.CreditDetailList.Single(d => d.ProductCode == "PICK1");
+			AndroidDevice.AlertAnswers.Enqueue("1");
+			AppUser.OnMain(() =>
+			{
+				View vwCell = PageTests.Descendants(AppUser.Page.FindByName<View>("dgCredits")).OfType<View>().First(v => v.BindingContext == odPick1 && v.GestureRecognizers.OfType<TapGestureRecognizer>().Any(g => g.NumberOfTapsRequired == 2));
+				vwCell.GestureRecognizers.OfType<TapGestureRecognizer>().First(g => g.NumberOfTapsRequired == 2).SendTapped(vwCell);
+			});
+			AppUser.WaitFor(() => odPick1.OrderItemQuantity == -1 && !oamAdjust.IsBusy);
+			Assert.Equal(intStock - 1, fnStock());
 		}
 
 		[Fact]

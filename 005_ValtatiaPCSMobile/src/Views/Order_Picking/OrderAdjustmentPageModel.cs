@@ -293,9 +293,11 @@ namespace Valtatia.PCS.Mobile.Views.Order_Picking
             var intQty = await InputNumber("Credit", $"Do you wish to change the current credit ({SelectedCreditDetail.OrderItemQuantity:F0})?", strOk: "Ok", strCancel: "Cancel");
             if (intQty > -1)
             {
-                // Credit quantities are held as negatives. Resetting to 0 and then subtracting the
-                // entered quantity makes the line equal to minus that value, for example 5 gives
-                // -5.
+                // Credit quantities are held as negatives. The units the old credit put back (its
+                // newest stock rows) are taken out again, then resetting to 0 and subtracting the
+                // entered quantity makes the line equal to minus that value, for example 5 gives -5.
+                foreach (var tCredited in DBSQLTransaction.GetYoungestTransactions(scConnection, null, SelectedCreditDetail.ProductCode, m_lngLocationID).Take((int)-SelectedCreditDetail.OrderItemQuantity))
+                    DBSQLTransaction.SetTransactionSoldState(scConnection, tCredited.TransactionID, SelectedCreditDetail.ProductCode, "sold", true);
                 ClearCredit();
                 AddCredit(scConnection, scConnectionSMS, intQty);
             }
