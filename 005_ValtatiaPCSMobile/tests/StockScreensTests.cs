@@ -96,6 +96,21 @@ namespace Valtatia.PCS.Mobile.Tests
 			Assert.True(Convert.ToBoolean(m_sfFixture.Run("SELECT [fldTransactionSold] FROM [TRANSACTION] WHERE [fldTransactionID] = " + lngID)), string.Join(" / ", Android.StandIn.AndroidDevice.AlertsShown));
 			Assert.Equal(0, Convert.ToInt32(m_sfFixture.Run("SELECT [fldProductLevel] FROM [PRODUCT] WHERE [fldProductCode] = 'VEAL1'")));
 			Assert.Equal(0m, Convert.ToDecimal(m_sfFixture.Run("SELECT [fldProductLevelWeight] FROM [PRODUCT] WHERE [fldProductCode] = 'VEAL1'")));
+
+			// A non-traceable product with three units there, its EAN-13 scanned for 1 and then for 2 more.
+			m_sfFixture.Run("INSERT INTO [PRODUCT] ([fldProductCode], [fldProductEANBarcode], [fldProductDescription], [fldProductCustCode], [fldProductActive], [fldProductCategoryID]) SELECT 'SALT1', '9310000000056', 'Salt', 'S1', 1, MAX([fldProductCategoryID]) FROM [ProductCategory]; INSERT INTO [ProductAdditional] ([ProductCode], [ProductTraceble]) VALUES ('SALT1', '0')");
+			for (int intUnit = 0; intUnit < 3; intUnit++)
+				m_sfFixture.Run("INSERT INTO [TRANSACTION] ([fldProductCode], [fldTransactionNetWeight], [fldTransactionSold], [fldTransactionExpiryDate], [fldTransactionDateTime], [fldTransactionPieces], [fldTransactionStateID], [fldTransactionOrderID]) VALUES ('SALT1', 1, 0, '2030-01-01', GETDATE(), 1, 1, 0); INSERT INTO [TransactionAdditional] ([fldTransactionID], [fldPalletLocationID]) VALUES (SCOPE_IDENTITY(), 2)");
+			AppUser.Login(m_sfFixture);
+			plmLocation = AppUser.Open<Views.Products.ProductLocationPageModel>();
+			foreach (object objAnswer in new object[] { true, "1" })
+				Android.StandIn.AndroidDevice.AlertAnswers.Enqueue(objAnswer);
+			AppUser.Scan("9310000000056", "EAN13");
+			AppUser.WaitFor(() => plmLocation.NewLevel == 1 && !plmLocation.IsBusy);
+			Android.StandIn.AndroidDevice.AlertAnswers.Enqueue("2");
+			AppUser.Scan("9310000000056", "EAN13");
+			AppUser.WaitFor(() => plmLocation.NewLevel == 3 && !plmLocation.IsBusy);
+			Assert.Equal(3, plmLocation.NewLevel);
 		}
 
 		/// <summary>

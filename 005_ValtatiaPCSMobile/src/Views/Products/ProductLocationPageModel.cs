@@ -565,10 +565,11 @@ namespace Valtatia.PCS.Mobile.Views.Products
                             throw new AlertException("Invalid qty!");
                         }
 
-                        pbeBarcode.ProductQty = intQty;
+                        // Enough are read to pass over the entries already on screen.
+                        pbeBarcode.ProductQty = intQty + CartonIDs.Count;
 
                         //get oldest stock from backend db
-                        List<ProductBarcodeEntity> lstBarcodes = await pbeBarcode.GetOldestBarcodesAsync(scConnection, SelectedLocation.PalletLocationID);
+                        List<ProductBarcodeEntity> lstBarcodes = (await pbeBarcode.GetOldestBarcodesAsync(scConnection, SelectedLocation.PalletLocationID)).Where(b => !CartonIDs.Contains(b.SerialNo)).Take(intQty).ToList();
                         
                         if (lstBarcodes.Count < 1)
                         {                            
@@ -588,9 +589,10 @@ namespace Valtatia.PCS.Mobile.Views.Products
                         //process
                         foreach (ProductBarcodeEntity pbe in lstBarcodes)
                         {
-                            // Date and weight come from the scanned barcode, while each serial
-                            // comes from the oldest stock entry.
-                            await ProcessTransaction(pbe.SerialNo, pbeBarcode.ProductCode, pbeBarcode.ProductionDate.Value,  pbeBarcode.ProductWeight, SelectedLocation.PalletLocationID);
+                            // Weight comes from the scanned barcode, and so does the date when the
+                            // barcode holds one (else the stock entry's), while each serial comes
+                            // from the oldest stock entry.
+                            await ProcessTransaction(pbe.SerialNo, pbeBarcode.ProductCode, pbe.ProductionDate.Value,  pbeBarcode.ProductWeight, SelectedLocation.PalletLocationID);
                         }
 
                         //Emit Success
