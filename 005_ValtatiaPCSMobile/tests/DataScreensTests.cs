@@ -220,7 +220,7 @@ namespace Valtatia.PCS.Mobile.Tests
 			{
 				long lngCarton = AddCarton(scConnection, NewCode("RET"), 1m, "");
 				Assert.Equal(1, DBSQLProductReturn.Insert(scConnection, 7, "RET", lngCarton, "Pallet ID: (3)"));
-				Assert.Equal("Pallet ID: (3)", new SqlCommand("SELECT ProductReturnNote FROM ProductReturn WHERE fldTransactionID = " + lngCarton, scConnection).ExecuteScalar());
+				Assert.Equal("Pallet ID: (3)", new SqlCommand("SELECT ProductReturnNote FROM ProductReturn WHERE fldProductCode = 'RET' AND fldTransactionID = " + lngCarton, scConnection).ExecuteScalar());
 			}
 		}
 	}
