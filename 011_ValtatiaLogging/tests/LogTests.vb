@@ -114,31 +114,38 @@ End Class
 
 Public Class WebListenerTests
 
-    <Fact>
-    Public Sub WebListenerPostsJsonToTheServer()
-        ' A free port on this machine for the local HTTP listener.
+    ''' <summary>
+    ''' Starts an HTTP listener at a free port of this machine under strPath (its address in strUrl);
+    ''' tskReceive gives the first request's method, content type and body (gzip undone).
+    ''' </summary>
+    Private Shared Function ListenOnce(ByVal strPath As String, ByRef strUrl As String, ByRef tskReceive As Tasks.Task(Of (Method As String, ContentType As String, Body As String))) As HttpListener
         Dim tcpProbe As New TcpListener(IPAddress.Loopback, 0)
         tcpProbe.Start()
-        Dim intPort = CType(tcpProbe.LocalEndpoint, IPEndPoint).Port
+        strUrl = "http://127.0.0.1:" & CType(tcpProbe.LocalEndpoint, IPEndPoint).Port & strPath
         tcpProbe.Stop()
-
-        Dim strUrl = "http://127.0.0.1:" & intPort & "/Log.ashx/"
         Dim hlServer As New HttpListener()
         hlServer.Prefixes.Add(strUrl)
         hlServer.Start()
+        tskReceive = Tasks.Task.Run(Function()
+                                        Dim ctx = hlServer.GetContext()
+                                        Dim sBody As Stream = ctx.Request.InputStream
+                                        If ctx.Request.Headers("Content-Encoding") = "gzip" Then sBody = New Compression.GZipStream(sBody, Compression.CompressionMode.Decompress)
+                                        Using sr As New StreamReader(sBody, Encoding.UTF8)
+                                            Dim strBody = sr.ReadToEnd()
+                                            ctx.Response.Close()
+                                            Return (ctx.Request.HttpMethod, ctx.Request.ContentType, strBody)
+                                        End Using
+                                    End Function)
+        Return hlServer
+    End Function
+
+    <Fact>
+    Public Sub WebListenerPostsJsonToTheServer()
+        Dim strUrl As String = Nothing
+        Dim tskReceive As Tasks.Task(Of (Method As String, ContentType As String, Body As String)) = Nothing
+        Dim hlServer = ListenOnce("/Log.ashx/", strUrl, tskReceive)
         Try
             Dim gProduct = Guid.NewGuid()
-            Dim tskReceive = Tasks.Task.Run(Function()
-                                                Dim ctx = hlServer.GetContext()
-                                                Dim strBody As String
-                                                Using sr As New StreamReader(ctx.Request.InputStream, Encoding.UTF8)
-                                                    strBody = sr.ReadToEnd()
-                                                End Using
-                                                Dim strResult = ctx.Request.HttpMethod & " " & ctx.Request.ContentType & " " & strBody
-                                                ctx.Response.StatusCode = 200
-                                                ctx.Response.Close()
-                                                Return strResult
-                                            End Function)
 
             Using wl As New WebListener(LogLevel.Info, strUrl, gProduct)
                 Log.AddListener(wl)
@@ -152,7 +159,7 @@ Public Class WebListenerTests
             End Using
 
             Assert.True(tskReceive.Wait(TimeSpan.FromSeconds(10)))
-            Assert.Equal("POST text/json [{""productid"":""" & gProduct.ToString() & """,""level"":2,""msg"":""disk \""C\"" low"",""meta"":{""free"":""5%""}}]", tskReceive.Result)
+            Assert.Equal("POST text/json [{""productid"":""" & gProduct.ToString() & """,""level"":2,""msg"":""disk \""C\"" low"",""meta"":{""free"":""5%""}}]", tskReceive.Result.Method & " " & tskReceive.Result.ContentType & " " & tskReceive.Result.Body)
         Finally
             hlServer.Close()
         End Try
@@ -160,30 +167,17 @@ Public Class WebListenerTests
 
     <Fact>
     Public Sub WebListenerSendsControlCharactersAndEmptyMetaValuesAsValidJson()
-        Dim tcpProbe As New TcpListener(IPAddress.Loopback, 0)
-        tcpProbe.Start()
-        Dim strUrl = "http://127.0.0.1:" & CType(tcpProbe.LocalEndpoint, IPEndPoint).Port & "/Log.ashx/"
-        tcpProbe.Stop()
-        Dim hlServer As New HttpListener()
-        hlServer.Prefixes.Add(strUrl)
-        hlServer.Start()
+        Dim strUrl As String = Nothing
+        Dim tskReceive As Tasks.Task(Of (Method As String, ContentType As String, Body As String)) = Nothing
+        Dim hlServer = ListenOnce("/Log.ashx/", strUrl, tskReceive)
         Try
-            Dim tskReceive = Tasks.Task.Run(Function()
-                                                Dim ctx = hlServer.GetContext()
-                                                Using sr As New StreamReader(ctx.Request.InputStream, Encoding.UTF8)
-                                                    Dim strBody = sr.ReadToEnd()
-                                                    ctx.Response.Close()
-                                                    Return strBody
-                                                End Using
-                                            End Function)
-
             Using wl As New WebListener(LogLevel.Info, strUrl)
                 wl.WriteLog(New LogEntry(LogLevel.Warning, "bell" & ChrW(7), New Dictionary(Of String, String) From {{"user", Nothing}}))
                 Assert.True(wl.FlushToWebLogServer(TimeSpan.FromSeconds(5)))
             End Using
 
             Assert.True(tskReceive.Wait(TimeSpan.FromSeconds(5)))
-            Assert.Equal("[{""level"":2,""msg"":""bell\u0007"",""meta"":{""user"":""""}}]", tskReceive.Result)
+            Assert.Equal("[{""level"":2,""msg"":""bell\u0007"",""meta"":{""user"":""""}}]", tskReceive.Result.Body)
         Finally
             hlServer.Close()
         End Try
@@ -191,25 +185,10 @@ Public Class WebListenerTests
 
     <Fact>
     Public Sub ApplicationInsightsListenerAtErrorLevelSendsAnErrorWithoutException()
-        Dim tcpProbe As New TcpListener(IPAddress.Loopback, 0)
-        tcpProbe.Start()
-        Dim strUrl = "http://127.0.0.1:" & CType(tcpProbe.LocalEndpoint, IPEndPoint).Port & "/"
-        tcpProbe.Stop()
-        Dim hlServer As New HttpListener()
-        hlServer.Prefixes.Add(strUrl)
-        hlServer.Start()
+        Dim strUrl As String = Nothing
+        Dim tskReceive As Tasks.Task(Of (Method As String, ContentType As String, Body As String)) = Nothing
+        Dim hlServer = ListenOnce("/", strUrl, tskReceive)
         Try
-            Dim tskReceive = Tasks.Task.Run(Function()
-                                                Dim ctx = hlServer.GetContext()
-                                                Dim sBody As Stream = ctx.Request.InputStream
-                                                If ctx.Request.Headers("Content-Encoding") = "gzip" Then sBody = New Compression.GZipStream(sBody, Compression.CompressionMode.Decompress)
-                                                Using sr As New StreamReader(sBody, Encoding.UTF8)
-                                                    Dim strBody = sr.ReadToEnd()
-                                                    ctx.Response.Close()
-                                                    Return strBody
-                                                End Using
-                                            End Function)
-
             Using ail As New ApplicationInsightsListenerNet48(LogLevel.Error, "InstrumentationKey=" & Guid.NewGuid().ToString() & ";IngestionEndpoint=" & strUrl)
                 Log.AddListener(ail)
                 Try
@@ -220,7 +199,7 @@ Public Class WebListenerTests
             End Using
 
             Assert.True(tskReceive.Wait(TimeSpan.FromSeconds(10)))
-            Assert.Contains("disk full", tskReceive.Result)
+            Assert.Contains("disk full", tskReceive.Result.Body)
         Finally
             hlServer.Close()
         End Try
